@@ -1,0 +1,300 @@
+Imports Microsoft.DirectX
+Imports Microsoft.DirectX.Direct3D
+
+''' <summary>
+''' Draws a string as textured quads cut from a shared bitmap font, centred horizontally on its
+''' position and scaled over 2.5 seconds.
+''' </summary>
+Friend Class CGiantMessage
+    Inherits CRenderObject
+    Private m_vertices() As Direct3D.CustomVertex.PositionTextured
+    Private Shared m_messageTexture As Microsoft.DirectX.Direct3D.Texture
+    Private m_xPos As Single = 10
+    Private Shared m_graphicsLoaded As Boolean = False
+    Private m_numChars As Integer
+    Private m_scaleFactor As Single = 1
+    Private m_startScale As Single = 1
+    Private m_endScale As Single = 1
+    Private m_startScaleTime As Single
+
+    'Holds all our indexes
+    Private Shared m_indexArray As New List(Of Integer)
+
+
+    Public Sub New(ByVal message As String, ByVal position As Vector3, Optional ByVal startScale As Single = 1, Optional ByVal endScale As Single = 1)
+
+        Dim i As Integer
+        Dim l As Integer
+
+        Dim tempRect(l - 1) As System.Drawing.PointF
+        Dim xPos As Single
+        Dim tempExtents(l - 1) As System.Drawing.PointF
+
+        Dim s As System.Drawing.PointF
+        Dim e As System.Drawing.PointF
+
+        Dim charAsc As Integer
+        Dim a As Single
+        Dim p As Integer
+
+        Dim tempVerts(3) As Direct3D.CustomVertex.PositionTextured
+
+        Me.m_Position = position
+        m_scaleFactor = startScale
+        m_startScale = startScale
+        m_endScale = endScale
+        m_startScaleTime = g_elapsedTime
+
+        ' If the shared font fails to load, the message marks itself for removal instead of
+        ' drawing.
+        If m_graphicsLoaded = False Then
+            'No need to load this multiple times - Here we will precache the export data so we can specify which bitmap character to use
+            'rather than having to calculate it frame-by-frame in ::Render
+            Precache()
+            If m_graphicsLoaded = False Then
+                m_BRemoveMe = True
+                Exit Sub
+            End If
+        End If
+
+        ' An empty message builds no vertices and is removed.
+        l = message.Length
+        If l = 0 Then
+            m_BRemoveMe = True
+            Exit Sub
+        End If
+
+        'When reading our text file, all the characters are stored as CAPS,
+        'therefore transform our message to upper-case so we can find all characters
+        message = message.ToUpper
+
+        'Store our extents and individual char widths
+        ReDim tempRect(l - 1)
+        ReDim tempExtents(l - 1) 'The x-positions defining the ends of each character
+
+        'Look for each character in our bitmap
+        For i = 0 To l - 1
+            charAsc = Asc(message.Chars(i))
+            s.X = 0
+            s.Y = 0
+            e.X = 0
+            e.Y = 0
+            ' m_numChars counts drawn glyphs, with spaces taken back off, so the vertex array
+            ' holds exactly six vertices per visible character.
+            m_numChars += 1
+            Select Case charAsc
+                'Numbers
+                Case 48 To 57
+                    ' '0' (48) uses entries 0 and 1, and '9' uses 9 and 10.
+                    s.X = m_indexArray(charAsc - 48)
+                    s.Y = m_indexArray(charAsc - 48 + 1)
+                    e.X = xPos
+                    ' xPos adds up glyph widths in pixels, so e.X and e.Y are this character's
+                    ' left and right edges on a single line.
+                    xPos += s.Y - s.X
+                    e.Y = xPos
+
+                    'CAPS
+                Case 65 To 90
+                    ' 'A' (65) maps to entry 65 - 55 = 10, so 'Z' uses entries 35 and 36.
+                    s.X = m_indexArray(charAsc - 55)
+                    s.Y = m_indexArray(charAsc - 55 + 1)
+                    e.X = xPos
+                    xPos += s.Y - s.X
+                    e.Y = xPos
+
+                    'punctions
+                    'full stop .
+                Case 46
+                    s.X = m_indexArray(36)
+                    s.Y = m_indexArray(37)
+                    e.X = xPos
+                    xPos += s.Y - s.X
+                    e.Y = xPos
+
+                    'Space
+                Case 32
+                    ' -1 keeps the space out of the quad loop while still advancing 16 pixels.
+                    s.X = -1
+                    s.Y = -1
+                    e.X = xPos
+                    xPos += 16
+                    e.Y = xPos
+                    m_numChars -= 1
+
+                    'Exclamation
+                Case 33
+                    s.X = m_indexArray(37)
+                    s.Y = m_indexArray(38)
+                    e.X = xPos
+                    xPos += s.Y - s.X
+                    e.Y = xPos
+
+                    'Colon
+                Case 58
+                    s.X = m_indexArray(38)
+                    ' The colon's right edge is fixed at 596 rather than read from the file.
+                    s.Y = 596
+                    e.X = xPos
+                    xPos += s.Y - s.X
+                    e.Y = xPos
+
+                    'Default to space if we don't have the char
+                Case Else
+                    s.X = m_indexArray(33)
+                    s.Y = m_indexArray(34)
+                    e.X = xPos
+                    xPos += s.Y - s.X
+                    e.Y = xPos
+
+            End Select
+
+            ' Dividing by 600 turns pixel columns into U coordinates between 0 and 1, which
+            ' assumes the boundaries lie within 600 pixels.
+            s.X = s.X / 600
+            s.Y = s.Y / 600
+            tempRect(i) = s
+            tempExtents(i) = e
+
+        Next i
+
+        'Finally create our vertices
+        ReDim m_vertices(6 * m_numChars - 1)
+
+        'Fit to the screen
+        a = 12  'get the top left corner for a width of 800 screen
+        p = 0
+
+        ' Subtracting half the total width centres the line. A 200 pixel message spans -100 to
+        ' 100.
+        xPos = xPos / 2  'HALF THE WIDTH TO ALLOW FOR CENTER ALIGNMENT
+        For i = 0 To l - 1
+            If tempRect(i).X > 0 Then
+                'Need to add another face, vertical expansion
+                tempVerts(3) = New Direct3D.CustomVertex.PositionTextured(100, tempExtents(i).X - xPos, a, tempRect(i).X, 0)
+                tempVerts(2) = New Direct3D.CustomVertex.PositionTextured(100, tempExtents(i).Y - xPos, a, tempRect(i).Y, 0)
+                tempVerts(1) = New Direct3D.CustomVertex.PositionTextured(100, tempExtents(i).Y - xPos, -a, tempRect(i).Y, 1)
+                tempVerts(0) = New Direct3D.CustomVertex.PositionTextured(100, tempExtents(i).X - xPos, -a, tempRect(i).X, 1)
+
+                ' Two triangles, 3-1-0 and 3-2-1, share the 3-1 diagonal. p counts only drawn
+                ' glyphs, so it stays in step with m_numChars.
+                m_vertices(6 * p) = tempVerts(3)
+                m_vertices(6 * p + 1) = tempVerts(1)
+                m_vertices(6 * p + 2) = tempVerts(0)
+                m_vertices(6 * p + 3) = tempVerts(3)
+                m_vertices(6 * p + 4) = tempVerts(2)
+                m_vertices(6 * p + 5) = tempVerts(1)
+                p += 1
+            End If
+        Next i
+
+        m_removeOnRestart = True
+
+    End Sub
+
+    ''' <summary>
+    ''' Loads the texture and the 39 index lines once. It needs g_Device to exist already. On any
+    ''' failure, the failing path is logged and m_graphicsLoaded is set to False.
+    ''' </summary>
+    Friend Shared Sub Precache()
+        Dim path As String = ""
+        Dim strMsg As String = ""
+
+
+        If m_messageTexture Is Nothing Then
+            m_graphicsLoaded = True
+
+            Dim bmp As System.Drawing.Bitmap
+            Dim reader As System.IO.StreamReader = Nothing
+
+            bmp = Nothing
+
+            Try
+                'Load our bitmap
+                path = MFCore.Globals.g_InstallDirectory & "\media\gui\bitmapfont.png"
+                bmp = New System.Drawing.Bitmap(path)
+                m_messageTexture = TextureLoader.FromFile(g_Device, path, 0, 0, 1, Direct3D.Usage.None, Direct3D.Format.A8R8G8B8, Direct3D.Pool.Managed, Direct3D.Filter.Box, Direct3D.Filter.Box, 0)
+                bmp.Dispose()
+
+                'Load the character indices
+                path = MFCore.Globals.g_InstallDirectory & "\media\gui\bitmapfont.txt"
+                reader = FileIO.FileSystem.OpenTextFileReader(path)
+
+                Dim i As Integer
+                ' read each line until we reach the end of the file
+                For i = 0 To 38
+                    ' Each line is converted to Integer; a non-numeric line throws and is reported
+                    ' through the Catch.
+                    m_indexArray.Add(reader.ReadLine)
+                Next i
+
+            Catch ex As Exception
+                strMsg = path
+            Finally
+                If bmp Is Nothing = False Then
+                    bmp.Dispose()
+                End If
+
+                If reader Is Nothing = False Then
+                    reader.Close()
+                End If
+
+            End Try
+
+            If strMsg <> "" Then
+                g_Console.AddMessage("Could not load/find: " & strMsg, MFCore.EConsoleMessageType.Error)
+                m_graphicsLoaded = False
+            End If
+
+        End If
+
+    End Sub
+
+    Public Overrides Sub OnCreateDevice(ByRef device As Microsoft.DirectX.Direct3D.Device)
+    End Sub
+
+    Public Overrides Sub OnDestroyDevice()
+    End Sub
+
+    Public Overrides Sub OnLostDevice()
+    End Sub
+
+    Public Overrides Sub OnResetDevice(ByRef device As Microsoft.DirectX.Direct3D.Device)
+    End Sub
+
+    Public Overrides Sub Render(ByRef device As Microsoft.DirectX.Direct3D.Device)
+
+        ' Set the transformation matrices
+        device.Transform.World = Matrix.Scaling(m_scaleFactor, m_scaleFactor, m_scaleFactor) * Matrix.Translation(m_Position)
+
+        ' set renderstate to alpha blend
+        Dim oldVertexFormat As Microsoft.DirectX.Direct3D.VertexFormats = device.VertexFormat
+        Dim oldLighting As Boolean = device.RenderState.Lighting
+        device.RenderState.AlphaBlendEnable = True
+        device.RenderState.Lighting = False
+
+        'Draw
+        device.VertexFormat = Direct3D.CustomVertex.PositionTextured.Format
+        device.SetTexture(0, m_messageTexture)
+        ' Two triangles per visible character matches the six vertices built for each one.
+        device.DrawUserPrimitives(Direct3D.PrimitiveType.TriangleList, m_numChars * 2, m_vertices)
+
+        'Restore vertex format
+        device.VertexFormat = oldVertexFormat
+        device.RenderState.Lighting = oldLighting
+
+
+    End Sub
+
+    Public Overrides Sub OnFrameUpdate()
+        ' The scale is interpolated from m_startScale at creation time to m_endScale 2.5 seconds
+        ' later.
+        m_scaleFactor = LinearInterpolate(m_startScaleTime, g_elapsedTime, m_startScaleTime + 2.5, m_startScale, m_endScale)
+        ' The cap holds a growing message at m_endScale once that time has passed.
+        If m_scaleFactor > m_endScale Then
+            m_scaleFactor = m_endScale
+        End If
+    End Sub
+
+
+End Class

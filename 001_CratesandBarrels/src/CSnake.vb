@@ -1,0 +1,365 @@
+Imports System.Threading
+Imports Microsoft.DirectX
+Imports Microsoft.DirectX.Direct3D
+Imports Microsoft.DirectX.DirectSound
+Imports MFCore
+Imports MFCore.Globals
+
+Friend Class CSnake
+	Inherits CBaseGame
+
+	Private Enum ESnakeDirection
+		Up
+		Down
+		Left
+		Right
+	End Enum
+
+       Private m_nextUpdate As Single
+       Private m_snake As List(Of CInteractingObject)
+       Private m_snakeDirection As ESnakeDirection
+       Private m_gameSize As EOrthoGameSize
+       Private m_mouseClickScale As Single
+       Private m_startTime As Single
+       Private m_endTime As Single
+       Private m_healthKit As CHealthKit
+       Private m_width As Integer
+       Private m_height As Integer
+       Private m_snakeSpeed As Single
+       Private m_mines As List(Of CInteractingObject)
+       Private m_directionChangePending As Boolean
+       Private m_themeMusicTrack As Integer
+       Private m_lengthMultiplier As Integer
+       Private m_powerupTime As CPowerUp
+       Private m_relocateTimeBonus As Single
+       Private m_hideTimeBonusTime As Single
+       Private m_timeBonusHidden As Boolean
+       Private m_spawnMineTime As Single
+       Private m_nextScoreTime As Single
+
+       Private Const C_STEP As Integer = (25)
+       Private Const C_SNAKESTARTSPEED As Single = (0.27F)
+
+       Friend Sub New(ByVal details As GameDetails)
+           m_fullLevelPath = g_InstallDirectory + "\levels\" + details.m_levelName
+           m_gameName = EGameNames.Snake
+           m_snakeDirection = ESnakeDirection.Up
+
+           ' An option of 1 selects the large board. The width and height are half-extents,
+           ' because positions range from minus to plus each value.
+           If (details.m_options = 1) Then
+               m_gameSize = EOrthoGameSize.Large
+               m_width = 650
+               m_height = 450
+           Else
+               m_gameSize = EOrthoGameSize.Small
+               m_width = 475
+               m_height = 325
+           End If
+
+           m_allowExplosions = False
+           m_mouseClickScale = 1.0F
+           m_duration = details.m_allowedTime
+           m_snakeSpeed = C_SNAKESTARTSPEED
+           m_mines = New List(Of CInteractingObject)()
+       End Sub
+
+       Friend Overrides Sub OnResetDevice(ByRef device As Microsoft.DirectX.Direct3D.Device)
+           If (m_gameSize = EOrthoGameSize.Large) Then
+               ' This widens the projection in large mode so the bigger board fits. For example,
+               ' an 800-pixel-wide client gives 1120 units.
+               m_mouseClickScale = 1.4F
+           End If
+
+           m_mainViewProjection = Microsoft.DirectX.Matrix.OrthoRH((My.Globals.g_BaseForm.ClientRectangle.Width * m_mouseClickScale), (My.Globals.g_BaseForm.ClientRectangle.Height * m_mouseClickScale), 1.0F, 10000.0F)
+           device.Transform.Projection = m_mainViewProjection
+           My.Globals.g_GUIManager.OnResetDevice(device)
+       End Sub
+
+       Friend Overrides Sub Render(ByVal dev As Direct3D.Device)
+           dev.Clear(ClearFlags.Target Or ClearFlags.ZBuffer, Color.Black, 1.0F, 0)
+           dev.BeginScene()
+
+           dev.Transform.Projection = m_mainViewProjection
+           dev.Transform.View = m_ViewMatrix
+           dev.Transform.World = Microsoft.DirectX.Matrix.Identity
+
+           dev.RenderState.SourceBlend = Blend.SourceAlpha
+           dev.RenderState.DestinationBlend = Blend.InvSourceAlpha
+           dev.RenderState.AmbientColor = Color.DarkGray.ToArgb()
+           dev.RenderState.AlphaBlendEnable = True
+           dev.RenderState.Lighting = True
+
+           My.Globals.g_world.Render(dev)
+
+           Dim index As Integer
+           dev.RenderState.Lighting = True
+
+           index = 0
+           ' Only the head, index 0, is drawn dark green. The material is then reset to white for
+           ' the body, and index stays 1 from then on.
+           For Each gameObject In m_snake
+               If index = 0 Then
+                   Dim mat As New Microsoft.DirectX.Direct3D.Material()
+
+                   mat.Ambient = Color.DarkGreen
+                   mat.Diffuse = Color.DarkGreen
+                   dev.Material = mat
+
+                   gameObject.Render(dev)
+
+                   mat.Ambient = Color.White
+                   mat.Diffuse = Color.White
+                   dev.Material = mat
+
+                   index += 1
+               Else
+                   gameObject.Render(dev)
+               End If
+           Next
+
+           For Each gameObject In m_mines
+               gameObject.Render(dev)
+           Next
+
+           ' m_snake, m_healthKit and m_powerupTime must all be set before Render is called.
+           m_healthKit.Render(dev)
+
+           If m_timeBonusHidden = False Then
+               m_powerupTime.Render(dev)
+           End If
+
+           My.Globals.g_ObjectManager.RenderObjects(dev)
+
+           dev.RenderState.Lighting = False
+           My.Globals.g_GUIManager.Render(dev)
+       End Sub
+
+       Friend Overrides Sub OnKeyDown(ByVal e As System.Windows.Forms.KeyEventArgs)
+           Dim newDirection As ESnakeDirection
+
+           ' Only one turn is taken until m_directionChangePending is cleared. Without this, two
+           ' quick keys could reverse the snake: moving Right, Up then Left would both pass the
+           ' reversal checks below.
+           If m_directionChangePending = True Then
+               Exit Sub
+           End If
+
+           Select Case (e.KeyCode)
+               Case Keys.Left, Keys.A
+                   newDirection = ESnakeDirection.Left
+                   ' A turn straight back onto the body is ignored, and so is any turn while
+                   ' UserInputAllowed is false.
+                   If UserInputAllowed AndAlso m_snakeDirection <> ESnakeDirection.Right Then
+                       m_snakeDirection = newDirection
+                       m_directionChangePending = True
+                   End If
+               Case Keys.Right, Keys.D
+                   newDirection = ESnakeDirection.Right
+                   If UserInputAllowed AndAlso m_snakeDirection <> ESnakeDirection.Left Then
+                       m_snakeDirection = newDirection
+                       m_directionChangePending = True
+                   End If
+               Case Keys.Up, Keys.W
+                   newDirection = ESnakeDirection.Up
+                   If UserInputAllowed AndAlso m_snakeDirection <> ESnakeDirection.Down Then
+                       m_snakeDirection = newDirection
+                       m_directionChangePending = True
+                   End If
+               Case Keys.Down, Keys.S
+                   newDirection = ESnakeDirection.Down
+                   If UserInputAllowed AndAlso m_snakeDirection <> ESnakeDirection.Up Then
+                       m_snakeDirection = newDirection
+                       m_directionChangePending = True
+                   End If
+           End Select
+       End Sub
+
+       Protected Overrides Sub Think()
+           GetIdealState()
+           If m_levelState <> m_idealLevelState Then
+               Select Case m_idealLevelState
+                   Case ELevelState.GetReady
+                       My.Globals.g_GUIManager(EControlName.Timer) = m_duration
+                       DialogGetReady()
+                       ' Get Ready lasts 1 second. The voice cue is scheduled at +2 seconds, so
+                       ' it plays 1 second into the running round.
+                       m_eventTime = (My.Globals.g_elapsedTime + 1.0F)
+
+                   Case ELevelState.Running
+                       ' The round ends when m_duration seconds have passed from now.
+                       m_eventTime = (m_duration + My.Globals.g_elapsedTime)
+                       m_startTime = My.Globals.g_elapsedTime
+                       m_themeMusicTrack = My.Globals.g_SoundManager.PlayStaticSoundWAV("\music\snake_theme.wav", 8, True)
+
+                   Case ELevelState.PlayerFailed
+                       My.Globals.g_SoundManager.StopSound(m_themeMusicTrack)
+                       m_endTime = My.Globals.g_elapsedTime
+
+                       DialogFailed()
+                       My.Globals.g_ObjectManager.AddObject(New CGiantMessage("GAME OVER", 1.0F, 3.0F))
+                       ' This leaves 11 seconds for the game-over message and voice cues before
+                       ' the result box appears.
+                       m_eventTime = (My.Globals.g_elapsedTime + 11.0F)
+
+                   Case ELevelState.LevelDone
+                       ' For example, a start of 12.0 and an end of 72.0 shows "Elapsed time:
+                       ' 60".
+                       Dim sDisplay As String = "Elapsed time: " + CStr(m_endTime - m_startTime) & vbCrLf
+
+                       sDisplay = sDisplay + "Play again?"
+                       ' MessageBox.Show is modal, so the game loop waits here until the player
+                       ' answers.
+                       If (MessageBox.Show(sDisplay, "Crates and Barrels", MessageBoxButtons.YesNo) = DialogResult.Yes) Then
+                           My.Globals.g_BaseForm.m_idealGameState = EGameState.InLevelLoad
+                       Else
+                           My.Globals.g_BaseForm.m_idealGameState = EGameState.InLobby
+                       End If
+
+                       ' The state is set directly and the method exits, so the interrupt reset
+                       ' below is skipped on this pass.
+                       m_levelState = ELevelState.LevelDone
+                       Exit Sub
+               End Select
+
+               m_levelState = m_idealLevelState
+           End If
+
+           ' Interrupts are cleared after each Think, so each one affects a single pass only.
+           CBaseGame.m_interrupt = ELevelInterrupt.None
+       End Sub
+
+       Protected Overrides Sub GetIdealState()
+           Dim TimeLeft As Single = CSng(m_eventTime - My.Globals.g_elapsedTime)
+           m_idealLevelState = m_levelState
+
+           Select Case m_levelState
+               Case ELevelState.GetReady
+                   If TimeLeft <= 0.0F Then
+                       m_idealLevelState = ELevelState.Running
+                   End If
+
+               Case ELevelState.Running
+                   ' CInt rounds to the nearest whole number, so 4.6 seconds left shows as 5.
+                   My.Globals.g_GUIManager(EControlName.Timer) = CInt(TimeLeft)
+                   If TimeLeft <= 0.0F Then
+                       m_idealLevelState = ELevelState.PlayerFailed
+                   End If
+
+               Case ELevelState.PlayerFailed
+                   If (TimeLeft <= 0.0F) Then
+                       m_idealLevelState = ELevelState.LevelDone
+                   End If
+           End Select
+
+           ' Interrupts override the timed transitions above. StartGame restarts Get Ready from
+           ' any state.
+           Select Case CBaseGame.m_interrupt
+               Case ELevelInterrupt.StartGame
+                   m_idealLevelState = ELevelState.GetReady
+               Case ELevelInterrupt.PlayerFailed
+                   m_idealLevelState = ELevelState.PlayerFailed
+           End Select
+       End Sub
+
+       Private Sub AddSegments(ByVal amount As Integer)
+           ' m_snake must not be empty. Every new segment starts on the tail's square.
+           Dim lastSquarePosition As Vector3 = m_snake.Last.m_Position
+           Dim snakeSquare As CWatermelon
+
+           For i = (0) To (amount - 1)
+               snakeSquare = New CWatermelon()
+               snakeSquare.m_Position = lastSquarePosition
+               m_snake.Add(snakeSquare)
+           Next
+       End Sub
+
+       Private Function GetOpenSquare(ByVal allowNearCenter As Boolean) As Vector3
+           Dim location As Vector3
+           Dim allowed As Boolean
+           Dim xLoc As Integer
+           Dim yLoc As Integer
+
+           Do
+               allowed = True
+
+               ' Draws from -m_width to m_width, then snaps to the 25-unit grid. For example, 137
+               ' / 25 = 5.48 rounds to 5, giving 125.
+               xLoc = CInt(C_STEP * Math.Round(My.Globals.Random((0 - m_width), m_width) / C_STEP))
+               yLoc = CInt(C_STEP * Math.Round(My.Globals.Random((0 - m_height), m_height) / C_STEP))
+               If allowNearCenter = False Then
+                   ' This rejects a square if either axis is within 150 of the centre, so both
+                   ' |x| and |y| must be at least 150.
+                   If (Math.Abs(xLoc) < 150) OrElse (Math.Abs(yLoc) < 150) Then
+                       allowed = False
+                   End If
+               End If
+
+               ' X is always 0, so every object on the board shares X and differs only in Y and
+               ' Z.
+               location = New Vector3(0.0F, xLoc, yLoc)
+
+               ' Test against the snake.
+               For Each square In m_snake
+                   If square.m_Position = location Then
+                       allowed = False
+                   End If
+               Next square
+
+               ' Test against the health kit.
+               If Not m_healthKit Is Nothing AndAlso m_healthKit.m_Position = location Then
+                   allowed = False
+               End If
+
+               ' Test against any mines.
+               For Each mine In m_mines
+                   If mine.m_Position = location Then
+                       allowed = False
+                   End If
+               Next
+
+               ' When moving left or right, squares with the head's Y are rejected. When moving
+               ' up or down, squares with the head's Z are rejected.
+               If m_snakeDirection = ESnakeDirection.Left OrElse m_snakeDirection = ESnakeDirection.Right Then
+                   If location.Y = m_snake(0).m_Position.Y Then
+                       allowed = False
+                   End If
+               End If
+
+               If m_snakeDirection = ESnakeDirection.Up OrElse m_snakeDirection = ESnakeDirection.Down Then
+                   If location.Z = m_snake(0).m_Position.Z Then
+                       allowed = False
+                   End If
+               End If
+
+           Loop While allowed = False
+
+           Return location
+       End Function
+
+       Private Sub DialogGetReady()
+           Dim time As Single
+           Dim dialog As New CScriptedDialog()
+
+           time = My.Globals.g_elapsedTime
+
+           dialog.m_scripts.Add(New CScriptedDialog.Script((time + 2.0F), "snd_snake_start1", 10))
+           My.Globals.g_ObjectManager.AddObject(dialog)
+       End Sub
+
+       Private Sub DialogFailed()
+           Dim dialog As New CScriptedDialog()
+           Dim time As Single
+
+           time = My.Globals.g_elapsedTime
+
+           ' These cues are timed from the moment of failure: the game-over sound at 0.1 seconds
+           ' and the reaction at 3 seconds. The vox line below plays immediately.
+           dialog.m_scripts.Add(New CScriptedDialog.Script((time + 0.1F), "snd_game_over", 10))
+           dialog.m_scripts.Add(New CScriptedDialog.Script((time + 3.0F), "snd_react_player_fail6", 10))
+
+           My.Globals.g_ObjectManager.AddObject(dialog)
+           My.Globals.g_SoundManager.PlayStaticSound("snd_vox_gameover", 10, False, 0)
+       End Sub
+
+   End Class
