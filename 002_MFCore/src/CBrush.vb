@@ -20,6 +20,15 @@ Partial Public Class CBrush
     Public m_editor As CEditor
     Public m_isDisplacement As Boolean
 
+    Public Sub New()
+        m_Facets = New List(Of CFacet)
+        m_Faces = New CFace() {}
+        m_front2DPaths = New List(Of CFace2DProjection)
+        m_side2DPaths = New List(Of CFace2DProjection)
+        m_top2DPaths = New List(Of CFace2DProjection)
+        m_editor = New CEditor
+    End Sub
+
     Public Sub SetFlag(ByVal flag As EBrushFlags)
         m_flags = m_flags Or flag
     End Sub
@@ -148,6 +157,147 @@ Partial Public Class CBrush
             ReDim m_Faces(size)
         End If
     End Sub
+
+    ''' <summary>
+    ''' Rebuilds the faces from the facet planes. Every three planes meet in a corner; a corner
+    ''' inside all planes (within 0.01) belongs to the face of each of its three planes, and each
+    ''' face's corners are put in order around it. Face i belongs to facet i, and its normal points
+    ''' into the solid. bReProjectUV first lays each facet's texture axes into its plane;
+    ''' bBuild2DProjections refreshes the outlines of the 2D views. When a facet gets no face of
+    ''' its own, sError says so, False comes back and the old faces stay.
+    ''' </summary>
+    Public Function BuildBrushFaces(ByRef sError As String, ByVal bReProjectUV As Boolean, ByVal bBuild2DProjections As Boolean) As Boolean
+        Dim count As Integer = m_Facets.Count
+        If count < 4 Then
+            sError = "A brush needs at least four sides."
+            Return False
+        End If
+
+        Dim normals(count - 1) As Vector3
+        Dim distances(count - 1) As Single
+        Dim corners(count - 1) As List(Of Vector3)
+        Dim i, j, k, m As Integer
+        For i = 0 To count - 1
+            Dim points() As Vector3 = m_Facets(i).m_Points
+            ' The same point order as in CFacet.ReProjectUV, which gives the inward side.
+            normals(i) = Vector3.Normalize(Vector3.Cross(Vector3.Subtract(points(2), points(1)), Vector3.Subtract(points(0), points(1))))
+            distances(i) = Vector3.Dot(normals(i), points(1))
+            corners(i) = New List(Of Vector3)
+        Next
+
+        Dim det As Single
+        Dim corner As Vector3
+        Dim inside As Boolean
+        For i = 0 To count - 3
+            For j = i + 1 To count - 2
+                For k = j + 1 To count - 1
+                    ' Cramer's rule on the three plane equations N . P = D.
+                    det = determinant(New Single() {normals(i).X, normals(i).Y, normals(i).Z}, New Single() {normals(j).X, normals(j).Y, normals(j).Z}, New Single() {normals(k).X, normals(k).Y, normals(k).Z})
+                    If Math.Abs(det) < 0.0001F Then
+                        Continue For
+                    End If
+                    corner.X = determinant(New Single() {distances(i), normals(i).Y, normals(i).Z}, New Single() {distances(j), normals(j).Y, normals(j).Z}, New Single() {distances(k), normals(k).Y, normals(k).Z}) / det
+                    corner.Y = determinant(New Single() {normals(i).X, distances(i), normals(i).Z}, New Single() {normals(j).X, distances(j), normals(j).Z}, New Single() {normals(k).X, distances(k), normals(k).Z}) / det
+                    corner.Z = determinant(New Single() {normals(i).X, normals(i).Y, distances(i)}, New Single() {normals(j).X, normals(j).Y, distances(j)}, New Single() {normals(k).X, normals(k).Y, distances(k)}) / det
+
+                    inside = True
+                    For m = 0 To count - 1
+                        If Vector3.Dot(normals(m), corner) < distances(m) - 0.01F Then
+                            inside = False
+                            Exit For
+                        End If
+                    Next
+                    If inside Then
+                        AddCorner(corners(i), corner)
+                        AddCorner(corners(j), corner)
+                        AddCorner(corners(k), corner)
+                    End If
+                Next
+            Next
+        Next
+
+        Dim faces(count - 1) As CFace
+        Dim brushCorners As New List(Of Vector3)
+        Dim v As Integer
+        For i = 0 To count - 1
+            If corners(i).Count < 3 Then
+                sError = "Side " & (i + 1) & " of the brush has no area."
+                Return False
+            End If
+            Dim ordered() As Vector3 = f_OrderCorners(corners(i), normals(i))
+            Dim face As New CFace
+            face.m_iNumVertices = ordered.Length
+            ReDim face.m_vertices(ordered.Length - 1)
+            For v = 0 To ordered.Length - 1
+                face.m_vertices(v).Position = ordered(v)
+                AddCorner(brushCorners, ordered(v))
+            Next
+            face.m_Normal = normals(i)
+            face.m_Color = m_Color
+            face.CalculateOrigin()
+            face.CalculateBoundingRadius()
+            If bReProjectUV Then
+                m_Facets(i).ReProjectUV()
+            End If
+            face.RealignTexture(m_Facets(i), m_Facets(i).m_TextureName)
+            faces(i) = face
+        Next
+
+        SetFaceArraySize(count - 1)
+        For i = 0 To count - 1
+            m_Faces(i) = faces(i)
+        Next
+
+        m_BoundBoxMin = brushCorners(0)
+        m_BoundBoxMax = brushCorners(0)
+        For Each corner In brushCorners
+            m_BoundBoxMin.X = Math.Min(m_BoundBoxMin.X, corner.X)
+            m_BoundBoxMin.Y = Math.Min(m_BoundBoxMin.Y, corner.Y)
+            m_BoundBoxMin.Z = Math.Min(m_BoundBoxMin.Z, corner.Z)
+            m_BoundBoxMax.X = Math.Max(m_BoundBoxMax.X, corner.X)
+            m_BoundBoxMax.Y = Math.Max(m_BoundBoxMax.Y, corner.Y)
+            m_BoundBoxMax.Z = Math.Max(m_BoundBoxMax.Z, corner.Z)
+        Next
+        m_Origin = f_CalculateOrigin(brushCorners)
+        m_BoundingRadius = Vector3.Subtract(m_BoundBoxMax, m_BoundBoxMin).Length / 2
+
+        If bBuild2DProjections Then
+            Build2DProjections()
+        End If
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Adds the point unless one within 0.01 of it is already listed.
+    ''' </summary>
+    Private Sub AddCorner(ByVal list As List(Of Vector3), ByVal point As Vector3)
+        For Each listed As Vector3 In list
+            If Vector3.Subtract(listed, point).Length < 0.01F Then
+                Exit Sub
+            End If
+        Next
+        list.Add(point)
+    End Sub
+
+    ''' <summary>
+    ''' Sorts a convex face's corners by their angle about its centre, turning counter-clockwise
+    ''' about the normal, so that a triangle fan from the first corner covers the face.
+    ''' </summary>
+    Private Function f_OrderCorners(ByVal corners As List(Of Vector3), ByVal normal As Vector3) As Vector3()
+        Dim center As Vector3 = f_CalculateOrigin(corners)
+        Dim uAxis As Vector3 = Vector3.Normalize(Vector3.Subtract(corners(0), center))
+        Dim wAxis As Vector3 = Vector3.Cross(normal, uAxis)
+        Dim ordered() As Vector3 = corners.ToArray
+        Dim angles(ordered.Length - 1) As Double
+        Dim index As Integer
+        Dim offset As Vector3
+        For index = 0 To ordered.Length - 1
+            offset = Vector3.Subtract(ordered(index), center)
+            angles(index) = Math.Atan2(Vector3.Dot(offset, wAxis), Vector3.Dot(offset, uAxis))
+        Next
+        Array.Sort(angles, ordered)
+        Return ordered
+    End Function
 
     ''' <summary>
     ''' Drags one handle of the brush outline in a 2D view. vecOrigin is the fixed opposite edge,

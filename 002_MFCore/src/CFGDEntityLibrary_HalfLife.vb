@@ -1391,6 +1391,21 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
     End Sub
 
     '---------------------------------------------------------------------------------------------------------------------------------------------------------
+    'this sub gets the size box of a FGDEntity class; min and max keep what they hold when the class or its size is unknown
+    '---------------------------------------------------------------------------------------------------------------------------------------------------------
+    Public Sub GetSizeOfEntity(ByVal className As String, ByRef min As Microsoft.DirectX.Vector3, ByRef max As Microsoft.DirectX.Vector3)
+
+        If m_EntityClasses.ContainsKey(className) Then
+            Dim size As CFGDSize = m_EntityClasses(className).m_size
+            If size IsNot Nothing Then
+                min = New Microsoft.DirectX.Vector3(size.X1, size.Y1, size.Z1)
+                max = New Microsoft.DirectX.Vector3(size.X2, size.Y2, size.Z2)
+            End If
+        End If
+
+    End Sub
+
+    '---------------------------------------------------------------------------------------------------------------------------------------------------------
     'this function gets the string name of a model representing a FGDEntity class (i.e. "light", "monster_allied_grunt")
     '---------------------------------------------------------------------------------------------------------------------------------------------------------
     Public Function GetModelName(ByVal entClassName As String) As String

@@ -482,6 +482,28 @@ Partial Public Class CMapEntity
 	End Function
 
 	''' <summary>
+	''' Sets the bounds to the box around all brushes and the radius to half its diagonal. With no
+	''' brushes the old bounds stay.
+	''' </summary>
+	Public Sub BuildBoundingBox()
+
+		If m_brushes.Count = 0 Then Exit Sub
+
+		m_BoundBoxMin = m_brushes(0).BoundBoxMin
+		m_BoundBoxMax = m_brushes(0).BoundBoxMax
+		For Each brush As CBrush In m_brushes
+			m_BoundBoxMin.X = Math.Min(m_BoundBoxMin.X, brush.BoundBoxMin.X)
+			m_BoundBoxMin.Y = Math.Min(m_BoundBoxMin.Y, brush.BoundBoxMin.Y)
+			m_BoundBoxMin.Z = Math.Min(m_BoundBoxMin.Z, brush.BoundBoxMin.Z)
+			m_BoundBoxMax.X = Math.Max(m_BoundBoxMax.X, brush.BoundBoxMax.X)
+			m_BoundBoxMax.Y = Math.Max(m_BoundBoxMax.Y, brush.BoundBoxMax.Y)
+			m_BoundBoxMax.Z = Math.Max(m_BoundBoxMax.Z, brush.BoundBoxMax.Z)
+		Next
+		m_BoundingRadius = Vector3.Subtract(m_BoundBoxMax, m_BoundBoxMin).Length / 2
+
+	End Sub
+
+	''' <summary>
 	''' Builds one box brush around the "origin" property. The box size comes from the entity
 	''' library when one is loaded; otherwise it is a 32-unit cube, from -16 to 16.
 	''' </summary>

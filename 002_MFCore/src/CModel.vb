@@ -96,6 +96,13 @@ Public Class CModel
 
     End Sub
 
+    ''' <summary>
+    ''' Draws the model with its textures.
+    ''' </summary>
+    Public Sub Render(ByRef device As Device)
+        Render(device, True)
+    End Sub
+
     Public Sub New(ByVal modelName As String)
         m_modelName = modelName
     End Sub

@@ -3,6 +3,11 @@ Partial Public Class CTextureUV
     Public m_axis As Vector3
     Public m_offset As Single
 
+    Public Sub New(ByVal x As Single, ByVal y As Single, ByVal z As Single, ByVal offset As Single)
+        m_axis = New Vector3(x, y, z)
+        m_offset = offset
+    End Sub
+
     Public Function f_Clone() As CTextureUV
         Dim obj As New CTextureUV(m_axis.X, m_axis.Y, m_axis.Z, m_offset)
         Return obj

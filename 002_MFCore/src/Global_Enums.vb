@@ -7,6 +7,20 @@ Public Enum EConsoleMessageType
     ''' </summary>
     [Error] = 2
     Command = 3
+    ''' <summary>
+    ''' Other names the program's files use; each shares the value of one of the four above, so
+    ''' CConsole shows it that way.
+    ''' </summary>
+    CONSOLE_ERROR = [Error]
+    CriticalError = [Error]
+    ERRORMSG = [Error]
+    Err = [Error]
+    Failure = [Error]
+    MSGTYPE_ERROR = [Error]
+    error_message = [Error]
+    WARNING_ = Warning
+    OTHER = Normal
+    Success = Normal
 End Enum
 
 #Region "MAP Enums"
@@ -16,6 +30,12 @@ End Enum
 Public Enum EMapEntityType
     Point = 1
     Brush = 2
+    ''' <summary>
+    ''' A separate bit, combined with Point by Or for entities drawn with a model.
+    ''' </summary>
+    Modeled = 4
+    Unknown = 8
+    MapEntity_3D = 16
 End Enum
 
 ''' <summary>
@@ -24,6 +44,7 @@ End Enum
 Public Enum EBrushFlags
     NODRAW = 1
     NOCOLLIDE = 2
+    NONSOLID = 4
 End Enum
 #End Region
 
@@ -53,6 +74,18 @@ End Enum
 Public Enum EModelType
     Mesh = 0
     Triangles = 1
+End Enum
+
+''' <summary>
+''' Flags passed to CMediaLibrary.CreateNewModelByName.
+''' </summary>
+Public Enum ECullBackFaces
+    CULLBACKFACES = 1
+    CANCOLLIDE = 2
+End Enum
+
+Public Enum EAnimationBuildingMethod
+    ANIMATION_METHOD_NONE = 0
 End Enum
 #End Region
 
@@ -94,6 +127,13 @@ Public Enum EConfigLineType
     Entry
     Tag
     Unknown
+    ''' <summary>
+    ''' CConfig's names for the same line types.
+    ''' </summary>
+    Blank = Empty
+    Normal = Entry
+    Heading = Tag
+    Faulty = Unknown
 End Enum
 #End Region
 
@@ -161,6 +201,7 @@ Public Enum EMaterialSourceFileType
     WAD = 1
     GCF = 2
     PAK = 4
+    SOURCEFILE_ALL = WAD Or GCF Or PAK
 End Enum
 #End Region
 
