@@ -5,6 +5,7 @@ set -e
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
 dotnet build 001_CratesandBarrels/src/CratesandBarrels.vbproj -nologo -v q
+dotnet build 002_MFCore/examples/MFCoreExample.vbproj -nologo -v q
 rm -rf tests/TestResults
 set +e
 xvfb-run -a -s "-screen 0 1024x768x24" dotnet test tests/Tests.vbproj -nologo \

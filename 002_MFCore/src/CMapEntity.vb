@@ -659,18 +659,21 @@ Partial Public Class CMapEntity
 	End Sub
 
 	''' <summary>
-	''' Only True creates the lists, sets defaults and builds the default box here.
+	''' Both make the empty property and brush lists and the editor data; only True sets defaults
+	''' and builds the default box here.
 	''' </summary>
 	Public Sub New(ByVal bInit As Boolean)
 
+		m_PropertyNames = New List(Of String)
+		m_PropertyValues = New List(Of String)
+
+		m_brushes = New List(Of CBrush)
+		m_brushKeys = New List(Of Integer)
+
+		m_editor = New CEditor
+
 		If bInit = True Then
 			m_entityType = EMapEntityType.MapEntity_3D
-
-			m_PropertyNames = New List(Of String)
-			m_PropertyValues = New List(Of String)
-
-			m_brushes = New List(Of CBrush)
-			m_brushKeys = New List(Of Integer)
 
 			m_iLastBrushKey = 0
 

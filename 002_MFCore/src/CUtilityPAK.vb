@@ -23,6 +23,7 @@ Public Class CUtilityPAK
         Dim fStream As FileStream = Nothing
         sError = ""
         Dim success As Boolean = True
+        m_directory.Clear()
 
         Try
             'Check if file exists.
@@ -177,6 +178,7 @@ Public Class CUtilityPAK
         Dim myFileStream As FileStream = Nothing
         Dim myReader As BinaryReader = Nothing
         Dim success As Boolean = True
+        m_directory.Clear()
         Try
             myFileStream = New FileStream(cacheName, FileMode.Open, FileAccess.Read)
             myReader = New BinaryReader(myFileStream)
