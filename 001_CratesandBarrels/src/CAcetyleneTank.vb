@@ -171,6 +171,13 @@ Public Class CAcetyleneTank
         Next
     End Sub
 
+    Public Overrides Sub Destroyed(ByVal attacker As CInteractingObject, ByVal damageType As EDamageType)
+        ' The tank starts cooking off with a hiss; OnFrameUpdate sets it off 2.8 s later.
+        m_preparingToExplode = True
+        m_startExplodeTime = g_elapsedTime
+        m_explodeSoundIndex = g_SoundManager.PlayStaticSound("snd_tank_burn", 10, True)
+    End Sub
+
     Public Overrides Sub ImpactSound()
         ' Play a random impact sound for this tank
         g_SoundManager.PlayStaticSound("snd_tank_impact" & Random(1, 3), 10, False, 0)

@@ -51,6 +51,30 @@ Public Class CBarrel
         End Get
     End Property
 
+    ''' <summary>
+    ''' Like the crate: the first barrel loads the shared models, and a barrel whose models failed
+    ''' flags itself for removal before taking its 1.5 scale.
+    ''' </summary>
+    Public Sub New(ByVal barrelType As EBarrelType)
+        MyBase.New()
+        m_barrelType = barrelType
+        m_idealSpeed = Speed
+        m_bodyType = EBodyType.TOUGH
+        m_collisionCheckType = ECollisionCheck.SPHERE
+        m_appearanceOnRadar = EAppearanceOnRadar.Reward
+
+        If Not m_graphicsLoaded Then
+            Precache()
+            If Not m_graphicsLoaded Then
+                m_BRemoveMe = True
+                Exit Sub
+            End If
+        End If
+        SetScalingMatrix(C_BARRELSIZESCALE, C_BARRELSIZESCALE, C_BARRELSIZESCALE, Model)
+
+        SetNextThink(1)
+    End Sub
+
     Public Shared Sub Precache()
         If m_modelPlain Is Nothing = False Then Exit Sub
         Dim errortext As String = ""

@@ -6,6 +6,26 @@ Public Class CCleaver
     Inherits CProjectile
 
     ' Methods
+    ''' <summary>
+    ''' A cleaver thrown from vecStart along the unit vector vecDirection at speed units a second.
+    ''' If the model cannot be loaded it flags itself for removal.
+    ''' </summary>
+    Public Sub New(ByVal vecStart As Microsoft.DirectX.Vector3, ByVal vecDirection As Microsoft.DirectX.Vector3, ByVal speed As Single, ByVal owner As CBaseObject)
+        Me.m_owner = owner
+        Me.m_Position = vecStart
+        Me.m_velocity = speed * vecDirection
+        Me.m_mass = 1
+        If Not CCleaver.m_graphicsLoaded Then
+            CCleaver.Precache()
+            If Not CCleaver.m_graphicsLoaded Then
+                Me.m_BRemoveMe = True
+                Return
+            End If
+        End If
+        Me.SetScalingMatrix(1.5!, 1.5!, 1.5!, CCleaver.m_model)
+        Me.SetNextThink(0.1!)
+    End Sub
+
     Shared Sub Precache()
         ' Loads once, and m_graphicsLoaded ends False if the load reported an error.
         If CCleaver.m_model Is Nothing Then

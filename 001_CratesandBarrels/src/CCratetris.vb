@@ -430,14 +430,15 @@ Partial Friend Class CCratetris
         Dim result As Boolean = False
 
         ' Positions must hold four entries. The board lies in the Y-Z plane, so X is not
-        ' compared. Exact equality relies on every piece sitting on grid values.
+        ' compared. Each cell is compared at its floor, the grid row where it rests once any
+        ' fall from a clear ends, so a piece cannot pass through a cell that is still falling.
         Dim positions As Vector3() = Me.m_activeTetrad.Positions
 
         For Each c As CCell In Me.m_matrix
-            If ((c.m_position.Y = positions(0).Y AndAlso c.m_position.Z = positions(0).Z) OrElse
-                (c.m_position.Y = positions(1).Y AndAlso c.m_position.Z = positions(1).Z) OrElse
-                (c.m_position.Y = positions(2).Y AndAlso c.m_position.Z = positions(2).Z) OrElse
-                (c.m_position.Y = positions(3).Y AndAlso c.m_position.Z = positions(3).Z)) Then
+            If ((c.m_position.Y = positions(0).Y AndAlso c.m_floor = positions(0).Z) OrElse
+                (c.m_position.Y = positions(1).Y AndAlso c.m_floor = positions(1).Z) OrElse
+                (c.m_position.Y = positions(2).Y AndAlso c.m_floor = positions(2).Z) OrElse
+                (c.m_position.Y = positions(3).Y AndAlso c.m_floor = positions(3).Z)) Then
 
                 result = True
                 Exit For
@@ -450,6 +451,15 @@ Partial Friend Class CCratetris
     Private Sub AddActiveTetradToMatrix()
         Dim positions As Vector3() = Me.m_activeTetrad.Positions
         Dim c As CCell
+
+        ' Cells still falling from an earlier clear are snapped to their floors, so every cell
+        ' sits on a row key when the rows are tallied below.
+        For i As Integer = 0 To Me.m_matrix.Count - 1
+            If (Me.m_matrix(i).m_fallAmount > 0) Then
+                Me.m_matrix(i).m_fallAmount = 0
+                Me.m_matrix(i).m_position.Z = Me.m_matrix(i).m_floor
+            End If
+        Next
 
         For i As Integer = 0 To 3
             c = New CCell
@@ -568,7 +578,7 @@ Partial Friend Class CCratetris
                 Case 5 To 9
                     newInterval = 0.75F
 
-                Case 10 To 15
+                Case 10 To 19
                     newInterval = 0.5F
 
                 Case 20 To 25

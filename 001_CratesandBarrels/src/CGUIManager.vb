@@ -30,9 +30,9 @@ Public Class CGUIManager
     ''' <summary>
     ''' An unknown control reads as 0 and writes to it are ignored. The buffer is marked dirty only
     ''' when the stored value differs, and since controls clamp, an out-of-range value is reassigned
-    ''' every time.
+    ''' every time. The games write both g_GUIManager(name) and g_GUIManager.Item(name).
     ''' </summary>
-    Default Public Property ControlValue(ByVal controlName As EControlName) As Integer
+    Default Public Property Item(ByVal controlName As EControlName) As Integer
         Get
             If Me.m_Controls.ContainsKey(controlName) Then
                 Return Me.m_Controls(controlName).value
@@ -84,8 +84,8 @@ Public Class CGUIManager
         Dim bit As System.Drawing.Bitmap = Nothing
         Dim filename As String
 
-        'Pass in relative path, no need for absolute paths.
-        filename = g_InstallDirectory & "\media\gui\" & texname & ".png"
+        ' Built with Path.Combine because Bitmap does not map backslashes outside Windows.
+        filename = Path.Combine(g_InstallDirectory, "media", "gui", texname & ".png")
 
         'Try loading as bitmap
         'Catch any issues and return false to exit function
@@ -172,6 +172,10 @@ Public Class CGUIManager
             Call tex.Dispose()
             tex = Nothing
         Next
+        ' Emptied so that the next Initialize starts from no controls and loads its textures anew.
+        Me.m_controlTextures.Clear()
+        Me.m_Controls.Clear()
+        Me.m_quads.Clear()
 
         If Me.m_vb IsNot Nothing Then
             Call Me.m_vb.Dispose()
@@ -179,6 +183,7 @@ Public Class CGUIManager
 
         If Not Me.m_radar Is Nothing Then
             Me.m_radar.OnDestroyDevice()
+            Me.m_radar = Nothing
         End If
 
     End Sub
@@ -458,8 +463,8 @@ Public Class CGUIManager
     End Sub
 
     Public Overrides Sub OnFrameUpdate()
-        ' Only the hull bar is updated here. Other values are set through ControlValue.
-        Me.ControlValue(EControlName.ProgressBar_Hull) = My.Globals.g_player.Health
+        ' Only the hull bar is updated here. Other values are set through Item.
+        Me.Item(EControlName.ProgressBar_Hull) = My.Globals.g_player.Health
 
         If Not Me.m_radar Is Nothing Then
             Call Me.m_radar.OnFrameUpdate()

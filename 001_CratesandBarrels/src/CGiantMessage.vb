@@ -20,6 +20,12 @@ Friend Class CGiantMessage
     'Holds all our indexes
     Private Shared m_indexArray As New List(Of Integer)
 
+    ''' <summary>
+    ''' A message at the world origin, which every game's camera looks toward.
+    ''' </summary>
+    Public Sub New(ByVal message As String, ByVal startScale As Single, ByVal endScale As Single)
+        Me.New(message, New Vector3(0, 0, 0), startScale, endScale)
+    End Sub
 
     Public Sub New(ByVal message As String, ByVal position As Vector3, Optional ByVal startScale As Single = 1, Optional ByVal endScale As Single = 1)
 
@@ -211,7 +217,8 @@ Friend Class CGiantMessage
 
             Try
                 'Load our bitmap
-                path = MFCore.Globals.g_InstallDirectory & "\media\gui\bitmapfont.png"
+                ' Built with Path.Combine because Bitmap does not map backslashes outside Windows.
+                path = System.IO.Path.Combine(MFCore.Globals.g_InstallDirectory, "media", "gui", "bitmapfont.png")
                 bmp = New System.Drawing.Bitmap(path)
                 m_messageTexture = TextureLoader.FromFile(g_Device, path, 0, 0, 1, Direct3D.Usage.None, Direct3D.Format.A8R8G8B8, Direct3D.Pool.Managed, Direct3D.Filter.Box, Direct3D.Filter.Box, 0)
                 bmp.Dispose()

@@ -12,6 +12,25 @@ Friend Class CLEDDisplay
     Private m_color As ELEDColor
     Private m_numDigits As Integer
 
+    ''' <summary>
+    ''' The digits split rect into equal cells, and all show 0 until the first value.
+    ''' </summary>
+    Public Sub New(ByVal rect As Rectangle, ByVal texFileName As String, ByVal ledColor As ELEDColor, ByVal numDigits As Integer)
+        MyBase.New(EControlClass.LEDDisplay, texFileName)
+        Me.m_color = ledColor
+        Me.m_numDigits = numDigits
+
+        Dim digitWidth As Integer = rect.Width \ numDigits
+        Dim tU(3) As Single
+        Dim tV(3) As Single
+        Me.GetUV(0, tU, tV)
+        For idx As Integer = 0 To numDigits - 1
+            Dim q As New CQuad(New Rectangle(rect.X + idx * digitWidth, rect.Y, digitWidth, rect.Height))
+            q.SetUV(tU, tV)
+            Me.m_quads.Add(q)
+        Next
+    End Sub
+
     Private Sub GetUV(ByVal digit As Integer, ByRef U() As Single, ByRef V() As Single)
         ' Out-of-range digits are drawn as 9.
         If digit < 0 Or digit > 9 Then digit = 9

@@ -16,6 +16,19 @@ Friend Class CLobby
     Private m_themeTrack As Integer
     Private m_currentTrackIndex As Integer
 
+    ''' <summary>
+    ''' Seconds between a prop breaking and a new one taking its place.
+    ''' </summary>
+    Private Const C_REPLACEDELAY As Single = 2.0F
+
+    ''' <summary>
+    ''' The camera stands 400 units along +X from the props, which stand to the right of the menu.
+    ''' </summary>
+    Friend Sub New()
+        m_fullLevelPath = g_InstallDirectory & "\levels\lobby.vmf"
+        m_cameraPosition = New Vector3(400, 0, 64)
+    End Sub
+
     Friend Overrides Sub OnResetDevice(ByRef device As Microsoft.DirectX.Direct3D.Device)
         ' Rebuilt on every device reset so the aspect ratio follows the window. An 800x600 client
         ' area gives 1.333.
@@ -78,13 +91,19 @@ Friend Class CLobby
         Me.m_ViewMatrix = Matrix.LookAtRH(Me.m_cameraPosition, New Vector3(-1, Me.m_cameraPosition.Y, Me.m_cameraPosition.Z), New Vector3(0, 0, 1))
         BuildCameraFrustum(m_ViewMatrix, m_mainViewProjection)
 
+        ' New props on every visit, since the purge before it removed the old ones. The toilet and
+        ' the bust have no constructor that loads their models, so they are loaded here.
+        CToilet.Precache()
+        CBreenBust.Precache()
+        Me.m_obj1 = GetNewObjAt(80)
+        Me.m_obj2 = GetNewObjAt(170)
         g_ObjectManager.AddObject(Me.m_obj1)
         g_ObjectManager.AddObject(Me.m_obj2)
 
         g_world = New CWorld()
         If g_world.LoadMap(Me.m_fullLevelPath, sError) = False Then Return False
 
-        g_ObjectManager.AddObject(New CPeanutGallery())
+        g_ObjectManager.AddObject(New CPeanutGallery(False))
 
         ' g_saidWelcome is global, so returning to the lobby does not replay the greeting. The
         ' line is scheduled one second after startup.
@@ -97,8 +116,51 @@ Friend Class CLobby
         End If
 
         m_themeTrack = 1
+        m_currentTrackIndex = 0
 
+        Return True
     End Function
+
+    ''' <summary>
+    ''' A new random prop standing on the floor at (0, y), not yet added to the object manager.
+    ''' </summary>
+    Private Function GetNewObjAt(ByVal y As Single) As CInteractingObject
+        Dim obj As CInteractingObject = GetNewObj()
+        obj.m_Position = New Vector3(0, y, -obj.m_bbMin.Z)
+        Return obj
+    End Function
+
+    ''' <summary>
+    ''' Starts the theme once per visit (PurgeAndRestart stops it), breaks a prop on each menu click
+    ''' (the first while it is whole, else the second) and puts a new random prop in a broken one's
+    ''' place C_REPLACEDELAY seconds after it broke.
+    ''' </summary>
+    Friend Overrides Sub OnFrameUpdate()
+        If m_currentTrackIndex <> m_themeTrack Then
+            m_currentTrackIndex = m_themeTrack
+            g_SoundManager.PlayMP3("snd_lobby_theme" & CStr(m_themeTrack))
+        End If
+
+        If g_lobbyDestroySomething Then
+            g_lobbyDestroySomething = False
+            If Not m_obj1.m_BRemoveMe Then
+                m_obj1.Destroyed(Nothing, EDamageType.DAMAGE_COLLISION)
+                m_break1 = g_elapsedTime
+            ElseIf Not m_obj2.m_BRemoveMe Then
+                m_obj2.Destroyed(Nothing, EDamageType.DAMAGE_COLLISION)
+                m_break2 = g_elapsedTime
+            End If
+        End If
+
+        If m_obj1.m_BRemoveMe AndAlso g_elapsedTime > m_break1 + C_REPLACEDELAY Then
+            m_obj1 = GetNewObjAt(m_obj1.m_Position.Y)
+            g_ObjectManager.AddObject(m_obj1)
+        End If
+        If m_obj2.m_BRemoveMe AndAlso g_elapsedTime > m_break2 + C_REPLACEDELAY Then
+            m_obj2 = GetNewObjAt(m_obj2.m_Position.Y)
+            g_ObjectManager.AddObject(m_obj2)
+        End If
+    End Sub
 
     Public Overrides Sub SoundFinished(ByVal index As Integer)
 

@@ -26,6 +26,17 @@ Friend Class CMemory
 
     Private m_themeMusicTrack As Integer
 
+    ''' <summary>
+    ''' Kinds of hidden object, one per type code (see NewHiddenObject). The 6x6 board uses all of
+    ''' them; the 4x4 board draws eight at random.
+    ''' </summary>
+    Private Const C_NUMKINDS As Integer = 18
+    Private Const C_DOORGAP As Single = 16.0F
+    ''' <summary>
+    ''' Hidden objects sit this far behind the plane of the doors, away from the camera.
+    ''' </summary>
+    Private Const C_OBJECTDEPTH As Single = 128.0F
+
     Friend Sub New(ByVal details As GameDetails)
         m_fullLevelPath = MFCore.Globals.g_InstallDirectory & "\levels\" & details.m_levelName
         m_gameName = EGameNames.Memory
@@ -39,6 +50,105 @@ Friend Class CMemory
         m_duration = details.m_allowedTime
 
     End Sub
+
+    ''' <summary>
+    ''' Deals each chosen type code to two cells at random (m_locations) and puts a closed door in
+    ''' front of the object in every cell. The board lies in the Y-Z plane, seen from +X.
+    ''' </summary>
+    Friend Overrides Function Startup(ByRef sError As String) As Boolean
+
+        g_world = New CWorld()
+        If g_world.LoadMap(m_fullLevelPath, sError) = False Then Return False
+
+        ' The camera looks along -X with +Z up, so +Y runs to the right of the screen.
+        m_cameraPosition = New Vector3(1000, 0, 0)
+        m_ViewMatrix = Matrix.LookAtRH(m_cameraPosition, New Vector3(0, 0, 0), New Vector3(0, 0, 1))
+        OnResetDevice(g_Device)
+        BuildCameraFrustum(m_ViewMatrix, m_mainViewProjection)
+
+        Dim size As Integer = 4
+        If m_gameSize = EOrthoGameSize.Large Then size = 6
+        m_numPairs = size * size \ 2
+
+        ' Draw m_numPairs kinds without repeats, put each in the deck twice, then deal the deck to
+        ' the cells in random order.
+        Dim kinds As New List(Of Integer)
+        For k As Integer = 0 To C_NUMKINDS - 1
+            kinds.Add(k)
+        Next
+        Dim deck As New List(Of Integer)
+        For i As Integer = 1 To m_numPairs
+            Dim pick As Integer = Random(0, kinds.Count - 1)
+            deck.Add(kinds(pick))
+            deck.Add(kinds(pick))
+            kinds.RemoveAt(pick)
+        Next
+        ReDim m_locations(size - 1, size - 1)
+        For row As Integer = 0 To size - 1
+            For col As Integer = 0 To size - 1
+                Dim pick As Integer = Random(0, deck.Count - 1)
+                m_locations(row, col) = deck(pick)
+                deck.RemoveAt(pick)
+            Next
+        Next
+
+        For row As Integer = 0 To size - 1
+            For col As Integer = 0 To size - 1
+                Dim door As New CPropDoorRotating(g_config.GetModelPath("mdl_door"))
+                If door.m_BRemoveMe Then
+                    sError = "Memory: unable to load the door model (mdl_door)"
+                    Return False
+                End If
+                door.Spawn()
+                ' The door swings a quarter turn toward the camera about its left edge.
+                door.SwingAngle = -90
+                door.SwingSpeed = 180
+                door.m_swingOffset = New Vector3(0, door.m_bbMin.Y, 0)
+
+                ' Cells are one door plus a gap apart, and the board is centred on the origin.
+                Dim cell As New Vector3(0, _
+                    CSng((col - (size - 1) / 2) * (door.m_bbMax.Y - door.m_bbMin.Y + C_DOORGAP)), _
+                    CSng(((size - 1) / 2 - row) * (door.m_bbMax.Z - door.m_bbMin.Z + C_DOORGAP)))
+                door.m_Position = cell - New Vector3(0, (door.m_bbMin.Y + door.m_bbMax.Y) / 2, (door.m_bbMin.Z + door.m_bbMax.Z) / 2)
+
+                Dim obj As CInteractingObject = NewHiddenObject(m_locations(row, col))
+                obj.m_typeCode = m_locations(row, col)
+                obj.m_Position = cell - New Vector3(C_OBJECTDEPTH, 0, 0)
+                door.m_hiddenObject = obj
+
+                g_ObjectManager.AddObject(obj)
+                g_ObjectManager.AddObject(door)
+            Next
+        Next
+
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' One object per type code, told apart by class and by type within the class.
+    ''' </summary>
+    Private Function NewHiddenObject(ByVal typeCode As Integer) As CInteractingObject
+        Select Case typeCode
+            Case 0 : Return New CCrate(CCrate.ECrateType.basic)
+            Case 1 : Return New CCrate(CCrate.ECrateType.damaged)
+            Case 2 : Return New CCrate(CCrate.ECrateType.damagedMax)
+            Case 3 : Return New CCrate(CCrate.ECrateType.large)
+            Case 4 : Return New CBarrel(CBarrel.EBarrelType.Plain)
+            Case 5 : Return New CBarrel(CBarrel.EBarrelType.Explosive)
+            Case 6 : Return New CBarrel(CBarrel.EBarrelType.Blue)
+            Case 7 : Return New CWatermelon()
+            Case 8 : Return New CItemCrate()
+            Case 9 : Return New CHealthKit()
+            Case 10 : Return New CHeadCrab(CHeadCrab.EHeadCrabType.Classic)
+            Case 11 : Return New CHeadCrab(CHeadCrab.EHeadCrabType.Fast)
+            Case 12 : Return New CHeadCrab(CHeadCrab.EHeadCrabType.Black)
+            Case 13 : Return New CPowerUp(EPowerUpType.TimeBonus)
+            Case 14 : Return New CPowerUp(EPowerUpType.BigBalls)
+            Case 15 : Return New CPowerUp(EPowerUpType.MultipleBalls)
+            Case 16 : Return New CPowerUp(EPowerUpType.BigPaddle)
+            Case Else : Return New CPowerUp(EPowerUpType.GunsAkimbo)
+        End Select
+    End Function
 
     Friend Overrides Sub OnFrameUpdate()
         MyBase.OnFrameUpdate()
@@ -179,7 +289,7 @@ Friend Class CMemory
                     m_eventTime = g_elapsedTime + 11
 
                 Case ELevelState.PlayerSucceeded
-
+                    g_SoundManager.StopSound(m_themeMusicTrack)
                     g_SoundManager.PlayStaticSound("snd_react_player_win16")
                     m_endTime = g_elapsedTime
                     g_ObjectManager.AddObject(New CGiantMessage("A WINNER IS YOU!", 1, 2))
@@ -279,6 +389,35 @@ Friend Class CMemory
             m_found = 0
         End If
 
+    End Sub
+
+    ''' <summary>
+    ''' A left click on a closed door opens it as the first or second door of a pair. The pick ray
+    ''' comes from the orthographic view, whose size m_mouseClickScale sets. Clicks are ignored
+    ''' while a pair waits to be judged.
+    ''' </summary>
+    Friend Overrides Sub MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+        If Not UserInputAllowed Then Exit Sub
+        If e.Button <> MouseButtons.Left Then Exit Sub
+        If m_secondDoor IsNot Nothing Then Exit Sub
+
+        GetWorldCoordinates(m_pickRayStart, e.X, e.Y, 0.0F)
+        GetWorldCoordinates(m_pickRayEnd, e.X, e.Y, 1.0F)
+        Dim direction As Vector3 = Vector3.Normalize(m_pickRayEnd - m_pickRayStart)
+
+        For Each index As Integer In g_ObjectManager.GetObjectsByType(GetType(CPropDoorRotating))
+            Dim door As CPropDoorRotating = CType(g_ObjectManager.GetObject(index), CPropDoorRotating)
+            If door.DoorState = EDoorState.Closed AndAlso Not door.m_BRemoveMe AndAlso _
+                    Geometry.BoxBoundProbe(door.m_bbMin + door.m_Position, door.m_bbMax + door.m_Position, m_pickRayStart, direction) Then
+                door.SetDoorState(EDoorState.Open)
+                If m_firstDoor Is Nothing Then
+                    m_firstDoor = door
+                Else
+                    m_secondDoor = door
+                End If
+                Exit Sub
+            End If
+        Next
     End Sub
 
     Private Sub DialogGetReady()

@@ -75,6 +75,14 @@ Public Class CMole
         m_lastMoleBody = newBody
         m_moleBody = newBody
         m_status = EMoleStatus.MovingUp
+        ' Soldiers stand only a hammer that does three, super soldiers five times the damage of the
+        ' smallest.
+        Select Case m_moleBody
+            Case EMoleBody.CombineSoldier
+                Health = 3 * Health
+            Case EMoleBody.CombineSuperSoldier
+                Health = 5 * Health
+        End Select
 
         ' If loading failed, the mole is flagged for removal and skips the setup and first
         ' think below.
@@ -196,9 +204,27 @@ Public Class CMole
         End If
         g_BaseForm.ProgressBar_Loading.Refresh()
     End Sub
+    ''' <summary>
+    ''' A hit mole cries out and is gone: a villain scores, a friend costs as much.
+    ''' </summary>
     Public Overrides Sub Destroyed(ByVal attacker As CInteractingObject, ByVal damageType As EDamageType)
+        Health = 0
+        m_BRemoveMe = True
+        DeathSound()
+        If IsBadGuy() Then
+            g_BaseForm.m_activeGame.IncrementScore(CInt(g_config.GetSkillSetting("sk_watermelon_score")))
+        Else
+            g_BaseForm.m_activeGame.IncrementScore(-CInt(g_config.GetSkillSetting("sk_watermelon_score")))
+        End If
     End Sub
+    ''' <summary>
+    ''' A hammer landing on the mole deals its mass as damage and breaks.
+    ''' </summary>
     Public Overrides Sub IHitSomething(ByVal victim As CInteractingObject, ByVal vecHitNormal As Vector3, ByVal vecHitPoint As Vector3, ByVal objectType As ECollidedObjectType)
+        If objectType = ECollidedObjectType.INTERACTINGOBJECT AndAlso victim IsNot Nothing Then
+            TakeDamage(victim, EDamageType.DAMAGE_COLLISION, victim.m_mass)
+            victim.Destroyed(Me, EDamageType.DAMAGE_COLLISION)
+        End If
     End Sub
     Public Overrides Sub OnCreateDevice(ByRef device As Direct3D.Device)
     End Sub
@@ -215,7 +241,15 @@ Public Class CMole
         device.Transform.World = ScalingMatrix * ModelRotationMatrix * Matrix.RotationQuaternion(HeadingQuaternion) * Matrix.Translation(m_Position)
         m_models(m_moleBody).Render(device)
     End Sub
+    ''' <summary>
+    ''' Only a blow of at least the mole's health counts; a smaller one leaves it unharmed.
+    ''' </summary>
     Public Overrides Function TakeDamage(ByVal attacker As CInteractingObject, ByVal damageType As EDamageType, ByVal damageAmount As Integer) As Boolean
+        If damageType <> EDamageType.DAMAGE_INSULT AndAlso damageAmount >= Health Then
+            Destroyed(attacker, damageType)
+            Return True
+        End If
+        Return False
     End Function
     Public Overrides Sub OnFrameUpdate()
         ' Heading is updated before position. The collision flag is cleared so the mole is

@@ -2,6 +2,18 @@ Friend Class CPictureBox
     Inherits CControl
 
     ''' <summary>
+    ''' One quad showing picture 0 until the first value.
+    ''' </summary>
+    Public Sub New(ByVal rect As Rectangle, ByVal texFileName As String)
+        MyBase.New(EControlClass.PictureBox, texFileName)
+        Dim U(3) As Single
+        Dim V(3) As Single
+        Me.GetUV(0, U, V)
+        Me.m_quads.Add(New CQuad(rect))
+        Me.m_quads(0).SetUV(U, V)
+    End Sub
+
+    ''' <summary>
     ''' Each picture is a 64-texel column of a 640-texel-wide strip. Value 3 spans U 192/640 to
     ''' 256/640 at full height.
     ''' </summary>

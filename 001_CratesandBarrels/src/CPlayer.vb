@@ -31,7 +31,11 @@ Public Class CPlayer
     End Sub
     Public Overrides Sub IHitSomething(ByVal victim As CInteractingObject, ByVal vecHitNormal As Microsoft.DirectX.Vector3, ByVal vecHitPoint As Microsoft.DirectX.Vector3, ByVal objectType As ECollidedObjectType)
     End Sub
+    ''' <summary>
+    ''' The player's death fails the level: the running game takes the PlayerFailed interrupt.
+    ''' </summary>
     Public Overrides Sub Destroyed(ByVal attacker As CInteractingObject, ByVal damageType As EDamageType)
+        CBaseGame.SetInterrupt(ELevelInterrupt.PlayerFailed)
     End Sub
 
     Private m_model As MFCore.CModel

@@ -7,6 +7,17 @@ Friend Class CProgressBar
 
     Private m_barRect As Rectangle
 
+    ''' <summary>
+    ''' Quad 0 is the frame over rect and quad 1 the fill over barRect, both with the whole
+    ''' texture.
+    ''' </summary>
+    Public Sub New(ByVal rect As Rectangle, ByVal barRect As Rectangle, ByVal texFileName As String)
+        MyBase.New(EControlClass.ProgressBar, texFileName)
+        Me.m_barRect = barRect
+        Me.m_quads.Add(New CQuad(rect))
+        Me.m_quads.Add(New CQuad(barRect))
+    End Sub
+
     Public Overrides Property value() As Integer
         Get
             Return Me.m_value

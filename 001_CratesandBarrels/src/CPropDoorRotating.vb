@@ -53,6 +53,8 @@ Public Class CPropDoorRotating
 
     Public Sub New(ByVal modelName As String)
         m_collisionCheckType = ECollisionCheck.AABB
+        ' Doors swing about the vertical.
+        m_rotationAxis = New Vector3(0, 0, 1)
         ' An empty name removes the door at once and no think is scheduled.
         If modelName = "" Then
             m_BRemoveMe = True

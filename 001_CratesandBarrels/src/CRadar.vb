@@ -22,6 +22,24 @@ Public Class CRadar
     Private m_Sprite As Sprite
     Private m_Material As Material
 
+    ''' <summary>
+    ''' Makes the blip box, the sprite and the material, and puts the radar 10 pixels from the
+    ''' bottom-right corner of the viewport. CGUIManager.Initialize makes the radar after the last
+    ''' device reset, so this also makes the render target through OnResetDevice.
+    ''' </summary>
+    Public Overrides Sub OnCreateDevice(ByRef device As Microsoft.DirectX.Direct3D.Device)
+        m_radarColor = Color.FromArgb(160, 0, 24, 0)
+        ' At 0.05 the 220-pixel view spans 4400 world units, a little more than C_WORLDSIZE.
+        m_RadarScale = 0.05F
+        ' A blip is 60 units across, three pixels once scaled.
+        m_MeshBox = Mesh.Box(device, 60, 60, 60)
+        m_Sprite = New Sprite(device)
+        m_Material = New Material()
+        m_Rectangle = New Rectangle(0, 0, RadarWidth, RadarHeight)
+        m_Position = New Vector3(device.Viewport.Width - RadarWidth - 10, device.Viewport.Height - RadarHeight - 10, 0)
+        Me.OnResetDevice(device)
+    End Sub
+
     Public Overrides Sub OnDestroyDevice()
         If Not (m_renderTexture Is Nothing) Then
             m_renderTexture.Dispose()

@@ -20,8 +20,8 @@ Public MustInherit Class CRenderObject
     ''' Subclasses build the world matrix as scaling * model rotation * heading * translation. These
     ''' supply the first two factors.
     ''' </summary>
-    Private m_matrixScaling As Matrix
-    Private m_modelRotationMatrix As Matrix
+    Private m_matrixScaling As Matrix = Matrix.Identity
+    Private m_modelRotationMatrix As Matrix = Matrix.Identity
     Friend m_radius As Single
     Public m_modelName As String
     Friend m_HeadingQuaternion As Quaternion

@@ -95,7 +95,7 @@ Public Class CRollerMine
         End If
     End Sub
 
-    Public Overrides Sub IHitSomething(ByVal victim As CInteractingObject, ByVal vecHitNormal As Microsoft.DirectX.Vector3, ByVal vecHitPoint As Microsoft.DirectX.Vector3, ByVal objectType As CBaseObject.ECollidedObjectType)
+    Public Overrides Sub IHitSomething(ByVal victim As CInteractingObject, ByVal vecHitNormal As Microsoft.DirectX.Vector3, ByVal vecHitPoint As Microsoft.DirectX.Vector3, ByVal objectType As ECollidedObjectType)
 
         ' Ethereal bodies are ignored. Other objects get an elastic exchange along the reversed
         ' normal, and world hits bounce.

@@ -76,6 +76,92 @@ Friend Class CSnake
            My.Globals.g_GUIManager.OnResetDevice(device)
        End Sub
 
+       Friend Overrides Function Startup(ByRef sError As String) As Boolean
+           ' The camera looks along -X at the board in the Y-Z plane, with +Z as up, so +Y is to
+           ' the right on screen.
+           m_cameraPosition = New Vector3(1000.0F, 0.0F, 0.0F)
+           m_ViewMatrix = Microsoft.DirectX.Matrix.LookAtRH(m_cameraPosition, New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, 0.0F, 1.0F))
+           OnResetDevice(My.Globals.g_Device)
+           My.Globals.BuildCameraFrustum(m_ViewMatrix, m_mainViewProjection)
+
+           My.Globals.g_world = New CWorld()
+           If My.Globals.g_world.LoadMap(m_fullLevelPath, sError) = False Then Return False
+
+           ' The snake starts as three melons on the centre square. The body unfolds behind the
+           ' head over the first two steps.
+           m_snake = New List(Of CInteractingObject)()
+           Dim head As New CWatermelon()
+           head.m_Position = New Vector3(0.0F, 0.0F, 0.0F)
+           m_snake.Add(head)
+           AddSegments(2)
+           m_lengthMultiplier = 1
+
+           m_healthKit = New CHealthKit()
+           m_healthKit.m_Position = GetOpenSquare(False)
+
+           m_powerupTime = New CPowerUp(EPowerUpType.TimeBonus, 0.75F)
+           m_timeBonusHidden = True
+
+           Return True
+       End Function
+
+       Friend Overrides Sub OnFrameUpdate()
+           Dim previousState As ELevelState = m_levelState
+
+           MyBase.OnFrameUpdate()
+           Think()
+
+           ' The round's timers start with the round, after Get Ready.
+           If previousState = ELevelState.GetReady AndAlso m_levelState = ELevelState.Running Then
+               m_nextUpdate = My.Globals.g_elapsedTime + m_snakeSpeed
+               m_nextScoreTime = My.Globals.g_elapsedTime + 1.0F
+               m_spawnMineTime = My.Globals.g_elapsedTime + My.Globals.Random(4, 8)
+               m_hideTimeBonusTime = My.Globals.g_elapsedTime + My.Globals.Random(3, 6)
+           End If
+
+           m_powerupTime.OnFrameUpdate()
+           ' A mine that was hit explodes in its own update and is then dropped.
+           For i = m_mines.Count - 1 To 0 Step -1
+               m_mines(i).OnFrameUpdate()
+               If m_mines(i).m_BRemoveMe Then
+                   m_mines.RemoveAt(i)
+               End If
+           Next
+
+           If UserInputAllowed = False Then Exit Sub
+
+           ' Every second alive scores the snake's length.
+           If My.Globals.g_elapsedTime > m_nextScoreTime Then
+               m_nextScoreTime = My.Globals.g_elapsedTime + 1.0F
+               IncrementScore(m_snake.Count)
+           End If
+
+           If My.Globals.g_elapsedTime > m_spawnMineTime Then
+               m_spawnMineTime = My.Globals.g_elapsedTime + My.Globals.Random(4, 8)
+               Dim mine As New CRollerMine()
+               mine.m_Position = GetOpenSquare(False)
+               m_mines.Add(mine)
+           End If
+
+           ' The time bonus stays hidden until m_hideTimeBonusTime and, once shown, moves to
+           ' another square at each m_relocateTimeBonus.
+           If m_timeBonusHidden Then
+               If My.Globals.g_elapsedTime > m_hideTimeBonusTime Then
+                   m_powerupTime.m_Position = GetOpenSquare(True)
+                   m_timeBonusHidden = False
+                   m_relocateTimeBonus = My.Globals.g_elapsedTime + 6.0F
+               End If
+           ElseIf My.Globals.g_elapsedTime > m_relocateTimeBonus Then
+               m_powerupTime.m_Position = GetOpenSquare(True)
+               m_relocateTimeBonus = My.Globals.g_elapsedTime + 6.0F
+           End If
+
+           If My.Globals.g_elapsedTime >= m_nextUpdate Then
+               m_nextUpdate = My.Globals.g_elapsedTime + m_snakeSpeed
+               StepSnake()
+           End If
+       End Sub
+
        Friend Overrides Sub Render(ByVal dev As Direct3D.Device)
            dev.Clear(ClearFlags.Target Or ClearFlags.ZBuffer, Color.Black, 1.0F, 0)
            dev.BeginScene()
@@ -274,6 +360,75 @@ Friend Class CSnake
            Next
        End Sub
 
+       ''' <summary>
+       ''' Moves the snake one square in its direction: each segment takes the square of the one
+       ''' ahead of it. Running into the arena's edge, a mine or the body fails the level and
+       ''' leaves the snake where it is.
+       ''' </summary>
+       Private Sub StepSnake()
+           Dim newHead As Vector3 = m_snake(0).m_Position
+           Dim failed As Boolean = False
+
+           Select Case m_snakeDirection
+               Case ESnakeDirection.Up
+                   newHead.Z += C_STEP
+               Case ESnakeDirection.Down
+                   newHead.Z -= C_STEP
+               Case ESnakeDirection.Left
+                   newHead.Y -= C_STEP
+               Case ESnakeDirection.Right
+                   newHead.Y += C_STEP
+           End Select
+           ' The next turn is taken from here on.
+           m_directionChangePending = False
+
+           If Math.Abs(newHead.Y) > m_width OrElse Math.Abs(newHead.Z) > m_height Then
+               failed = True
+           End If
+
+           ' The last segment leaves its square on this step, so only the others are tested. New
+           ' segments still waiting on the tail's square are among them.
+           For i = 0 To m_snake.Count - 2
+               If m_snake(i).m_Position = newHead Then
+                   failed = True
+               End If
+           Next
+
+           For Each mine In m_mines
+               If mine.m_Position = newHead Then
+                   mine.Destroyed(Nothing, EDamageType.DAMAGE_COLLISION)
+                   failed = True
+               End If
+           Next
+
+           If failed Then
+               CBaseGame.SetInterrupt(ELevelInterrupt.PlayerFailed)
+               Exit Sub
+           End If
+
+           For i = m_snake.Count - 1 To 1 Step -1
+               m_snake(i).m_Position = m_snake(i - 1).m_Position
+           Next
+           m_snake(0).m_Position = newHead
+
+           ' Each health kit adds one segment more than the last and speeds the snake up.
+           If newHead = m_healthKit.m_Position Then
+               m_healthKit.DeathSound()
+               AddSegments(m_lengthMultiplier)
+               m_lengthMultiplier += 1
+               m_snakeSpeed *= 0.95F
+               IncrementScore(100)
+               m_healthKit.m_Position = GetOpenSquare(True)
+           End If
+
+           If m_timeBonusHidden = False AndAlso newHead = m_powerupTime.m_Position Then
+               My.Globals.g_SoundManager.PlayStaticSound("snd_stretch_pickup", 10, False, 0)
+               IncrementTime(5)
+               m_timeBonusHidden = True
+               m_hideTimeBonusTime = My.Globals.g_elapsedTime + My.Globals.Random(4, 8)
+           End If
+       End Sub
+
        Private Function GetOpenSquare(ByVal allowNearCenter As Boolean) As Vector3
            Dim location As Vector3
            Dim allowed As Boolean
@@ -318,16 +473,16 @@ Friend Class CSnake
                    End If
                Next
 
-               ' When moving left or right, squares with the head's Y are rejected. When moving
-               ' up or down, squares with the head's Z are rejected.
+               ' Squares in the line the head is moving along are rejected: its row (same Z) when
+               ' moving left or right, its column (same Y) when moving up or down.
                If m_snakeDirection = ESnakeDirection.Left OrElse m_snakeDirection = ESnakeDirection.Right Then
-                   If location.Y = m_snake(0).m_Position.Y Then
+                   If location.Z = m_snake(0).m_Position.Z Then
                        allowed = False
                    End If
                End If
 
                If m_snakeDirection = ESnakeDirection.Up OrElse m_snakeDirection = ESnakeDirection.Down Then
-                   If location.Z = m_snake(0).m_Position.Z Then
+                   If location.Y = m_snake(0).m_Position.Y Then
                        allowed = False
                    End If
                End If

@@ -329,9 +329,6 @@ Partial Friend Class CSpaceInvaders
                     ' the tongue whips out quickly and will also whip back quickly
                     m_tongueSpeed = 35
 
-                    ' start the tongue retraction
-                    m_tongueStatus = ETongueStatus.Extending
-
                     '----- if we had a citizen on the tongue, his body goes flying off!
                     If Not m_citizen Is Nothing AndAlso m_tongueStatus = ETongueStatus.RetractingWithCitizen Then
                         With m_citizen
@@ -342,6 +339,9 @@ Partial Friend Class CSpaceInvaders
                         End With
 
                     End If
+
+                    ' start the tongue whip, once the citizen test above has seen the old status
+                    m_tongueStatus = ETongueStatus.Extending
 
                     ' The death phase lasts 5 seconds; after that GetIdealState takes a life.
                     m_eventTime = g_elapsedTime + 5
@@ -474,7 +474,7 @@ Partial Friend Class CSpaceInvaders
                 End If
 
             Case ELevelState.PlayerSucceeded
-                If timeLeft < 0 Then
+                If timeLeft <= 0 Then
                     ' Returning to GetReady calls FillArrays again on entry, which sets up the
                     ' next wave.
                     m_idealLevelState = ELevelState.GetReady

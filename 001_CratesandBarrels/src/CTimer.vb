@@ -2,6 +2,27 @@ Friend Class CTimer
     Inherits CControl
 
     ''' <summary>
+    ''' Five equal cells across rect, minutes, separator and seconds, showing 00:00 until the first
+    ''' value.
+    ''' </summary>
+    Public Sub New(ByVal rect As Rectangle, ByVal texFileName As String)
+        MyBase.New(EControlClass.Timer, texFileName)
+        Dim cellWidth As Integer = rect.Width \ 5
+        Dim tU(3) As Single
+        Dim tV(3) As Single
+        For idx As Integer = 0 To 4
+            Dim q As New CQuad(New Rectangle(rect.X + idx * cellWidth, rect.Y, cellWidth, rect.Height))
+            If idx = 2 Then
+                Me.GetUV(10, tU, tV)
+            Else
+                Me.GetUV(0, tU, tV)
+            End If
+            q.SetUV(tU, tV)
+            Me.m_quads.Add(q)
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Eleven 16-texel cells fill the 176-texel width. Cell 10 goes at quad 2, between the minutes
     ''' and the seconds, and any out-of-range digit falls back to it.
     ''' </summary>

@@ -28,7 +28,7 @@ Partial Friend Class CWhackAMole
     'How long the level has before the next mole is spawned.
     Private m_nextMoleTime As Single
 
-    'Remember what the player did last time so we don't drop two hammers in the same hole consecutively.
+    'Remember what the player did last time so the same reaction is not voiced twice in a row.
     Private m_lastPlayerAction As EPlayerRecentAction
 
     'The type of hammer the player is wielding, the larger the value the bigger the hammer (and the more damage it does).
@@ -284,7 +284,7 @@ Partial Friend Class CWhackAMole
             For Each idealMole In m_moles
                 ' Bounding boxes are relative to the mole, so its position is added. The first hit
                 ' wins, and each click drops at most one hammer.
-                If (Geometry.BoxBoundProbe(idealMole.m_bbMin + idealMole.m_Position, idealMole.m_bbMax + idealMole.m_Position, m_pickRayStart, m_pickRayEnd)) Then
+                If (Geometry.BoxBoundProbe(idealMole.m_bbMin + idealMole.m_Position, idealMole.m_bbMax + idealMole.m_Position, m_pickRayStart, m_pickRayEnd - m_pickRayStart)) Then
                     'Use default hammer height.
                     DropHammer(New Vector3(idealMole.m_Position.X, idealMole.m_Position.Y, 180))
                     Exit Sub

@@ -1447,7 +1447,8 @@ Public Class MainForm
         ' Attempt to add the game's image
         Dim fileName As String
         Try
-            fileName = g_InstallDirectory + "\config\" + CBaseGame.m_games(CBaseGame.m_currentGameNameIndex).m_imageName
+            ' Built with Path.Combine because Image.FromFile does not map backslashes outside Windows.
+            fileName = Path.Combine(g_InstallDirectory, "config", CBaseGame.m_games(CBaseGame.m_currentGameNameIndex).m_imageName)
             ' Image.FromFile keeps the file open while the image is in use. A missing or
             ' unreadable image falls back to a gray fill and is not reported.
             PictureBox_screenshot.Image = System.Drawing.Image.FromFile(fileName)
