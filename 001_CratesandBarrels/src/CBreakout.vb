@@ -13,12 +13,12 @@ Imports System.Windows.Forms
 ''' Brick-breaker mode. Y is sideways and Z is vertical. Walls are at |Y| 480 and Z 330, and the
 ''' bottom is lost at about Z -440.
 ''' </summary>
-Class CBreakout
+Partial Class CBreakout
     Inherits CBaseGame
 
     Sub New(ByVal details As GameDetails)
         m_fullLevelPath = g_InstallDirectory + "\levels\" + details.m_levelName
-        m_gameName = EGameNames.SpaceInvaders
+        m_gameName = EGameNames.Breakout
         m_allowExplosions = False
         m_duration = details.m_allowedTime
 
@@ -174,7 +174,8 @@ Class CBreakout
             initial.Z = Random(0, 30)
             If Random(1, 2) = 1 Then initial.Z = -initial.Z
             With haz.m_obj
-                .m_Position = CType(door, CFuncDoorSliding).Origin
+                ' Without that door in the level the hazard starts at the middle of the top wall.
+                If TypeOf door Is CFuncDoorSliding Then .m_Position = CType(door, CFuncDoorSliding).Origin Else .m_Position = New Vector3(0, 0, 300)
                 .m_velocity = speed * Vector3.Normalize(initial)
             End With
             m_hazards.Add(haz)
@@ -394,6 +395,17 @@ Class CBreakout
             m_paddle.SetScalingMatrix(C_NORMALPADDLESCALE, C_NORMALPADDLESCALE, m_paddleScale, m_paddle.Model)
         Else
             m_paddleScale = m_paddleScaleTarget
+            m_paddle.SetScalingMatrix(C_NORMALPADDLESCALE, C_NORMALPADDLESCALE, m_paddleScale, m_paddle.Model)
+        End If
+
+        ' PROGRESS BIGPADDLE TIMER
+        If elapsedTime > m_paddleScaleExpireTime AndAlso m_paddleScaleTarget <> C_NORMALPADDLESCALE Then
+            m_paddleScaleTarget = C_NORMALPADDLESCALE
+        End If
+
+        ' PROGRESS GUNSAKIMBO TIMER
+        If elapsedTime > m_weaponExpireTime AndAlso m_weaponActive Then
+            m_weaponActive = False
         End If
 
         ' PROGRESS BIGBALLS TIMER
@@ -493,16 +505,19 @@ Class CBreakout
                     m_balls(j).m_velocity = Vector3.Normalize(m_balls(j).m_velocity)
                     If Math.Abs(m_balls(j).m_velocity.Y) < 0.176 Then
                         ' A nearly vertical path (|Y| under 0.176) gets its sideways Y part raised
-                        ' to 0.176, and Z is divided by the same factor before renormalizing.
-                        ' Example: (0, 0.1, 0.995) gives factor 1.76, then (0, 0.176, 0.565), then
-                        ' about (0, 0.297, 0.955).
-                        Dim factor As Single = 0.176 / m_balls(j).m_velocity.Y
+                        ' to 0.176 on the side it leans to, and Z is divided by the same factor
+                        ' before renormalizing, keeping its sign. Example: (0, 0.1, 0.995) gives
+                        ' factor 1.76, then (0, 0.176, 0.565), then about (0, 0.297, 0.955). A
+                        ' path straight up or down is taken as leaning 0.1 to the right.
+                        If m_balls(j).m_velocity.Y = 0 Then m_balls(j).m_velocity.Y = 0.1
+                        Dim factor As Single = 0.176 / Math.Abs(m_balls(j).m_velocity.Y)
                         m_balls(j).m_velocity.Y *= factor
                         m_balls(j).m_velocity.Z /= factor
                         m_balls(j).m_velocity = Vector3.Normalize(m_balls(j).m_velocity)
                     ElseIf Math.Abs(m_balls(j).m_velocity.Z) < 0.36 Then
                         'judging by the Y value means that the ball can't go in a perfect J shape
-                        Dim factor As Single = 0.36 / m_balls(j).m_velocity.Z
+                        If m_balls(j).m_velocity.Z = 0 Then m_balls(j).m_velocity.Z = 0.1
+                        Dim factor As Single = 0.36 / Math.Abs(m_balls(j).m_velocity.Z)
                         m_balls(j).m_velocity.Z *= factor
                         m_balls(j).m_velocity.Y /= factor
                         m_balls(j).m_velocity = Vector3.Normalize(m_balls(j).m_velocity)
@@ -665,9 +680,14 @@ Class CBreakout
                     g_ObjectManager.PurgeTemporaryObjects()
                     g_ObjectManager.AddObject(New CPeanutGallery(False))
                     'attempt to insert blocks, if failure then interrupt
-                    If FillBlocks() = False Then
+                    If FillBlocks(m_level) = False Then
                         g_Console.AddMessage("Unable to find breakout level: " & m_level.ToString, MFCore.EConsoleMessageType.WARNING)
                         m_idealLevelState = ELevelState.PlayerFailed
+                        ' Think recomputes the ideal state from the level state and the interrupt,
+                        ' so both are set for it to end the game rather than ask for this level
+                        ' again without end.
+                        m_levelState = ELevelState.GetReady
+                        m_interrupt = ELevelInterrupt.PlayerFailed
                         Think()
                         Exit Sub
                     End If

@@ -6,8 +6,8 @@ Imports CratesandBarrels.My
 Partial Public Class CFuncDoorSliding
     Inherits CBrushObject
     ''' <summary>
-    ''' Only ever set to Opening or Closing by this class; Open and Closed are expected to be
-    ''' set by whatever moves the door.
+    ''' ChangeDoorState sets Opening or Closing; OnFrameUpdate moves the door and sets Open or
+    ''' Closed when it arrives.
     ''' </summary>
     Private m_doorState As EDoorState
     ''' <summary>
@@ -135,8 +135,9 @@ Partial Public Class CFuncDoorSliding
     End Function
 
     Public Overrides Sub Render(ByRef device As Microsoft.DirectX.Direct3D.Device)
-        ' Translation only: the door is drawn at its position without rotation or scaling.
-        device.Transform.World = Matrix.Translation(Me.m_Position)
+        ' Translation only: the brush vertices are already in world space, so the door is moved
+        ' by how far it has slid from its closed position, without rotation or scaling.
+        device.Transform.World = Matrix.Translation(Me.m_Position - Me.m_origin)
         MyBase.Render(device)
     End Sub
 

@@ -68,7 +68,7 @@ Public MustInherit Class CInteractingObject
         End Get
     End Property
 
-    Public Overridable ReadOnly Property GunOrigin(ByVal gunLocation As EGunPosition) As Vector3
+    Default Public Overridable ReadOnly Property GunOrigin(ByVal gunLocation As EGunPosition) As Vector3
         Get
             Return Me.m_Position
         End Get

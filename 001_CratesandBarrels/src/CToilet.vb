@@ -23,6 +23,31 @@ Public Class CToilet
         End Get
     End Property
 
+    ''' <summary>
+    ''' As with the melon, the first toilet loads the shared models, and one whose models failed
+    ''' flags itself for removal.
+    ''' </summary>
+    Public Sub New()
+        MyBase.New()
+        m_idealSpeed = Speed
+        m_bodyType = EBodyType.FRAGILE
+        m_collisionCheckType = ECollisionCheck.SPHERE
+        m_rotationAxis = Vector3.Normalize(New Vector3(Rnd(), Rnd(), Rnd()))
+        m_rotationSpeed = Random(15, 75) / 100.0F
+        m_appearanceOnRadar = EAppearanceOnRadar.Reward
+
+        If Not m_graphicsLoaded Then
+            Precache()
+            If Not m_graphicsLoaded Then
+                m_BRemoveMe = True
+                Exit Sub
+            End If
+        End If
+        SetScalingMatrix(1.0F, 1.0F, 1.0F, m_model)
+
+        SetNextThink(1.0F)
+    End Sub
+
     Public Shared Sub Precache()
         ' Loads only while m_model is Nothing, so repeat calls skip the disk work.
         If m_model Is Nothing Then
