@@ -1,6 +1,6 @@
 #!/bin/bash
 # Starts the program on the current display. Builds it when a source is newer than its exe,
-# builds the FMOD stand-in (stubs/fmod), writes the host game's placeholder media archives with
+# with the FMOD stand-in (stubs/fmod), writes the host game's placeholder media archives with
 # stubs/hostmedia into .hostmedia/ (ignored by git) when they are missing or older than their
 # sources, and points the registry value InstallPath at that folder through MONO_REGISTRY_PATH.
 # Without a display: xvfb-run -a -s "-screen 0 1024x768x24" ./start.sh
@@ -29,10 +29,6 @@ newer_than() {
 
 if [ -n "$(newer_than "$exe" $src 002_MFCore/src stubs/DirectX stubs/fmod)" ]; then
     dotnet build $src/CratesandBarrels.vbproj -nologo -v q
-fi
-
-if [ -n "$(newer_than "$out/libfmodstub.so" stubs/fmod)" ]; then
-    gcc -shared -fPIC -O2 -o "$out/libfmodstub.so" stubs/fmod/fmodstub.c
 fi
 
 if [ -n "$(newer_than "$generator" stubs/hostmedia)" ]; then

@@ -69,9 +69,9 @@ Public Class MemoryTests
     ''' client size to the orthographic view is not made here, so the view OnResetDevice builds
     ''' from that size is set as a 1014x732 window gives it.
     ''' </summary>
-    Private Sub StartGame(ByVal variant As Integer)
+    Private Sub StartGame(ByVal detailIndex As Integer)
         Dim sError As String = ""
-        m_game = New CMemory(CBaseGame.m_games(0).m_details(variant))
+        m_game = New CMemory(CBaseGame.m_games(0).m_details(detailIndex))
         m_game.m_scoreMultiplier = 1
         Assert.True(m_game.Startup(sError), sError)
         FieldOf("m_mainViewProjection").SetValue(m_game, Matrix.OrthoRH(C_WIDTH, C_HEIGHT, 1.0F, 10000.0F))
@@ -150,11 +150,11 @@ Public Class MemoryTests
             Click(both(1))
             Assert.Equal(EDoorState.Opening, both(1).DoorState)
 
-            ' Once both stand open they go, with what they hid, and the found count rises.
+            ' Once both stand open they go and the found count rises; what they hid breaks (an
+            ' explosive barrel a moment later).
             RunUntil(Function() both(0).m_BRemoveMe AndAlso both(1).m_BRemoveMe)
-            Assert.True(both(0).m_hiddenObject.m_BRemoveMe)
-            Assert.True(both(1).m_hiddenObject.m_BRemoveMe)
             Assert.Equal(pair, GetField(Of Integer)("m_found"))
+            RunUntil(Function() both(0).m_hiddenObject.m_BRemoveMe AndAlso both(1).m_hiddenObject.m_BRemoveMe)
             Frame()
             Assert.Equal(16 - 2 * pair, Doors().Count)
         Next

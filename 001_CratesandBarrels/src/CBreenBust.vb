@@ -7,6 +7,23 @@ Imports MFCore
 Public Class CBreenBust
     Inherits CInteractingObject
 
+    Public Sub New()
+        MyBase.New()
+        m_bodyType = EBodyType.FRAGILE
+        m_collisionCheckType = ECollisionCheck.SPHERE
+        m_appearanceOnRadar = EAppearanceOnRadar.Reward
+
+        ' The first bust built loads the models. If any fails, the bust removes itself at once.
+        If (Not m_graphicsLoaded) Then
+            Precache()
+            If (Not m_graphicsLoaded) Then
+                m_BRemoveMe = True
+                Exit Sub
+            End If
+        End If
+        SetScalingMatrix(1.0F, 1.0F, 1.0F, m_model)
+    End Sub
+
     ' Methods
     Shared Sub Precache()
         ' Loads only once, since later calls do nothing while m_model is set. m_graphicsLoaded

@@ -43,7 +43,13 @@ Partial Class CInstructions
         Me.RichTextBox1.ReadOnly = True
         Me.RichTextBox1.Size = New System.Drawing.Size(530, 262)
         Me.RichTextBox1.TabIndex = 1
-        Me.RichTextBox1.Text = ""
+        Me.RichTextBox1.Text = "Memory: left-click a closed door to open it. Find every pair of matching objects before the clock runs out." & vbCrLf & vbCrLf & _
+            "Snake: the arrow keys or W, A, S, D turn the snake." & vbCrLf & vbCrLf & _
+            "Headcrab Invaders: the left and right arrows or A and D move the barnacle; F or the left mouse button shoots its tongue." & vbCrLf & vbCrLf & _
+            "Pwn-the-Tool: left-click a villain, or press a number pad key 1 to 9 for its square, to drop the hammer. Keys 1 to 5 or the mouse wheel choose the hammer: watermelon, item crate, toilet, barrel, crate." & vbCrLf & vbCrLf & _
+            "Cratetris: the left and right arrows or A and D move the piece; Up or W turns it; hold Down or S to drop it faster; Space drops it at once." & vbCrLf & vbCrLf & _
+            "Breakout: move the mouse to move the paddle; the left mouse button fires the guns while that power-up lasts." & vbCrLf & vbCrLf & _
+            "During play: Escape pauses and shows the menu, Escape again resumes; F12 saves a screenshot; ~ opens the console."
         '
         'CInstructions
         '

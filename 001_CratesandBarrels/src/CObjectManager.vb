@@ -548,7 +548,39 @@ Public Class CObjectManager
     Public Sub SpawnObject(ByVal objectClass As String, ByVal location As Vector3)
         Dim selectedObject As CInteractingObject = Nothing
         Dim vecHitPoint As Vector3, vecHitNormal As Vector3
+        ' Each name is its class name without the leading C; classes with kinds get their first.
         Select Case objectClass.ToLower
+            Case "acetylenetank"
+                ' The tank has no constructor that loads its models and sizes it, so it is done here.
+                CAcetyleneTank.Precache()
+                selectedObject = New CAcetyleneTank()
+                selectedObject.SetScalingMatrix(1, 1, 1, selectedObject.Model)
+            Case "barrel"
+                selectedObject = New CBarrel(CBarrel.EBarrelType.Plain)
+            Case "breenbust"
+                selectedObject = New CBreenBust()
+            Case "citizen"
+                selectedObject = New CCitizen(ECitizenBody.Female1, location)
+            Case "crate"
+                selectedObject = New CCrate(CCrate.ECrateType.basic)
+            Case "headcrab"
+                selectedObject = New CHeadCrab(CHeadCrab.EHeadCrabType.Classic)
+            Case "healthkit"
+                selectedObject = New CHealthKit()
+            Case "itemcrate"
+                selectedObject = New CItemCrate()
+            Case "mole"
+                selectedObject = New CMole()
+            Case "powerup"
+                selectedObject = New CPowerUp(EPowerUpType.TimeBonus)
+            Case "propdoorrotating"
+                selectedObject = New CPropDoorRotating(g_config.GetModelPath("mdl_door"))
+            Case "rollermine"
+                selectedObject = New CRollerMine()
+            Case "toilet"
+                selectedObject = New CToilet()
+            Case "watermelon"
+                selectedObject = New CWatermelon()
         End Select
         If Not selectedObject Is Nothing Then
             selectedObject.m_Position = location

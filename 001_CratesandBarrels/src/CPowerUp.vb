@@ -181,29 +181,30 @@ Public Class CPowerUp
             Dim bmp As Bitmap = Nothing
 
             Try
-                texture_path = g_InstallDirectory & "\media\powerups\starburst.png"
+                ' Built with Path.Combine because Bitmap does not map backslashes outside Windows.
+                texture_path = Path.Combine(g_InstallDirectory, "media", "powerups", "starburst.png")
                 ' Opening each file as a Bitmap makes a missing or unreadable image throw before
                 ' the texture load. The bitmap is disposed right after.
                 bmp = New Bitmap(texture_path)
                 m_starburstTexture = TextureLoader.FromFile(g_Device, texture_path, 0, 0, 1, Usage.None, Format.A8R8G8B8, Pool.Managed, Filter.Box, Filter.Box, 0)
                 bmp.Dispose()
-                texture_path = g_InstallDirectory & "\media\powerups\gunsakimbo.png"
+                texture_path = Path.Combine(g_InstallDirectory, "media", "powerups", "gunsakimbo.png")
                 bmp = New Bitmap(texture_path)
                 m_powerupTextures.Add(EPowerUpType.GunsAkimbo, TextureLoader.FromFile(g_Device, texture_path, 0, 0, 1, Usage.None, Format.A8R8G8B8, Pool.Managed, Filter.Box, Filter.Box, 0))
                 bmp.Dispose()
-                texture_path = g_InstallDirectory & "\media\powerups\timebonus.png"
+                texture_path = Path.Combine(g_InstallDirectory, "media", "powerups", "timebonus.png")
                 bmp = New Bitmap(texture_path)
                 m_powerupTextures.Add(EPowerUpType.TimeBonus, TextureLoader.FromFile(g_Device, texture_path, 0, 0, 1, Usage.None, Format.A8R8G8B8, Pool.Managed, Filter.Box, Filter.Box, 0))
                 bmp.Dispose()
-                texture_path = g_InstallDirectory & "\media\powerups\bigballs.png"
+                texture_path = Path.Combine(g_InstallDirectory, "media", "powerups", "bigballs.png")
                 bmp = New Bitmap(texture_path)
                 m_powerupTextures.Add(EPowerUpType.BigBalls, TextureLoader.FromFile(g_Device, texture_path, 0, 0, 1, Usage.None, Format.A8R8G8B8, Pool.Managed, Filter.Box, Filter.Box, 0))
                 bmp.Dispose()
-                texture_path = g_InstallDirectory & "\media\powerups\multipleballs.png"
+                texture_path = Path.Combine(g_InstallDirectory, "media", "powerups", "multipleballs.png")
                 bmp = New Bitmap(texture_path)
                 m_powerupTextures.Add(EPowerUpType.MultipleBalls, TextureLoader.FromFile(g_Device, texture_path, 0, 0, 1, Usage.None, Format.A8R8G8B8, Pool.Managed, Filter.Box, Filter.Box, 0))
                 bmp.Dispose()
-                texture_path = g_InstallDirectory & "\media\powerups\bigpaddle.png"
+                texture_path = Path.Combine(g_InstallDirectory, "media", "powerups", "bigpaddle.png")
                 bmp = New Bitmap(texture_path)
                 m_powerupTextures.Add(EPowerUpType.BigPaddle, TextureLoader.FromFile(g_Device, texture_path, 0, 0, 1, Usage.None, Format.A8R8G8B8, Pool.Managed, Filter.Box, Filter.Box, 0))
                 bmp.Dispose()

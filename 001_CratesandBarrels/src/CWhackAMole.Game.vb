@@ -95,11 +95,7 @@ Partial Friend Class CWhackAMole
             Case 2
                 hammer = New CItemCrate()
             Case 3
-                ' The toilet has no constructor that loads its models and sizes it, so it is done
-                ' here.
-                CToilet.Precache()
                 hammer = New CToilet()
-                hammer.SetScalingMatrix(1, 1, 1, hammer.Model)
             Case 4
                 hammer = New CBarrel(CBarrel.EBarrelType.Plain)
             Case Else

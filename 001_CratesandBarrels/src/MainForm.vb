@@ -1193,14 +1193,13 @@ Public Class MainForm
     End Sub
 
     Private Sub TrackBar_EffectsVolume_ValueChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles TrackBar_EffectsVolume.ValueChanged
-        ' Change the setting in My.Settings
-        My.Settings.effectsVolume = TrackBar_EffectsVolume.Value
-
         ' If we are done initializing the class, let's hook the silder up to a live variable and save it
         If Not g_SoundManager Is Nothing Then
             ' g_SoundManager is Nothing while the designer sets the initial slider value, so
-            ' then only My.Settings changes and nothing is saved. This slider keeps the
-            ' default range 0 to 10.
+            ' then the saved setting is left as it is. This slider keeps the default range 0
+            ' to 10.
+            ' Change the setting in My.Settings
+            My.Settings.effectsVolume = TrackBar_EffectsVolume.Value
             g_SoundManager.EffectsVolume = TrackBar_EffectsVolume.Value
             My.Settings.Save()
         End If
@@ -1221,6 +1220,10 @@ Public Class MainForm
     End Sub
 
     Private Sub CheckBox_PeanutGallery_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckBox_PeanutGallery.CheckedChanged
+        ' The designer's initial check comes before the sound manager exists and must not
+        ' overwrite the saved setting.
+        If g_SoundManager Is Nothing Then Return
+
         ' Make change internally
         My.Settings.peanutGallery = CheckBox_PeanutGallery.Checked
         g_peanutGalleryEnabled = CheckBox_PeanutGallery.Checked

@@ -8,7 +8,7 @@ Public Class CHostMedia
 
     ''' <summary>
     ''' Writes the three archives into steamAppsFolder: each model's .mdl, .vvd and .dx80.vtx under
-    ''' models/, its material's .vmt and .vtf under materials/, and each sound under sound/ (a
+    ''' models/, its materials' .vmt and .vtf under materials/, and each sound under sound/ (a
     ''' silent .mp3 for an .mp3 name, a silent .wav otherwise).
     ''' </summary>
     Public Shared Sub WriteArchives(ByVal steamAppsFolder As String, ByVal list As CMediaList)
@@ -22,9 +22,11 @@ Public Class CHostMedia
             models.AddFile(baseName & ".vvd", CPlaceholderFiles.BuildVVD(box))
             models.AddFile(baseName & ".dx80.vtx", CPlaceholderFiles.BuildVTX(box))
 
-            Dim material As String = CPlaceholderFiles.MaterialName(box.m_path)
-            materials.AddFile("materials/" & material & ".vmt", CPlaceholderFiles.BuildVMT(material))
-            materials.AddFile("materials/" & material & ".vtf", CPlaceholderFiles.BuildVTF(box.m_color))
+            For Each part As CMediaList.CBoxPart In box.m_parts
+                Dim material As String = CPlaceholderFiles.TextureFolder(box.m_path) & part.m_textureName
+                materials.AddFile("materials/" & material & ".vmt", CPlaceholderFiles.BuildVMT(material))
+                materials.AddFile("materials/" & material & ".vtf", CPlaceholderFiles.BuildVTF(part.m_color))
+            Next
         Next
 
         For Each soundPath As String In list.Sounds

@@ -5,19 +5,26 @@ Imports System.Text.RegularExpressions
 Public Class CMediaList
 
     ''' <summary>
-    ''' A placeholder model: a box of the given full extents (x, y, z) centred on the origin,
-    ''' with one material painted a flat colour.
+    ''' One box of a placeholder model, from m_min to m_max, with its own material: a texture of
+    ''' that name in the model's folder, painted a flat colour.
+    ''' </summary>
+    Public Class CBoxPart
+        Public m_min() As Single
+        Public m_max() As Single
+        Public m_textureName As String
+        Public m_color As Color
+    End Class
+
+    ''' <summary>
+    ''' A placeholder model: one box per material (mostly one box centred on the origin).
     ''' </summary>
     Public Class CBoxModel
         Public m_path As String
-        Public m_size() As Single
-        Public m_color As Color
+        Public m_parts As New List(Of CBoxPart)
     End Class
 
     Public ReadOnly Models As New SortedDictionary(Of String, CBoxModel)
     Public ReadOnly Sounds As New SortedSet(Of String)
-
-    Private Shared ReadOnly C_DEFAULTSIZE() As Single = {32, 32, 32}
 
     ' Sizes follow the games' constants: a crate is drawn at 1.5 scale into Cratetris's 60-unit
     ' cells, a watermelon at 2 scale onto Snake's 25-unit grid; people fit Whack-a-Mole's
@@ -60,7 +67,10 @@ Public Class CMediaList
         {"models/zombie/classic.mdl", Box(32, 32, 72, 120, 60, 50)},
         {"models/stalker.mdl", Box(32, 32, 72, 170, 150, 140)},
         {"models/combine_soldier.mdl", Box(32, 32, 72, 70, 80, 90)},
-        {"models/combine_super_soldier.mdl", Box(32, 32, 72, 200, 200, 200)}
+        {"models/combine_super_soldier.mdl", Box(32, 32, 72, 200, 200, 200)},
+        {"models/props_c17/door01_left.mdl", Box(48, 4, 96, 120, 90, 60)},
+        {"models/weapons/w_shotgun.mdl", Box(40, 4, 8, 60, 60, 60)},
+        {"models/barnacle.mdl", Barnacle()}
     }
 
     ' Break-apart pieces, by the start of their names.
@@ -74,10 +84,34 @@ Public Class CMediaList
         {"models/props_combine/breenbust_chunk", Box(8, 8, 8, 200, 200, 200)}
     }
 
+    ''' <summary>
+    ''' A one-box model of the given full extents centred on the origin; its texture is named
+    ''' after the model (a part's texture name of Nothing).
+    ''' </summary>
     Private Shared Function Box(ByVal x As Single, ByVal y As Single, ByVal z As Single, ByVal r As Integer, ByVal g As Integer, ByVal b As Integer) As CBoxModel
         Dim spec As New CBoxModel
-        spec.m_size = New Single() {x, y, z}
-        spec.m_color = Color.FromArgb(r, g, b)
+        spec.m_parts.Add(Part(-x / 2, -y / 2, -z / 2, x / 2, y / 2, z / 2, Nothing, Color.FromArgb(r, g, b)))
+        Return spec
+    End Function
+
+    Private Shared Function Part(ByVal x0 As Single, ByVal y0 As Single, ByVal z0 As Single, ByVal x1 As Single, ByVal y1 As Single, ByVal z1 As Single, ByVal textureName As String, ByVal color As Color) As CBoxPart
+        Dim p As New CBoxPart
+        p.m_min = New Single() {x0, y0, z0}
+        p.m_max = New Single() {x1, y1, z1}
+        p.m_textureName = textureName
+        p.m_color = color
+        Return p
+    End Function
+
+    ''' <summary>
+    ''' Headcrab Invaders draws the barnacle's material 0 as its tongue (stretched down from the
+    ''' body to its 167-unit length) and material 2 as its body, 64 units across.
+    ''' </summary>
+    Private Shared Function Barnacle() As CBoxModel
+        Dim spec As New CBoxModel
+        spec.m_parts.Add(Part(-2, -2, -167, 2, 2, 0, "barnacle_tongue", Color.FromArgb(200, 90, 90)))
+        spec.m_parts.Add(Part(-8, -8, -20, 8, 8, -16, "barnacle_teeth", Color.FromArgb(230, 220, 200)))
+        spec.m_parts.Add(Part(-32, -32, -16, 32, 32, 16, "barnacle", Color.FromArgb(150, 110, 100)))
         Return spec
     End Function
 
@@ -157,16 +191,15 @@ Public Class CMediaList
             Next
         End If
 
-        Dim box As New CBoxModel
-        box.m_path = p
-        If spec Is Nothing Then
-            box.m_size = C_DEFAULTSIZE
-            box.m_color = Color.FromArgb(128, 128, 128)
-        Else
-            box.m_size = spec.m_size
-            box.m_color = spec.m_color
-        End If
-        Models.Add(p, box)
+        ' Other names get a 32-unit grey box.
+        If spec Is Nothing Then spec = Box(32, 32, 32, 128, 128, 128)
+        Dim model As New CBoxModel
+        model.m_path = p
+        For Each template As CBoxPart In spec.m_parts
+            Dim textureName As String = If(template.m_textureName, Path.GetFileNameWithoutExtension(p))
+            model.m_parts.Add(Part(template.m_min(0), template.m_min(1), template.m_min(2), template.m_max(0), template.m_max(1), template.m_max(2), textureName, template.m_color))
+        Next
+        Models.Add(p, model)
     End Sub
 
     Public Sub AddSound(ByVal soundPath As String)

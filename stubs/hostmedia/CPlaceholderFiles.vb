@@ -13,24 +13,19 @@ Public Class CPlaceholderFiles
     Private Const C_TEXTURESIZE As Integer = 64
     Private Const C_VVDHEADERSIZE As Integer = 64
     Private Const C_VERTEXSIZE As Integer = 48
+    Private Const C_VTXMESHSIZE As Integer = 9
+    Private Const C_VTXSTRIPGROUPSIZE As Integer = 25
+    Private Const C_VTXVERTEXSIZE As Integer = 9
+    Private Const C_VTXSTRIPSIZE As Integer = 27
+    ' per box: four vertices and two triangles on each face
     Private Const C_VERTEXCOUNT As Integer = 24
     Private Const C_INDEXCOUNT As Integer = 36
 
     ''' <summary>
-    ''' The model's one material: "models/dir/name" for "models/dir/name.mdl", split as the .mdl
-    ''' stores it into a folder (cdtexture) and a texture name.
+    ''' The folder (cdtexture) of a model's textures: "models/dir/" for "models/dir/name.mdl".
     ''' </summary>
-    Public Shared Sub MaterialOf(ByVal modelPath As String, ByRef folder As String, ByRef textureName As String)
-        Dim slash As Integer = modelPath.LastIndexOf("/"c)
-        folder = modelPath.Substring(0, slash + 1)
-        textureName = Path.GetFileNameWithoutExtension(modelPath.Substring(slash + 1))
-    End Sub
-
-    Public Shared Function MaterialName(ByVal modelPath As String) As String
-        Dim folder As String = Nothing
-        Dim textureName As String = Nothing
-        MaterialOf(modelPath, folder, textureName)
-        Return folder & textureName
+    Public Shared Function TextureFolder(ByVal modelPath As String) As String
+        Return modelPath.Substring(0, modelPath.LastIndexOf("/"c) + 1)
     End Function
 
     ''' <summary>
@@ -57,8 +52,13 @@ Public Class CPlaceholderFiles
     ''' Four vertices per face so each face has its own normal. Each face's two triangles (0 1 2,
     ''' 0 2 3) run clockwise when seen from outside the box, as front faces do for Direct3D.
     ''' </summary>
-    Private Shared Function BoxVertices(ByVal size() As Single) As BoxVertex()
-        Dim h() As Single = {size(0) / 2, size(1) / 2, size(2) / 2}
+    Private Shared Function BoxVertices(ByVal part As CMediaList.CBoxPart) As BoxVertex()
+        Dim center(2) As Single
+        Dim h(2) As Single
+        For a As Integer = 0 To 2
+            center(a) = (part.m_min(a) + part.m_max(a)) / 2
+            h(a) = (part.m_max(a) - part.m_min(a)) / 2
+        Next
         Dim verts(C_VERTEXCOUNT - 1) As BoxVertex
         Dim corners(,) As Integer = {{-1, -1}, {1, -1}, {1, 1}, {-1, 1}}
         Dim uvs(,) As Single = {{0, 1}, {1, 1}, {1, 0}, {0, 0}}
@@ -74,12 +74,12 @@ Public Class CPlaceholderFiles
             End If
             For c As Integer = 0 To 3
                 Dim bv As New BoxVertex
-                bv.pos = New Single(2) {}
+                bv.pos = CType(center.Clone(), Single())
                 bv.normal = New Single(2) {}
                 bv.tangent = New Single(3) {}
-                bv.pos(n) = sign * h(n)
-                bv.pos(ua) = corners(c, 0) * h(ua)
-                bv.pos(va) = corners(c, 1) * h(va)
+                bv.pos(n) += sign * h(n)
+                bv.pos(ua) += corners(c, 0) * h(ua)
+                bv.pos(va) += corners(c, 1) * h(va)
                 bv.normal(n) = sign
                 bv.tangent(ua) = 1
                 bv.tangent(3) = 1
@@ -129,27 +129,35 @@ Public Class CPlaceholderFiles
     End Sub
 
     ''' <summary>
-    ''' studiohdr_t (version 44) with one bone, one body part holding one model with one mesh,
-    ''' one texture in one folder and a one-entry skin table; offsets are from the header except
-    ''' where a structure's own offsets are relative to itself.
+    ''' studiohdr_t (version 44) with one bone and one body part holding one model, which has a
+    ''' mesh per box; box i uses texture i (skin table 0, 1, ...), all in the model's folder.
+    ''' Offsets are from the header except where a structure's own offsets are relative to
+    ''' itself.
     ''' </summary>
     Public Shared Function BuildMDL(ByVal box As CMediaList.CBoxModel) As Byte()
         Dim ms As New MemoryStream
         Dim bw As New BinaryWriter(ms)
-        Dim sx As Single = box.m_size(0) / 2, sy As Single = box.m_size(1) / 2, sz As Single = box.m_size(2) / 2
-        Dim radius As Single = CSng(Math.Sqrt(sx * sx + sy * sy + sz * sz))
-        Dim folder As String = Nothing
-        Dim textureName As String = Nothing
-        MaterialOf(box.m_path, folder, textureName)
+        Dim parts As Integer = box.m_parts.Count
+        Dim bbMin() As Single = CType(box.m_parts(0).m_min.Clone(), Single())
+        Dim bbMax() As Single = CType(box.m_parts(0).m_max.Clone(), Single())
+        For Each part As CMediaList.CBoxPart In box.m_parts
+            For a As Integer = 0 To 2
+                bbMin(a) = Math.Min(bbMin(a), part.m_min(a))
+                bbMax(a) = Math.Max(bbMax(a), part.m_max(a))
+            Next
+        Next
+        Dim radius As Single = 0
+        For Each corner As Single() In {bbMin, bbMax}
+            radius = Math.Max(radius, CSng(Math.Sqrt(corner(0) ^ 2 + corner(1) ^ 2 + corner(2) ^ 2)))
+        Next
 
         Dim boneAt As Integer = C_MDLHEADERSIZE
         Dim bodyPartAt As Integer = boneAt + C_BONESIZE
         Dim modelAt As Integer = bodyPartAt + C_BODYPARTSIZE
         Dim meshAt As Integer = modelAt + C_MODELSIZE
-        Dim textureAt As Integer = meshAt + C_MESHSIZE
-        Dim cdTextureAt As Integer = textureAt + C_TEXTURESIZE
+        Dim textureAt As Integer = meshAt + C_MESHSIZE * parts
+        Dim cdTextureAt As Integer = textureAt + C_TEXTURESIZE * parts
         Dim skinAt As Integer = cdTextureAt + 4
-        Dim stringsAt As Integer = skinAt + 4
 
         ' header
         bw.Write(Encoding.ASCII.GetBytes("IDST"))
@@ -159,10 +167,10 @@ Public Class CPlaceholderFiles
         bw.Write(0)                                 ' length, patched below
         WriteVector(bw, 0, 0, 0)                    ' eyeposition
         WriteVector(bw, 0, 0, 0)                    ' illumposition
-        WriteVector(bw, -sx, -sy, -sz)              ' hull_min
-        WriteVector(bw, sx, sy, sz)                 ' hull_max
-        WriteVector(bw, -sx, -sy, -sz)              ' view_bbmin
-        WriteVector(bw, sx, sy, sz)                 ' view_bbmax
+        WriteVector(bw, bbMin(0), bbMin(1), bbMin(2)) ' hull_min
+        WriteVector(bw, bbMax(0), bbMax(1), bbMax(2)) ' hull_max
+        WriteVector(bw, bbMin(0), bbMin(1), bbMin(2)) ' view_bbmin
+        WriteVector(bw, bbMax(0), bbMax(1), bbMax(2)) ' view_bbmax
         bw.Write(0)                                 ' flags
         bw.Write(1) : bw.Write(boneAt)              ' bones
         bw.Write(0) : bw.Write(0)                   ' bone controllers
@@ -170,9 +178,9 @@ Public Class CPlaceholderFiles
         bw.Write(0) : bw.Write(0)                   ' local animations
         bw.Write(0) : bw.Write(0)                   ' local sequences
         bw.Write(0) : bw.Write(0)                   ' activitylistversion, eventsindexed
-        bw.Write(1) : bw.Write(textureAt)           ' textures
+        bw.Write(parts) : bw.Write(textureAt)       ' textures
         bw.Write(1) : bw.Write(cdTextureAt)         ' cdtextures
-        bw.Write(1) : bw.Write(1) : bw.Write(skinAt) ' numskinref, numskinfamilies, skinindex
+        bw.Write(parts) : bw.Write(1) : bw.Write(skinAt) ' numskinref, numskinfamilies, skinindex
         bw.Write(1) : bw.Write(bodyPartAt)          ' body parts
         While ms.Position < C_MDLHEADERSIZE
             bw.Write(0)                             ' attachments, nodes, flexes, ik, mouths, pose parameters...
@@ -204,11 +212,11 @@ Public Class CPlaceholderFiles
         bw.Write(modelAt - bodyPartAt)              ' modelindex
 
         ' model
-        WriteFixedString(bw, textureName, 64)
+        WriteFixedString(bw, Path.GetFileNameWithoutExtension(box.m_path), 64)
         bw.Write(0)                                 ' type
         bw.Write(radius)                            ' boundingradius
-        bw.Write(1) : bw.Write(meshAt - modelAt)    ' meshes
-        bw.Write(C_VERTEXCOUNT)                     ' numvertices
+        bw.Write(parts) : bw.Write(meshAt - modelAt) ' meshes
+        bw.Write(C_VERTEXCOUNT * parts)             ' numvertices
         bw.Write(0)                                 ' vertexindex (bytes into the .vvd's vertices)
         bw.Write(0)                                 ' tangentsindex
         bw.Write(0) : bw.Write(0)                   ' attachments
@@ -216,41 +224,51 @@ Public Class CPlaceholderFiles
         bw.Write(0) : bw.Write(0)                   ' vertexdata (run-time pointers)
         For i As Integer = 1 To 8 : bw.Write(0) : Next
 
-        ' mesh
-        bw.Write(0)                                 ' material (skin reference)
-        bw.Write(modelAt - meshAt)                  ' modelindex
-        bw.Write(C_VERTEXCOUNT)                     ' numvertices
-        bw.Write(0)                                 ' vertexoffset
-        bw.Write(0) : bw.Write(0)                   ' flexes
-        bw.Write(0) : bw.Write(0)                   ' materialtype, materialparam
-        bw.Write(0)                                 ' meshid
-        WriteVector(bw, 0, 0, 0)                    ' center
-        bw.Write(0)                                 ' vertexdata: model vertex data pointer
-        For i As Integer = 1 To 8 : bw.Write(C_VERTEXCOUNT) : Next ' numLODVertexes
-        For i As Integer = 1 To 8 : bw.Write(0) : Next
+        ' meshes
+        For m As Integer = 0 To parts - 1
+            Dim part As CMediaList.CBoxPart = box.m_parts(m)
+            bw.Write(m)                             ' material (skin reference)
+            bw.Write(modelAt - (meshAt + m * C_MESHSIZE)) ' modelindex
+            bw.Write(C_VERTEXCOUNT)                 ' numvertices
+            bw.Write(C_VERTEXCOUNT * m)             ' vertexoffset, from the model's first vertex
+            bw.Write(0) : bw.Write(0)               ' flexes
+            bw.Write(0) : bw.Write(0)               ' materialtype, materialparam
+            bw.Write(m)                             ' meshid
+            WriteVector(bw, (part.m_min(0) + part.m_max(0)) / 2, (part.m_min(1) + part.m_max(1)) / 2, (part.m_min(2) + part.m_max(2)) / 2) ' center
+            bw.Write(0)                             ' vertexdata: model vertex data pointer
+            For i As Integer = 1 To 8 : bw.Write(C_VERTEXCOUNT) : Next ' numLODVertexes
+            For i As Integer = 1 To 8 : bw.Write(0) : Next
+        Next
 
-        ' texture
-        bw.Write(0)                                 ' sznameindex, patched below
-        For i As Integer = 1 To 15 : bw.Write(0) : Next
+        ' textures
+        For m As Integer = 0 To parts - 1
+            bw.Write(0)                             ' sznameindex, patched below
+            For i As Integer = 1 To 15 : bw.Write(0) : Next
+        Next
 
         ' cdtexture offsets, skin table
         bw.Write(0)                                 ' patched below
-        bw.Write(CShort(0))
-        bw.Write(CShort(0))
+        For m As Integer = 0 To parts - 1
+            bw.Write(CShort(m))
+        Next
+        While ms.Position Mod 4 <> 0
+            bw.Write(CByte(0))
+        End While
 
         ' strings
         Dim boneNameAt As Integer = WriteString(bw, "static_prop")
         Dim surfacePropAt As Integer = WriteString(bw, "default")
         Dim bodyPartNameAt As Integer = WriteString(bw, "studio")
-        Dim textureNameAt As Integer = WriteString(bw, textureName)
-        Dim folderAt As Integer = WriteString(bw, folder)
+        For m As Integer = 0 To parts - 1
+            PatchInt(bw, textureAt + m * C_TEXTURESIZE, WriteString(bw, box.m_parts(m).m_textureName) - (textureAt + m * C_TEXTURESIZE))
+        Next
+        Dim folderAt As Integer = WriteString(bw, TextureFolder(box.m_path))
 
         PatchInt(bw, 76, CInt(ms.Length))
         PatchInt(bw, 308, surfacePropAt)
         PatchInt(bw, boneAt, boneNameAt - boneAt)
         PatchInt(bw, boneAt + 176, surfacePropAt - boneAt)
         PatchInt(bw, bodyPartAt, bodyPartNameAt - bodyPartAt)
-        PatchInt(bw, textureAt, textureNameAt - textureAt)
         PatchInt(bw, cdTextureAt, folderAt)
         bw.Flush()
         Return ms.ToArray()
@@ -258,22 +276,25 @@ Public Class CPlaceholderFiles
 
     ''' <summary>
     ''' vertexFileHeader_t (version 4), then 24 mstudiovertex_t records of 48 bytes (bone
-    ''' weights, position, normal, texture coordinates), then one tangent per vertex.
+    ''' weights, position, normal, texture coordinates) per box, then one tangent per vertex.
     ''' </summary>
     Public Shared Function BuildVVD(ByVal box As CMediaList.CBoxModel) As Byte()
         Dim ms As New MemoryStream
         Dim bw As New BinaryWriter(ms)
-        Dim verts() As BoxVertex = BoxVertices(box.m_size)
+        Dim verts As New List(Of BoxVertex)
+        For Each part As CMediaList.CBoxPart In box.m_parts
+            verts.AddRange(BoxVertices(part))
+        Next
 
         bw.Write(Encoding.ASCII.GetBytes("IDSV"))
         bw.Write(4)
         bw.Write(Checksum(box.m_path))
         bw.Write(1)                                 ' numLODs
-        For i As Integer = 1 To 8 : bw.Write(C_VERTEXCOUNT) : Next
+        For i As Integer = 1 To 8 : bw.Write(verts.Count) : Next ' numLODVertexes
         bw.Write(0)                                 ' numFixups
         bw.Write(C_VVDHEADERSIZE)                   ' fixupTableStart
         bw.Write(C_VVDHEADERSIZE)                   ' vertexDataStart
-        bw.Write(C_VVDHEADERSIZE + C_VERTEXCOUNT * C_VERTEXSIZE) ' tangentDataStart
+        bw.Write(C_VVDHEADERSIZE + verts.Count * C_VERTEXSIZE) ' tangentDataStart
 
         For Each bv As BoxVertex In verts
             bw.Write(1.0F) : bw.Write(0.0F) : bw.Write(0.0F) ' weights
@@ -291,26 +312,26 @@ Public Class CPlaceholderFiles
     End Function
 
     ''' <summary>
-    ''' FileHeader_t (version 7, packed to 1 byte), one body part, model and LOD, one mesh with
-    ''' one strip group: 24 Vertex_t records (9 bytes, origMeshVertID into the mesh's .vvd
-    ''' vertices), 36 16-bit indices into those, and one triangle-list strip. Offsets are
+    ''' FileHeader_t (version 7, packed to 1 byte), one body part, model and LOD, and a mesh per
+    ''' box with one strip group: 24 Vertex_t records (9 bytes, origMeshVertID into the mesh's
+    ''' .vvd vertices), 36 16-bit indices into those, and one triangle-list strip. Offsets are
     ''' relative to the structure that holds them.
     ''' </summary>
     Public Shared Function BuildVTX(ByVal box As CMediaList.CBoxModel) As Byte()
         Dim ms As New MemoryStream
         Dim bw As New BinaryWriter(ms)
         Dim indices() As Short = BoxIndices()
+        Dim parts As Integer = box.m_parts.Count
 
-        Const headerSize As Integer = 36
-        Const bodyPartAt As Integer = headerSize
+        Const bodyPartAt As Integer = 36
         Const modelAt As Integer = bodyPartAt + 8
         Const lodAt As Integer = modelAt + 8
         Const meshAt As Integer = lodAt + 12
-        Const stripGroupAt As Integer = meshAt + 9
-        Const vertsAt As Integer = stripGroupAt + 25
-        Const indicesAt As Integer = vertsAt + C_VERTEXCOUNT * 9
-        Const stripAt As Integer = indicesAt + C_INDEXCOUNT * 2
-        Const replacementsAt As Integer = stripAt + 27
+        Dim stripGroupAt As Integer = meshAt + C_VTXMESHSIZE * parts
+        ' each strip group's vertices, indices and strip follow the strip group headers
+        Dim groupDataAt As Integer = stripGroupAt + C_VTXSTRIPGROUPSIZE * parts
+        Const groupDataSize As Integer = C_VERTEXCOUNT * C_VTXVERTEXSIZE + C_INDEXCOUNT * 2 + C_VTXSTRIPSIZE
+        Dim replacementsAt As Integer = groupDataAt + groupDataSize * parts
 
         bw.Write(7)                                 ' version
         bw.Write(24)                                ' vertCacheSize
@@ -324,29 +345,38 @@ Public Class CPlaceholderFiles
 
         bw.Write(1) : bw.Write(modelAt - bodyPartAt)
         bw.Write(1) : bw.Write(lodAt - modelAt)
-        bw.Write(1) : bw.Write(meshAt - lodAt) : bw.Write(0.0F) ' meshes, switchPoint
-        bw.Write(1) : bw.Write(stripGroupAt - meshAt) : bw.Write(CByte(0))
-
-        bw.Write(C_VERTEXCOUNT) : bw.Write(vertsAt - stripGroupAt)
-        bw.Write(C_INDEXCOUNT) : bw.Write(indicesAt - stripGroupAt)
-        bw.Write(1) : bw.Write(stripAt - stripGroupAt)
-        bw.Write(CByte(0))                          ' flags
-
-        For i As Integer = 0 To C_VERTEXCOUNT - 1
-            bw.Write(CByte(0)) : bw.Write(CByte(1)) : bw.Write(CByte(2)) ' boneWeightIndex
-            bw.Write(CByte(1))                      ' numBones
-            bw.Write(CUShort(i))                    ' origMeshVertID
-            bw.Write(CByte(0)) : bw.Write(CByte(0)) : bw.Write(CByte(0)) ' boneID
+        bw.Write(parts) : bw.Write(meshAt - lodAt) : bw.Write(0.0F) ' meshes, switchPoint
+        For m As Integer = 0 To parts - 1
+            Dim thisMesh As Integer = meshAt + m * C_VTXMESHSIZE
+            bw.Write(1) : bw.Write(stripGroupAt + m * C_VTXSTRIPGROUPSIZE - thisMesh) : bw.Write(CByte(0))
         Next
-        For Each i As Short In indices
-            bw.Write(CUShort(i))
+        For m As Integer = 0 To parts - 1
+            Dim thisGroup As Integer = stripGroupAt + m * C_VTXSTRIPGROUPSIZE
+            Dim vertsAt As Integer = groupDataAt + m * groupDataSize
+            Dim indicesAt As Integer = vertsAt + C_VERTEXCOUNT * C_VTXVERTEXSIZE
+            Dim stripAt As Integer = indicesAt + C_INDEXCOUNT * 2
+            bw.Write(C_VERTEXCOUNT) : bw.Write(vertsAt - thisGroup)
+            bw.Write(C_INDEXCOUNT) : bw.Write(indicesAt - thisGroup)
+            bw.Write(1) : bw.Write(stripAt - thisGroup)
+            bw.Write(CByte(0))                      ' flags
         Next
 
-        bw.Write(C_INDEXCOUNT) : bw.Write(0)        ' indices of the strip group
-        bw.Write(C_VERTEXCOUNT) : bw.Write(0)       ' vertices of the strip group
-        bw.Write(CShort(1))                         ' numBones
-        bw.Write(CByte(1))                          ' flags: triangle list
-        bw.Write(0) : bw.Write(0)                   ' bone state changes
+        For m As Integer = 0 To parts - 1
+            For i As Integer = 0 To C_VERTEXCOUNT - 1
+                bw.Write(CByte(0)) : bw.Write(CByte(1)) : bw.Write(CByte(2)) ' boneWeightIndex
+                bw.Write(CByte(1))                  ' numBones
+                bw.Write(CUShort(i))                ' origMeshVertID
+                bw.Write(CByte(0)) : bw.Write(CByte(0)) : bw.Write(CByte(0)) ' boneID
+            Next
+            For Each i As Short In indices
+                bw.Write(CUShort(i))
+            Next
+            bw.Write(C_INDEXCOUNT) : bw.Write(0)    ' indices of the strip group
+            bw.Write(C_VERTEXCOUNT) : bw.Write(0)   ' vertices of the strip group
+            bw.Write(CShort(1))                     ' numBones
+            bw.Write(CByte(1))                      ' flags: triangle list
+            bw.Write(0) : bw.Write(0)               ' bone state changes
+        Next
 
         bw.Write(0) : bw.Write(0)                   ' material replacements of the one LOD
         bw.Flush()
