@@ -72,6 +72,7 @@ Partial Class MainForm
             Case EGameState.InPlay
                 m_gameState = EGameState.InPlay
                 SetControlGroupVisibility(EActiveControlGroup.None)
+                Me.Focus()
         End Select
     End Sub
 
