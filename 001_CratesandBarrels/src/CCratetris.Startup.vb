@@ -1,6 +1,3 @@
-Imports Microsoft.DirectX
-Imports Microsoft.DirectX.Direct3D
-
 Partial Friend Class CCratetris
 
     ''' <summary>

@@ -303,7 +303,6 @@ Partial Friend Class CCratetris
             Me.m_crate.ImpactSound()
         End If
 
-        Me.TraceState() 'TEMPTRACE
     End Sub
 
     Protected Overrides Sub Think()

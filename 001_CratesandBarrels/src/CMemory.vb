@@ -153,7 +153,6 @@ Friend Class CMemory
     Friend Overrides Sub OnFrameUpdate()
         MyBase.OnFrameUpdate()
         Think()
-        Me.TraceState() 'TEMPTRACE
 
         ' A pair is judged only once both doors are fully Open, so both hidden objects are visible
         ' before the doors close or vanish.
