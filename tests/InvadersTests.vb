@@ -3,7 +3,6 @@ Imports System.Windows.Forms
 Imports CratesandBarrels
 Imports HostMedia
 Imports Microsoft.DirectX.Direct3D
-Imports Xunit
 Imports G = CratesandBarrels.My.Globals
 
 ''' <summary>

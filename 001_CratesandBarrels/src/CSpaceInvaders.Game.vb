@@ -1,7 +1,3 @@
-Imports MFCore
-Imports Microsoft.DirectX
-Imports Microsoft.DirectX.Direct3D
-
 ''' <summary>
 ''' The playing part of Headcrab Invaders. The camera looks along -X with +Z up, so +Y runs to the
 ''' right. The barnacle hangs at the top (Z 320) and drops its tongue downward; the headcrab grid

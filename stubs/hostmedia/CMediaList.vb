@@ -35,9 +35,9 @@ Public Class CMediaList
         {"models/props_junk/wood_crate001a_damagedmax.mdl", Box(40, 40, 40, 110, 80, 40)},
         {"models/props_junk/wood_crate002a.mdl", Box(80, 40, 40, 150, 110, 60)},
         {"models/items/item_item_crate.mdl", Box(28, 28, 28, 170, 130, 70)},
-        {"models/props_c17/oildrum001.mdl", Box(28, 28, 46, 90, 90, 90)},
-        {"models/props_c17/oildrum001_explosive.mdl", Box(28, 28, 46, 180, 50, 20)},
-        {"models/props_borealis/bluebarrel001.mdl", Box(28, 28, 46, 40, 70, 160)},
+        {"models/props_c17/oildrum001.mdl", BoxOnBase(28, 28, 46, 90, 90, 90)},
+        {"models/props_c17/oildrum001_explosive.mdl", BoxOnBase(28, 28, 46, 180, 50, 20)},
+        {"models/props_borealis/bluebarrel001.mdl", BoxOnBase(28, 28, 46, 40, 70, 160)},
         {"models/props_junk/propane_tank001a.mdl", Box(14, 14, 40, 200, 190, 60)},
         {"models/props_c17/furnituretoilet001a.mdl", Box(20, 28, 32, 230, 230, 225)},
         {"models/props_junk/watermelon01.mdl", Box(12, 12, 12, 40, 140, 40)},
@@ -91,6 +91,16 @@ Public Class CMediaList
     Private Shared Function Box(ByVal x As Single, ByVal y As Single, ByVal z As Single, ByVal r As Integer, ByVal g As Integer, ByVal b As Integer) As CBoxModel
         Dim spec As New CBoxModel
         spec.m_parts.Add(Part(-x / 2, -y / 2, -z / 2, x / 2, y / 2, z / 2, Nothing, Color.FromArgb(r, g, b)))
+        Return spec
+    End Function
+
+    ''' <summary>
+    ''' A one-box model standing on its origin, as barrels do: Breakout's paddle lies along its
+    ''' barrel and counts its length from the origin.
+    ''' </summary>
+    Private Shared Function BoxOnBase(ByVal x As Single, ByVal y As Single, ByVal z As Single, ByVal r As Integer, ByVal g As Integer, ByVal b As Integer) As CBoxModel
+        Dim spec As New CBoxModel
+        spec.m_parts.Add(Part(-x / 2, -y / 2, 0, x / 2, y / 2, z, Nothing, Color.FromArgb(r, g, b)))
         Return spec
     End Function
 
