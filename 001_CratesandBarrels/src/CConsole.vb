@@ -60,6 +60,8 @@ Public Class CConsole
 
                 'Hide the window instead of closing
                 Me.Visible = False
+                ' Off Windows the keys would stay with the hidden console; give them back to the game.
+                g_BaseForm.Focus()
         End Select
 
     End Sub

@@ -1,5 +1,3 @@
-Imports Microsoft.DirectX
-
 Partial Public Class CGib
 
     ''' <summary>

@@ -1,7 +1,3 @@
-Imports MFCore
-Imports Microsoft.DirectX
-Imports Microsoft.DirectX.Direct3D
-
 ''' <summary>
 ''' The level behind g_world: the map read from a .vmf file, its world brushes (drawn, and collided
 ''' with unless flagged non-solid) and the game objects made from its entities.

@@ -1,6 +1,3 @@
-Imports MFCore
-Imports Microsoft.DirectX
-
 Namespace My
 
     ''' <summary>
