@@ -91,10 +91,7 @@ Friend Class CLobby
         Me.m_ViewMatrix = Matrix.LookAtRH(Me.m_cameraPosition, New Vector3(-1, Me.m_cameraPosition.Y, Me.m_cameraPosition.Z), New Vector3(0, 0, 1))
         BuildCameraFrustum(m_ViewMatrix, m_mainViewProjection)
 
-        ' New props on every visit, since the purge before it removed the old ones. The toilet and
-        ' the bust have no constructor that loads their models, so they are loaded here.
-        CToilet.Precache()
-        CBreenBust.Precache()
+        ' New props on every visit, since the purge before it removed the old ones.
         Me.m_obj1 = GetNewObjAt(80)
         Me.m_obj2 = GetNewObjAt(170)
         g_ObjectManager.AddObject(Me.m_obj1)
