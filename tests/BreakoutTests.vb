@@ -1,90 +1,23 @@
-Imports System.Reflection
-Imports System.Windows.Forms
-Imports CratesandBarrels
-Imports HostMedia
-Imports Microsoft.DirectX.Direct3D
-Imports Xunit
-Imports G = CratesandBarrels.My.Globals
-
 ''' <summary>
 ''' Breakout as the program runs it: started from its level and driven frame by frame through
 ''' OnFrameUpdate, with the program's config and the placeholder media that start.sh writes from
 ''' it.
 ''' </summary>
 Public Class BreakoutTests
-    Implements IDisposable
+    Inherits GameTests
 
-    Private Const C_FRAME As Single = 0.02F
-
-    Private ReadOnly m_archives As String = Path.Combine(Path.GetTempPath(), "breakouttests_" & Guid.NewGuid().ToString("N"))
     Private ReadOnly m_game As CBreakout
 
     Public Sub New()
-        Dim install As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "001_CratesandBarrels", "src"))
-        MFCore.Globals.g_InstallDirectory = install
-        Dim configFile As String = Path.Combine(install, "config", "config.cfg")
-
-        Dim list As New CMediaList()
-        list.AddCodeNames()
-        list.ReadConfig(configFile)
-        list.ScanLevels(Path.Combine(install, "levels"))
-        CHostMedia.WriteArchives(m_archives, list)
-        Dim content As New MFCore.CGame()
-        For Each archive As String In {CHostMedia.C_MATERIALSARCHIVE, CHostMedia.C_MODELSARCHIVE, CHostMedia.C_SOUNDSARCHIVE}
-            content.m_gameContentFiles.Add(Path.Combine(m_archives, archive))
-        Next
-        Dim sError As String = ""
-        Assert.True(MFCore.CMediaLibrary.FillLibrary(content, Nothing, False, sError), sError)
-
-        G.g_Console = New CConsole()
-        G.g_config = New CConfig(configFile)
-        Assert.True(G.g_config.ReadConfigFile(sError), sError)
-        G.g_Device = New Device(0, DeviceType.Hardware, New Control(), CreateFlags.SoftwareVertexProcessing, New PresentParameters())
-        G.g_ObjectManager = New CObjectManager()
-        G.g_SoundManager = New CSoundManager()
-        G.g_GUIManager = New CGUIManager()
-        G.g_player = New CPlayer()
-        G.g_BaseForm = CType(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(MainForm)), MainForm)
-        GC.SuppressFinalize(G.g_BaseForm)
-        G.g_elapsedTime = 0
-        G.g_deltaTime = 0
-
-        GetType(CBaseGame).GetField("m_levelState", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, ELevelState.LevelDone)
-        CBaseGame.m_requestFireWeaponPrimary = False
-        CBaseGame.m_requestFireWeaponSecondary = False
-        CBaseGame.FillGameNames()
+        ResetLevelState()
         ' Breakout, "normal game", as MainForm makes it on Start Game!
         m_game = New CBreakout(CBaseGame.m_games(5).m_details(0))
-        m_game.m_scoreMultiplier = 1
-        Assert.True(m_game.Startup(sError), sError)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        G.g_ObjectManager.PurgeAllObjects()
-        Directory.Delete(m_archives, True)
+        Start(m_game)
     End Sub
 
     '---------------------------------------------------------------------
     ' helpers
     '---------------------------------------------------------------------
-    Private Shared Function FieldOf(ByVal name As String) As FieldInfo
-        Dim t As Type = GetType(CBreakout)
-        While t IsNot Nothing
-            Dim f As FieldInfo = t.GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public)
-            If f IsNot Nothing Then Return f
-            t = t.BaseType
-        End While
-        Throw New MissingFieldException(name)
-    End Function
-
-    Private Function GetField(Of T)(ByVal name As String) As T
-        Return CType(FieldOf(name).GetValue(m_game), T)
-    End Function
-
-    Private Sub SetField(ByVal name As String, ByVal value As Object)
-        FieldOf(name).SetValue(m_game, value)
-    End Sub
-
     Private Function Ball() As CWatermelon
         Return GetField(Of CWatermelon())("m_balls")(0)
     End Function
@@ -93,28 +26,11 @@ Public Class BreakoutTests
         Return GetField(Of IList)("m_matrix").Count
     End Function
 
-    Private Sub Frame()
-        G.g_deltaTime = C_FRAME
-        G.g_elapsedTime += C_FRAME
-        m_game.OnFrameUpdate()
-    End Sub
-
-    Private Sub RunFor(ByVal seconds As Single)
-        Dim endTime As Single = G.g_elapsedTime + seconds
-        While G.g_elapsedTime < endTime
-            Frame()
-        End While
-    End Sub
-
     ''' <summary>
     ''' Start Game!, ten seconds of Get Ready, then the ball is launched.
     ''' </summary>
     Private Sub StartLevel()
-        CBaseGame.SetInterrupt(ELevelInterrupt.StartGame)
-        Frame()
-        Assert.Equal(ELevelState.GetReady, m_game.LevelState)
-        RunFor(10.1F)
-        Assert.Equal(ELevelState.Running, m_game.LevelState)
+        StartRound(10.1F)
         Assert.NotNull(Ball())
     End Sub
 

@@ -1,98 +1,24 @@
-Imports System.Reflection
-Imports System.Windows.Forms
-Imports CratesandBarrels
-Imports HostMedia
-Imports Microsoft.DirectX.Direct3D
-Imports Xunit
-Imports G = CratesandBarrels.My.Globals
-
 ''' <summary>
 ''' Cratetris as the program runs it: started from its level, driven frame by frame through
 ''' OnFrameUpdate with the keys the window forwards, with the program's config and the placeholder
 ''' media that start.sh writes from it. The pieces to come are chosen through m_nextTetrad.
 ''' </summary>
 Public Class CratetrisTests
-    Implements IDisposable
+    Inherits GameTests
 
-    Private Const C_FRAME As Single = 0.02F
     Private Const C_SPACING As Integer = 60
 
-    Private ReadOnly m_archives As String = Path.Combine(Path.GetTempPath(), "cratetristests_" & Guid.NewGuid().ToString("N"))
     Private ReadOnly m_game As CCratetris
 
     Public Sub New()
-        Dim install As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "001_CratesandBarrels", "src"))
-        MFCore.Globals.g_InstallDirectory = install
-        Dim configFile As String = Path.Combine(install, "config", "config.cfg")
-
-        Dim list As New CMediaList()
-        list.AddCodeNames()
-        list.ReadConfig(configFile)
-        list.ScanLevels(Path.Combine(install, "levels"))
-        CHostMedia.WriteArchives(m_archives, list)
-        Dim content As New MFCore.CGame()
-        For Each archive As String In {CHostMedia.C_MATERIALSARCHIVE, CHostMedia.C_MODELSARCHIVE, CHostMedia.C_SOUNDSARCHIVE}
-            content.m_gameContentFiles.Add(Path.Combine(m_archives, archive))
-        Next
-        Dim sError As String = ""
-        Assert.True(MFCore.CMediaLibrary.FillLibrary(content, Nothing, False, sError), sError)
-
-        ' The globals MainForm sets up; the window itself only lends its client size, which the
-        ' orthographic projection reads.
-        G.g_Console = New CConsole()
-        G.g_config = New CConfig(configFile)
-        Assert.True(G.g_config.ReadConfigFile(sError), sError)
-        G.g_Device = New Device(0, DeviceType.Hardware, New Control(), CreateFlags.SoftwareVertexProcessing, New PresentParameters())
-        G.g_ObjectManager = New CObjectManager()
-        G.g_SoundManager = New CSoundManager()
-        G.g_GUIManager = New CGUIManager()
-        G.g_player = New CPlayer()
-        G.g_BaseForm = CType(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(MainForm)), MainForm)
-        GC.SuppressFinalize(G.g_BaseForm)
-        G.g_elapsedTime = 0
-        G.g_deltaTime = 0
-
-        CBaseGame.FillGameNames()
         ' Cratetris, "normal game", as MainForm makes it on Start Game!
         m_game = New CCratetris(CBaseGame.m_games(4).m_details(0))
-        m_game.m_scoreMultiplier = 1
-        Assert.True(m_game.Startup(sError), sError)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        G.g_ObjectManager.PurgeAllObjects()
-        Directory.Delete(m_archives, True)
+        Start(m_game)
     End Sub
 
     '---------------------------------------------------------------------
     ' helpers
     '---------------------------------------------------------------------
-    Private Shared Function FieldOf(ByVal owner As Type, ByVal name As String) As FieldInfo
-        Dim t As Type = owner
-        While t IsNot Nothing
-            Dim f As FieldInfo = t.GetField(name, BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic Or BindingFlags.Public)
-            If f IsNot Nothing Then Return f
-            t = t.BaseType
-        End While
-        Throw New MissingFieldException(name)
-    End Function
-
-    Private Function GetField(Of T)(ByVal name As String) As T
-        Return CType(FieldOf(GetType(CCratetris), name).GetValue(m_game), T)
-    End Function
-
-    Private Sub SetField(ByVal name As String, ByVal value As Object)
-        FieldOf(GetType(CCratetris), name).SetValue(m_game, value)
-    End Sub
-
-    Private Sub CallPrivate(ByVal name As String)
-        Try
-            GetType(CCratetris).GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(m_game, Nothing)
-        Catch ex As TargetInvocationException
-            Throw ex.InnerException
-        End Try
-    End Sub
-
     Private Function Cells() As IList
         Return GetField(Of IList)("m_matrix")
     End Function
@@ -122,22 +48,6 @@ Public Class CratetrisTests
     ''' </summary>
     Private Sub NextShape(ByVal shape As CTetrad.ETetradShape)
         SetField("m_nextTetrad", New CTetrad(shape, New Vector3(0, -620, 170)))
-    End Sub
-
-    Private Sub Frame()
-        G.g_deltaTime = C_FRAME
-        G.g_elapsedTime += C_FRAME
-        m_game.OnFrameUpdate()
-    End Sub
-
-    Private Sub StartRound()
-        CBaseGame.SetInterrupt(ELevelInterrupt.StartGame)
-        Frame()
-        Assert.Equal(ELevelState.GetReady, m_game.LevelState)
-        While m_game.LevelState = ELevelState.GetReady
-            Frame()
-        End While
-        Assert.Equal(ELevelState.Running, m_game.LevelState)
     End Sub
 
     Private Sub Press(ByVal key As Keys, Optional ByVal times As Integer = 1)

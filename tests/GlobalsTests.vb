@@ -1,9 +1,3 @@
-Imports System.IO
-Imports Microsoft.DirectX.Direct3D
-Imports Xunit
-Imports CratesandBarrels
-Imports ProgramGlobals = CratesandBarrels.My.Globals
-
 ''' <summary>
 ''' The program's Random, and the on-screen display's layout files as the games use them.
 ''' </summary>
@@ -13,12 +7,12 @@ Public Class GlobalsTests
     Public Sub RandomGivesEveryNumberFromMinToMaxAndNoOther()
         Dim seen As New HashSet(Of Integer)
         For i As Integer = 1 To 3000
-            Dim r As Integer = ProgramGlobals.Random(1, 3)
+            Dim r As Integer = G.Random(1, 3)
             Assert.InRange(r, 1, 3)
             seen.Add(r)
         Next
         Assert.Equal(3, seen.Count)
-        Assert.Equal(7, ProgramGlobals.Random(7, 7))
+        Assert.Equal(7, G.Random(7, 7))
     End Sub
 
     ''' <summary>
@@ -27,17 +21,13 @@ Public Class GlobalsTests
     ''' </summary>
     <Fact>
     Public Sub LayoutsGiveEachGameItsControls()
-        Dim folder As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While Not Directory.Exists(Path.Combine(folder.FullName, "001_CratesandBarrels"))
-            folder = folder.Parent
-        End While
-        MFCore.Globals.g_InstallDirectory = Path.Combine(folder.FullName, "001_CratesandBarrels", "src")
+        MFCore.Globals.g_InstallDirectory = ProgramFolder
 
         Dim console As New CConsole
-        ProgramGlobals.g_Console = console
-        Using form As New System.Windows.Forms.Form
+        G.g_Console = console
+        Using form As New Form
             form.ClientSize = New Size(640, 480)
-            ProgramGlobals.g_Device = New Device(0, DeviceType.Hardware, form, CreateFlags.SoftwareVertexProcessing, New PresentParameters())
+            G.g_Device = New Device(0, DeviceType.Hardware, form, CreateFlags.SoftwareVertexProcessing, New PresentParameters())
             Dim gui As New CGUIManager
 
             gui.Initialize("cratetris.xml", False)
@@ -47,7 +37,7 @@ Public Class GlobalsTests
             Assert.Equal(42, gui(EControlName.Score))
             Assert.Equal(999, gui(EControlName.Ammo))
             Assert.Equal(0, gui(EControlName.Timer))
-            gui.Render(ProgramGlobals.g_Device)
+            gui.Render(G.g_Device)
 
             gui.Dispose()
             gui.Initialize("snake.xml", False)
@@ -56,7 +46,7 @@ Public Class GlobalsTests
             Assert.Equal(3599, gui(EControlName.Timer))
             Assert.Equal(0, gui(EControlName.Ammo))
             Assert.Equal(0, gui(EControlName.Score))
-            gui.Render(ProgramGlobals.g_Device)
+            gui.Render(G.g_Device)
 
             For Each layout As String In {"memory.xml", "invaders.xml", "whack.xml", "breakout.xml"}
                 gui.Dispose()

@@ -1,7 +1,3 @@
-Imports Microsoft.DirectX
-Imports MFCore
-Imports Xunit
-
 ''' <summary>
 ''' Brush faces built from facet planes, as a map's solids are built.
 ''' </summary>

@@ -1,7 +1,3 @@
-Imports Microsoft.DirectX
-Imports MFCore
-Imports Xunit
-
 ''' <summary>
 ''' MFCore's own jobs through its public calls, each on small files written into a folder of the
 ''' test's own. The FGD include is joined with "\", so the tests run with MONO_IOMAP=all.

@@ -1,9 +1,3 @@
-Imports HostMedia
-Imports Microsoft.DirectX
-Imports Microsoft.DirectX.Direct3D
-Imports MFCore
-Imports Xunit
-
 ''' <summary>
 ''' Writes the three placeholder archives once, with the host media generator, into a folder of
 ''' its own.
@@ -12,7 +6,7 @@ Public Class MediaArchivesFixture
     Implements IDisposable
 
     Public ReadOnly m_folder As String = Path.Combine(Path.GetTempPath(), "medialibrarytests_" & Guid.NewGuid().ToString("N"))
-    Public ReadOnly m_game As New CGame()
+    Public ReadOnly m_game As CGame
 
     Public Sub New()
         Dim list As New CMediaList()
@@ -21,9 +15,7 @@ Public Class MediaArchivesFixture
         list.AddSound("music/memory_theme.wav")
         list.AddSound("weapons/explode3.wav")
         CHostMedia.WriteArchives(m_folder, list)
-        For Each archive As String In {CHostMedia.C_MATERIALSARCHIVE, CHostMedia.C_MODELSARCHIVE, CHostMedia.C_SOUNDSARCHIVE}
-            m_game.m_gameContentFiles.Add(Path.Combine(m_folder, archive))
-        Next
+        m_game = ContentOf(m_folder)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -47,7 +39,7 @@ Public Class MediaLibraryTests
     End Sub
 
     Private Shared Function NewDevice() As Device
-        Return New Device(0, DeviceType.Hardware, New System.Windows.Forms.Control(), CreateFlags.SoftwareVertexProcessing, New PresentParameters())
+        Return New Device(0, DeviceType.Hardware, New Control(), CreateFlags.SoftwareVertexProcessing, New PresentParameters())
     End Function
 
     <Fact>

@@ -1,64 +1,23 @@
-Imports System.Reflection
-Imports System.Windows.Forms
-Imports CratesandBarrels
-Imports HostMedia
-Imports Microsoft.DirectX.Direct3D
-Imports Xunit
-Imports G = CratesandBarrels.My.Globals
-
 ''' <summary>
 ''' Memory as the program runs it: started from its level (the 4x4 board), played by left clicks
 ''' on the doors as the window forwards them, frame by frame, with the program's config and the
 ''' placeholder media that start.sh writes from it.
 ''' </summary>
 Public Class MemoryTests
-    Implements IDisposable
+    Inherits GameTests
 
-    Private Const C_FRAME As Single = 0.02F
     Private Const C_WIDTH As Integer = 1014
     Private Const C_HEIGHT As Integer = 732
 
-    Private ReadOnly m_archives As String = Path.Combine(Path.GetTempPath(), "memorytests_" & Guid.NewGuid().ToString("N"))
     Private m_game As CMemory
 
+    ''' <summary>
+    ''' The device's viewport takes the size of the main window's client area; the doors swing in
+    ''' the object manager's frame.
+    ''' </summary>
     Public Sub New()
-        Dim install As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "001_CratesandBarrels", "src"))
-        MFCore.Globals.g_InstallDirectory = install
-        Dim configFile As String = Path.Combine(install, "config", "config.cfg")
-
-        Dim list As New CMediaList()
-        list.AddCodeNames()
-        list.ReadConfig(configFile)
-        list.ScanLevels(Path.Combine(install, "levels"))
-        CHostMedia.WriteArchives(m_archives, list)
-        Dim content As New MFCore.CGame()
-        For Each archive As String In {CHostMedia.C_MATERIALSARCHIVE, CHostMedia.C_MODELSARCHIVE, CHostMedia.C_SOUNDSARCHIVE}
-            content.m_gameContentFiles.Add(Path.Combine(m_archives, archive))
-        Next
-        Dim sError As String = ""
-        Assert.True(MFCore.CMediaLibrary.FillLibrary(content, Nothing, False, sError), sError)
-
-        ' The globals MainForm sets up. The device's viewport takes the size of the main window's
-        ' client area.
-        G.g_Console = New CConsole()
-        G.g_config = New CConfig(configFile)
-        Assert.True(G.g_config.ReadConfigFile(sError), sError)
-        G.g_Device = New Device(0, DeviceType.Hardware, New Control() With {.ClientSize = New Size(C_WIDTH, C_HEIGHT)}, CreateFlags.SoftwareVertexProcessing, New PresentParameters())
-        G.g_ObjectManager = New CObjectManager()
-        G.g_SoundManager = New CSoundManager()
-        G.g_GUIManager = New CGUIManager()
-        G.g_player = New CPlayer()
-        G.g_BaseForm = CType(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(MainForm)), MainForm)
-        GC.SuppressFinalize(G.g_BaseForm)
-        G.g_elapsedTime = 0
-        G.g_deltaTime = 0
-
-        CBaseGame.FillGameNames()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        G.g_ObjectManager.PurgeAllObjects()
-        Directory.Delete(m_archives, True)
+        MyBase.New(New Size(C_WIDTH, C_HEIGHT))
+        m_updateObjects = True
     End Sub
 
     '---------------------------------------------------------------------
@@ -70,42 +29,9 @@ Public Class MemoryTests
     ''' from that size is set as a 1014x732 window gives it.
     ''' </summary>
     Private Sub StartGame(ByVal detailIndex As Integer)
-        Dim sError As String = ""
         m_game = New CMemory(CBaseGame.m_games(0).m_details(detailIndex))
-        m_game.m_scoreMultiplier = 1
-        Assert.True(m_game.Startup(sError), sError)
+        Start(m_game)
         FieldOf("m_mainViewProjection").SetValue(m_game, Matrix.OrthoRH(C_WIDTH, C_HEIGHT, 1.0F, 10000.0F))
-    End Sub
-
-    Private Shared Function FieldOf(ByVal name As String) As FieldInfo
-        Dim t As Type = GetType(CMemory)
-        While t IsNot Nothing
-            Dim f As FieldInfo = t.GetField(name, BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic Or BindingFlags.Public)
-            If f IsNot Nothing Then Return f
-            t = t.BaseType
-        End While
-        Throw New MissingFieldException(name)
-    End Function
-
-    Private Function GetField(Of T)(ByVal name As String) As T
-        Return CType(FieldOf(name).GetValue(m_game), T)
-    End Function
-
-    Private Sub Frame()
-        G.g_deltaTime = C_FRAME
-        G.g_elapsedTime += C_FRAME
-        G.g_ObjectManager.OnFrameUpdate()
-        m_game.OnFrameUpdate()
-    End Sub
-
-    Private Sub StartRound()
-        CBaseGame.SetInterrupt(ELevelInterrupt.StartGame)
-        Frame()
-        Assert.Equal(ELevelState.GetReady, m_game.LevelState)
-        While m_game.LevelState = ELevelState.GetReady
-            Frame()
-        End While
-        Assert.Equal(ELevelState.Running, m_game.LevelState)
     End Sub
 
     Private Shared Function Doors() As List(Of CPropDoorRotating)

@@ -1,11 +1,3 @@
-Imports System.Reflection
-Imports System.Windows.Forms
-Imports CratesandBarrels
-Imports HostMedia
-Imports Microsoft.DirectX.Direct3D
-Imports Xunit
-Imports G = CratesandBarrels.My.Globals
-
 ''' <summary>
 ''' The console's commands as MainForm.ProcessCommand runs them against the program's classes,
 ''' with the program's config, the placeholder media that start.sh writes from it and the lobby
@@ -17,51 +9,18 @@ Public Class MenuAndConsoleTests
 
     Private Const C_FRAME As Single = 0.02F
 
-    Private ReadOnly m_install As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "001_CratesandBarrels", "src"))
-    Private ReadOnly m_archives As String = Path.Combine(Path.GetTempPath(), "menuandconsoletests_" & Guid.NewGuid().ToString("N"))
-
     Public Sub New()
-        MFCore.Globals.g_InstallDirectory = m_install
-        Dim configFile As String = Path.Combine(m_install, "config", "config.cfg")
-
-        Dim list As New CMediaList()
-        list.AddCodeNames()
-        list.ReadConfig(configFile)
-        list.ScanLevels(Path.Combine(m_install, "levels"))
-        CHostMedia.WriteArchives(m_archives, list)
-        Dim content As New MFCore.CGame()
-        For Each archive As String In {CHostMedia.C_MATERIALSARCHIVE, CHostMedia.C_MODELSARCHIVE, CHostMedia.C_SOUNDSARCHIVE}
-            content.m_gameContentFiles.Add(Path.Combine(m_archives, archive))
-        Next
         Dim sError As String = ""
-        Assert.True(MFCore.CMediaLibrary.FillLibrary(content, Nothing, False, sError), sError)
-
-        ' The globals MainForm sets up; the form itself is not made (its start path is the start
-        ' issue's), so commands that reach the window's own controls are not run here.
-        G.g_Console = New CConsole()
-        G.g_config = New CConfig(configFile)
-        Assert.True(G.g_config.ReadConfigFile(sError), sError)
-        G.g_Device = New Device(0, DeviceType.Hardware, New Control() With {.ClientSize = New Size(1014, 732)}, CreateFlags.SoftwareVertexProcessing, New PresentParameters())
-        G.g_ObjectManager = New CObjectManager()
-        G.g_SoundManager = New CSoundManager()
-        G.g_GUIManager = New CGUIManager()
-        G.g_player = New CPlayer()
-        G.g_BaseForm = CType(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(MainForm)), MainForm)
-        GC.SuppressFinalize(G.g_BaseForm)
+        SetUpGlobals(New Size(1014, 732))
         ' The mole's model loading repaints the loading bar.
         G.g_BaseForm.ProgressBar_Loading = New ProgressBar()
         G.g_world = New CWorld()
-        Assert.True(G.g_world.LoadMap(Path.Combine(m_install, "levels", "lobby.vmf"), sError), sError)
-        G.g_elapsedTime = 0
-        G.g_deltaTime = 0
-
-        CBaseGame.FillGameNames()
+        Assert.True(G.g_world.LoadMap(Path.Combine(ProgramFolder, "levels", "lobby.vmf"), sError), sError)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         G.g_ObjectManager.PurgeAllObjects()
         G.g_world.Dispose()
-        Directory.Delete(m_archives, True)
     End Sub
 
     Private Shared Function ConsoleText() As String

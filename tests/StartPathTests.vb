@@ -1,31 +1,11 @@
-Imports System.IO
-Imports Microsoft.DirectX
-Imports MFCore
-Imports Xunit
-Imports CratesandBarrels
-Imports ProgramGlobals = CratesandBarrels.My.Globals
-
 ''' <summary>
 ''' The program's start path (config, level, world collisions) and the rules it rests on: the
 ''' config file's parse and the .vmf reader.
 ''' </summary>
 Public Class StartPathTests
 
-    Private Shared ReadOnly m_programFolder As String = FindProgramFolder()
-
-    ''' <summary>
-    ''' 001_CratesandBarrels/src, found upwards from the test's own folder.
-    ''' </summary>
-    Private Shared Function FindProgramFolder() As String
-        Dim folder As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While Not Directory.Exists(Path.Combine(folder.FullName, "001_CratesandBarrels"))
-            folder = folder.Parent
-        End While
-        Return Path.Combine(folder.FullName, "001_CratesandBarrels", "src")
-    End Function
-
     Public Sub New()
-        If ProgramGlobals.g_Console Is Nothing Then ProgramGlobals.g_Console = New CConsole
+        If G.g_Console Is Nothing Then G.g_Console = New CConsole
     End Sub
 
     Private Shared Function TempFile(ByVal text As String) As String
@@ -53,19 +33,19 @@ Public Class StartPathTests
     <Fact>
     Public Sub ConfigAndLobbyLoadAndTheLobbyWallStopsASphere()
         Dim sError As String = ""
-        Dim config As New CConfig(Path.Combine(m_programFolder, "config", "config.cfg"))
+        Dim config As New CConfig(Path.Combine(ProgramFolder, "config", "config.cfg"))
         Assert.True(config.ReadConfigFile(sError), sError)
         Assert.NotNull(config.GetModelPath("mdl_crate"))
 
         Dim world As New CWorld
-        Assert.True(world.LoadMap(Path.Combine(m_programFolder, "levels", "lobby.vmf"), sError), sError)
+        Assert.True(world.LoadMap(Path.Combine(ProgramFolder, "levels", "lobby.vmf"), sError), sError)
         Assert.True(world.IsSpawnPointInBrush(New Vector3(0, 0, -8)))
         Assert.False(world.IsSpawnPointInBrush(New Vector3(0, 0, 100)))
 
         ' The room's +X wall starts at X = 512. One tenth of a second ahead the sphere's centre is
         ' at X = 500, 12 units from the wall, so it touches it; CWorld writes the normal into the
         ' second argument and the contact point into the third, as CObjectManager passes them on.
-        ProgramGlobals.g_deltaTime = 0.1F
+        G.g_deltaTime = 0.1F
         Dim hitNormal, hitPoint As Vector3
         Assert.True(world.CheckCollisions(Sphere(New Vector3(490, 0, 100), New Vector3(100, 0, 0)), hitNormal, hitPoint))
         AssertNear(New Vector3(-1, 0, 0), hitNormal)
@@ -96,7 +76,7 @@ Public Class StartPathTests
             "<unknown>",
             "sk_orphan=3"}))
         Dim console As New CConsole
-        ProgramGlobals.g_Console = console
+        G.g_Console = console
         Dim config As New CConfig(fileName)
         Dim sError As String = ""
 

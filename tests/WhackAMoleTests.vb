@@ -1,93 +1,28 @@
-Imports System.Reflection
-Imports System.Windows.Forms
-Imports CratesandBarrels
-Imports HostMedia
-Imports Microsoft.DirectX.Direct3D
-Imports Xunit
-Imports G = CratesandBarrels.My.Globals
-
 ''' <summary>
 ''' Pwn-the-Tool as the program runs it: started from its level, driven frame by frame through
 ''' OnFrameUpdate with the keys the window forwards, with the program's config and the placeholder
 ''' media that start.sh writes from it.
 ''' </summary>
 Public Class WhackAMoleTests
-    Implements IDisposable
+    Inherits GameTests
 
-    Private Const C_FRAME As Single = 0.02F
-
-    Private ReadOnly m_archives As String = Path.Combine(Path.GetTempPath(), "whacktests_" & Guid.NewGuid().ToString("N"))
     Private ReadOnly m_game As CWhackAMole
     Private ReadOnly m_moleScore As Integer
 
     Public Sub New()
-        Dim install As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "001_CratesandBarrels", "src"))
-        MFCore.Globals.g_InstallDirectory = install
-        Dim configFile As String = Path.Combine(install, "config", "config.cfg")
-
-        Dim list As New CMediaList()
-        list.AddCodeNames()
-        list.ReadConfig(configFile)
-        list.ScanLevels(Path.Combine(install, "levels"))
-        CHostMedia.WriteArchives(m_archives, list)
-        Dim content As New MFCore.CGame()
-        For Each archive As String In {CHostMedia.C_MATERIALSARCHIVE, CHostMedia.C_MODELSARCHIVE, CHostMedia.C_SOUNDSARCHIVE}
-            content.m_gameContentFiles.Add(Path.Combine(m_archives, archive))
-        Next
-        Dim sError As String = ""
-        Assert.True(MFCore.CMediaLibrary.FillLibrary(content, Nothing, False, sError), sError)
-
-        ' The globals MainForm sets up; the window itself only lends its client size and holds the
-        ' active game, which the moles score through.
-        G.g_Console = New CConsole()
-        G.g_config = New CConfig(configFile)
-        Assert.True(G.g_config.ReadConfigFile(sError), sError)
-        G.g_Device = New Device(0, DeviceType.Hardware, New Control(), CreateFlags.SoftwareVertexProcessing, New PresentParameters())
-        G.g_ObjectManager = New CObjectManager()
-        G.g_SoundManager = New CSoundManager()
-        G.g_GUIManager = New CGUIManager()
-        G.g_player = New CPlayer()
-        G.g_BaseForm = CType(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(MainForm)), MainForm)
-        GC.SuppressFinalize(G.g_BaseForm)
-        ' The moles' first load repaints the loading bar between models.
+        ' The moles' first load repaints the loading bar between models; the moles score through
+        ' the window's active game.
         G.g_BaseForm.ProgressBar_Loading = New ProgressBar()
-        G.g_elapsedTime = 0
-        G.g_deltaTime = 0
-
-        CBaseGame.FillGameNames()
         ' Pwn-the-Tool, "normal game", as MainForm makes it on Start Game!
         m_game = New CWhackAMole(CBaseGame.m_games(3).m_details(0))
-        m_game.m_scoreMultiplier = 1
         G.g_BaseForm.m_activeGame = m_game
-        Assert.True(m_game.Startup(sError), sError)
+        Start(m_game)
         m_moleScore = CInt(G.g_config.GetSkillSetting("sk_watermelon_score"))
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        G.g_ObjectManager.PurgeAllObjects()
-        Directory.Delete(m_archives, True)
     End Sub
 
     '---------------------------------------------------------------------
     ' helpers
     '---------------------------------------------------------------------
-    Private Shared Function FieldOf(ByVal t As Type, ByVal name As String) As FieldInfo
-        While t IsNot Nothing
-            Dim f As FieldInfo = t.GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public)
-            If f IsNot Nothing Then Return f
-            t = t.BaseType
-        End While
-        Throw New MissingFieldException(name)
-    End Function
-
-    Private Function GetField(Of T)(ByVal name As String) As T
-        Return CType(FieldOf(GetType(CWhackAMole), name).GetValue(m_game), T)
-    End Function
-
-    Private Sub SetField(ByVal name As String, ByVal value As Object)
-        FieldOf(GetType(CWhackAMole), name).SetValue(m_game, value)
-    End Sub
-
     Private Function Moles() As List(Of CMole)
         Return GetField(Of List(Of CMole))("m_moles")
     End Function
@@ -115,7 +50,7 @@ Public Class WhackAMoleTests
     ''' The hammer the game would drop when wielding hammer hammerType.
     ''' </summary>
     Private Function Hammer(ByVal hammerType As Integer) As CInteractingObject
-        Return CType(GetType(CWhackAMole).GetMethod("NewHammer", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(m_game, New Object() {hammerType}), CInteractingObject)
+        Return CType(CallPrivate("NewHammer", hammerType), CInteractingObject)
     End Function
 
     ''' <summary>
@@ -126,27 +61,6 @@ Public Class WhackAMoleTests
         Dim col As Integer = CInt(hole.Y / 128)
         Return Keys.NumPad0 + (4 - 3 * row) + (col + 1)
     End Function
-
-    Private Sub Frame()
-        G.g_deltaTime = C_FRAME
-        G.g_elapsedTime += C_FRAME
-        m_game.OnFrameUpdate()
-    End Sub
-
-    Private Sub RunFor(ByVal seconds As Single)
-        Dim endTime As Single = G.g_elapsedTime + seconds
-        While G.g_elapsedTime < endTime
-            Frame()
-        End While
-    End Sub
-
-    Private Sub StartRound()
-        CBaseGame.SetInterrupt(ELevelInterrupt.StartGame)
-        Frame()
-        Assert.Equal(ELevelState.GetReady, m_game.LevelState)
-        RunFor(1.1F)
-        Assert.Equal(ELevelState.Running, m_game.LevelState)
-    End Sub
 
     ''' <summary>
     ''' The next mole to come up, once it has.
@@ -189,7 +103,7 @@ Public Class WhackAMoleTests
     '---------------------------------------------------------------------
     <Fact>
     Public Sub MolesRiseHammersDroppedOnThemHitAndTheRoundEndsAfterAMinute()
-        StartRound()
+        StartRound(1.1F)
         Press(Keys.D5)
 
         ' Whack hovering moles with the keypad until a villain is hit.
@@ -258,7 +172,7 @@ Public Class WhackAMoleTests
 
     <Fact>
     Public Sub TheWarningsMakeMolesRiseFasterHoverShorterAndComeMoreOften()
-        StartRound()
+        StartRound(1.1F)
         Dim speed, hover, interval As Single
 
         ' Until 20 s are left: a mole every 1.5 s, rising at 75 and hovering 0.75 s.
