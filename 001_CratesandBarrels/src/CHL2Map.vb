@@ -69,13 +69,10 @@ Public Class CHL2Map
 
     ''' <summary>
     ''' Reads the block after a "world" or "entity" line: its properties, solids, editor and
-    ''' connections. New CMapEntity(False) makes no property or brush lists, so the entity is made
-    ''' with True and the default box brush that brings is taken out again.
+    ''' connections.
     ''' </summary>
     Private Shared Function ReadEntity(ByRef SR As System.IO.StreamReader, ByRef iLineNumber As Integer, ByRef map As CMap) As CMapEntity
-        Dim entity As New CMapEntity(True)
-        entity.RemoveBrush(entity.BrushKeys(0))
-        entity.m_editor = New CEditor
+        Dim entity As New CMapEntity(False)
 
         Dim sKeyName As String = ""
         Dim sKeyValue As String = ""

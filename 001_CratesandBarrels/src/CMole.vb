@@ -221,7 +221,7 @@ Public Class CMole
     ''' A hammer landing on the mole deals its mass as damage and breaks.
     ''' </summary>
     Public Overrides Sub IHitSomething(ByVal victim As CInteractingObject, ByVal vecHitNormal As Vector3, ByVal vecHitPoint As Vector3, ByVal objectType As ECollidedObjectType)
-        If objectType = ECollidedObjectType.INTERACTINGOBJECT AndAlso victim IsNot Nothing Then
+        If objectType = ECollidedObjectType.INTERACTINGOBJECT Then
             TakeDamage(victim, EDamageType.DAMAGE_COLLISION, victim.m_mass)
             victim.Destroyed(Me, EDamageType.DAMAGE_COLLISION)
         End If

@@ -28,7 +28,7 @@ Partial Friend Class CWhackAMole
     'How long the level has before the next mole is spawned.
     Private m_nextMoleTime As Single
 
-    'Remember what the player did last time so the same reaction is not voiced twice in a row.
+    'Remember what the player did last time so we don't drop two hammers in the same hole consecutively.
     Private m_lastPlayerAction As EPlayerRecentAction
 
     'The type of hammer the player is wielding, the larger the value the bigger the hammer (and the more damage it does).

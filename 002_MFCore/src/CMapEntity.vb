@@ -482,12 +482,9 @@ Partial Public Class CMapEntity
 	End Function
 
 	''' <summary>
-	''' Sets the bounds to the box around all brushes and the radius to half its diagonal. With no
-	''' brushes the old bounds stay.
+	''' Sets the bounds to the box around all brushes and the radius to half its diagonal.
 	''' </summary>
 	Public Sub BuildBoundingBox()
-
-		If m_brushes.Count = 0 Then Exit Sub
 
 		m_BoundBoxMin = m_brushes(0).BoundBoxMin
 		m_BoundBoxMax = m_brushes(0).BoundBoxMax
