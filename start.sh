@@ -1,8 +1,9 @@
 #!/bin/bash
 # Starts the program on the current display. Builds it when a source is newer than its exe,
 # with the FMOD stand-in (stubs/fmod), writes the host game's placeholder media archives with
-# stubs/hostmedia into .hostmedia/ (ignored by git) when they are missing or older than their
-# sources, and points the registry value InstallPath at that folder through MONO_REGISTRY_PATH.
+# stubs/hostmedia into .hostmedia/ (ignored by git), in the archive folder MainForm.Initialize
+# appends to the install folder, when they are missing or older than their sources, and points
+# the registry value InstallPath at .hostmedia/ through MONO_REGISTRY_PATH.
 # Without a display: xvfb-run -a -s "-screen 0 1024x768x24" ./start.sh
 set -e
 cd "$(dirname "$0")"
@@ -35,16 +36,20 @@ if [ -n "$(newer_than "$generator" stubs/hostmedia)" ]; then
     dotnet build stubs/hostmedia/HostMedia.vbproj -nologo -v q
 fi
 
+# The archive folder is the one MainForm.Initialize appends to the install folder.
+archivedir=$(grep -o 'installDirectory & "\\[^"]*\\"' $src/MainForm.vb | head -n 1 | sed 's/^installDirectory & "\\//; s/\\"$//')
+archives="$host/$archivedir"
+
 regenerate=""
 for archive in "source materials.gcf" "source models.gcf" "source sounds.gcf"; do
-    a="$host/SteamApps/$archive"
+    a="$archives/$archive"
     if [ ! -f "$a" ] || [ "$generator" -nt "$a" ] || [ "$src/config/config.cfg" -nt "$a" ] || \
        [ -n "$(find $src/levels -name '*.vmf' -newer "$a" -print -quit 2>/dev/null)" ]; then
         regenerate=yes
     fi
 done
 if [ -n "$regenerate" ]; then
-    mono "$generator" "$host" "$src/config/config.cfg" "$src/levels"
+    mono "$generator" "$archives" "$src/config/config.cfg" "$src/levels"
 fi
 
 # The registry key is the one MainForm.Initialize reads; Mono keeps each key as a lower-case

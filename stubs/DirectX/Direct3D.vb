@@ -14,7 +14,7 @@ Namespace Microsoft.DirectX.Direct3D
     End Class
 
     ''' <summary>
-    ''' One default adapter showing the current desktop mode; caps report hardware transform and
+    ''' One default adapter in an X8R8G8B8 display mode; caps report hardware transform and
     ''' lighting, directional lights and linear filtering, and only MultiSampleType.None.
     ''' </summary>
     Public NotInheritable Class Manager
@@ -71,12 +71,6 @@ Namespace Microsoft.DirectX.Direct3D
                 Return m_default
             End Get
         End Property
-
-        Public ReadOnly Property Count() As Integer
-            Get
-                Return 1
-            End Get
-        End Property
     End Class
 
     Public Class AdapterInformation
@@ -96,10 +90,6 @@ Namespace Microsoft.DirectX.Direct3D
         Public ReadOnly Property CurrentDisplayMode() As DisplayMode
             Get
                 Dim mode As New DisplayMode
-                Dim bounds As Rectangle = System.Windows.Forms.Screen.PrimaryScreen.Bounds
-                mode.Width = bounds.Width
-                mode.Height = bounds.Height
-                mode.RefreshRate = 60
                 mode.Format = Format.X8R8G8B8
                 Return mode
             End Get
@@ -107,9 +97,6 @@ Namespace Microsoft.DirectX.Direct3D
     End Class
 
     Public Structure DisplayMode
-        Public Width As Integer
-        Public Height As Integer
-        Public RefreshRate As Integer
         Public Format As Format
     End Structure
 
@@ -394,12 +381,6 @@ Namespace Microsoft.DirectX.Direct3D
             m_viewport.MaxZ = 1.0F
         End Sub
 
-        Public ReadOnly Property PresentationParameters() As PresentParameters
-            Get
-                Return m_presentParameters
-            End Get
-        End Property
-
         Public ReadOnly Property Transform() As Transforms
             Get
                 Return m_transform
@@ -527,16 +508,7 @@ Namespace Microsoft.DirectX.Direct3D
     Public MustInherit Class Resource
         Implements IDisposable
 
-        Private m_disposed As Boolean
-
-        Public ReadOnly Property Disposed() As Boolean
-            Get
-                Return m_disposed
-            End Get
-        End Property
-
         Public Overridable Sub Dispose() Implements IDisposable.Dispose
-            m_disposed = True
         End Sub
     End Class
 
@@ -564,7 +536,7 @@ Namespace Microsoft.DirectX.Direct3D
             m_format = format
         End Sub
 
-        Public Function GetLevelDescription(ByVal level As Integer) As SurfaceDescription
+        Private Function GetLevelDescription(ByVal level As Integer) As SurfaceDescription
             Dim desc As New SurfaceDescription
             desc.Width = Math.Max(1, m_width >> level)
             desc.Height = Math.Max(1, m_height >> level)

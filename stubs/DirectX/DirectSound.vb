@@ -14,20 +14,15 @@ Namespace Microsoft.DirectX.DirectSound
         Looping = 1
     End Enum
 
-    Public Structure Caps
-        Private m_certified As Boolean
-
-        Public ReadOnly Property Certified() As Boolean
-            Get
-                Return m_certified
-            End Get
-        End Property
-    End Structure
+    Public Class Caps
+        Friend Sub New()
+        End Sub
+    End Class
 
     Public Class Device
         Implements IDisposable
 
-        Private m_caps As Caps
+        Private m_caps As New Caps
 
         Public Sub New()
         End Sub
@@ -52,22 +47,14 @@ Namespace Microsoft.DirectX.DirectSound
 
     Public Structure BufferStatus
         Private m_playing As Boolean
-        Private m_looping As Boolean
 
-        Friend Sub New(ByVal playing As Boolean, ByVal looping As Boolean)
+        Friend Sub New(ByVal playing As Boolean)
             m_playing = playing
-            m_looping = looping
         End Sub
 
         Public ReadOnly Property Playing() As Boolean
             Get
                 Return m_playing
-            End Get
-        End Property
-
-        Public ReadOnly Property Looping() As Boolean
-            Get
-                Return m_looping
             End Get
         End Property
     End Structure
@@ -148,7 +135,7 @@ Namespace Microsoft.DirectX.DirectSound
         Public ReadOnly Property Status() As BufferStatus
             Get
                 CurrentPosition()
-                Return New BufferStatus(m_playing, m_playing AndAlso m_looping)
+                Return New BufferStatus(m_playing)
             End Get
         End Property
 

@@ -135,9 +135,6 @@ Namespace Microsoft.DirectX.Direct3D
     End Structure
 
     Public Structure IntersectInformation
-        Public FaceIndex As Integer
-        Public U As Single
-        Public V As Single
         Public Dist As Single
     End Structure
 
@@ -194,7 +191,6 @@ Namespace Microsoft.DirectX.Direct3D
                 Dim p2 As Vector3 = ReadPosition(data, m_indexBuffer.GetIndex(face * 3 + 2) * stride)
                 If Geometry.IntersectTri(p0, p1, p2, rayPos, rayDir, hit) Then
                     If Not found OrElse hit.Dist < closestHit.Dist Then
-                        hit.FaceIndex = face
                         closestHit = hit
                         found = True
                     End If
@@ -317,7 +313,7 @@ Namespace Microsoft.DirectX.Direct3D
         End Sub
 
         ''' <summary>
-        ''' Both sides of the triangle count. U and V weigh p1 and p2; Dist is the ray parameter.
+        ''' Both sides of the triangle count. Dist is the ray parameter.
         ''' </summary>
         Public Shared Function IntersectTri(ByVal p0 As Vector3, ByVal p1 As Vector3, ByVal p2 As Vector3, ByVal rayPos As Vector3, ByVal rayDir As Vector3, _
                                             ByRef intersectInformation As IntersectInformation) As Boolean
@@ -335,8 +331,6 @@ Namespace Microsoft.DirectX.Direct3D
             If v < 0 OrElse u + v > 1 Then Return False
             Dim dist As Single = Vector3.Dot(edge2, qvec) * invDet
             If dist < 0 Then Return False
-            intersectInformation.U = u
-            intersectInformation.V = v
             intersectInformation.Dist = dist
             Return True
         End Function

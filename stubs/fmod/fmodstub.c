@@ -11,16 +11,12 @@
 typedef void (*EndCallback)(void *stream, void *buff, int len, int param);
 
 static int g_initialized;
-static int g_bufferSize = 200;
 static int g_masterVolume = 255;
 static int g_nextChannel = 1;
 
 static struct {
     int open;
     int channel;
-    int paused;
-    EndCallback endCallback;
-    int userdata;
 } g_streams[MAX_STREAMS];
 
 /* Handles are slot + 1, so 0 means failure as in FMOD. */
@@ -31,7 +27,7 @@ static int valid_stream(int stream)
 
 unsigned char FSOUND_SetBufferSize(int lenms)
 {
-    g_bufferSize = lenms;
+    (void)lenms;
     return 1;
 }
 
@@ -84,9 +80,8 @@ int FSOUND_Stream_Open(const char *filename, int mode, int offset, int length)
 
 unsigned char FSOUND_Stream_SetEndCallback(int stream, EndCallback callback, int userdata)
 {
+    (void)callback; (void)userdata;
     if (!valid_stream(stream)) return 0;
-    g_streams[stream - 1].endCallback = callback;
-    g_streams[stream - 1].userdata = userdata;
     return 1;
 }
 
@@ -96,7 +91,6 @@ int FSOUND_Stream_Play(int channel, int stream)
     if (!valid_stream(stream)) return -1;
     if (channel < 0) channel = g_nextChannel++;
     g_streams[stream - 1].channel = channel;
-    g_streams[stream - 1].paused = 0;
     return channel;
 }
 
@@ -117,9 +111,9 @@ unsigned char FSOUND_Stream_Close(int stream)
 unsigned char FSOUND_SetPaused(int channel, unsigned char paused)
 {
     int s;
+    (void)paused;
     for (s = 0; s < MAX_STREAMS; s++) {
         if (g_streams[s].open && g_streams[s].channel == channel && channel > 0) {
-            g_streams[s].paused = paused ? 1 : 0;
             return 1;
         }
     }

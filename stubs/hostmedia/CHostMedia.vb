@@ -7,11 +7,11 @@ Public Class CHostMedia
     Public Const C_SOUNDSARCHIVE As String = "source sounds.gcf"
 
     ''' <summary>
-    ''' Writes the three archives into steamAppsFolder: each model's .mdl, .vvd and .dx80.vtx under
+    ''' Writes the three archives into archiveFolder: each model's .mdl, .vvd and .dx80.vtx under
     ''' models/, its materials' .vmt and .vtf under materials/, and each sound under sound/ (a
     ''' silent .mp3 for an .mp3 name, a silent .wav otherwise).
     ''' </summary>
-    Public Shared Sub WriteArchives(ByVal steamAppsFolder As String, ByVal list As CMediaList)
+    Public Shared Sub WriteArchives(ByVal archiveFolder As String, ByVal list As CMediaList)
         Dim materials As New CGCFWriter(1)
         Dim models As New CGCFWriter(2)
         Dim sounds As New CGCFWriter(3)
@@ -37,9 +37,9 @@ Public Class CHostMedia
             End If
         Next
 
-        materials.Write(Path.Combine(steamAppsFolder, C_MATERIALSARCHIVE))
-        models.Write(Path.Combine(steamAppsFolder, C_MODELSARCHIVE))
-        sounds.Write(Path.Combine(steamAppsFolder, C_SOUNDSARCHIVE))
+        materials.Write(Path.Combine(archiveFolder, C_MATERIALSARCHIVE))
+        models.Write(Path.Combine(archiveFolder, C_MODELSARCHIVE))
+        sounds.Write(Path.Combine(archiveFolder, C_SOUNDSARCHIVE))
     End Sub
 
 End Class

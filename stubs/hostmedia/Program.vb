@@ -3,13 +3,14 @@
 Module Program
 
     ''' <summary>
-    ''' HostMedia.exe installFolder configFile [levelsFolder]
-    ''' Writes the archives under installFolder\SteamApps\, holding every model and sound that the
-    ''' config file, the program's code and the level files name.
+    ''' HostMedia.exe archiveFolder configFile [levelsFolder]
+    ''' Writes the archives into archiveFolder (the install folder with the archive folder that
+    ''' MainForm.Initialize appends), holding every model and sound that the config file, the
+    ''' program's code and the level files name.
     ''' </summary>
     Function Main(ByVal args() As String) As Integer
         If args.Length < 2 Then
-            Console.Error.WriteLine("usage: HostMedia.exe installFolder configFile [levelsFolder]")
+            Console.Error.WriteLine("usage: HostMedia.exe archiveFolder configFile [levelsFolder]")
             Return 2
         End If
 
@@ -21,9 +22,8 @@ Module Program
         list.ReadConfig(args(1))
         If levels IsNot Nothing Then list.ScanLevels(levels)
 
-        Dim steamApps As String = Path.Combine(args(0), "SteamApps")
-        CHostMedia.WriteArchives(steamApps, list)
-        Console.WriteLine("Wrote " & list.Models.Count & " models and " & list.Sounds.Count & " sounds to " & steamApps)
+        CHostMedia.WriteArchives(args(0), list)
+        Console.WriteLine("Wrote " & list.Models.Count & " models and " & list.Sounds.Count & " sounds to " & args(0))
         Return 0
     End Function
 
