@@ -68,7 +68,7 @@ Public Class CMediaList
         {"models/stalker.mdl", Box(32, 32, 72, 170, 150, 140)},
         {"models/combine_soldier.mdl", Box(32, 32, 72, 70, 80, 90)},
         {"models/combine_super_soldier.mdl", Box(32, 32, 72, 200, 200, 200)},
-        {"models/props_c17/door01_left.mdl", Box(4, 48, 96, 120, 90, 60)},
+        {"models/props_c17/door01_left.mdl", Box(48, 4, 96, 120, 90, 60)},
         {"models/weapons/w_shotgun.mdl", Box(40, 4, 8, 60, 60, 60)},
         {"models/barnacle.mdl", Barnacle()}
     }
