@@ -145,6 +145,20 @@ Public Class MenuAndConsoleTests
     End Sub
 
     <Fact>
+    Public Sub ReloadConfigKeepsEveryDialogueLineASound()
+        G.g_config.ReloadConfig()
+        Assert.Contains("Config file reloaded successfully", ConsoleText())
+
+        Dim dialogues = CType(FieldOf(GetType(CConfig), "m_dialogues").GetValue(G.g_config), List(Of CConfig.Dialogue))
+        Assert.NotEmpty(dialogues)
+        For Each dialogue As CConfig.Dialogue In dialogues
+            For Each line As CConfig.Utterance In dialogue.utterances
+                Assert.NotNull(G.g_config.GetSound(line.name).path)
+            Next
+        Next
+    End Sub
+
+    <Fact>
     Public Sub TheGamePickerWrapsAtBothEnds()
         Dim titles As List(Of String) = CBaseGame.m_games.Select(Function(game) game.m_title).ToList()
         Assert.Equal({"Memory", "Snake", "Headcrab Invaders", "Pwn-the-Tool", "Cratetris", "Breakout"}, titles)

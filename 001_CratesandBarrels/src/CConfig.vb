@@ -319,8 +319,7 @@ Public Class CConfig
 
     ''' <summary>
     ''' ReadConfigFile writes straight into the member dictionaries. Copies are therefore taken
-    ''' before clearing and added back if the read fails. m_dialogues is neither copied nor cleared,
-    ''' so each reload appends the file's dialogues to those already held.
+    ''' before clearing and added back if the read fails.
     ''' </summary>
     Public Sub ReloadConfig()
         Dim sBuffer As String = ""
@@ -341,9 +340,14 @@ Public Class CConfig
             ssScratch.Add(kvp.Key, kvp.Value)
         Next
 
+        Dim dScratch As List(Of Dialogue) = New List(Of Dialogue)(m_dialogues)
+        Dim dCountScratch As Integer = m_dialogueCount
+
         m_modelPaths.Clear()
         m_skillSettings.Clear()
         m_sounds.Clear()
+        m_dialogues.Clear()
+        m_dialogueCount = 0
 
         If ReadConfigFile(sBuffer) = False Then
             g_Console.AddMessage(sBuffer, EConsoleMessageType.Warning)
@@ -358,6 +362,10 @@ Public Class CConfig
             For Each kvp As KeyValuePair(Of String, Single) In ssScratch
                 m_skillSettings.Add(kvp.Key, kvp.Value)
             Next
+
+            m_dialogues.Clear()
+            m_dialogues.AddRange(dScratch)
+            m_dialogueCount = dCountScratch
         Else
             g_Console.AddMessage("Config file reloaded successfully", EConsoleMessageType.Success)
         End If
