@@ -127,6 +127,22 @@ Public Class BreakoutTests
     End Sub
 
     <Fact>
+    Public Sub HazardsKeepTheirOwnClockWhenABallIsLost()
+        StartLevel()
+        Frame()
+        Assert.Equal(1, GetField(Of IList)("m_hazards").Count)
+        Dim nextHazard As Single = GetField(Of Single)("m_nextHazardTime")
+
+        Aim(New Vector3(0, 300, -430), New Vector3(0, 0.3, -1))
+        Frame()
+        Frame()
+        Assert.Equal(ELevelState.PlayerKilled, m_game.LevelState)
+        RunFor(5.1F)
+        Assert.NotNull(Ball())
+        Assert.Equal(nextHazard, GetField(Of Single)("m_nextHazardTime"))
+    End Sub
+
+    <Fact>
     Public Sub EachBonusScoreGivesALifeUpToTheMostAllowed()
         CBaseGame.SetInterrupt(ELevelInterrupt.StartGame)
         Frame()

@@ -140,7 +140,6 @@ Partial Class CBreakout
         m_weaponActive = False
         m_bullets.Clear()
         m_activePowerUps.Clear()
-        m_nextHazardTime = g_elapsedTime + Random(8, 14)
 
     End Sub
 
