@@ -116,6 +116,26 @@ Public Class MemoryTests
     End Sub
 
     <Fact>
+    Public Sub TheCommentatorVoicesTheThirdMissInARowDuringPlay()
+        G.g_peanutGalleryEnabled = True
+        StartGame(0)
+        StartRound()
+        For miss As Integer = 1 To 3
+            Dim first As CPropDoorRotating = Doors()(0)
+            Dim second As CPropDoorRotating = Doors().First(Function(d) d.m_hiddenObject.m_typeCode <> first.m_hiddenObject.m_typeCode)
+            Click(first)
+            Click(second)
+            RunUntil(Function() first.DoorState = EDoorState.Closed AndAlso second.DoorState = EDoorState.Closed)
+        Next
+
+        Dim reactions = Function() (From index In G.g_ObjectManager.GetObjectsByType(GetType(CScriptedDialog))
+                                    Let dialog = CType(G.g_ObjectManager.GetObject(index), CScriptedDialog)
+                                    Where dialog.m_scripts(0).m_sentence.StartsWith("snd_action_bad")).Count()
+        RunUntil(Function() reactions() = 1)
+        Assert.Equal(ELevelState.Running, m_game.LevelState)
+    End Sub
+
+    <Fact>
     Public Sub TheClockWarnsAtTwentyAndTenSecondsAndFailsTheLevelAtZero()
         ' "4x4 game, 30 seconds on the clock"
         StartGame(1)

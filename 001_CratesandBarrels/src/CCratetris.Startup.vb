@@ -31,6 +31,9 @@ Partial Friend Class CCratetris
 
         g_GUIManager(EControlName.Ammo) = 0
 
+        ' The gallery voices the player's cleared lines.
+        g_ObjectManager.AddObject(New CPeanutGallery(False))
+
         Return True
     End Function
 

@@ -121,6 +121,9 @@ Friend Class CMemory
             Next
         Next
 
+        ' The gallery voices the player's pairs and misses.
+        g_ObjectManager.AddObject(New CPeanutGallery(False))
+
         Return True
     End Function
 
