@@ -113,6 +113,41 @@ Public Class InvadersTests
     End Sub
 
     <Fact>
+    Public Sub AHeadcrabOnTheTongueWhenTheBarnacleDiesLeavesTheGrid()
+        StartRound(1.1F)
+        Dim target As CHeadCrab = Crab(0, 5)
+        SetField("m_playerPosition", New Vector3(0, target.m_Position.Y, PlayerPosition().Z))
+        m_game.OnKeyDown(New KeyEventArgs(Keys.F))
+        Frame()
+        m_game.OnKeyUp(New KeyEventArgs(Keys.F))
+        ' The tongue pulls it up close under the barnacle, and a cleaver kills the barnacle.
+        While target.m_Position.Z + target.m_bbMax.Z < PlayerPosition().Z - 80
+            Frame()
+        End While
+        CleaverAtBarnacle()
+        Frame()
+        Frame()
+        Assert.Equal(ELevelState.PlayerKilled, m_game.LevelState)
+
+        Assert.Null(Crab(0, 5))
+        Assert.True(target.m_BRemoveMe)
+        Assert.Equal(1, GetField(Of Integer)("m_invadersDestroyed"))
+        For Each c As CHeadCrab In GetField(Of Array)("m_invaders")
+            If c IsNot Nothing Then Assert.True(c.m_Position.Z <= Crab(0, 4).m_Position.Z)
+        Next
+
+        ' The grid steps on, up once at the edge, and the wave goes on after the death phase.
+        Dim stepInvaders As MethodInfo = GetType(CSpaceInvaders).GetMethod("StepInvaders", BindingFlags.Instance Or BindingFlags.NonPublic)
+        Dim steppedUp As Boolean
+        Do
+            steppedUp = GetField(Of Boolean)("m_steppingUp")
+            stepInvaders.Invoke(m_game, Nothing)
+        Loop Until steppedUp
+        RunFor(5.1F)
+        Assert.Equal(ELevelState.Running, m_game.LevelState)
+    End Sub
+
+    <Fact>
     Public Sub LosingTheLastLifeEndsTheGame()
         StartRound(1.1F)
         SetField("m_playerExtraLives", 0)

@@ -340,7 +340,15 @@ Partial Friend Class CSpaceInvaders
 
                     End If
 
-                    ' start the tongue whip, once the citizen test above has seen the old status
+                    '----- a headcrab on the tongue dies with the barnacle and leaves the grid
+                    If m_tongueStatus = ETongueStatus.RetractingWithHeadcrab Then
+                        m_invaders(m_invaderOnTongueI, m_invaderOnTongueJ).Destroyed(g_player, EDamageType.DAMAGE_COLLISION)
+                        m_invaders(m_invaderOnTongueI, m_invaderOnTongueJ) = Nothing
+                        m_invadersDestroyed += 1
+                        If m_invadersDestroyed = C_NUMROWS * C_NUMCOLS Then m_interrupt = ELevelInterrupt.PlayerSucceeded
+                    End If
+
+                    ' start the tongue whip, once the citizen and headcrab tests above have seen the old status
                     m_tongueStatus = ETongueStatus.Extending
 
                     ' The death phase lasts 5 seconds; after that GetIdealState takes a life.
