@@ -56,6 +56,23 @@ Public Class StartPathTests
     End Sub
 
     <Fact>
+    Public Sub FacesGetTheirMaterialsTexturesFromTheArchivesAndAnUnknownMaterialNone()
+        SetUpGlobals()
+        Dim sError As String = ""
+        Dim level As String = File.ReadAllText(Path.Combine(ProgramFolder, "levels", "invaders.vmf"))
+        Dim fileName As String = TempFile(level.Replace("invaders/floor", "invaders/nosuchmaterial"))
+        Dim world As New CWorld
+        Assert.True(world.LoadMap(fileName, sError), sError)
+
+        ' The walls are world brushes, the doors brush entities.
+        Assert.NotNull(world.GetTexture(CFace.m_textureNames.IndexOf("TOOLS/TOOLSBLACK")))
+        Assert.NotNull(world.GetTexture(CFace.m_textureNames.IndexOf("invaders/door")))
+        Assert.Null(world.GetTexture(CFace.m_textureNames.IndexOf("invaders/nosuchmaterial")))
+        world.Dispose()
+        G.g_ObjectManager.PurgeAllObjects()
+    End Sub
+
+    <Fact>
     Public Sub ConfigReadsHeadingsCommentsRangesAndSkipsFaultyLines()
         Dim fileName As String = TempFile(String.Join(vbCrLf, New String() {
             "<models>",

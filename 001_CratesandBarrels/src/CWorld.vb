@@ -108,10 +108,15 @@ Public Class CWorld
     End Function
 
     ''' <summary>
-    ''' One texture per face texture name, from the media library; names it lacks get none.
+    ''' One texture per face texture name of the world and brush entity brushes, from the media
+    ''' library; names it lacks get none.
     ''' </summary>
     Private Sub LoadTextures()
-        For Each brush As CBrush In m_brushes
+        Dim brushes As New List(Of CBrush)(m_brushes)
+        For i As Integer = 0 To m_map.BrushEntityCount - 1
+            brushes.AddRange(m_map.GetBrushEntityByIndex(i).Brushes)
+        Next
+        For Each brush As CBrush In brushes
             For Each face As CFace In brush.m_Faces
                 If Not m_textures.ContainsKey(face.m_TextureNameIndex) Then
                     Dim tex As Texture = LoadTexture(face.TextureName)
@@ -121,12 +126,8 @@ Public Class CWorld
         Next
     End Sub
 
-    ''' <summary>
-    ''' The media library makes a material's texture only inside CreateNewModelByName
-    ''' (f_CreateTexture is private there), so world faces have none yet and are drawn untextured.
-    ''' </summary>
     Private Function LoadTexture(ByVal name As String) As Texture
-        Return Nothing
+        Return CMediaLibrary.f_CreateTexture(name, g_Device)
     End Function
 
     ''' <summary>

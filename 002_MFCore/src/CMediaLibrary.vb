@@ -253,11 +253,12 @@ Public Class CMediaLibrary
     End Function
 
     ''' <summary>
-    ''' The material's texture from its DXT data, or Nothing when the library lacks it.
+    ''' The material's texture from its DXT data, or Nothing when the library lacks it. The name
+    ''' is the material's path under materials/, as a model or a map face gives it.
     ''' </summary>
-    Private Shared Function f_CreateTexture(ByVal materialName As String, ByVal device As Device) As Texture
+    Public Shared Function f_CreateTexture(ByVal materialName As String, ByVal device As Device) As Texture
         Dim material As CMaterialLibraryEntry = Nothing
-        If Not m_materials.TryGetValue(materialName, material) OrElse Not TypeOf m_sourceFiles(material.m_sourceFileIndex) Is CUtilityGCF Then
+        If Not m_materials.TryGetValue(f_Key(materialName), material) OrElse Not TypeOf m_sourceFiles(material.m_sourceFileIndex) Is CUtilityGCF Then
             Return Nothing
         End If
         Dim stream As MemoryStream = CType(m_sourceFiles(material.m_sourceFileIndex), CUtilityGCF).GetDDSMemoryStream(material)

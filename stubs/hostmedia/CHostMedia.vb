@@ -1,5 +1,5 @@
 ' Stands in for the host game's media: fills its three archives with the placeholder files for
-' the models and sounds of a CMediaList.
+' the models, materials and sounds of a CMediaList.
 Public Class CHostMedia
 
     Public Const C_MATERIALSARCHIVE As String = "source materials.gcf"
@@ -8,8 +8,9 @@ Public Class CHostMedia
 
     ''' <summary>
     ''' Writes the three archives into archiveFolder: each model's .mdl, .vvd and .dx80.vtx under
-    ''' models/, its materials' .vmt and .vtf under materials/, and each sound under sound/ (a
-    ''' silent .mp3 for an .mp3 name, a silent .wav otherwise).
+    ''' models/, its materials' .vmt and .vtf under materials/ with those of the levels' faces
+    ''' (blank grey), and each sound under sound/ (a silent .mp3 for an .mp3 name, a silent .wav
+    ''' otherwise).
     ''' </summary>
     Public Shared Sub WriteArchives(ByVal archiveFolder As String, ByVal list As CMediaList)
         Dim materials As New CGCFWriter(1)
@@ -27,6 +28,11 @@ Public Class CHostMedia
                 materials.AddFile("materials/" & material & ".vmt", CPlaceholderFiles.BuildVMT(material))
                 materials.AddFile("materials/" & material & ".vtf", CPlaceholderFiles.BuildVTF(part.m_color))
             Next
+        Next
+
+        For Each material As String In list.Materials
+            materials.AddFile("materials/" & material & ".vmt", CPlaceholderFiles.BuildVMT(material))
+            materials.AddFile("materials/" & material & ".vtf", CPlaceholderFiles.BuildVTF(Color.Gray))
         Next
 
         For Each soundPath As String In list.Sounds

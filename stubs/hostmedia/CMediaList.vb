@@ -1,5 +1,6 @@
-' Stands in for the host game's media: the list of models and sounds the placeholder archives
-' hold, gathered from the program's config file, the names its code uses and its level files.
+' Stands in for the host game's media: the list of models, materials and sounds the placeholder
+' archives hold, gathered from the program's config file, the names its code uses and its level
+' files.
 Imports System.Text.RegularExpressions
 
 Public Class CMediaList
@@ -25,6 +26,10 @@ Public Class CMediaList
 
     Public ReadOnly Models As New SortedDictionary(Of String, CBoxModel)
     Public ReadOnly Sounds As New SortedSet(Of String)
+    ''' <summary>
+    ''' The levels' face materials, by their path under materials/.
+    ''' </summary>
+    Public ReadOnly Materials As New SortedSet(Of String)
 
     ' Sizes follow the games' constants: a crate is drawn at 1.5 scale into Cratetris's 60-unit
     ' cells, a watermelon at 2 scale onto Snake's 25-unit grid; people fit Whack-a-Mole's
@@ -167,17 +172,19 @@ Public Class CMediaList
 
     ''' <summary>
     ''' Adds every value in the level files (*.vmf) that names a model (.mdl) or a sound (.wav),
-    ''' such as a prop's "model" or a door's "noise1".
+    ''' such as a prop's "model" or a door's "noise1", and every face's "material".
     ''' </summary>
     Public Sub ScanLevels(ByVal folder As String)
         If Not Directory.Exists(folder) Then Exit Sub
-        Dim keyValue As New Regex("^\s*""[^""]*""\s+""([^""]*)""")
+        Dim keyValue As New Regex("^\s*""([^""]*)""\s+""([^""]*)""")
         For Each fileName As String In Directory.GetFiles(folder, "*.vmf")
             For Each line As String In File.ReadAllLines(fileName)
                 Dim m As Match = keyValue.Match(line)
                 If Not m.Success Then Continue For
-                Dim value As String = m.Groups(1).Value.Trim()
-                If value.EndsWith(".mdl", StringComparison.OrdinalIgnoreCase) Then
+                Dim value As String = m.Groups(2).Value.Trim()
+                If m.Groups(1).Value = "material" Then
+                    Materials.Add(value.Replace("\", "/").ToLower())
+                ElseIf value.EndsWith(".mdl", StringComparison.OrdinalIgnoreCase) Then
                     AddModel(value)
                 ElseIf value.EndsWith(".wav", StringComparison.OrdinalIgnoreCase) Then
                     AddSound(value)
