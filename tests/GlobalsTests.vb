@@ -48,9 +48,15 @@ Public Class GlobalsTests
             Assert.Equal(0, gui(EControlName.Score))
             gui.Render(G.g_Device)
 
+            ' The first Render, before any value has changed, fills the buffer with the quads.
             For Each layout As String In {"memory.xml", "invaders.xml", "whack.xml", "breakout.xml"}
                 gui.Dispose()
                 gui.Initialize(layout, False)
+                gui.Render(G.g_Device)
+                Dim firstQuad As CQuad = CType(FieldOf(GetType(CGUIManager), "m_quads").GetValue(gui), List(Of CQuad))(0)
+                Dim buffer As VertexBuffer = CType(FieldOf(GetType(CGUIManager), "m_vb").GetValue(gui), VertexBuffer)
+                Assert.Equal(firstQuad.Vertices(0), buffer.Lock(0, 0, LockFlags.None).Read(GetType(CustomVertex.TransformedColoredTextured)))
+                buffer.Unlock()
             Next
             gui.Dispose()
         End Using

@@ -73,6 +73,60 @@ Public Class StartPathTests
     End Sub
 
     <Fact>
+    Public Sub ADoorThatMovesDownOpensByItsHeightLessTheLip()
+        SetUpGlobals()
+        Dim sError As String = ""
+        Dim level As String = File.ReadAllText(Path.Combine(ProgramFolder, "levels", "invaders.vmf"))
+        Dim fileName As String = TempFile(level.Replace("""movedir"" ""0 0 0""", """movedir"" ""0 180 0"""))
+        Dim world As New CWorld
+        Assert.True(world.LoadMap(fileName, sError), sError)
+
+        ' The door is 112 units high with a lip of 8.
+        Dim door As CFuncDoorSliding = CType(G.g_ObjectManager.GetObject("door_left"), CFuncDoorSliding)
+        door.ProcessInput("Open", "")
+        G.g_deltaTime = 0.1F
+        For i As Integer = 1 To 20
+            door.OnFrameUpdate()
+        Next
+        Assert.Equal(EDoorState.Open, door.DoorState)
+        AssertNear(door.Origin - New Vector3(0, 0, 104), door.m_Position)
+        world.Dispose()
+        G.g_ObjectManager.PurgeAllObjects()
+        File.Delete(fileName)
+    End Sub
+
+    <Fact>
+    Public Sub TwoSpheresMeetHalfwayBetweenTheirCentres()
+        SetUpGlobals()
+        G.g_deltaTime = 0
+        G.g_ObjectManager.AddObject(Sphere(New Vector3(1000, 0, 100), New Vector3(0, 0, 0)))
+        Dim mover As CPlayer = Sphere(New Vector3(1020, 0, 100), New Vector3(-10, 0, 0))
+        ' The hit object, then the normal and the point, in the function's parameter order.
+        Dim args() As Object = {mover, Nothing, Vector3.Empty, Vector3.Empty}
+        Assert.True(CBool(GetType(CObjectManager).GetMethod("CheckCollisions", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(G.g_ObjectManager, args)))
+        AssertNear(New Vector3(1, 0, 0), CType(args(2), Vector3))
+        AssertNear(New Vector3(1010, 0, 100), CType(args(3), Vector3))
+        G.g_ObjectManager.PurgeAllObjects()
+    End Sub
+
+    <Fact>
+    Public Sub AReloadThatFailsPartwayKeepsTheTablesItHad()
+        Dim fileName As String = TempFile(String.Join(vbCrLf, New String() {
+            "<models>", "mdl_box=models/box.mdl", "<sounds>", "snd_plain=ui/click.wav"}))
+        Dim config As New CConfig(fileName)
+        Dim sError As String = ""
+        Assert.True(config.ReadConfigFile(sError), sError)
+
+        ' The second sound's range is not a number, so the read stops after the first two lines.
+        File.WriteAllText(fileName, String.Join(vbCrLf, New String() {
+            "<models>", "mdl_box=models/other.mdl", "<sounds>", "snd_plain=ui/other.wav", "snd_bad=vo/x.wav,one,2"}))
+        config.ReloadConfig()
+        Assert.Equal("models/box.mdl", config.GetModelPath("mdl_box"))
+        Assert.Equal("ui/click.wav", config.GetSound("snd_plain").path)
+        File.Delete(fileName)
+    End Sub
+
+    <Fact>
     Public Sub ConfigReadsHeadingsCommentsRangesAndSkipsFaultyLines()
         Dim fileName As String = TempFile(String.Join(vbCrLf, New String() {
             "<models>",

@@ -27,7 +27,7 @@ Public Class CBeam
 
         m_ray(1) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionColored
         m_ray(1).Color = Color.White.ToArgb
-        m_ray(1).Position = Vector3.Multiply(shooter.AimDirection, 4000.0F)
+        m_ray(1).Position = m_ray(0).Position + Vector3.Multiply(shooter.AimDirection, 4000.0F)
     End Sub
 
     Public Overrides Sub OnCreateDevice(ByRef device As Device)
@@ -46,7 +46,7 @@ Public Class CBeam
         ' Endpoints are recomputed every draw so the beam follows the shooter as it moves and
         ' turns.
         m_ray(0).Position = m_Shooter(EGunPosition.CENTER)
-        m_ray(1).Position = Vector3.Multiply(m_Shooter.AimDirection, 4000.0F)
+        m_ray(1).Position = m_ray(0).Position + Vector3.Multiply(m_Shooter.AimDirection, 4000.0F)
 
         device.SetTexture(0, Nothing)
         ' The previous vertex format is saved and restored so later draws keep theirs.

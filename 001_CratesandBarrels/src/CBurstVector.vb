@@ -36,7 +36,7 @@ Public Class CBurstVector
     ''' must not exceed burstVectors.Length.
     ''' </summary>
     Public Shared m_lastVectorIndex As Integer
-    Public Shared m_maxIndex As Integer = 11
+    Public Shared m_maxIndex As Integer = 12
     ''' <summary>
     ''' Every entry has length 1, since 0.8506² + 0.5257² ≈ 1.
     ''' </summary>

@@ -351,6 +351,10 @@ Public Class CConfig
 
         If ReadConfigFile(sBuffer) = False Then
             g_Console.AddMessage(sBuffer, EConsoleMessageType.Warning)
+            ' A read that failed partway has already added some entries.
+            m_modelPaths.Clear()
+            m_sounds.Clear()
+            m_skillSettings.Clear()
             For Each kvp As KeyValuePair(Of String, String) In modelScratch
                 m_modelPaths.Add(kvp.Key, kvp.Value)
             Next

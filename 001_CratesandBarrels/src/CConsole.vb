@@ -148,16 +148,15 @@ Public Class CConsole
                     Dim enteredCommand As String = TextBox_Command.Text
 
                     ' Only a repeat of the newest entry is skipped; older duplicates are kept.
-                    ' When it is skipped, the pointer stays wherever navigation left it.
                     If m_recentCommands.Count = 0 OrElse enteredCommand <> m_recentCommands(m_recentCommands.Count - 1) Then
 
 
                         'before processing, update the command history
                         '  we ensure that the command was not the same as the last entered
                         m_recentCommands.Add(enteredCommand)
-                        'make the pointer the lowest command
-                        m_recentCommandsPointer = m_recentCommands.Count
                     End If
+                    'make the pointer the lowest command
+                    m_recentCommandsPointer = m_recentCommands.Count
                     'display the command in the console
                     AddMessage(enteredCommand, EConsoleMessageType.command)
                     TextBox_Command.Text = ""

@@ -116,6 +116,7 @@ Public Class CCrate
             For count As Integer = 0 To 7
                 ' & binds looser than +, so count + 1 is added first: count 0 gives
                 ' "mdl_crate_chunk01", count 7 gives "mdl_crate_chunk08".
+                err = ""
                 m_gibModels(count) = CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_crate_chunk0" & count + 1), 0, g_Device, err)
                 If err <> "" Then g_Console.AddMessage("mdl_crate_chunk0" & count + 1 & " model: " & err, EConsoleMessageType.err) : m_graphicsLoaded = False
 

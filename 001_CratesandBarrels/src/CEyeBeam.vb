@@ -25,7 +25,7 @@ Public Class CEyeBeam
 
         m_ray(1) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionColored
         m_ray(1).Color = Color.White.ToArgb
-        m_ray(1).Position = Vector3.Multiply(shooter.AimDirection, 4000.0F)
+        m_ray(1).Position = m_ray(0).Position + Vector3.Multiply(shooter.AimDirection, 4000.0F)
     End Sub
 
     Public Overrides Sub OnCreateDevice(ByRef device As Device)
@@ -43,7 +43,7 @@ Public Class CEyeBeam
     Public Overrides Sub Render(ByRef device As Device)
         ' Endpoints are recomputed each draw so the beam follows eye and aim.
         m_ray(0).Position = m_Shooter.EyePosition
-        m_ray(1).Position = Vector3.Multiply(m_Shooter.AimDirection, 4000.0F)
+        m_ray(1).Position = m_ray(0).Position + Vector3.Multiply(m_Shooter.AimDirection, 4000.0F)
 
         device.SetTexture(0, Nothing)
         ' The previous vertex format is restored after drawing for later objects.

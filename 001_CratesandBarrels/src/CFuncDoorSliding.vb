@@ -95,9 +95,9 @@ Partial Public Class CFuncDoorSliding
         End If
 
         ' Travel is the box size measured along the move direction, minus the lip. Example: a
-        ' 64-unit box moving along (1, 0, 0) with lip 8 travels 56. The bounds must already be
-        ' set when this runs.
-        Me.m_moveDistance = Vector3.Dot(Me.m_moveDirection, Me.m_bbMax - Me.m_bbMin) - lipAmount
+        ' 64-unit box moving along (1, 0, 0) or (-1, 0, 0) with lip 8 travels 56. The bounds must
+        ' already be set when this runs.
+        Me.m_moveDistance = Math.Abs(Vector3.Dot(Me.m_moveDirection, Me.m_bbMax - Me.m_bbMin)) - lipAmount
     End Sub
 
     Public Overrides Sub Destroyed(ByVal attacker As CInteractingObject, ByVal damageType As EDamageType)

@@ -144,6 +144,7 @@ Public Class CGUIManager
         ' The dynamic, write-only buffer holds MAX_VERTICES vertices and is refilled with Discard
         ' whenever the quads change.
         Me.m_vb = New VertexBuffer(GetType(CustomVertex.TransformedColoredTextured), MAX_VERTICES * CustomVertex.TransformedColoredTextured.StrideSize, device, Usage.Dynamic Or Usage.WriteOnly, CustomVertex.TransformedColoredTextured.Format, Pool.Default)
+        Me.m_bDirtyBuffer = True
 
         If useRadar Then
             Me.m_radar = New CRadar()

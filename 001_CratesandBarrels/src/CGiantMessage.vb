@@ -277,6 +277,7 @@ Friend Class CGiantMessage
         ' set renderstate to alpha blend
         Dim oldVertexFormat As Microsoft.DirectX.Direct3D.VertexFormats = device.VertexFormat
         Dim oldLighting As Boolean = device.RenderState.Lighting
+        Dim oldAlphaBlend As Boolean = device.RenderState.AlphaBlendEnable
         device.RenderState.AlphaBlendEnable = True
         device.RenderState.Lighting = False
 
@@ -289,6 +290,7 @@ Friend Class CGiantMessage
         'Restore vertex format
         device.VertexFormat = oldVertexFormat
         device.RenderState.Lighting = oldLighting
+        device.RenderState.AlphaBlendEnable = oldAlphaBlend
 
 
     End Sub

@@ -366,7 +366,7 @@ Public Class CHL2Map
                     End Select
                 Case Elinetype.LineTypeName
                     szLine = szLine.Replace(vbTab, "")
-                    szLine.Trim()
+                    szLine = szLine.Trim()
                     ' A child block is read as its own group only after this group has at least
                     ' one property. Otherwise its lines are parsed as part of this group.
                     If szLine = "visgroup" And Not v Is Nothing Then

@@ -312,7 +312,7 @@ Public Class CObjectManager
                         ' and 4 give 1, so no contact.
                         distToObj = (nextPos - currentPos).Length() - (objHandle.m_radius + selectedObject.m_radius)
 						If distToObj < 0 Then
-							vecHitPoint = 0.5F * (nextPos - currentPos)
+							vecHitPoint = currentPos + 0.5F * (nextPos - currentPos)
 							Select Case objHandle.m_collisionCheckType
 								Case ECollisionCheck.SPHERE
 									Select Case selectedObject.m_collisionCheckType

@@ -233,7 +233,7 @@ Public Class CPropDoorRotating
         If m_Properties.ContainsKey("speed") Then
             Dim speed As Single
             If Single.TryParse(m_Properties.Item("speed"), speed) Then
-                m_swingSpeed = Math.PI * (speed) / 180.0  'convert to radians
+                m_swingSpeed = Math.PI * Math.Abs(speed) / 180.0  'convert to radians
             End If
         End If
     End Sub

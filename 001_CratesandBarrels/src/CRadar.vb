@@ -41,6 +41,9 @@ Public Class CRadar
     End Sub
 
     Public Overrides Sub OnDestroyDevice()
+        If Not (m_rts Is Nothing) Then
+            m_rts.Dispose()
+        End If
         If Not (m_renderTexture Is Nothing) Then
             m_renderTexture.Dispose()
         End If
@@ -56,7 +59,11 @@ Public Class CRadar
     End Sub
 
     Public Overrides Sub OnLostDevice()
-
+        ' The target and texture are in the default pool, so they go before a reset, which makes
+        ' them again.
+        m_rts.Dispose()
+        m_renderSurface.Dispose()
+        m_renderTexture.Dispose()
     End Sub
 
     Public Overrides Sub OnResetDevice(ByRef device As Microsoft.DirectX.Direct3D.Device)

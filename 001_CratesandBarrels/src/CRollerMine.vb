@@ -127,7 +127,6 @@ Public Class CRollerMine
 
     Public Overrides Sub Render(ByRef device As Direct3D.Device)
         device.Transform.World = ScalingMatrix * ModelRotationMatrix * Matrix.RotationQuaternion(HeadingQuaternion) * Matrix.Translation(m_Position)
-        m_modelRetracted.Render(device, True)
 
         If Not Me.m_deployed Then
             m_modelRetracted.Render(device, True)
@@ -150,7 +149,7 @@ Public Class CRollerMine
                 scored = True
             End If
             If scored Then
-                g_BaseForm.m_activeGame.IncrementScore(g_config.GetSkillSetting("sk_headcrab_score"))
+                g_BaseForm.m_activeGame.IncrementScore(g_config.GetSkillSetting("sk_rollermine_score"))
             End If
 
             ' Destroyed only starts the countdown. The mine stays in the world until Explode

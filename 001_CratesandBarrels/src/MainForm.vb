@@ -663,7 +663,7 @@ Public Class MainForm
             g_Console.AddMessage("Saved screenshot: " + fileName + ".png", EConsoleMessageType.NORMAL)
 
         Catch ex As Exception
-            g_Console.AddMessage("Error trying to create/save screenshot: " & ex.InnerException.Message, EConsoleMessageType.ERROR)
+            g_Console.AddMessage("Error trying to create/save screenshot: " & If(ex.InnerException, ex).Message, EConsoleMessageType.ERROR)
         Finally
             If Not backBuf Is Nothing Then backBuf.Dispose()
         End Try
@@ -1447,8 +1447,10 @@ Public Class MainForm
             .EndUpdate()
         End With
 
-        ' Attempt to add the game's image
+        ' Attempt to add the game's image; the previous game's is released first.
         Dim fileName As String
+        If PictureBox_screenshot.Image IsNot Nothing Then PictureBox_screenshot.Image.Dispose()
+        PictureBox_screenshot.Image = Nothing
         Try
             ' Built with Path.Combine because Image.FromFile does not map backslashes outside Windows.
             fileName = Path.Combine(g_InstallDirectory, "config", CBaseGame.m_games(CBaseGame.m_currentGameNameIndex).m_imageName)
