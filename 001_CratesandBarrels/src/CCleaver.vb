@@ -63,7 +63,7 @@ Public Class CCleaver
         ' The (0, -16, 0) shift comes after the fixed rotation and before the heading, so the
         ' heading turns the cleaver about a point 16 units from its model origin.
         device.Transform.World = (((Me.ScalingMatrix * Me.ModelRotationMatrix * Microsoft.DirectX.Matrix.Translation(0!, -16!, 0!) * Microsoft.DirectX.Matrix.RotationQuaternion(Me.HeadingQuaternion)) * Microsoft.DirectX.Matrix.Translation(Me.m_Position)))
-        CCleaver.m_model.Render(device, True)
+        If CCleaver.m_graphicsLoaded Then CCleaver.m_model.Render(device, True)
     End Sub
 
     Public Overrides Function TakeDamage(ByVal attacker As CInteractingObject, ByVal damageType As EDamageType, ByVal damageAmount As Integer) As Boolean
