@@ -78,4 +78,40 @@ Public Class MFCoreBrushTests
         Assert.False(brush.PointInBrush(New Vector3(9, 41, -1)))
     End Sub
 
+    <Fact>
+    Public Sub RhombusDragOfTheTopEdgeInTheTopViewSlidesThatEdgeAndKeepsOtherPointsAcross()
+        Dim brush As CBrush = BoxBrush(New Vector3(0, 0, 0), New Vector3(64, 64, 64))
+        ' The bottom plane is given by a point inside the box, between the fixed and the dragged
+        ' edge, instead of its corner at (0, 64, 0).
+        brush.m_Facets(4) = Facet(New Vector3(32, 32, 0), New Vector3(0, 0, 0), New Vector3(64, 0, 0))
+        Dim sError As String = ""
+        Assert.True(brush.BuildBrushFaces(sError, True, True), sError)
+
+        ' The top edge, Y = 64, is dragged 16 along X; the bottom edge, Y = 0, stays.
+        Assert.True(brush.Stretch(EViewType.Top, EHotNodeLocation.top, E2DTweakMode.Rhombus, New Vector3(0, 0, 0), New Vector3(64, 64, 0), New Vector3(80, 64, 0)))
+
+        AssertNear(New Vector3(32, 32, 0), brush.m_Facets(4).m_Points(0))
+        AssertNear(New Vector3(80, 64, 64), brush.m_Facets(1).m_Points(2))
+        AssertNear(New Vector3(0, 0, 0), brush.BoundBoxMin)
+        AssertNear(New Vector3(80, 64, 64), brush.BoundBoxMax)
+    End Sub
+
+    <Fact>
+    Public Sub FaceRadiusIsHalfTheDiagonalOfItsOwnBox()
+        Dim brush As CBrush = BoxBrush(New Vector3(10, -20, 0), New Vector3(70, 40, 25))
+        Dim sError As String = ""
+        Assert.True(brush.BuildBrushFaces(sError, False, True), sError)
+
+        ' Face 0 lies on Y = -20 and spans 60 in X and 25 in Z.
+        Dim face As CFace = brush.m_Faces(0)
+        Assert.Equal(32.5F, face.m_BoundingRadius, 3)
+
+        ' Moved well away, the face keeps its size and so its radius.
+        For v As Integer = 0 To face.m_vertices.Length - 1
+            face.m_vertices(v).Position = face.m_vertices(v).Position + New Vector3(1000, 0, 0)
+        Next
+        face.CalculateBoundingRadius()
+        Assert.Equal(32.5F, face.m_BoundingRadius, 3)
+    End Sub
+
 End Class

@@ -370,4 +370,73 @@ Public Class MFCoreJobsTests
         AssertBox(New Vector3(64, 0, 8), New Vector3(96, 32, 40), twin.GetBrush(second))
     End Sub
 
+    <Fact>
+    Public Sub FgdClassWhoseBracketOpensOnItsHeaderLineKeepsEveryField()
+        Dim library As New CFGDEntityLibrary_HalfLife
+        Dim message As String = ""
+        File.WriteAllLines(Path.Combine(m_folder, "signs.fgd"), New String() {
+            "@PointClass = info_sign : ""A sign."" [",
+            "    message(string) : ""Message"" : ""Hello""",
+            "    health(integer) : ""Health"" : 10",
+            "    skin(integer) : ""Skin"" : 2",
+            "]",
+            "@PointClass = info_after : ""After."" []"})
+
+        Assert.True(library.f_ParseFGD(Path.Combine(m_folder, "signs.fgd"), message), message)
+
+        Assert.Equal(New String() {"info_after", "info_sign"}, library.m_EntityClasses.Keys.ToArray())
+        Dim sign As CFGDEntity = library.m_EntityClasses("info_sign")
+        Assert.Equal(New String() {"health", "message", "skin"}, sign.m_fields.Keys.OrderBy(Function(k) k).ToArray())
+        Assert.Equal("10", sign.m_fields("health").m_defaultvalue)
+        Assert.Equal("2", sign.m_fields("skin").m_defaultvalue)
+    End Sub
+
+    <Fact>
+    Public Sub FgdFlagsWithADefaultOfZeroStartOff()
+        Dim library As New CFGDEntityLibrary_HalfLife
+        MFCore.Globals.g_FGDLibrary = library
+        Dim message As String = ""
+        File.WriteAllLines(Path.Combine(m_folder, "switch.fgd"), New String() {
+            "@PointClass = light_switch : ""A switch.""",
+            "[",
+            "    spawnflags(flags) =",
+            "    [",
+            "        1 : ""Starts on"" : 1",
+            "        2 : ""Starts locked"" : 0",
+            "        4 : ""Silent""",
+            "    ]",
+            "]"})
+        Assert.True(library.f_ParseFGD(Path.Combine(m_folder, "switch.fgd"), message), message)
+
+        Dim flags As List(Of CFGDFlags) = library.m_EntityClasses("light_switch").m_fields("spawnflags").m_flags
+        Assert.Equal(New Boolean() {True, False, False}, flags.Select(Function(f) f.m_defaultSetting).ToArray())
+        Dim entity As New CMapEntity(False)
+        entity.AddProperty("classname", "light_switch")
+        entity.FillPropertiesFromFGD()
+        Assert.Equal("1", entity.GetPropertyValue("spawnflags"))
+    End Sub
+
+    <Fact>
+    Public Sub MapEntityTraceNamesTheFaceOfTheNearestBrush()
+        Dim entity As New CMapEntity(True)
+        entity.RemoveBrush(entity.BrushKeys(0))
+        Dim near As CBrush = BoxBrush(New Vector3(0, 0, 100), New Vector3(64, 64, 164), "a")
+        ' The farther box is turned a quarter about X, so its top is a face of another index.
+        Dim far As CBrush = BoxBrush(New Vector3(0, 0, 0), New Vector3(64, 64, 64), "b")
+        far.Rotate(New Vector3(CSng(Math.PI / 2), 0, 0))
+        entity.AddBrush(near)
+        entity.AddBrush(far)
+        Dim distance As Single
+        Dim brush As CBrush = Nothing
+        Dim face As CFace = Nothing
+        Dim faceIndex As Integer = -1
+
+        Assert.True(entity.f_TraceVector(New Vector3(32, 32, 200), New Vector3(0, 0, -1), distance, brush, face, faceIndex))
+
+        Assert.Equal(36.0F, distance, 3)
+        Assert.Same(near, brush)
+        Assert.Same(face, brush.m_Faces(faceIndex))
+        Assert.Equal(164.0F, face.m_Origin.Z, 3)
+    End Sub
+
 End Class

@@ -332,7 +332,7 @@ Partial Public Class CBrush
                                             ' to 20 turn 5 into 10. vecFrom must differ from
                                             ' vecOrigin on this axis, or the ratio divides by
                                             ' zero.
-                                            facet.m_Points(pointIndex).X = (vecTo.X - vecOrigin.X) / (vecFrom.X - vecOrigin.X) * (facet.m_Points(pointIndex).X - vecOrigin.X) + vecOrigin.X
+                                            facet.m_Points(pointIndex).Y = (vecTo.Y - vecOrigin.Y) / (vecFrom.Y - vecOrigin.Y) * (facet.m_Points(pointIndex).Y - vecOrigin.Y) + vecOrigin.Y
                                         End If
                                     End If
                                 ElseIf facet.m_Points(pointIndex).Y <> vecOrigin.Y Then

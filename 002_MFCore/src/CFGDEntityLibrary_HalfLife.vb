@@ -475,10 +475,11 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
 
                             'save this positions in case of error
                             Dim tmppos As Integer = filepos
-                            ' Stays False until a line starting with "[" arrives. Help text seen
-                            ' before that goes to the class description, and a field line seen
-                            ' before it ends the body after that one field.
-                            Dim inBracket As Boolean = False
+                            ' True when the class line ends with its "[", else False until a
+                            ' line starting with "[" arrives. Help text seen before that goes to
+                            ' the class description, and a field line seen before it ends the
+                            ' body after that one field.
+                            Dim inBracket As Boolean = sLine.TrimEnd().EndsWith("[")
                             Dim prevTargetField As CFGDEntityLibrary_HalfLife.CFGDEntityField = Nothing
 
                             While True
@@ -1086,7 +1087,7 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
 
         Dim temp As Integer
         If pieces.Length = 3 Then
-            If Integer.TryParse(pieces(2), temp) Then
+            If Integer.TryParse(pieces(2), temp) AndAlso temp <> 0 Then
                 defaultvalue = True
             End If
         End If

@@ -148,6 +148,8 @@ Public Class CFace
   Public Sub CalculateBoundingRadius()
     Dim i As Integer
     ' Find the Axis Aligned Bounding Radius & Box
+    m_BoundBoxMin = m_vertices(0).Position
+    m_BoundBoxMax = m_vertices(0).Position
     For i = 0 To m_vertices.Length - 1
       If m_vertices(i).X < m_BoundBoxMin.X Then m_BoundBoxMin.X = m_vertices(i).X
       If m_vertices(i).Y < m_BoundBoxMin.Y Then m_BoundBoxMin.Y = m_vertices(i).Y

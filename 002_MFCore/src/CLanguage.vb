@@ -99,7 +99,7 @@ Public Class CLanguage
 
 		' Example: 100 loaded phrases and 98 matched lines gives "2 phrase(s) are missing";
 		' 102 matched lines gives "2 phrase(s) are duplicated".
-		If testOnly = True And iCheckCount <> m_Phrases.Count Then
+		If testOnly = True And bResult And iCheckCount <> m_Phrases.Count Then
 			bResult = False
 			Dim difference As Integer = m_Phrases.Count - iCheckCount
 			If difference < 0 Then

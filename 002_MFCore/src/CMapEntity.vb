@@ -694,17 +694,19 @@ Partial Public Class CMapEntity
 		distance = Single.MaxValue
 
 		Dim t_Distance As Single
+		Dim t_FaceIndex As Integer
 
 		For Each t_Brush As CBrush In m_brushes
 			'Check if the current brush is hit by the collision vector
-			If t_Brush.f_TraceVector(start, direction, t_Distance, faceIndex) = True Then
+			If t_Brush.f_TraceVector(start, direction, t_Distance, t_FaceIndex) = True Then
 				'If the distance is less than the last recorded distance.
 				If t_Distance < distance Then
 					'Find which face in the brush is closest to the collision vector.
 					distance = t_Distance
 					brush = t_Brush
-					' Read straight after this brush's trace, while faceIndex still belongs to
-					' it.
+					' Only the nearest hit so far sets faceIndex, so it stays with brush and
+					' face.
+					faceIndex = t_FaceIndex
 					face = brush.m_Faces(faceIndex)
 				End If
 			End If

@@ -52,7 +52,7 @@ Public Class CMediaLibrary
         For Each fileName As String In game.m_gameContentFiles
             Dim index As Integer = m_sourceFiles.Count
             Dim info As New FileInfo(fileName)
-            Dim cacheName As String = Globals.g_InstallDirectory & "\cache\" & info.Name.Replace(info.Extension, ".cache")
+            Dim cacheName As String = Globals.g_InstallDirectory & "\cache\" & Path.ChangeExtension(info.Name, ".cache")
             ' The readers date their cache like the archive, so a cache of another date is stale.
             ' Setting a file's date may drop its last few 100-nanosecond ticks.
             Dim cacheIsCurrent As Boolean = useCache AndAlso info.Exists AndAlso File.Exists(cacheName) AndAlso Math.Abs((File.GetLastWriteTime(cacheName) - info.LastWriteTime).TotalMilliseconds) < 1

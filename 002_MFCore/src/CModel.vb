@@ -121,8 +121,9 @@ Public Class CModel
             m_vertexBuffer = Nothing
         End If
 
+        ' Not write-only, since CalculateBoundingSphere reads the vertices back.
         m_vertexBuffer = New VertexBuffer(GetType(CustomVertex.PositionNormalTextured), mle.VertexCount _
-                                  , dev, Usage.WriteOnly, CustomVertex.PositionNormalTextured.Format, Pool.Default)
+                                  , dev, Usage.None, CustomVertex.PositionNormalTextured.Format, Pool.Default)
 
         m_vertexBuffer_Created(Nothing, Nothing)
     End Sub
@@ -134,7 +135,7 @@ Public Class CModel
         Dim mle As CModelLibraryEntry = CMediaLibrary.GetModelLibraryEntity(m_modelName)
         m_offsets = New List(Of Integer)
         m_Materials = New List(Of Material)
-        Dim vertices(mle.VertexCount) As CustomVertex.PositionNormalTextured
+        Dim vertices(mle.VertexCount - 1) As CustomVertex.PositionNormalTextured
         Dim verIdx As Integer
         For Each rtg As CModelLibraryEntry.RawTriangleGroup In mle.m_rawTriangleGroups
             m_offsets.Add(rtg.m_startIndex)

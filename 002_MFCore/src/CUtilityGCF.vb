@@ -299,13 +299,13 @@ Public Class CUtilityGCF
         Dim size As Integer = 1
         If ui > 0 Then
           ui += 13
-          For ui = ui To full.Length
+          For ui = ui To full.Length - 1
             If Char.IsLetterOrDigit(full.Chars(ui)) Then Exit For
           Next
-          While ui + size <= full.Length AndAlso (Char.IsLetterOrDigit(full.Chars(ui + size)) Or delimiters.IndexOf(full.Chars(ui + size)) >= 0)
+          While ui + size < full.Length AndAlso (Char.IsLetterOrDigit(full.Chars(ui + size)) Or delimiters.IndexOf(full.Chars(ui + size)) >= 0)
             size += 1
           End While
-          If ui < full.Length AndAlso ui + size < full.Length Then
+          If ui < full.Length AndAlso ui + size <= full.Length Then
             Dim vtfName As String = full.Substring(ui, size).ToLower
             If vtfName <> "" Then
               vtfName = vtfName.Replace("\", "/")
@@ -334,7 +334,8 @@ Public Class CUtilityGCF
     If bOK AndAlso CMediaLibrary.m_useCache Then
       Dim binw As BinaryWriter = Nothing
       Dim gcfInfo As New FileInfo(fileName)
-      Dim cacheName As String = Globals.g_InstallDirectory & "\cache\" & gcfInfo.Name.Replace(gcfInfo.Extension, ".cache")
+      Dim cacheName As String = Globals.g_InstallDirectory & "\cache\" & Path.ChangeExtension(gcfInfo.Name, ".cache")
+      Dim cacheWritten As Boolean = False
       Try
         fs = New FileStream(cacheName, FileMode.Create, FileAccess.Write)
         binw = New BinaryWriter(fs)
@@ -352,15 +353,19 @@ Public Class CUtilityGCF
           binw.Write(fileGCF.m_fileSize)
           binw.Write(fileGCF.m_fileType)
         Next
+        cacheWritten = True
       Catch e As Exception
+        ' The directory itself has loaded, so a cache that can't be written is no failure.
         sError = e.Message
         If e.InnerException IsNot Nothing Then messages = e.InnerException.Message
-        bOK = False
       Finally
         If binw IsNot Nothing Then
           binw.Close()
-          Dim cacheinf As New FileInfo(cacheName)
-          cacheinf.LastWriteTime = gcfInfo.LastWriteTime
+          ' Only a whole cache gets the archive's date, which marks it current.
+          If cacheWritten Then
+            Dim cacheinf As New FileInfo(cacheName)
+            cacheinf.LastWriteTime = gcfInfo.LastWriteTime
+          End If
         End If
       End Try
     End If
@@ -592,13 +597,18 @@ Public Class CUtilityGCF
           ratio = maxSize / wWidth
           bo = True
         End If
+        ms.Position = 0
         If bo And addThumbnail Then
           memImage = Drawing.Bitmap.FromStream(ms)
           returnImage = memImage.GetThumbnailImage(CInt(wWidth * ratio), CInt(wHeight * ratio), Nothing, Nothing)
           memImage.Dispose()
           memImage = Nothing
         Else
-          returnImage = Drawing.Bitmap.FromStream(ms)
+          ' A copy, since an image read from a stream needs the stream, which is closed below.
+          memImage = Drawing.Bitmap.FromStream(ms)
+          returnImage = New Drawing.Bitmap(memImage)
+          memImage.Dispose()
+          memImage = Nothing
         End If
       Catch e As Exception
         MsgBox(e.Message)
@@ -655,6 +665,7 @@ Public Class CUtilityGCF
         tex.m_height = wHeight
         tex.m_width = wWidth
       Catch e As Exception
+        UTILITY.ConsoleMessage("Unable to read the texture header of " & tex.m_name & ": " & e.Message, EConsoleMessageType.Warning)
       Finally
         If br IsNot Nothing Then br.Close()
         If fs IsNot Nothing Then fs.Close()

@@ -87,7 +87,7 @@ Public Class CUtilityPAK
             Dim writer As BinaryWriter = Nothing
             'the closed file...
             Dim info As FileInfo = New FileInfo(fileName)
-            cacheName = Globals.g_InstallDirectory & "\cache\" & info.Name.Replace(info.Extension, ".cache")
+            cacheName = Globals.g_InstallDirectory & "\cache\" & Path.ChangeExtension(info.Name, ".cache")
             Try
                 fStream = New FileStream(cacheName, FileMode.Create, FileAccess.Write)
                 writer = New BinaryWriter(fStream)
@@ -105,15 +105,15 @@ Public Class CUtilityPAK
                 Next
 
             Catch ex As Exception
+                'The directory itself has loaded, so a cache that can't be written is no failure.
                 sError = ex.Message
-                success = False
             Finally
                 'Close the WRITER.
                 If Not writer Is Nothing Then
                     writer.Close()
-                    'Make the CACHE FILE the same DATE as the PAK we were caching.
+                    'Make the CACHE FILE the same DATE as the PAK we were caching, only when it was written whole.
                     Dim newInfo As FileInfo = New FileInfo(cacheName)
-                    newInfo.LastWriteTime = info.LastWriteTime
+                    If sError = "" Then newInfo.LastWriteTime = info.LastWriteTime
                 End If
             End Try
         End If

@@ -112,7 +112,7 @@ Public Class CUtilityWAD
             Dim writer As BinaryWriter = Nothing
             'the closed file...
             Dim info As FileInfo = New FileInfo(fileName)
-            cacheName = Globals.g_InstallDirectory & "\cache\" & info.Name.Replace(info.Extension, ".cache")
+            cacheName = Globals.g_InstallDirectory & "\cache\" & Path.ChangeExtension(info.Name, ".cache")
             Try
                 fStream = New FileStream(cacheName, FileMode.Create, FileAccess.Write)
                 writer = New BinaryWriter(fStream)
@@ -130,15 +130,15 @@ Public Class CUtilityWAD
                 Next
 
             Catch ex As Exception
+                'The directory itself has loaded, so a cache that can't be written is no failure.
                 sError = ex.Message
-                success = False
             Finally
                 'Close the WRITER.
                 If Not writer Is Nothing Then
                     writer.Close()
-                    'Make the CACHE FILE the same DATE as the WAD we were caching.
+                    'Make the CACHE FILE the same DATE as the WAD we were caching, only when it was written whole.
                     Dim newInfo As FileInfo = New FileInfo(cacheName)
-                    newInfo.LastWriteTime = info.LastWriteTime
+                    If sError = "" Then newInfo.LastWriteTime = info.LastWriteTime
                 End If
             End Try
         End If
@@ -253,13 +253,17 @@ Public Class CUtilityWAD
             Next
             'Seek to data...
             myFileStream.Position = CLng(renderStartIndex)
-            For index = 0 To (myMaterial.m_width * myMaterial.m_height)
+            For index = 0 To (myMaterial.m_width * myMaterial.m_height) - 1
                 Dim b As Byte = bFile.ReadByte()
                 reader.Write(b)
             Next
 
             'SIZE THUMBNAIL.
-            myImage = Image.FromStream(MemStream)
+            'A copy, read from the start, since an image read from a stream needs the stream, which is closed below.
+            MemStream.Position = 0
+            Dim streamImage As Image = Image.FromStream(MemStream)
+            myImage = New Bitmap(streamImage)
+            streamImage.Dispose()
             'Ensure FLIPPED SO PIXELS MAP DIRECT IN DIRECT3D MODE (which possibly isn't properly supported under NVidia cards).
             myImage.RotateFlip(RotateFlipType.RotateNoneFlipY) ' RotateNoneFlipY
 
@@ -285,7 +289,9 @@ Public Class CUtilityWAD
             End If
 
             If createThumbnail And success Then
+                Dim fullImage As Image = myImage
                 myImage = myImage.GetThumbnailImage(CInt(actualWidth * scaleFactor), CInt(actualHeight * scaleFactor), Nothing, IntPtr.Zero)
+                fullImage.Dispose()
             End If
 
         Catch ex As Exception
@@ -318,6 +324,9 @@ Public Class CUtilityWAD
         For Each myByte In bytes
             If myByte <> 0 Then
                 myString &= Chr(myByte)
+            Else
+                'END OF STRING.
+                Exit For
             End If
         Next
         Return myString
