@@ -99,6 +99,56 @@ Public Class BreakoutTests
         Assert.True(Ball().m_velocity.Y < 0)
         Assert.True(Ball().m_velocity.Z > 0)
         Assert.Equal(400, Ball().m_velocity.Length, 1)
+
+        ' Straight up it is opened out to one side, not made NaN.
+        Aim(New Vector3(0, 0, -100), New Vector3(0, 0, 1))
+        Frame()
+        Assert.True(Ball().m_velocity.Y > 0)
+        Assert.True(Ball().m_velocity.Z > 0)
+        Assert.Equal(400, Ball().m_velocity.Length, 1)
+    End Sub
+
+    <Fact>
+    Public Sub ANearlySidewaysBallKeepsItsSideAndDirection()
+        StartLevel()
+
+        ' Right and slightly down in open space: the path is steepened, still right and down.
+        Aim(New Vector3(0, 0, -100), New Vector3(0, 1, -0.1))
+        Frame()
+        Assert.True(Ball().m_velocity.Y > 0)
+        Assert.True(Ball().m_velocity.Z < 0)
+        Assert.Equal(400, Ball().m_velocity.Length, 1)
+
+        ' Exactly sideways it is steepened too, not made NaN.
+        Aim(New Vector3(0, 0, -100), New Vector3(0, -1, 0))
+        Frame()
+        Assert.True(Ball().m_velocity.Y < 0)
+        Assert.True(Ball().m_velocity.Z > 0)
+        Assert.Equal(400, Ball().m_velocity.Length, 1)
+    End Sub
+
+    <Fact>
+    Public Sub TheBigPaddleAndTheGunsLastTenSeconds()
+        StartLevel()
+        m_game.GivePlayerPowerup(EPowerUpType.BigPaddle)
+        m_game.GivePlayerPowerup(EPowerUpType.GunsAkimbo)
+
+        ' The ball is kept circling in open space so that no life is lost meanwhile.
+        Dim endTime As Single = G.g_elapsedTime + 9.9F
+        While G.g_elapsedTime < endTime
+            Aim(New Vector3(0, 0, -100), New Vector3(0, 0.3, 1))
+            Frame()
+        End While
+        Assert.Equal(3.0F, GetField(Of Single)("m_paddleScale"))
+        Assert.True(GetField(Of Boolean)("m_weaponActive"))
+
+        For i As Integer = 1 To 10
+            Aim(New Vector3(0, 0, -100), New Vector3(0, 0.3, 1))
+            Frame()
+        Next
+        Assert.Equal(ELevelState.Running, m_game.LevelState)
+        Assert.Equal(1.5F, GetField(Of Single)("m_paddleScale"))
+        Assert.False(GetField(Of Boolean)("m_weaponActive"))
     End Sub
 
     <Fact>
