@@ -148,6 +148,34 @@ Public Class InvadersTests
     End Sub
 
     <Fact>
+    Public Sub ACitizenOnTheTongueWhenTheBarnacleDiesFallsOff()
+        StartRound(1.1F)
+        ' A citizen standing still under the barnacle, left of the grid, which marches right.
+        SetField("m_playerPosition", New Vector3(0, -420, PlayerPosition().Z))
+        Dim citizen As New CCitizen(ECitizenBody.Male1, New Vector3(0, -420, -316))
+        SetField("m_citizen", citizen)
+        SetField("m_citizenRemoveTime", 1000.0F)
+        SetField("m_citizenNextCleaverTime", 1000.0F)
+        m_game.OnKeyDown(New KeyEventArgs(Keys.F))
+        Frame()
+        m_game.OnKeyUp(New KeyEventArgs(Keys.F))
+        While citizen.m_citizenStatus = ECitizenStatus.WaitingForTheBus
+            Frame()
+        End While
+        Frame()
+        CleaverAtBarnacle()
+        Frame()
+        Frame()
+        Assert.Equal(ELevelState.PlayerKilled, m_game.LevelState)
+
+        ' He drops from the tongue and falls off the screen.
+        Assert.True(citizen.m_affectedByGravity)
+        RunFor(3)
+        Assert.True(citizen.m_Position.Z < -400)
+        Assert.Null(GetField(Of CCitizen)("m_citizen"))
+    End Sub
+
+    <Fact>
     Public Sub LosingTheLastLifeEndsTheGame()
         StartRound(1.1F)
         SetField("m_playerExtraLives", 0)
