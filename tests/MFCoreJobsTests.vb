@@ -94,6 +94,33 @@ Public Class MFCoreJobsTests
         Assert.Equal(pakName, cached.FileName)
         Assert.Equal(2, cached.m_directory.Count)
         Assert.Equal("IDSP", Text(cached.GetMemoryStreamFromFileName("sprites/glow.spr")))
+
+        ' Without a cache folder the directory still loads; only the cache is not written.
+        Directory.Delete(Path.Combine(m_folder, "cache"), True)
+        Assert.True(New CUtilityPAK().LoadDirectoryFromPAK(pakName, sError))
+    End Sub
+
+    <Fact>
+    Public Sub WadTextureNameEndsAtItsNullByte()
+        ' "WAD3", one entry, its directory at 12: the texture's offset, 12 bytes of sizes and type,
+        ' a 16-byte name; then the texture at 44: a name, width and height 1, four offsets, a pixel.
+        Dim fileName As String = Path.Combine(m_folder, "textures.wad")
+        Using writer As New BinaryWriter(File.Create(fileName))
+            writer.Write(System.Text.Encoding.ASCII.GetBytes("WAD3"))
+            writer.Write(1)
+            writer.Write(12)
+            writer.Write(44)
+            writer.Write(New Byte(11) {})
+            writer.Write(System.Text.Encoding.ASCII.GetBytes("brick" & ChrW(0) & "leftover12"))
+            writer.Write(New Byte(15) {})
+            writer.Write(1)
+            writer.Write(1)
+            writer.Write(New Byte(16) {})
+        End Using
+        Dim wad As New CUtilityWAD
+        Dim args() As Object = {fileName, ""}
+        Assert.True(CBool(GetType(CUtilityWAD).GetMethod("LoadDirectoryFromWAD", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(wad, args)), CStr(args(1)))
+        Assert.Equal({"brick"}, wad.m_materials.Keys.ToArray())
     End Sub
 
     <Fact>
