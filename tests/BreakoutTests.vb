@@ -39,6 +39,18 @@ Public Class BreakoutTests
         Ball().m_velocity = 400 * Vector3.Normalize(direction)
     End Sub
 
+    ''' <summary>
+    ''' A ball sent along direction in open space, below the blocks, for one frame: its path then
+    ''' leans to the side of sideSign (Y) and heads the way of upSign (Z), at the ball's speed.
+    ''' </summary>
+    Private Sub OneFrameLeansAndHeads(ByVal direction As Vector3, ByVal sideSign As Integer, ByVal upSign As Integer)
+        Aim(New Vector3(0, 0, -100), direction)
+        Frame()
+        Assert.Equal(sideSign, Math.Sign(Ball().m_velocity.Y))
+        Assert.Equal(upSign, Math.Sign(Ball().m_velocity.Z))
+        Assert.Equal(400, Ball().m_velocity.Length, 1)
+    End Sub
+
     '---------------------------------------------------------------------
     ' tests
     '---------------------------------------------------------------------
@@ -94,18 +106,10 @@ Public Class BreakoutTests
         StartLevel()
 
         ' Up and slightly to the left in open space: the path is opened out, not turned back.
-        Aim(New Vector3(0, 0, -100), New Vector3(0, -0.05, 1))
-        Frame()
-        Assert.True(Ball().m_velocity.Y < 0)
-        Assert.True(Ball().m_velocity.Z > 0)
-        Assert.Equal(400, Ball().m_velocity.Length, 1)
+        OneFrameLeansAndHeads(New Vector3(0, -0.05, 1), -1, 1)
 
         ' Straight up it is opened out to one side, not made NaN.
-        Aim(New Vector3(0, 0, -100), New Vector3(0, 0, 1))
-        Frame()
-        Assert.True(Ball().m_velocity.Y > 0)
-        Assert.True(Ball().m_velocity.Z > 0)
-        Assert.Equal(400, Ball().m_velocity.Length, 1)
+        OneFrameLeansAndHeads(New Vector3(0, 0, 1), 1, 1)
     End Sub
 
     <Fact>
@@ -113,18 +117,10 @@ Public Class BreakoutTests
         StartLevel()
 
         ' Right and slightly down in open space: the path is steepened, still right and down.
-        Aim(New Vector3(0, 0, -100), New Vector3(0, 1, -0.1))
-        Frame()
-        Assert.True(Ball().m_velocity.Y > 0)
-        Assert.True(Ball().m_velocity.Z < 0)
-        Assert.Equal(400, Ball().m_velocity.Length, 1)
+        OneFrameLeansAndHeads(New Vector3(0, 1, -0.1), 1, -1)
 
         ' Exactly sideways it is steepened too, not made NaN.
-        Aim(New Vector3(0, 0, -100), New Vector3(0, -1, 0))
-        Frame()
-        Assert.True(Ball().m_velocity.Y < 0)
-        Assert.True(Ball().m_velocity.Z > 0)
-        Assert.Equal(400, Ball().m_velocity.Length, 1)
+        OneFrameLeansAndHeads(New Vector3(0, -1, 0), -1, 1)
     End Sub
 
     <Fact>

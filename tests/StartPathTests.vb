@@ -19,6 +19,20 @@ Public Class StartPathTests
     End Sub
 
     ''' <summary>
+    ''' The program set up and the invaders level loaded with text in it replaced by replacement.
+    ''' </summary>
+    Private Shared Function LoadInvaders(ByVal text As String, ByVal replacement As String) As CWorld
+        SetUpGlobals()
+        Dim sError As String = ""
+        Dim level As String = File.ReadAllText(Path.Combine(ProgramFolder, "levels", "invaders.vmf"))
+        Dim fileName As String = TempFile(level.Replace(text, replacement))
+        Dim world As New CWorld
+        Assert.True(world.LoadMap(fileName, sError), sError)
+        File.Delete(fileName)
+        Return world
+    End Function
+
+    ''' <summary>
     ''' A sphere of radius 16 at position, moving at velocity, as the player is checked.
     ''' </summary>
     Private Shared Function Sphere(ByVal position As Vector3, ByVal velocity As Vector3) As CPlayer
@@ -57,12 +71,7 @@ Public Class StartPathTests
 
     <Fact>
     Public Sub FacesGetTheirMaterialsTexturesFromTheArchivesAndAnUnknownMaterialNone()
-        SetUpGlobals()
-        Dim sError As String = ""
-        Dim level As String = File.ReadAllText(Path.Combine(ProgramFolder, "levels", "invaders.vmf"))
-        Dim fileName As String = TempFile(level.Replace("invaders/floor", "invaders/nosuchmaterial"))
-        Dim world As New CWorld
-        Assert.True(world.LoadMap(fileName, sError), sError)
+        Dim world As CWorld = LoadInvaders("invaders/floor", "invaders/nosuchmaterial")
 
         ' The walls are world brushes, the doors brush entities.
         Assert.NotNull(world.GetTexture(CFace.m_textureNames.IndexOf("TOOLS/TOOLSBLACK")))
@@ -74,12 +83,7 @@ Public Class StartPathTests
 
     <Fact>
     Public Sub ADoorThatMovesDownOpensByItsHeightLessTheLip()
-        SetUpGlobals()
-        Dim sError As String = ""
-        Dim level As String = File.ReadAllText(Path.Combine(ProgramFolder, "levels", "invaders.vmf"))
-        Dim fileName As String = TempFile(level.Replace("""movedir"" ""0 0 0""", """movedir"" ""0 180 0"""))
-        Dim world As New CWorld
-        Assert.True(world.LoadMap(fileName, sError), sError)
+        Dim world As CWorld = LoadInvaders("""movedir"" ""0 0 0""", """movedir"" ""0 180 0""")
 
         ' The door is 112 units high with a lip of 8.
         Dim door As CFuncDoorSliding = CType(G.g_ObjectManager.GetObject("door_left"), CFuncDoorSliding)
@@ -92,7 +96,6 @@ Public Class StartPathTests
         AssertNear(door.Origin - New Vector3(0, 0, 104), door.m_Position)
         world.Dispose()
         G.g_ObjectManager.PurgeAllObjects()
-        File.Delete(fileName)
     End Sub
 
     <Fact>
