@@ -32,7 +32,7 @@ Public Class CAcetyleneTank
             m_graphicsLoaded = True
             m_model = CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_acetylene_tank"), 0, g_Device, modelFile)
             If modelFile <> "" Then
-                g_Console.AddMessage("mdl_acetylene_tank model: " & modelFile, EConsoleMessageType.ERRORMSG)
+                g_Console.AddMessage("mdl_acetylene_tank model: " & modelFile, EConsoleMessageType.Error)
                 m_graphicsLoaded = False
             End If
 
@@ -42,7 +42,7 @@ Public Class CAcetyleneTank
                 modelFile = ""
                 m_gibModels(i) = CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_acetylene_tank_chunk" & (i + 1).ToString), 0, g_Device, modelFile)
                 If modelFile <> "" Then
-                    g_Console.AddMessage("mdl_acetylene_tank_chunk" & (i + 1).ToString & " model: " & modelFile, EConsoleMessageType.ERRORMSG)
+                    g_Console.AddMessage("mdl_acetylene_tank_chunk" & (i + 1).ToString & " model: " & modelFile, EConsoleMessageType.Error)
                     m_graphicsLoaded = False
                 End If
             Next

@@ -57,16 +57,16 @@ Public Class CBarnacleBarf
         ' every model loaded.
         m_graphicsLoaded = True
         m_models(0) = MFCore.CMediaLibrary.CreateNewModelByName("models/gibs/hgibs_rib.mdl", 0, g_Device, errortext)
-        If errortext <> "" Then g_Console.AddMessage("barnacle barf: " & errortext, MFCore.EConsoleMessageType.MSGTYPE_ERROR) : m_graphicsLoaded = False
+        If errortext <> "" Then g_Console.AddMessage("barnacle barf: " & errortext, MFCore.EConsoleMessageType.Error) : m_graphicsLoaded = False
         errortext = ""
         m_models(1) = MFCore.CMediaLibrary.CreateNewModelByName("models/gibs/hgibs.mdl", 0, g_Device, errortext)
-        If errortext <> "" Then g_Console.AddMessage("barnacle barf: " & errortext, MFCore.EConsoleMessageType.MSGTYPE_ERROR) : m_graphicsLoaded = False
+        If errortext <> "" Then g_Console.AddMessage("barnacle barf: " & errortext, MFCore.EConsoleMessageType.Error) : m_graphicsLoaded = False
         errortext = ""
         m_models(2) = MFCore.CMediaLibrary.CreateNewModelByName("models/gibs/hgibs_scapula.mdl", 0, g_Device, errortext)
-        If errortext <> "" Then g_Console.AddMessage("barnacle barf: " & errortext, MFCore.EConsoleMessageType.MSGTYPE_ERROR) : m_graphicsLoaded = False
+        If errortext <> "" Then g_Console.AddMessage("barnacle barf: " & errortext, MFCore.EConsoleMessageType.Error) : m_graphicsLoaded = False
         errortext = ""
         m_models(3) = MFCore.CMediaLibrary.CreateNewModelByName("models/gibs/hgibs_spine.mdl", 0, g_Device, errortext)
-        If errortext <> "" Then g_Console.AddMessage("barnacle barf: " & errortext, MFCore.EConsoleMessageType.MSGTYPE_ERROR) : m_graphicsLoaded = False
+        If errortext <> "" Then g_Console.AddMessage("barnacle barf: " & errortext, MFCore.EConsoleMessageType.Error) : m_graphicsLoaded = False
 
     End Sub
 

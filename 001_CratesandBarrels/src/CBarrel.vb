@@ -80,22 +80,22 @@ Public Class CBarrel
         Dim errortext As String = ""
         m_graphicsLoaded = True
         m_modelPlain = MFCore.CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_barrel_plain"), 0, g_Device, errortext)
-        If errortext <> "" Then g_Console.AddMessage("mdl_barrel_plain model: " & errortext, MFCore.EConsoleMessageType.MSGTYPE_ERROR) : m_graphicsLoaded = False
+        If errortext <> "" Then g_Console.AddMessage("mdl_barrel_plain model: " & errortext, MFCore.EConsoleMessageType.Error) : m_graphicsLoaded = False
 
         errortext = ""
         m_modelExplosive = MFCore.CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_barrel_explosive"), 0, g_Device, errortext)
-        If errortext <> "" Then g_Console.AddMessage("mdl_barrel_explosive model: " & errortext, MFCore.EConsoleMessageType.MSGTYPE_ERROR) : m_graphicsLoaded = False
+        If errortext <> "" Then g_Console.AddMessage("mdl_barrel_explosive model: " & errortext, MFCore.EConsoleMessageType.Error) : m_graphicsLoaded = False
 
         errortext = ""
         m_modelBlue = MFCore.CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_barrel_blue"), 0, g_Device, errortext)
-        If errortext <> "" Then g_Console.AddMessage("mdl_barrel_blue model: " & errortext, MFCore.EConsoleMessageType.MSGTYPE_ERROR) : m_graphicsLoaded = False
+        If errortext <> "" Then g_Console.AddMessage("mdl_barrel_blue model: " & errortext, MFCore.EConsoleMessageType.Error) : m_graphicsLoaded = False
 
         ' Suffixes a to e select the five chunk models, in the order the gibs are spawned.
         Dim charIndex() As String = New String() {"a", "b", "c", "d", "e"}
         For n As Integer = 0 To 4
             errortext = ""
             m_gibModels(n) = MFCore.CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_barrel_chunk01" & charIndex(n)), 0, g_Device, errortext)
-            If errortext <> "" Then g_Console.AddMessage("mdl_barrel_gibs01" & charIndex(n) & " model: " & errortext, MFCore.EConsoleMessageType.MSGTYPE_ERROR) : m_graphicsLoaded = False
+            If errortext <> "" Then g_Console.AddMessage("mdl_barrel_gibs01" & charIndex(n) & " model: " & errortext, MFCore.EConsoleMessageType.Error) : m_graphicsLoaded = False
         Next
     End Sub
 

@@ -681,7 +681,7 @@ Partial Class CBreakout
                     g_ObjectManager.AddObject(New CPeanutGallery(False))
                     'attempt to insert blocks, if failure then interrupt
                     If FillBlocks(m_level) = False Then
-                        g_Console.AddMessage("Unable to find breakout level: " & m_level.ToString, MFCore.EConsoleMessageType.WARNING)
+                        g_Console.AddMessage("Unable to find breakout level: " & m_level.ToString, MFCore.EConsoleMessageType.Warning)
                         m_idealLevelState = ELevelState.PlayerFailed
                         ' Think recomputes the ideal state from the level state and the interrupt,
                         ' so both are set for it to end the game rather than ask for this level

@@ -33,7 +33,7 @@ Public Class CBreenBust
             CBreenBust.m_graphicsLoaded = True
             CBreenBust.m_model = CMediaLibrary.CreateNewModelByName(My.Globals.g_config.GetModelPath("mdl_breenbust"), ECullBackFaces.CULLBACKFACES, My.Globals.g_Device, loadError)
             If (loadError <> "") Then
-                My.Globals.g_Console.AddMessage(("mdl_breenbust model: " + loadError), EConsoleMessageType.CONSOLE_ERROR)
+                My.Globals.g_Console.AddMessage(("mdl_breenbust model: " + loadError), EConsoleMessageType.Error)
                 CBreenBust.m_graphicsLoaded = False
             End If
             Dim i As Integer = 0
@@ -42,7 +42,7 @@ Public Class CBreenBust
                 ' the seven slots of m_gibModels.
                 CBreenBust.m_gibModels(i) = CMediaLibrary.CreateNewModelByName(My.Globals.g_config.GetModelPath(("mdl_breenbust_gibs" + CType((i + 1), String))), ECullBackFaces.CULLBACKFACES, My.Globals.g_Device, loadError)
                 If (loadError <> "") Then
-                    My.Globals.g_Console.AddMessage((("mdl_breenbust_gibs" + CType((i + 1), String)) + " model: " + loadError), EConsoleMessageType.CONSOLE_ERROR)
+                    My.Globals.g_Console.AddMessage((("mdl_breenbust_gibs" + CType((i + 1), String)) + " model: " + loadError), EConsoleMessageType.Error)
                     CBreenBust.m_graphicsLoaded = False
                 End If
                 i = (i + 1)

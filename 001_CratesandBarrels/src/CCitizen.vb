@@ -49,44 +49,44 @@ Public Class CCitizen
             CCitizen.m_graphicsLoaded = True
             CCitizen.m_models(0) = CMediaLibrary.CreateNewModelByName("models/humans/group01/female_01.mdl", ECullBackFaces.CANCOLLIDE, My.Globals.g_Device, loadError)
             If (loadError <> "") Then
-                My.Globals.g_Console.AddMessage(("Female1 model: " + loadError), EConsoleMessageType.CONSOLE_ERROR)
+                My.Globals.g_Console.AddMessage(("Female1 model: " + loadError), EConsoleMessageType.Error)
                 CCitizen.m_graphicsLoaded = False
             End If
             CCitizen.m_models(1) = CMediaLibrary.CreateNewModelByName("models/humans/group01/male_01.mdl", ECullBackFaces.CANCOLLIDE, My.Globals.g_Device, loadError)
             If (loadError <> "") Then
-                My.Globals.g_Console.AddMessage(("Male1 model: " + loadError), EConsoleMessageType.CONSOLE_ERROR)
+                My.Globals.g_Console.AddMessage(("Male1 model: " + loadError), EConsoleMessageType.Error)
                 CCitizen.m_graphicsLoaded = False
             End If
             CCitizen.m_models(2) = CMediaLibrary.CreateNewModelByName("models/humans/group02/female_01.mdl", ECullBackFaces.CANCOLLIDE, My.Globals.g_Device, loadError)
             If (loadError <> "") Then
-                My.Globals.g_Console.AddMessage(("Female2 model: " + loadError), EConsoleMessageType.CONSOLE_ERROR)
+                My.Globals.g_Console.AddMessage(("Female2 model: " + loadError), EConsoleMessageType.Error)
                 CCitizen.m_graphicsLoaded = False
             End If
             CCitizen.m_models(3) = CMediaLibrary.CreateNewModelByName("models/humans/group02/male_04.mdl", ECullBackFaces.CANCOLLIDE, My.Globals.g_Device, loadError)
             If (loadError <> "") Then
-                My.Globals.g_Console.AddMessage(("Male2 model: " + loadError), EConsoleMessageType.CONSOLE_ERROR)
+                My.Globals.g_Console.AddMessage(("Male2 model: " + loadError), EConsoleMessageType.Error)
                 CCitizen.m_graphicsLoaded = False
             End If
             ' Destroyed picks among these four gibs with Random(0, 3), which must stay inside
             ' the 0 to 3 range of m_gibs.
             CCitizen.m_gibs(0) = CMediaLibrary.CreateNewModelByName("models/gibs/hgibs_rib.mdl", ECullBackFaces.CULLBACKFACES, My.Globals.g_Device, loadError)
             If (loadError <> "") Then
-                My.Globals.g_Console.AddMessage(("citizen gib: " + loadError), EConsoleMessageType.CONSOLE_ERROR)
+                My.Globals.g_Console.AddMessage(("citizen gib: " + loadError), EConsoleMessageType.Error)
                 CCitizen.m_graphicsLoaded = False
             End If
             CCitizen.m_gibs(1) = CMediaLibrary.CreateNewModelByName("models/gibs/hgibs.mdl", ECullBackFaces.CULLBACKFACES, My.Globals.g_Device, loadError)
             If (loadError <> "") Then
-                My.Globals.g_Console.AddMessage(("citizen gib: " + loadError), EConsoleMessageType.CONSOLE_ERROR)
+                My.Globals.g_Console.AddMessage(("citizen gib: " + loadError), EConsoleMessageType.Error)
                 CCitizen.m_graphicsLoaded = False
             End If
             CCitizen.m_gibs(2) = CMediaLibrary.CreateNewModelByName("models/gibs/hgibs_scapula.mdl", ECullBackFaces.CULLBACKFACES, My.Globals.g_Device, loadError)
             If (loadError <> "") Then
-                My.Globals.g_Console.AddMessage(("citizen gib: " + loadError), EConsoleMessageType.CONSOLE_ERROR)
+                My.Globals.g_Console.AddMessage(("citizen gib: " + loadError), EConsoleMessageType.Error)
                 CCitizen.m_graphicsLoaded = False
             End If
             CCitizen.m_gibs(3) = CMediaLibrary.CreateNewModelByName("models/gibs/hgibs_spine.mdl", ECullBackFaces.CULLBACKFACES, My.Globals.g_Device, loadError)
             If (loadError <> "") Then
-                My.Globals.g_Console.AddMessage(("citizen gib: " + loadError), EConsoleMessageType.CONSOLE_ERROR)
+                My.Globals.g_Console.AddMessage(("citizen gib: " + loadError), EConsoleMessageType.Error)
                 CCitizen.m_graphicsLoaded = False
             End If
         End If

@@ -33,7 +33,7 @@ Public Class CCleaver
             CCleaver.m_graphicsLoaded = True
             CCleaver.m_model = MFCore.CMediaLibrary.CreateNewModelByName("models/props_lab/cleaver.mdl", MFCore.ECullBackFaces.CULLBACKFACES, My.Globals.g_Device, loadError)
             If (loadError <> "") Then
-                My.Globals.g_Console.AddMessage(("cleaver: " + loadError), MFCore.EConsoleMessageType.CONSOLE_ERROR)
+                My.Globals.g_Console.AddMessage(("cleaver: " + loadError), MFCore.EConsoleMessageType.Error)
                 CCleaver.m_graphicsLoaded = False
             End If
         End If

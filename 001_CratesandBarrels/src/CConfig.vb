@@ -112,7 +112,7 @@ Public Class CConfig
         If m_skillSettings.ContainsKey(name) Then
             Return m_skillSettings.Item(name)
         End If
-        g_Console.AddMessage("No such skill setting: " & name, EConsoleMessageType.Failure)
+        g_Console.AddMessage("No such skill setting: " & name, EConsoleMessageType.Error)
         Return 0
     End Function
 
@@ -139,9 +139,9 @@ Public Class CConfig
             Dim currentDialogue As Dialogue = Nothing
             While shit IsNot Nothing
                 Select Case f_LineType(shit)
-                    Case EConfigLineType.Blank
+                    Case EConfigLineType.Empty
                     Case EConfigLineType.Comment
-                    Case EConfigLineType.Normal
+                    Case EConfigLineType.Entry
                         ' A value that itself contains "=" gives more than two parts, so the line
                         ' is rejected.
                         Dim sMain() As String = shit.Split({"="c})
@@ -156,26 +156,26 @@ Public Class CConfig
                             Select Case mode
                                 Case EMode.Model
                                     If m_modelPaths.ContainsKey(sProp) = True Then
-                                        g_Console.AddMessage("Duplicate entry in configuration file at line number " & nCurrentLine, EConsoleMessageType.Failure)
+                                        g_Console.AddMessage("Duplicate entry in configuration file at line number " & nCurrentLine, EConsoleMessageType.Error)
                                     Else
                                         m_modelPaths.Add(sProp, sVal)
                                     End If
 
                                 Case EMode.SkillSetting
                                     If m_skillSettings.ContainsKey(sProp) = True Then
-                                        g_Console.AddMessage("Duplicate entry in configuration file at line number " & nCurrentLine, EConsoleMessageType.Failure)
+                                        g_Console.AddMessage("Duplicate entry in configuration file at line number " & nCurrentLine, EConsoleMessageType.Error)
                                     Else
                                         Dim f As Single = 0
                                         If Single.TryParse(sVal, f) = True Then
                                             m_skillSettings.Add(sProp, f)
                                         Else
-                                            g_Console.AddMessage(sProp & " invalid: must be single data type - line number " & nCurrentLine, EConsoleMessageType.Failure)
+                                            g_Console.AddMessage(sProp & " invalid: must be single data type - line number " & nCurrentLine, EConsoleMessageType.Error)
                                         End If
                                     End If
 
                                 Case EMode.Sound
                                     If m_sounds.ContainsKey(sProp) = True Then
-                                        g_Console.AddMessage("Duplicate entry in configuration file at line number " & nCurrentLine, EConsoleMessageType.Failure)
+                                        g_Console.AddMessage("Duplicate entry in configuration file at line number " & nCurrentLine, EConsoleMessageType.Error)
                                     Else
                                         Dim path As String
                                         Dim startPos As Integer = 0
@@ -258,7 +258,7 @@ Public Class CConfig
                                         ' "<dialogue>" heading.
                                         currentDialogue.utterances.Add(newUtterance)
                                     Else
-                                        g_Console.AddMessage("Bad dialogue in configuration file at line number " & nCurrentLine, EConsoleMessageType.Failure)
+                                        g_Console.AddMessage("Bad dialogue in configuration file at line number " & nCurrentLine, EConsoleMessageType.Error)
                                     End If
 
 
@@ -266,7 +266,7 @@ Public Class CConfig
 
                             End Select
                         End If
-                    Case EConfigLineType.Heading
+                    Case EConfigLineType.Tag
                         ' The whole untrimmed line is compared. A heading with extra spaces falls
                         ' to Case Else, and values are not stored until the next known heading.
                         Select Case shit.ToLower
@@ -287,7 +287,7 @@ Public Class CConfig
                             Case Else
                                 mode = EMode.None
                         End Select
-                    Case EConfigLineType.Faulty
+                    Case EConfigLineType.Unknown
                         g_Console.AddMessage("Error in configuration file at line number " & nCurrentLine, EConsoleMessageType.Warning)
                 End Select
 
@@ -307,13 +307,13 @@ Public Class CConfig
     End Function
 
     Private Function f_LineType(ByVal sLine As String) As EConfigLineType
-        If sLine.Length = 0 Then Return EConfigLineType.Blank
+        If sLine.Length = 0 Then Return EConfigLineType.Empty
         ' Checks run in this order, so any line containing "//" is a comment even if it has "=". A
         ' line with both "=" and angle brackets is read as a setting.
         If sLine.IndexOf("//") > -1 Then Return EConfigLineType.Comment
-        If sLine.IndexOf("=") > -1 Then Return EConfigLineType.Normal
-        If sLine.IndexOf("<") > -1 AndAlso sLine.IndexOf(">") > -1 Then Return EConfigLineType.Heading
-        Return EConfigLineType.Faulty
+        If sLine.IndexOf("=") > -1 Then Return EConfigLineType.Entry
+        If sLine.IndexOf("<") > -1 AndAlso sLine.IndexOf(">") > -1 Then Return EConfigLineType.Tag
+        Return EConfigLineType.Unknown
     End Function
 
 
@@ -371,7 +371,7 @@ Public Class CConfig
             m_dialogues.AddRange(dScratch)
             m_dialogueCount = dCountScratch
         Else
-            g_Console.AddMessage("Config file reloaded successfully", EConsoleMessageType.Success)
+            g_Console.AddMessage("Config file reloaded successfully", EConsoleMessageType.Normal)
         End If
 
         modelScratch.Clear()

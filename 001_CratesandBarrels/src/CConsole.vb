@@ -108,30 +108,30 @@ Public Class CConsole
     ''' </summary>
     Private Sub handler(ByVal message As String, ByVal classification As EConsoleMessageType) Handles m_messageSub.Event_ConsoleMessage
         Select Case classification
-            Case EConsoleMessageType.command
+            Case EConsoleMessageType.Command
                 Add("=>" & message, C_COMMANDTEXT)
-            Case EConsoleMessageType.err
+            Case EConsoleMessageType.Error
                 Add("ERROR: " & message, C_ERRORTEXT)
-            Case EConsoleMessageType.normal
+            Case EConsoleMessageType.Normal
                 If message <> "" Then
                     Add(message, C_NORMALTEXT)
                 End If
-            Case EConsoleMessageType.warning
+            Case EConsoleMessageType.Warning
                 Add("Warning: " & message, C_WARNINGTEXT)
         End Select
     End Sub
 
     Friend Sub AddMessage(ByVal message As String, ByVal classification As EConsoleMessageType)
         Select Case classification
-            Case EConsoleMessageType.command
+            Case EConsoleMessageType.Command
                 Add("=>" & message, C_COMMANDTEXT)
-            Case EConsoleMessageType.err
+            Case EConsoleMessageType.Error
                 Add("Error: " & message, C_ERRORTEXT)
-            Case EConsoleMessageType.normal
+            Case EConsoleMessageType.Normal
                 If message <> "" Then
                     Add(message, C_NORMALTEXT)
                 End If
-            Case EConsoleMessageType.warning
+            Case EConsoleMessageType.Warning
                 Add("Warning: " & message, C_WARNINGTEXT)
         End Select
     End Sub
@@ -158,7 +158,7 @@ Public Class CConsole
                     'make the pointer the lowest command
                     m_recentCommandsPointer = m_recentCommands.Count
                     'display the command in the console
-                    AddMessage(enteredCommand, EConsoleMessageType.command)
+                    AddMessage(enteredCommand, EConsoleMessageType.Command)
                     TextBox_Command.Text = ""
                     'prevent key from propagating further (so calls aren't made to the console to add it)
                     e.Handled = True

@@ -98,19 +98,19 @@ Public Class CCrate
             ' if all twelve models loaded.
             m_graphicsLoaded = True
             m_model(ECrateType.basic) = CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_crate"), 0, g_Device, err)
-            If err <> "" Then g_Console.AddMessage("mdl_crate model: " & err, EConsoleMessageType.err) : m_graphicsLoaded = False
+            If err <> "" Then g_Console.AddMessage("mdl_crate model: " & err, EConsoleMessageType.Error) : m_graphicsLoaded = False
 
             err = ""
             m_model(ECrateType.damaged) = CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_crate_damaged"), 0, g_Device, err)
-            If err <> "" Then g_Console.AddMessage("mdl_crate_damaged model: " & err, EConsoleMessageType.err) : m_graphicsLoaded = False
+            If err <> "" Then g_Console.AddMessage("mdl_crate_damaged model: " & err, EConsoleMessageType.Error) : m_graphicsLoaded = False
 
             err = ""
             m_model(ECrateType.damagedMax) = CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_crate_damagedmax"), 0, g_Device, err)
-            If err <> "" Then g_Console.AddMessage("mdl_crate_damagedmax model: " & err, EConsoleMessageType.err) : m_graphicsLoaded = False
+            If err <> "" Then g_Console.AddMessage("mdl_crate_damagedmax model: " & err, EConsoleMessageType.Error) : m_graphicsLoaded = False
 
             err = ""
             m_model(ECrateType.large) = CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_crate_large"), 0, g_Device, err)
-            If err <> "" Then g_Console.AddMessage("mdl_crate_large model: " & err, EConsoleMessageType.err) : m_graphicsLoaded = False
+            If err <> "" Then g_Console.AddMessage("mdl_crate_large model: " & err, EConsoleMessageType.Error) : m_graphicsLoaded = False
 
             'load gib models
             For count As Integer = 0 To 7
@@ -118,7 +118,7 @@ Public Class CCrate
                 ' "mdl_crate_chunk01", count 7 gives "mdl_crate_chunk08".
                 err = ""
                 m_gibModels(count) = CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_crate_chunk0" & count + 1), 0, g_Device, err)
-                If err <> "" Then g_Console.AddMessage("mdl_crate_chunk0" & count + 1 & " model: " & err, EConsoleMessageType.err) : m_graphicsLoaded = False
+                If err <> "" Then g_Console.AddMessage("mdl_crate_chunk0" & count + 1 & " model: " & err, EConsoleMessageType.Error) : m_graphicsLoaded = False
 
             Next
 

@@ -99,17 +99,17 @@ Public Class CHeadCrab
             m_graphicsLoaded = True
             m_modelClassic = CMediaLibrary.CreateNewModelByName(My.Globals.g_config.GetModelPath("mdl_headcrab_classic"), EAnimationBuildingMethod.ANIMATION_METHOD_NONE, My.Globals.g_Device, sError)
             If sError <> "" Then
-                My.Globals.g_Console.AddMessage("mdl_headcrab_classic model: " + sError, EConsoleMessageType.CONSOLE_ERROR)
+                My.Globals.g_Console.AddMessage("mdl_headcrab_classic model: " + sError, EConsoleMessageType.Error)
                 m_graphicsLoaded = False
             End If
             m_modelFast = CMediaLibrary.CreateNewModelByName(My.Globals.g_config.GetModelPath("mdl_headcrab_fast"), EAnimationBuildingMethod.ANIMATION_METHOD_NONE, My.Globals.g_Device, sError)
             If sError <> "" Then
-                My.Globals.g_Console.AddMessage("mdl_headcrab_fast model: " + sError, EConsoleMessageType.CONSOLE_ERROR)
+                My.Globals.g_Console.AddMessage("mdl_headcrab_fast model: " + sError, EConsoleMessageType.Error)
                 m_graphicsLoaded = False
             End If
             m_modelBlack = CMediaLibrary.CreateNewModelByName(My.Globals.g_config.GetModelPath("mdl_headcrab_black"), EAnimationBuildingMethod.ANIMATION_METHOD_NONE, My.Globals.g_Device, sError)
             If sError <> "" Then
-                My.Globals.g_Console.AddMessage("mdl_headcrab_black model: " + sError, EConsoleMessageType.CONSOLE_ERROR)
+                My.Globals.g_Console.AddMessage("mdl_headcrab_black model: " + sError, EConsoleMessageType.Error)
                 m_graphicsLoaded = False
             End If
         End If

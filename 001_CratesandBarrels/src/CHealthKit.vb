@@ -48,7 +48,7 @@ Public Class CHealthKit
             m_graphicsLoaded = True
             m_model = CMediaLibrary.CreateNewModelByName(My.Globals.g_config.GetModelPath("mdl_healthkit"), EAnimationBuildingMethod.ANIMATION_METHOD_NONE, My.Globals.g_Device, sError)
             If sError <> "" Then
-                My.Globals.g_Console.AddMessage("mdl_healthkit model: " + sError, EConsoleMessageType.CONSOLE_ERROR)
+                My.Globals.g_Console.AddMessage("mdl_healthkit model: " + sError, EConsoleMessageType.Error)
                 m_graphicsLoaded = False
             End If
         End If

@@ -75,7 +75,7 @@ Public Class CItemCrate
             m_model = MFCore.CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_item_crate"), 0, g_Device, sError)
             If sError <> "" Then
                 ' error creating model
-                g_Console.AddMessage("mdl_item_crate model: " & sError, MFCore.EConsoleMessageType.error_message)
+                g_Console.AddMessage("mdl_item_crate model: " & sError, MFCore.EConsoleMessageType.Error)
                 m_graphicsLoaded = False
             End If
 
@@ -85,7 +85,7 @@ Public Class CItemCrate
             For idx As Integer = 0 To 6
                 m_gibModels(idx) = MFCore.CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_item_crate_chunk0" & CStr(gibNumbers(idx))), 0, g_Device, sError)
                 If sError <> "" Then
-                    g_Console.AddMessage("mdl_item_crate_chunk0" & CStr(gibNumbers(idx)) & " model: " & sError, MFCore.EConsoleMessageType.error_message)
+                    g_Console.AddMessage("mdl_item_crate_chunk0" & CStr(gibNumbers(idx)) & " model: " & sError, MFCore.EConsoleMessageType.Error)
                     m_graphicsLoaded = False
                 End If
             Next

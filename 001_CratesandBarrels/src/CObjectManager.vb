@@ -590,15 +590,15 @@ Public Class CObjectManager
             ' The object check comes first, then the spawn point in a brush, then the world. The
             ' object is added and spawned only if all three pass.
             If CheckCollisions(selectedObject, objHandle, vecHitPoint, vecHitNormal) Then
-                g_Console.AddMessage(objectClass & " would intersect another object", EConsoleMessageType.WARNING)
+                g_Console.AddMessage(objectClass & " would intersect another object", EConsoleMessageType.Warning)
             ElseIf g_world.IsSpawnPointInBrush(location) OrElse g_world.CheckCollisions(selectedObject, vecHitPoint, vecHitNormal) Then
-                g_Console.AddMessage(objectClass & " would intersect world", EConsoleMessageType.WARNING)
+                g_Console.AddMessage(objectClass & " would intersect world", EConsoleMessageType.Warning)
             Else                    'AOK! Add object to manager. And spawn
                 g_ObjectManager.AddObject(selectedObject)
                 selectedObject.Spawn()
             End If
         Else
-            g_Console.AddMessage("Unable to spawn objects of: " & objectClass, EConsoleMessageType.WARNING)
+            g_Console.AddMessage("Unable to spawn objects of: " & objectClass, EConsoleMessageType.Warning)
         End If
     End Sub
 

@@ -222,7 +222,7 @@ Public Class CPowerUp
 
             ' The logged error and cleared flag make constructors remove new power-ups.
             If error_path <> "" Then
-                g_Console.AddMessage("Could not load/find: " & error_path, MFCore.EConsoleMessageType.ERROR)
+                g_Console.AddMessage("Could not load/find: " & error_path, MFCore.EConsoleMessageType.Error)
                 m_graphicsLoaded = False
             End If
         End If

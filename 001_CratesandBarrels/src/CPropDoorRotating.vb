@@ -69,7 +69,7 @@ Public Class CPropDoorRotating
                 ' m_modelName unset.
                 new_model = MFCore.CMediaLibrary.CreateNewModelByName(modelName, 0, g_Device, errorString)
                 If errorString <> "" Then
-                    g_Console.AddMessage("prop_door_rotating: " & errorString, MFCore.EConsoleMessageType.ERROR)
+                    g_Console.AddMessage("prop_door_rotating: " & errorString, MFCore.EConsoleMessageType.Error)
                     m_BRemoveMe = True
                     Exit Sub
                 End If
@@ -216,7 +216,7 @@ Public Class CPropDoorRotating
                     m_swingOffset = New Vector3(x, y, 0) - m_Position
                     m_swingOffset.Z = 0
                 Catch ex As Exception
-                    g_Console.AddMessage("Invalid axis specified for entity: " & m_Properties.Item("axis"), EConsoleMessageType.WARNING)
+                    g_Console.AddMessage("Invalid axis specified for entity: " & m_Properties.Item("axis"), EConsoleMessageType.Warning)
                 End Try
             End If
         End If

@@ -20,7 +20,7 @@ Public Class CPropStatic
             ' On a load error the prop removes itself and nothing is cached, so a later prop with
             ' this name tries the load again.
             If err <> "" Then
-                g_Console.AddMessage("prop_static: " & err, EConsoleMessageType.WARNING_)
+                g_Console.AddMessage("prop_static: " & err, EConsoleMessageType.Warning)
                 m_BRemoveMe = True
                 Exit Sub
             End If

@@ -82,13 +82,13 @@ Public Class CRollerMine
 
             m_modelRetracted = CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_rollermine_retracted"), 0, g_Device, err)
             If err <> "" Then
-                g_Console.AddMessage("mdl_rollermine_retracted model: " & err, EConsoleMessageType.WARNING_)
+                g_Console.AddMessage("mdl_rollermine_retracted model: " & err, EConsoleMessageType.Warning)
                 m_graphicsLoaded = False
             End If
 
             m_modelDeployed = CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_rollermine_deployed"), 0, g_Device, err)
             If err <> "" Then
-                g_Console.AddMessage("mdl_rollermine_deployed model: " & err, EConsoleMessageType.WARNING_)
+                g_Console.AddMessage("mdl_rollermine_deployed model: " & err, EConsoleMessageType.Warning)
                 m_graphicsLoaded = False
             End If
 

@@ -417,7 +417,7 @@ Public Class CSoundManager
             m_soundIndex += 1
             Return (m_soundIndex - 1)
         Else
-            g_Console.AddMessage("Unknown sound: " & configName, EConsoleMessageType.CriticalError)
+            g_Console.AddMessage("Unknown sound: " & configName, EConsoleMessageType.Error)
 
             'failed
             Return (-1)
@@ -449,7 +449,7 @@ Public Class CSoundManager
             m_soundIndex += 1
             Return (m_soundIndex - 1)
         Else
-            g_Console.AddMessage("Unknown sound: " & configName, EConsoleMessageType.CriticalError)
+            g_Console.AddMessage("Unknown sound: " & configName, EConsoleMessageType.Error)
 
             'failed
             Return (-1)
@@ -625,7 +625,7 @@ Public Class CSoundManager
             Case 25
                 g_Console.AddMessage(e.UserState.ToString, EConsoleMessageType.Warning)
             Case 50
-                g_Console.AddMessage(e.UserState.ToString, EConsoleMessageType.CriticalError)
+                g_Console.AddMessage(e.UserState.ToString, EConsoleMessageType.Error)
             Case Else
                 g_Console.AddMessage(e.UserState.ToString, EConsoleMessageType.Normal)
         End Select

@@ -55,7 +55,7 @@ Public Class CToilet
             Dim errstr As String = ""
             m_model = MFCore.CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_toilet"), 0, g_Device, errstr)
             If errstr <> "" Then
-                g_Console.AddMessage("mdl_toilet model: " & errstr, MFCore.EConsoleMessageType.OTHER)
+                g_Console.AddMessage("mdl_toilet model: " & errstr, MFCore.EConsoleMessageType.Normal)
                 ' Any failed model, body or chunk, clears m_graphicsLoaded.
                 m_graphicsLoaded = False
             End If
@@ -64,7 +64,7 @@ Public Class CToilet
             For i As Integer = 0 To 6
                 m_gibModels(i) = MFCore.CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_toilet_chunk01" & letters(i)), 0, g_Device, errstr)
                 If errstr <> "" Then
-                    g_Console.AddMessage("mdl_toilet_gibs01" & letters(i) & " model: " & errstr, MFCore.EConsoleMessageType.OTHER)
+                    g_Console.AddMessage("mdl_toilet_gibs01" & letters(i) & " model: " & errstr, MFCore.EConsoleMessageType.Normal)
                     m_graphicsLoaded = False
                 End If
             Next

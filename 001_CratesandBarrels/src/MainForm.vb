@@ -143,7 +143,7 @@ Public Class MainForm
         For Each arg As String In My.Application.CommandLineArgs
             If arg.ToLower.Contains("filesinroot") Then
                 g_filesInRoot = True
-                g_Console.AddMessage("filesinroot mode enabled", EConsoleMessageType.NORMAL)
+                g_Console.AddMessage("filesinroot mode enabled", EConsoleMessageType.Normal)
             End If
         Next
 
@@ -660,10 +660,10 @@ Public Class MainForm
             SurfaceLoader.Save(fileName & ".png", ImageFileFormat.Png, backBuf)
             ' The file name is relative, so the screenshot lands in the current directory that
             ' Initialize set.
-            g_Console.AddMessage("Saved screenshot: " + fileName + ".png", EConsoleMessageType.NORMAL)
+            g_Console.AddMessage("Saved screenshot: " + fileName + ".png", EConsoleMessageType.Normal)
 
         Catch ex As Exception
-            g_Console.AddMessage("Error trying to create/save screenshot: " & If(ex.InnerException, ex).Message, EConsoleMessageType.ERROR)
+            g_Console.AddMessage("Error trying to create/save screenshot: " & If(ex.InnerException, ex).Message, EConsoleMessageType.Error)
         Finally
             If Not backBuf Is Nothing Then backBuf.Dispose()
         End Try
@@ -911,7 +911,7 @@ Public Class MainForm
                 End If
 
             Case Else
-                g_Console.AddMessage("Unknown command: " & command, EConsoleMessageType.ERROR)
+                g_Console.AddMessage("Unknown command: " & command, EConsoleMessageType.Error)
         End Select
 
     End Sub
@@ -1075,7 +1075,7 @@ Public Class MainForm
             Try
                 m_aboutBox.RichTextBox1.LoadFile(g_InstallDirectory + "\config\credits.rtf", RichTextBoxStreamType.RichText)
             Catch ex As Exception
-                g_Console.AddMessage("Missing or corrupt credits.rtf file", EConsoleMessageType.ERROR)
+                g_Console.AddMessage("Missing or corrupt credits.rtf file", EConsoleMessageType.Error)
                 m_aboutBox.RichTextBox1.Text = "Missing or corrupt credits.rtf file."
             End Try
         End If

@@ -7,20 +7,6 @@ Public Enum EConsoleMessageType
     ''' </summary>
     [Error] = 2
     Command = 3
-    ''' <summary>
-    ''' Other names the program's files use; each shares the value of one of the four above, so
-    ''' CConsole shows it that way.
-    ''' </summary>
-    CONSOLE_ERROR = [Error]
-    CriticalError = [Error]
-    ERRORMSG = [Error]
-    Err = [Error]
-    Failure = [Error]
-    MSGTYPE_ERROR = [Error]
-    error_message = [Error]
-    WARNING_ = Warning
-    OTHER = Normal
-    Success = Normal
 End Enum
 
 #Region "MAP Enums"
@@ -127,13 +113,6 @@ Public Enum EConfigLineType
     Entry
     Tag
     Unknown
-    ''' <summary>
-    ''' CConfig's names for the same line types.
-    ''' </summary>
-    Blank = Empty
-    Normal = Entry
-    Heading = Tag
-    Faulty = Unknown
 End Enum
 #End Region
 
@@ -205,7 +184,7 @@ Public Enum EMaterialSourceFileType
 End Enum
 #End Region
 
-#Region "Shared Enums moved from the 'AxesControl'"
+#Region "Selection Enums"
 Public Enum ESelectionMode
     Groups
     Objects
