@@ -44,10 +44,10 @@ Public Class MediaLibraryTests
 
     <Fact>
     Public Sub FillLibraryIndexesModelsMaterialsAndSounds()
-        Assert.NotNull(CMediaLibrary.GetModelLibraryEntity("models/props_junk/wood_crate001a.mdl"))
-        Assert.NotNull(CMediaLibrary.GetModelLibraryEntity("models/humans/group01/female_01.mdl"))
+        Assert.NotNull(CMediaLibrary.GetModelLibraryEntry("models/props_junk/wood_crate001a.mdl"))
+        Assert.NotNull(CMediaLibrary.GetModelLibraryEntry("models/humans/group01/female_01.mdl"))
 
-        Dim material As CMaterialLibraryEntry = CMediaLibrary.f_GetThumbnail("models/props_junk/wood_crate001a")
+        Dim material As CMaterialLibraryEntry = CMediaLibrary.f_GetMaterial("models/props_junk/wood_crate001a")
         Assert.NotNull(material)
         Assert.Equal(4, material.m_width)
         Assert.Equal(4, material.m_height)

@@ -102,7 +102,7 @@ Module Program
         Console.WriteLine("GetModelName: " & library.GetModelName("prop_crate") & ", GetIconSpriteName: " & library.GetIconSpriteName("info_target"))
         Dim min, max As Vector3
         library.GetSizeOfEntity("prop_crate", min, max)
-        Console.WriteLine("GetSizeOfEntity: " & V(min) & " to " & V(max))
+        Console.WriteLine("GetSizeOfEntity: " & FormatVector(min) & " to " & FormatVector(max))
         Console.WriteLine("unknown class model: """ & library.GetModelName("nothing") & """")
         message = ""
         Console.WriteLine("missing parent: " & New CFGDEntityLibrary_HalfLife().f_ParseFGD(Path.Combine(folder, "orphan.fgd"), message) & ", " & message.Replace(vbNewLine, " "))
@@ -154,12 +154,12 @@ Module Program
         Return brush
     End Function
 
-    Function V(ByVal vec As Vector3) As String
+    Function FormatVector(ByVal vec As Vector3) As String
         Return "(" & Math.Round(vec.X, 2) & " " & Math.Round(vec.Y, 2) & " " & Math.Round(vec.Z, 2) & ")"
     End Function
 
-    Function Box(ByVal brush As CBrush) As String
-        Return V(brush.BoundBoxMin) & " to " & V(brush.BoundBoxMax)
+    Function FormatBounds(ByVal brush As CBrush) As String
+        Return FormatVector(brush.BoundBoxMin) & " to " & FormatVector(brush.BoundBoxMax)
     End Function
 
     Sub MapJob()
@@ -196,15 +196,15 @@ Module Program
 
         Dim brushToEdit As CBrush = door.GetBrush(key)
         brushToEdit.Move(New Vector3(16, 0, 0), False)
-        Console.WriteLine("Move +16 X: " & Box(brushToEdit))
+        Console.WriteLine("Move +16 X: " & FormatBounds(brushToEdit))
         brushToEdit.Scale(New Vector3(2, 1, 1))
-        Console.WriteLine("Scale 2 X: " & Box(brushToEdit))
+        Console.WriteLine("Scale 2 X: " & FormatBounds(brushToEdit))
         brushToEdit.Rotate(New Vector3(0, 0, CSng(Math.PI / 2)))
-        Console.WriteLine("Rotate 90 about Z: " & Box(brushToEdit))
+        Console.WriteLine("Rotate 90 about Z: " & FormatBounds(brushToEdit))
 
         Dim copy As CBrush = brushToEdit.f_Clone()
         Dim clipResult As String = copy.Clip(New Vector3() {New Vector3(48, 0, 32), New Vector3(48, 64, 32), New Vector3(48, 0, 0)})
-        Console.WriteLine("Clip at X = 48: """ & clipResult & """, clone " & Box(copy) & ", original " & Box(brushToEdit))
+        Console.WriteLine("Clip at X = 48: """ & clipResult & """, clone " & FormatBounds(copy) & ", original " & FormatBounds(brushToEdit))
         Console.WriteLine("Clip outside: " & copy.Clip(New Vector3() {New Vector3(500, 0, 32), New Vector3(500, 64, 32), New Vector3(500, 0, 0)}))
 
         Dim distance As Single
@@ -217,7 +217,7 @@ Module Program
         Console.WriteLine("TextureName realigned: " & brushToEdit.TextureName & ", first corner UV " & brushToEdit.m_Faces(0).m_vertices(0).Tu & " " & brushToEdit.m_Faces(0).m_vertices(0).Tv)
 
         door.Move(New Vector3(0, 0, 8))
-        Console.WriteLine("entity Move +8 Z: first brush " & Box(door.GetBrush(key)))
+        Console.WriteLine("entity Move +8 Z: first brush " & FormatBounds(door.GetBrush(key)))
         Dim twin As CMapEntity = door.Clone()
         Console.WriteLine("entity Clone: " & twin.GetClassName & ", " & twin.BrushCount & " brushes, key " & twin.TimeStamp)
         Console.WriteLine("RemoveBrush: " & (door.RemoveBrush(key) IsNot Nothing) & ", again: " & (door.RemoveBrush(key) IsNot Nothing) & ", left " & door.BrushCount)

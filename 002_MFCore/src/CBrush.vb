@@ -304,7 +304,7 @@ Partial Public Class CBrush
     ''' vecFrom is where the drag started and vecTo is where it ended. Only coordinates on the
     ''' view's axes change.
     ''' </summary>
-    Public Function Stretch(ByVal plane As EViewType, ByVal stretchDirection As EHotNodeLocation, ByVal mode As E2DTweakMode, ByVal vecOrigin As Vector3, ByVal vecFrom As Vector3, ByVal vecTo As Vector3) As Boolean
+    Public Function Stretch(ByVal view As EViewType, ByVal stretchDirection As EHotNodeLocation, ByVal mode As E2DTweakMode, ByVal vecOrigin As Vector3, ByVal vecFrom As Vector3, ByVal vecTo As Vector3) As Boolean
         Dim facet As CFacet
         Dim pointIndex As Integer
         Dim facetIndex As Integer
@@ -317,7 +317,7 @@ Partial Public Class CBrush
             For pointIndex = 0 To 2
                 Select Case stretchDirection
                     Case EHotNodeLocation.top, EHotNodeLocation.bottom
-                        Select Case plane
+                        Select Case view
                             Case EViewType.Top
                                 ' In rhombus mode, a point on the dragged edge slides along the
                                 ' other view axis by the drag offset. Other points off the origin
@@ -379,7 +379,7 @@ Partial Public Class CBrush
                                 End If
                         End Select
                     Case EHotNodeLocation.left, EHotNodeLocation.right
-                        Select Case plane
+                        Select Case view
                             Case EViewType.Top
                                 If mode = E2DTweakMode.Rhombus Then
                                     If facet.m_Points(pointIndex).X <> vecOrigin.X Then
@@ -432,7 +432,7 @@ Partial Public Class CBrush
                     ' Corner handles scale both axes of the view, each with the same rules as an
                     ' edge drag. There is no rhombus variant here.
                     Case EHotNodeLocation.topleft, EHotNodeLocation.topright, EHotNodeLocation.bottomleft, EHotNodeLocation.bottomright
-                        Select Case plane
+                        Select Case view
                             Case EViewType.Top
                                 If facet.m_Points(pointIndex).X <> vecOrigin.X Then
                                     If facet.m_Points(pointIndex).X = vecFrom.X Then
@@ -517,7 +517,7 @@ Partial Public Class CBrush
                 frontPoints = New List(Of Vector2)
                 ' This starts at the world limit of 16384, so any vertex inside the world replaces
                 ' it.
-                minY = 16384
+                minY = C_WORLD
                 For Each frontVertex In face.m_vertices
                     ' Z is negated because screen Y grows downward, so world up is drawn upward.
                     frontPoints.Add(New Vector2(frontVertex.X, -frontVertex.Z))
@@ -531,7 +531,7 @@ Partial Public Class CBrush
             End If
             If face.m_Normal.X > 0.02 OrElse face.m_Normal.X < -0.02F Then
                 sidePoints = New List(Of Vector2)
-                maxX = -16384
+                maxX = -C_WORLD
                 For Each sideVertex In face.m_vertices
                     sidePoints.Add(New Vector2(sideVertex.Y, -sideVertex.Z))
                     If sideVertex.X > maxX Then
@@ -542,7 +542,7 @@ Partial Public Class CBrush
             End If
             If face.m_Normal.Z > 0.02 OrElse face.m_Normal.Z < -0.02F Then
                 topPoints = New List(Of Vector2)
-                maxZ = -16384
+                maxZ = -C_WORLD
                 For Each topVertex In face.m_vertices
                     topPoints.Add(New Vector2(topVertex.X, -topVertex.Y))
                     If topVertex.Z > maxZ Then
@@ -714,33 +714,29 @@ Partial Public Class CBrush
     End Function
 
     Public Function f_WouldMoveExceedWorld(ByVal vector As Vector3) As Boolean
-        Dim extentMin As Vector3 = New Vector3
-        Dim extentMax As Vector3 = New Vector3
-
         ' This uses the stored bounding box, so the box must be current.
-        extentMax = Vector3.Add(BoundBoxMax, vector)
-        extentMin = Vector3.Add(BoundBoxMin, vector)
+        Dim extentMax As Vector3 = Vector3.Add(BoundBoxMax, vector)
+        Dim extentMin As Vector3 = Vector3.Add(BoundBoxMin, vector)
         ' The world spans -16384 to 16384 on every axis, and touching a limit is allowed. For
         ' example, a max X of 16000 moved by 400 gives 16400, which exceeds it.
-        If extentMax.X > 16384 Or extentMax.Y > 16384 Or extentMax.Z > 16384 Then
+        If extentMax.X > C_WORLD Or extentMax.Y > C_WORLD Or extentMax.Z > C_WORLD Then
             Return True
         End If
-        If extentMin.X < -16384 Or extentMin.Y < -16384 Or extentMin.Z < -16384 Then
+        If extentMin.X < -C_WORLD Or extentMin.Y < -C_WORLD Or extentMin.Z < -C_WORLD Then
             Return True
         End If
         Return False
     End Function
 
     Public Sub Scale(ByVal vector As Vector3)
-        Dim transform As New Matrix
-        transform = Matrix.Transformation(Me.m_Origin, Quaternion.Zero, vector, Vector3.Empty, Quaternion.Identity, Vector3.Empty)
+        Dim transform As Matrix = Matrix.Transformation(Me.m_Origin, Quaternion.Zero, vector, Vector3.Empty, Quaternion.Identity, Vector3.Empty)
 
         Dim ErrorMessage As String
 
         ErrorMessage = ""
 
         Dim oldOrigin As Vector3
-        oldOrigin = New Vector3(m_Origin.X, m_Origin.Y, m_Origin.Z)
+        oldOrigin = m_Origin
         Dim facet As CFacet
         For Each facet In m_Facets
             facet.m_Points = Vector3.TransformNormal(facet.m_Points, transform)
@@ -752,18 +748,16 @@ Partial Public Class CBrush
     End Sub
 
     Public Sub Rotate(ByVal vector As Vector3)
-        Dim transform As New Matrix
-        Dim rotation As New Quaternion
         ' The angles are in radians: yaw about Y comes from vector.Y, pitch about X from vector.X
         ' and roll about Z from vector.Z.
-        rotation = Quaternion.RotationYawPitchRoll(vector.Y, vector.X, vector.Z)
-        transform = Matrix.Transformation(Me.m_Origin, Quaternion.Identity, New Vector3(1, 1, 1), Me.m_Origin, rotation, Vector3.Empty)
+        Dim rotation As Quaternion = Quaternion.RotationYawPitchRoll(vector.Y, vector.X, vector.Z)
+        Dim transform As Matrix = Matrix.Transformation(Me.m_Origin, Quaternion.Identity, New Vector3(1, 1, 1), Me.m_Origin, rotation, Vector3.Empty)
         Dim ErrorMessage As String
 
         ErrorMessage = ""
         Dim facet As CFacet
         Dim oldOrigin As Vector3
-        oldOrigin = New Vector3(m_Origin.X, m_Origin.Y, m_Origin.Z)
+        oldOrigin = m_Origin
         For Each facet In m_Facets
             facet.m_Points = Vector3.TransformNormal(facet.m_Points, transform)
             facet.RotateUV(rotation)
@@ -802,7 +796,7 @@ Partial Public Class CBrush
         Dim isBackSide As Boolean
         Dim pointDist As New Single
         Dim ErrorMessage As String
-        Dim needToRemoveFace As Boolean
+        Dim hasVertexInFront As Boolean
 
         ErrorMessage = ""
 
@@ -818,14 +812,13 @@ Partial Public Class CBrush
         Dim textureToUse As String
         textureToUse = ""
 
-        Dim ii As Integer
-        Dim jj As Integer
+        Dim facetIndex As Integer
+        Dim vertexIndex As Integer
         ' check to see if anything actually being clipped
-        For ii = m_Facets.Count - 1 To 0 Step -1
-            facet = m_Facets(ii)
-            Dim face As CFace = m_Faces(ii)
-            For jj = 0 To face.m_vertices.Length - 1
-                Dim point As Direct3D.CustomVertex.PositionTextured = face.m_vertices(jj)
+        For facetIndex = m_Facets.Count - 1 To 0 Step -1
+            Dim face As CFace = m_Faces(facetIndex)
+            For vertexIndex = 0 To face.m_vertices.Length - 1
+                Dim point As Direct3D.CustomVertex.PositionTextured = face.m_vertices(vertexIndex)
                 ' This is the signed distance to the normalised plane. Zero counts as front, so a
                 ' vertex lying on the plane marks the front side as reached.
                 pointDist = normalPlane.A * point.X + normalPlane.B * point.Y + normalPlane.C * point.Z + normalPlane.D
@@ -842,28 +835,28 @@ Partial Public Class CBrush
             Return "Plane does not intersect selected brush."
         End If
         ' This walks downward so RemoveAt never shifts an index that has not been visited yet, and
-        ' m_Faces(ii) still pairs with m_Facets(ii) at every remaining step.
-        For ii = m_Facets.Count - 1 To 0 Step -1
-            facet = m_Facets(ii)
-            Dim face As CFace = m_Faces(ii)
-            needToRemoveFace = False
-            For jj = 0 To face.m_vertices.Length - 1
-                Dim point As Direct3D.CustomVertex.PositionTextured = face.m_vertices(jj)
+        ' m_Faces(facetIndex) still pairs with m_Facets(facetIndex) at every remaining step.
+        For facetIndex = m_Facets.Count - 1 To 0 Step -1
+            facet = m_Facets(facetIndex)
+            Dim face As CFace = m_Faces(facetIndex)
+            hasVertexInFront = False
+            For vertexIndex = 0 To face.m_vertices.Length - 1
+                Dim point As Direct3D.CustomVertex.PositionTextured = face.m_vertices(vertexIndex)
                 pointDist = normalPlane.A * point.X + normalPlane.B * point.Y + normalPlane.C * point.Z + normalPlane.D
 
                 ' A facet stays only if some vertex of its face lies more than 0.01 in front of
                 ' the plane. Facets wholly behind the plane, or within 0.01 of it, are removed, so
                 ' the front side is the part that remains.
                 If pointDist > 0.01F Then
-                    needToRemoveFace = True
+                    hasVertexInFront = True
                 End If
             Next
 
-            If Not needToRemoveFace Then
+            If Not hasVertexInFront Then
                 ' Indexes fall, so the cap takes the texture of the lowest-index facet removed. It
                 ' stays empty when no facet was removed.
                 textureToUse = facet.m_TextureName
-                m_Facets.RemoveAt(ii)
+                m_Facets.RemoveAt(facetIndex)
             End If
         Next
 

@@ -78,7 +78,7 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
         ''' class-name filter. Every branch sets all three ByRef outputs, so callers may pass them
         ''' unset. FieldTypeUnknown falls to Case Else and is treated as a string.
         ''' </summary>
-        Public Sub GetFieldStuff(ByRef propType As EEntityPropertyType, ByRef entityFilter As EMapEntityType, ByRef entityClassFilter As String)
+        Public Sub GetPropertyTypeAndFilters(ByRef propType As EEntityPropertyType, ByRef entityFilter As EMapEntityType, ByRef entityClassFilter As String)
             Select Case Me.m_type
 
                 Case EFGDFieldType.FieldTypeAngle
@@ -201,14 +201,14 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
         End Sub
 
         ''' <summary>
-        ''' Returns only the property type from GetFieldStuff; both filters are discarded.
+        ''' Returns only the property type from GetPropertyTypeAndFilters; both filters are discarded.
         ''' </summary>
-        Public ReadOnly Property HorseType() As EEntityPropertyType
+        Public ReadOnly Property PropertyType() As EEntityPropertyType
             Get
                 Dim entityType As EMapEntityType
                 Dim classFilter As String = ""
                 Dim propType As EEntityPropertyType
-                GetFieldStuff(propType, entityType, classFilter)
+                GetPropertyTypeAndFilters(propType, entityType, classFilter)
                 Return propType
             End Get
         End Property
@@ -224,11 +224,10 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
         '-----------------------------------------------------------------
         'get the name of an item's choice text, given a value, i.e. 0 = "easy"
         '-----------------------------------------------------------------
-        'LookupNameByValue
         Public Function f_GetChoiceName(ByVal value As String) As String
-            For Each choicer As CFGDChoice In m_choices
-                If choicer.m_optionValue = value Or choicer.m_optionText = value Then
-                    Return choicer.m_optionText
+            For Each choice As CFGDChoice In m_choices
+                If choice.m_optionValue = value Or choice.m_optionText = value Then
+                    Return choice.m_optionText
                 End If
             Next
             Return ""
@@ -237,11 +236,10 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
         '-----------------------------------------------------------------
         'get the value of an item's choice text, given a name, i.e. "easy" = 1
         '-----------------------------------------------------------------
-        'LookupValueByName
         Public Function f_GetChoiceValue(ByVal name As String) As String
-            For Each choicer As CFGDChoice In m_choices
-                If choicer.m_optionText = name Then
-                    Return choicer.m_optionValue
+            For Each choice As CFGDChoice In m_choices
+                If choice.m_optionText = name Then
+                    Return choice.m_optionValue
                 End If
             Next
             Return ""
@@ -254,9 +252,9 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
         '          start OR with 1.. not sure
         '-----------------------------------------------------------------
         Public Function f_GetFlagValue(ByVal name As String) As Integer
-            For Each __flag As CFGDFlags In m_flags
-                If __flag.m_optionText = name Then
-                    Return __flag.m_optionValue
+            For Each flag As CFGDFlags In m_flags
+                If flag.m_optionText = name Then
+                    Return flag.m_optionValue
                 End If
             Next
             Return 0
@@ -276,21 +274,19 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
 
         Dim bSuccess As Boolean = True
 
-        Dim sFilename As String = filename
         ' A missing file appends to message, with no line break, and returns False without
         ' touching the library.
-        If Not File.Exists(sFilename) Then
-            message &= "Unable to find specified .fgd file: " & sFilename
+        If Not File.Exists(filename) Then
+            message &= "Unable to find specified .fgd file: " & filename
             Return False     'missing .fgd file
         End If
         Dim reader As StreamReader = Nothing  'stream to read from, when parsing the file
-        Dim filepos As Integer = 0            'current "LINE" # being processed, keep track of
+        Dim lineNumber As Integer = 0         'current "LINE" # being processed, keep track of
         Dim sError As String = "Unknown reason" 'error string (returned if something breaks.. hopefully never!)
 
-        Dim fileinf As New FileInfo(filename)
-        Dim dirName As String = fileinf.DirectoryName
+        Dim dirName As String = New FileInfo(filename).DirectoryName
 
-        message &= "Parsing FDG file: " & sFilename & Chr(13) & Chr(10)
+        message &= "Parsing FDG file: " & filename & Chr(13) & Chr(10)
 
         Try
 
@@ -298,8 +294,8 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
             Dim helpContinued As Boolean
 
             'open a handle to the file
-            filepos = 1
-            reader = New StreamReader(sFilename)
+            lineNumber = 1
+            reader = New StreamReader(filename)
             Dim sLine As String = reader.ReadLine()
             'iterate through each line of the .fgd file, watching for a blank line or a sub @include
             While f_LineType(sLine) <> EFGDLineType.LineTypeEOF
@@ -474,7 +470,7 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
 
 
                             'save this positions in case of error
-                            Dim tmppos As Integer = filepos
+                            Dim bodyLineNumber As Integer = lineNumber
                             ' True when the class line ends with its "[", else False until a
                             ' line starting with "[" arrives. Help text seen before that goes to
                             ' the class description, and a field line seen before it ends the
@@ -484,7 +480,7 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
 
                             While True
                                 sLine = reader.ReadLine()
-                                tmppos += 1
+                                bodyLineNumber += 1
 
                                 Select Case f_LineType(sLine)
                                     Case EFGDLineType.LineTypeCloseBracket
@@ -514,11 +510,11 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
                                         End If
 
                                     Case EFGDLineType.LineTypeUnknown
-                                        Dim newSub As CFGDEntityLibrary_HalfLife.CFGDEntityField = New CFGDEntityLibrary_HalfLife.CFGDEntityField
+                                        Dim newField As CFGDEntityLibrary_HalfLife.CFGDEntityField = New CFGDEntityLibrary_HalfLife.CFGDEntityField
                                         ' f_GetField may read more lines itself (choices and
                                         ' multi-line flags, through their "]"), moving the shared
-                                        ' reader and tmppos on.
-                                        If f_GetField(reader, tmppos, sLine, newSub, sError, helpContinued) Then
+                                        ' reader and bodyLineNumber on.
+                                        If f_GetField(reader, bodyLineNumber, sLine, newField, sError, helpContinued) Then
 
                                             If helpContinued Then
 
@@ -528,7 +524,7 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
                                                     ' If the file ends here, ReadLine gives Nothing, the
                                                     ' Trim below throws and the whole parse fails.
                                                     sLine = reader.ReadLine()
-                                                    tmppos += 1
+                                                    bodyLineNumber += 1
 
                                                     ' A "]" met while collecting help also ends the
                                                     ' class body: inBracket becomes False, the field is
@@ -550,7 +546,7 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
                                                     sLine = sLine.Trim()
                                                     sLine = sLine.Trim(ChrW(34))    '--->  ASCII 34 is def: "
                                                     sLine = sLine.Replace("\n", ChrW(13) & ChrW(10))
-                                                    newSub.m_helpText &= sLine
+                                                    newField.m_helpText &= sLine
 
                                                     If Not bContinued Then Exit While
 
@@ -562,53 +558,53 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
                                             ' Flags merge instead of replacing, so a class that
                                             ' adds bits to an inherited spawnflags keeps the
                                             ' parent's bits.
-                                            If newSub.m_type = CFGDEntityField.EFGDFieldType.FieldTypeFlags And fgdClass.m_fields.ContainsKey(newSub.m_name) Then
+                                            If newField.m_type = CFGDEntityField.EFGDFieldType.FieldTypeFlags And fgdClass.m_fields.ContainsKey(newField.m_name) Then
                                                 'multiple flag entries, parent and inherited class
-                                                Dim previousSub As CFGDEntityField = fgdClass.m_fields.Item(newSub.m_name)
+                                                Dim previousField As CFGDEntityField = fgdClass.m_fields.Item(newField.m_name)
                                                 ' A new field is built instead of appending to
-                                                ' previousSub.m_flags, so the parent's instance,
+                                                ' previousField.m_flags, so the parent's instance,
                                                 ' shared by reference through inheritance, keeps its
                                                 ' own flag list. Parent flags come first, then this
                                                 ' class's, and duplicate bit values are not removed.
                                                 ' Only type, name and flags are carried over.
-                                                Dim mergedSub As New CFGDEntityField()
-                                                mergedSub.m_type = CFGDEntityField.EFGDFieldType.FieldTypeFlags
-                                                mergedSub.m_name = previousSub.m_name
+                                                Dim mergedField As New CFGDEntityField()
+                                                mergedField.m_type = CFGDEntityField.EFGDFieldType.FieldTypeFlags
+                                                mergedField.m_name = previousField.m_name
 
-                                                mergedSub.m_flags.AddRange(previousSub.m_flags)             'add previous flags...
-                                                mergedSub.m_flags.AddRange(newSub.m_flags)                  'add new flags...
-                                                fgdClass.m_fields.Remove(newSub.m_name)
-                                                fgdClass.m_fields.Add(mergedSub.m_name, mergedSub)   'replace new field
-                                            ElseIf newSub.m_name.IndexOf("input") = 0 Then
-                                                newSub.m_name = newSub.m_name.Substring(6)
-                                                newSub.m_description &= newSub.m_helpText
-                                                newSub.m_helpText = ""
+                                                mergedField.m_flags.AddRange(previousField.m_flags)         'add previous flags...
+                                                mergedField.m_flags.AddRange(newField.m_flags)              'add new flags...
+                                                fgdClass.m_fields.Remove(newField.m_name)
+                                                fgdClass.m_fields.Add(mergedField.m_name, mergedField)   'replace new field
+                                            ElseIf newField.m_name.IndexOf("input") = 0 Then
+                                                newField.m_name = newField.m_name.Substring(6)
+                                                newField.m_description &= newField.m_helpText
+                                                newField.m_helpText = ""
 
-                                                If fgdClass.m_inputs.ContainsKey(newSub.m_name) Then
-                                                    fgdClass.m_inputs.Remove(newSub.m_name)
-                                                    fgdClass.m_inputs.Add(newSub.m_name, newSub)
+                                                If fgdClass.m_inputs.ContainsKey(newField.m_name) Then
+                                                    fgdClass.m_inputs.Remove(newField.m_name)
+                                                    fgdClass.m_inputs.Add(newField.m_name, newField)
                                                 Else
-                                                    fgdClass.m_inputs.Add(newSub.m_name, newSub)
+                                                    fgdClass.m_inputs.Add(newField.m_name, newField)
                                                 End If
 
-                                            ElseIf newSub.m_name.IndexOf("output") = 0 Then
-                                                newSub.m_name = newSub.m_name.Substring(7)
-                                                newSub.m_description &= newSub.m_helpText
-                                                newSub.m_helpText = ""
+                                            ElseIf newField.m_name.IndexOf("output") = 0 Then
+                                                newField.m_name = newField.m_name.Substring(7)
+                                                newField.m_description &= newField.m_helpText
+                                                newField.m_helpText = ""
 
-                                                If fgdClass.m_outputs.ContainsKey(newSub.m_name) Then
-                                                    fgdClass.m_outputs.Remove(newSub.m_name)
-                                                    fgdClass.m_outputs.Add(newSub.m_name, newSub)
+                                                If fgdClass.m_outputs.ContainsKey(newField.m_name) Then
+                                                    fgdClass.m_outputs.Remove(newField.m_name)
+                                                    fgdClass.m_outputs.Add(newField.m_name, newField)
                                                 Else
-                                                    fgdClass.m_outputs.Add(newSub.m_name, newSub)
+                                                    fgdClass.m_outputs.Add(newField.m_name, newField)
                                                 End If
                                             Else
                                                 'THIS IS WHERE ALL THE DUPLICATE VALUES ARE HANDLED
-                                                If fgdClass.m_fields.ContainsKey(newSub.m_name) Then
-                                                    fgdClass.m_fields.Remove(newSub.m_name)
-                                                    fgdClass.m_fields.Add(newSub.m_name, newSub)
+                                                If fgdClass.m_fields.ContainsKey(newField.m_name) Then
+                                                    fgdClass.m_fields.Remove(newField.m_name)
+                                                    fgdClass.m_fields.Add(newField.m_name, newField)
                                                 Else
-                                                    fgdClass.m_fields.Add(newSub.m_name, newSub)
+                                                    fgdClass.m_fields.Add(newField.m_name, newField)
                                                 End If
 
                                             End If
@@ -622,7 +618,7 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
                                             Throw New Exception
                                         End If
 
-                                        prevTargetField = newSub
+                                        prevTargetField = newField
                                         ' Outside brackets, a field line ends the class body once
                                         ' it has been stored.
                                         If Not inBracket Then Exit While
@@ -635,10 +631,10 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
                                 End Select
                             End While  'closes off while looking for closing bracket
 
-                            ' Inside a class body only tmppos advances (f_GetField moves it too,
+                            ' Inside a class body only bodyLineNumber advances (f_GetField moves it too,
                             ' through ByRef). An error thrown in the body therefore reports the
-                            ' class header's line; filepos catches up only here.
-                            filepos = tmppos
+                            ' class header's line; lineNumber catches up only here.
+                            lineNumber = bodyLineNumber
 
                         End If  'dont read sub list if []
 
@@ -657,7 +653,7 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
 
 
                 sLine = reader.ReadLine()
-                filepos += 1
+                lineNumber += 1
 
             End While
 
@@ -670,12 +666,12 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
         If Not bSuccess Then
             ' Assigns rather than appends, so on failure message holds only this file's report.
             ' Text gathered before, including a nested file's own failure report, is replaced. The
-            ' line shown is filepos, which inside a class body still points at the class header.
-            message = filename & " corrupted near line #" & CStr(filepos) & Chr(13) & Chr(10)
+            ' line shown is lineNumber, which inside a class body still points at the class header.
+            message = filename & " corrupted near line #" & lineNumber & Chr(13) & Chr(10)
             message &= sError
             Return False
         Else
-            message &= " parsed successfully, " & CStr(filepos) & " lines parsed."
+            message &= " parsed successfully, " & lineNumber & " lines parsed."
             Return True
         End If
 
@@ -691,19 +687,19 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
 
     Private Function f_GetBases(ByRef sline As String, ByRef names As ArrayList) As Boolean
 
-        Dim __tempBase As String
-        __tempBase = sline.Substring(sline.IndexOf("base("))
+        Dim basesText As String
+        basesText = sline.Substring(sline.IndexOf("base("))
         ' Starts after "base(" and takes Length - 6 characters, which stops one short of the end.
         ' The closing ")" must therefore come before the last character, as it does when "= name"
         ' follows the helpers. Example: "base(Targetname, Angles) = foo" leaves "Targetname,
         ' Angles) = " for the cut below, which gives "Targetname, Angles".
-        __tempBase = __tempBase.Substring(__tempBase.IndexOf("(") + 1, __tempBase.Length - 6)
-        __tempBase = __tempBase.Substring(0, __tempBase.IndexOf(")"))
-        If __tempBase.IndexOf(",") = -1 Then
+        basesText = basesText.Substring(basesText.IndexOf("(") + 1, basesText.Length - 6)
+        basesText = basesText.Substring(0, basesText.IndexOf(")"))
+        If basesText.IndexOf(",") = -1 Then
             'ALWAYS use names.add()
-            names.Add(__tempBase.Trim())
+            names.Add(basesText.Trim())
         Else
-            Dim bases() As String = __tempBase.Split(CChar(","))
+            Dim bases() As String = basesText.Split(CChar(","))
             For i As Integer = 0 To bases.Length - 1
                 bases(i) = bases(i).Trim()
             Next
@@ -718,9 +714,9 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
     ''' <summary>
     ''' Fills field from one field line. Returns False for an unknown type or a bad line inside a
     ''' choices or flags block. Type tags are tried in a fixed order and the first match wins. For
-    ''' choices and multi-line flags it reads on through the block's "]", advancing SR and filepos.
+    ''' choices and multi-line flags it reads on through the block's "]", advancing SR and lineNumber.
     ''' </summary>
-    Private Function f_GetField(ByRef SR As StreamReader, ByRef filepos As Integer, ByRef sLine As String, ByRef field As CFGDEntityField, ByRef sError As String, ByRef helpContinued As Boolean) As Boolean
+    Private Function f_GetField(ByRef SR As StreamReader, ByRef lineNumber As Integer, ByRef sLine As String, ByRef field As CFGDEntityField, ByRef sError As String, ByRef helpContinued As Boolean) As Boolean
 
         sLine = sLine.Trim
         ' Single spaces inside the tag are removed: "( choices )" becomes "(choices)". Two spaces
@@ -729,7 +725,7 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
         sLine = sLine.Replace(" )", ")")
         helpContinued = False
 
-        Dim fieldArea As Integer = sLine.ToLower.IndexOf("(choices)")
+        Dim tagIndex As Integer = sLine.ToLower.IndexOf("(choices)")
 
 
         'read the name of the field
@@ -737,14 +733,14 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
         'look for any choices
 
         'see if these field have extended help associated with them
-        If fieldArea > 0 And fieldArea < sLine.IndexOf(":") Then
+        If tagIndex > 0 And tagIndex < sLine.IndexOf(":") Then
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeChoices
             ' The name is everything before the tag, taken as it stands and not trimmed.
-            field.m_name = sLine.Substring(0, fieldArea)
+            field.m_name = sLine.Substring(0, tagIndex)
             Me.GetPiecesChoices(sLine, field.m_description, field.m_defaultvalue)
 
             sLine = SR.ReadLine()
-            filepos += 1
+            lineNumber += 1
             ' Consumes the choice list through its "]", skipping "[" and blank lines. Choice lines
             ' may start with a digit, a minus or a double quote, so quoted values such as "easy" :
             ' "Easy" are accepted. Anything else, including end of file, returns False.
@@ -756,42 +752,42 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
                         'do nothing
                     Case EFGDLineType.LineTypeChoiceOrFlag, EFGDLineType.LineTypeHelpText
 
-                        Dim choicer As New CFGDChoice
-                        Me.GetIndividualChoice(sLine, choicer.m_optionText, choicer.m_optionValue)
-                        If Not (choicer Is Nothing) Then field.m_choices.Add(choicer)
+                        Dim choice As New CFGDChoice
+                        Me.GetIndividualChoice(sLine, choice.m_optionText, choice.m_optionValue)
+                        If Not (choice Is Nothing) Then field.m_choices.Add(choice)
 
                     Case Else
                         Return False
                 End Select
 
                 sLine = SR.ReadLine()
-                filepos += 1
+                lineNumber += 1
             End While
 
             Return True
         End If
 
-        fieldArea = sLine.ToLower.IndexOf("(string)")
-        If fieldArea > 0 And fieldArea < sLine.IndexOf(":") Then
+        tagIndex = sLine.ToLower.IndexOf("(string)")
+        If tagIndex > 0 And tagIndex < sLine.IndexOf(":") Then
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeString
-            field.m_name = sLine.Substring(0, fieldArea)
+            field.m_name = sLine.Substring(0, tagIndex)
             GetPieces(sLine, field.m_description, field.m_defaultvalue, field.m_helpText, helpContinued)
             Return True
         End If
 
-        fieldArea = sLine.ToLower.IndexOf("(integer)")
-        If fieldArea > 0 And fieldArea < sLine.IndexOf(":") Then
+        tagIndex = sLine.ToLower.IndexOf("(integer)")
+        If tagIndex > 0 And tagIndex < sLine.IndexOf(":") Then
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeInteger
-            field.m_name = sLine.Substring(0, fieldArea)
+            field.m_name = sLine.Substring(0, tagIndex)
             GetPieces(sLine, field.m_description, field.m_defaultvalue, field.m_helpText, helpContinued)
             Return True
         End If
 
-        fieldArea = sLine.ToLower.IndexOf("(flags)")
+        tagIndex = sLine.ToLower.IndexOf("(flags)")
         ' Unlike most tags, "(flags)", "(decal)" and "(void)" are matched anywhere after the first
         ' character, without the colon test. A line reaching one of these checks that contains the
         ' tag anywhere, even in its description, takes that type.
-        If fieldArea > 0 Then
+        If tagIndex > 0 Then
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeFlags
             ' The name is always "spawnflags", whatever precedes "(flags)", so every flags field
             ' lands on the same key. A second one in the class body is merged; between parents,
@@ -803,12 +799,12 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
             If sLine.IndexOf("[") > 0 AndAlso sLine.IndexOf("]") > 0 Then
 
                 'yes, just extract the value
-                Dim ssLine As String = sLine.Substring(sLine.IndexOf("[") + 1)
-                ssLine = ssLine.Trim(ChrW(93))
-                ssLine = ssLine.Trim()
+                Dim flagText As String = sLine.Substring(sLine.IndexOf("[") + 1)
+                flagText = flagText.Trim(ChrW(93))
+                flagText = flagText.Trim()
                 Dim flag As CFGDFlags = New CFGDFlags
                 Dim svalue As String = ""
-                Me.GetIndividualChoice(ssLine, flag.m_optionText, svalue, flag.m_defaultSetting)
+                Me.GetIndividualChoice(flagText, flag.m_optionText, svalue, flag.m_defaultSetting)
                 Dim nFlagValue As Integer
                 Try
                     ' A non-numeric value only logs a warning; the flag is still added, with value
@@ -816,7 +812,7 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
                     nFlagValue = CInt(svalue)
 
                 Catch ex As Exception
-                    UTILITY.ConsoleMessage("spawnflag with non-integer value near line " & CStr(filepos), EConsoleMessageType.Warning)
+                    UTILITY.ConsoleMessage("spawnflag with non-integer value near line " & lineNumber, EConsoleMessageType.Warning)
                 End Try
                 flag.m_optionValue = nFlagValue
 
@@ -830,7 +826,7 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
             End If
 
             sLine = SR.ReadLine()
-            filepos += 1
+            lineNumber += 1
             ' Flag lines must start with a digit or a minus. A quoted line, accepted in a choices
             ' block, returns False here.
             While True
@@ -849,7 +845,7 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
                             nFlagValue = CInt(svalue)
 
                         Catch ex As Exception
-                            UTILITY.ConsoleMessage("spawnflag with non-integer value near line " & CStr(filepos), EConsoleMessageType.Warning)
+                            UTILITY.ConsoleMessage("spawnflag with non-integer value near line " & lineNumber, EConsoleMessageType.Warning)
                         End Try
                         flag.m_optionValue = nFlagValue
                         If Not (flag Is Nothing) Then field.m_flags.Add(flag)
@@ -859,202 +855,202 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
                 End Select
 
                 sLine = SR.ReadLine()
-                filepos += 1
+                lineNumber += 1
             End While
 
             Return True
         End If
 
-        fieldArea = sLine.ToLower.IndexOf("(target_source)")
-        If fieldArea > 0 And fieldArea < sLine.IndexOf(":") Then
+        tagIndex = sLine.ToLower.IndexOf("(target_source)")
+        If tagIndex > 0 And tagIndex < sLine.IndexOf(":") Then
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeTarget_Source
-            field.m_name = sLine.Substring(0, fieldArea)
+            field.m_name = sLine.Substring(0, tagIndex)
             GetPieces(sLine, field.m_description, field.m_defaultvalue, field.m_helpText, helpContinued)
             Return True
         End If
 
-        fieldArea = sLine.ToLower.IndexOf("(target_destination)")
-        If fieldArea > 0 And fieldArea < sLine.IndexOf(":") Then
+        tagIndex = sLine.ToLower.IndexOf("(target_destination)")
+        If tagIndex > 0 And tagIndex < sLine.IndexOf(":") Then
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeTarget_Destination
-            field.m_name = sLine.Substring(0, fieldArea)
+            field.m_name = sLine.Substring(0, tagIndex)
             GetPieces(sLine, field.m_description, field.m_defaultvalue, field.m_helpText, helpContinued)
             Return True
         End If
 
-        fieldArea = sLine.ToLower.IndexOf("(color)")
-        If fieldArea > 0 And fieldArea < sLine.IndexOf(":") Then
+        tagIndex = sLine.ToLower.IndexOf("(color)")
+        If tagIndex > 0 And tagIndex < sLine.IndexOf(":") Then
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeColor
-            field.m_name = sLine.Substring(0, fieldArea)
+            field.m_name = sLine.Substring(0, tagIndex)
             GetPieces(sLine, field.m_description, field.m_defaultvalue, field.m_helpText, helpContinued)
             Return True
         End If
 
-        fieldArea = sLine.ToLower.IndexOf("(color255)")
-        If fieldArea > 0 And fieldArea < sLine.IndexOf(":") Then
+        tagIndex = sLine.ToLower.IndexOf("(color255)")
+        If tagIndex > 0 And tagIndex < sLine.IndexOf(":") Then
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeColor255
-            field.m_name = sLine.Substring(0, fieldArea)
+            field.m_name = sLine.Substring(0, tagIndex)
             GetPieces(sLine, field.m_description, field.m_defaultvalue, field.m_helpText, helpContinued)
             Return True
         End If
 
-        fieldArea = sLine.ToLower.IndexOf("(studio)")
-        If fieldArea > 0 And fieldArea < sLine.IndexOf(":") Then
+        tagIndex = sLine.ToLower.IndexOf("(studio)")
+        If tagIndex > 0 And tagIndex < sLine.IndexOf(":") Then
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeStudio
-            field.m_name = sLine.Substring(0, fieldArea)
+            field.m_name = sLine.Substring(0, tagIndex)
             GetPieces(sLine, field.m_description, field.m_defaultvalue, field.m_helpText, helpContinued)
             Return True
         End If
 
-        fieldArea = sLine.ToLower.IndexOf("(sprite)")
-        If fieldArea > 0 And fieldArea < sLine.IndexOf(":") Then
+        tagIndex = sLine.ToLower.IndexOf("(sprite)")
+        If tagIndex > 0 And tagIndex < sLine.IndexOf(":") Then
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeSprite
-            field.m_name = sLine.Substring(0, fieldArea)
+            field.m_name = sLine.Substring(0, tagIndex)
             GetPieces(sLine, field.m_description, field.m_defaultvalue, field.m_helpText, helpContinued)
             Return True
         End If
 
-        fieldArea = sLine.ToLower.IndexOf("(sound)")
-        If fieldArea > 0 And fieldArea < sLine.IndexOf(":") Then
+        tagIndex = sLine.ToLower.IndexOf("(sound)")
+        If tagIndex > 0 And tagIndex < sLine.IndexOf(":") Then
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeSound
-            field.m_name = sLine.Substring(0, fieldArea)
+            field.m_name = sLine.Substring(0, tagIndex)
             GetPieces(sLine, field.m_description, field.m_defaultvalue, field.m_helpText, helpContinued)
             Return True
         End If
 
-        fieldArea = sLine.ToLower.IndexOf("(decal)")
-        If fieldArea > 0 Then
+        tagIndex = sLine.ToLower.IndexOf("(decal)")
+        If tagIndex > 0 Then
             ' Decal fields skip GetPieces: description, default and help stay unset, so LoadEntity
             ' gives them no default.
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeDecal
-            field.m_name = sLine.Substring(0, fieldArea)
+            field.m_name = sLine.Substring(0, tagIndex)
             Return True
         End If
 
-        fieldArea = sLine.ToLower.IndexOf("(angle)")
-        If fieldArea > 0 And fieldArea < sLine.IndexOf(":") Then
+        tagIndex = sLine.ToLower.IndexOf("(angle)")
+        If tagIndex > 0 And tagIndex < sLine.IndexOf(":") Then
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeAngle
-            field.m_name = sLine.Substring(0, fieldArea)
+            field.m_name = sLine.Substring(0, tagIndex)
             GetPieces(sLine, field.m_description, field.m_defaultvalue, field.m_helpText, helpContinued)
             Return True
         End If
 
-        fieldArea = sLine.ToLower.IndexOf("(origin)")
-        If fieldArea > 0 And fieldArea < sLine.IndexOf(":") Then
+        tagIndex = sLine.ToLower.IndexOf("(origin)")
+        If tagIndex > 0 And tagIndex < sLine.IndexOf(":") Then
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeOrigin
-            field.m_name = sLine.Substring(0, fieldArea)
+            field.m_name = sLine.Substring(0, tagIndex)
             GetPieces(sLine, field.m_description, field.m_defaultvalue, field.m_helpText, helpContinued)
             Return True
         End If
 
-        fieldArea = sLine.ToLower.IndexOf("(void)")
-        If fieldArea > 0 Then
+        tagIndex = sLine.ToLower.IndexOf("(void)")
+        If tagIndex > 0 Then
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeVoid
-            field.m_name = sLine.Substring(0, fieldArea)
+            field.m_name = sLine.Substring(0, tagIndex)
             GetPieces(sLine, field.m_description, field.m_defaultvalue, field.m_helpText, helpContinued)
             Return True
         End If
 
-        fieldArea = sLine.ToLower.IndexOf("(bool)")
-        If fieldArea > 0 And fieldArea < sLine.IndexOf(":") Then
+        tagIndex = sLine.ToLower.IndexOf("(bool)")
+        If tagIndex > 0 And tagIndex < sLine.IndexOf(":") Then
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeBool
-            field.m_name = sLine.Substring(0, fieldArea)
+            field.m_name = sLine.Substring(0, tagIndex)
             GetPieces(sLine, field.m_description, field.m_defaultvalue, field.m_helpText, helpContinued)
             Return True
         End If
 
-        fieldArea = sLine.ToLower.IndexOf("(float)")
-        If fieldArea > 0 And fieldArea < sLine.IndexOf(":") Then
+        tagIndex = sLine.ToLower.IndexOf("(float)")
+        If tagIndex > 0 And tagIndex < sLine.IndexOf(":") Then
 
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeFloat
-            field.m_name = sLine.Substring(0, fieldArea)
+            field.m_name = sLine.Substring(0, tagIndex)
             GetPieces(sLine, field.m_description, field.m_defaultvalue, field.m_helpText, helpContinued)
             Return True
         End If
 
-        fieldArea = sLine.ToLower.IndexOf("(node_dest)")
-        If fieldArea > 0 And fieldArea < sLine.IndexOf(":") Then
+        tagIndex = sLine.ToLower.IndexOf("(node_dest)")
+        If tagIndex > 0 And tagIndex < sLine.IndexOf(":") Then
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeNode_Dest
-            field.m_name = sLine.Substring(0, fieldArea)
+            field.m_name = sLine.Substring(0, tagIndex)
             GetPieces(sLine, field.m_description, field.m_defaultvalue, field.m_helpText, helpContinued)
             Return True
         End If
 
-        fieldArea = sLine.ToLower.IndexOf("(filterclass)")
-        If fieldArea > 0 And fieldArea < sLine.IndexOf(":") Then
+        tagIndex = sLine.ToLower.IndexOf("(filterclass)")
+        If tagIndex > 0 And tagIndex < sLine.IndexOf(":") Then
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeFilterClass
-            field.m_name = sLine.Substring(0, fieldArea)
+            field.m_name = sLine.Substring(0, tagIndex)
             GetPieces(sLine, field.m_description, field.m_defaultvalue, field.m_helpText, helpContinued)
             Return True
         End If
 
-        fieldArea = sLine.ToLower.IndexOf("(vector)")
-        If fieldArea > 0 And fieldArea < sLine.IndexOf(":") Then
+        tagIndex = sLine.ToLower.IndexOf("(vector)")
+        If tagIndex > 0 And tagIndex < sLine.IndexOf(":") Then
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeVector
-            field.m_name = sLine.Substring(0, fieldArea)
+            field.m_name = sLine.Substring(0, tagIndex)
             GetPieces(sLine, field.m_description, field.m_defaultvalue, field.m_helpText, helpContinued)
             Return True
         End If
 
-        fieldArea = sLine.ToLower.IndexOf("(sidelist)")
-        If fieldArea > 0 And fieldArea < sLine.IndexOf(":") Then
+        tagIndex = sLine.ToLower.IndexOf("(sidelist)")
+        If tagIndex > 0 And tagIndex < sLine.IndexOf(":") Then
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeSideList
-            field.m_name = sLine.Substring(0, fieldArea)
+            field.m_name = sLine.Substring(0, tagIndex)
             GetPieces(sLine, field.m_description, field.m_defaultvalue, field.m_helpText, helpContinued)
             Return True
         End If
 
-        fieldArea = sLine.ToLower.IndexOf("(material)")
-        If fieldArea > 0 And fieldArea < sLine.IndexOf(":") Then
+        tagIndex = sLine.ToLower.IndexOf("(material)")
+        If tagIndex > 0 And tagIndex < sLine.IndexOf(":") Then
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeMaterial
-            field.m_name = sLine.Substring(0, fieldArea)
+            field.m_name = sLine.Substring(0, tagIndex)
             GetPieces(sLine, field.m_description, field.m_defaultvalue, field.m_helpText, helpContinued)
             Return True
         End If
 
-        fieldArea = sLine.ToLower.IndexOf("(vecline)")
-        If fieldArea > 0 And fieldArea < sLine.IndexOf(":") Then
+        tagIndex = sLine.ToLower.IndexOf("(vecline)")
+        If tagIndex > 0 And tagIndex < sLine.IndexOf(":") Then
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeVecLine
-            field.m_name = sLine.Substring(0, fieldArea)
+            field.m_name = sLine.Substring(0, tagIndex)
             GetPieces(sLine, field.m_description, field.m_defaultvalue, field.m_helpText, helpContinued)
             Return True
         End If
 
-        fieldArea = sLine.ToLower.IndexOf("(axis)")
-        If fieldArea > 0 And fieldArea < sLine.IndexOf(":") Then
+        tagIndex = sLine.ToLower.IndexOf("(axis)")
+        If tagIndex > 0 And tagIndex < sLine.IndexOf(":") Then
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeAxis
-            field.m_name = sLine.Substring(0, fieldArea)
+            field.m_name = sLine.Substring(0, tagIndex)
             GetPieces(sLine, field.m_description, field.m_defaultvalue, field.m_helpText, helpContinued)
             Return True
         End If
 
-        fieldArea = sLine.ToLower.IndexOf("(target_name_or_class)")
-        If fieldArea > 0 And fieldArea < sLine.IndexOf(":") Then
+        tagIndex = sLine.ToLower.IndexOf("(target_name_or_class)")
+        If tagIndex > 0 And tagIndex < sLine.IndexOf(":") Then
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeTarget_name_or_class
-            field.m_name = sLine.Substring(0, fieldArea)
+            field.m_name = sLine.Substring(0, tagIndex)
             GetPieces(sLine, field.m_description, field.m_defaultvalue, field.m_helpText, helpContinued)
             Return True
         End If
 
-        fieldArea = sLine.ToLower.IndexOf("(npcclass)")
-        If fieldArea > 0 And fieldArea < sLine.IndexOf(":") Then
+        tagIndex = sLine.ToLower.IndexOf("(npcclass)")
+        If tagIndex > 0 And tagIndex < sLine.IndexOf(":") Then
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeNPCClass
-            field.m_name = sLine.Substring(0, fieldArea)
+            field.m_name = sLine.Substring(0, tagIndex)
             GetPieces(sLine, field.m_description, field.m_defaultvalue, field.m_helpText, helpContinued)
             Return True
         End If
 
-        fieldArea = sLine.ToLower.IndexOf("(pointentityclass)")
-        If fieldArea > 0 And fieldArea < sLine.IndexOf(":") Then
+        tagIndex = sLine.ToLower.IndexOf("(pointentityclass)")
+        If tagIndex > 0 And tagIndex < sLine.IndexOf(":") Then
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypePointEntityClass
-            field.m_name = sLine.Substring(0, fieldArea)
+            field.m_name = sLine.Substring(0, tagIndex)
             GetPieces(sLine, field.m_description, field.m_defaultvalue, field.m_helpText, helpContinued)
             Return True
         End If
 
-        fieldArea = sLine.ToLower.IndexOf("(scene)")
-        If fieldArea > 0 And fieldArea < sLine.IndexOf(":") Then
+        tagIndex = sLine.ToLower.IndexOf("(scene)")
+        If tagIndex > 0 And tagIndex < sLine.IndexOf(":") Then
             field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeScene
-            field.m_name = sLine.Substring(0, fieldArea)
+            field.m_name = sLine.Substring(0, tagIndex)
             GetPieces(sLine, field.m_description, field.m_defaultvalue, field.m_helpText, helpContinued)
             Return True
         End If
@@ -1063,7 +1059,7 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
         'we've made it through everything without a catch
         sError = "Unknown field in: " & sLine
         field.m_type = CFGDEntityLibrary_HalfLife.CFGDEntityField.EFGDFieldType.FieldTypeUnknown
-        field.m_name = sLine.Substring(0, fieldArea)
+        field.m_name = sLine.Substring(0, tagIndex)
         GetPieces(sLine, field.m_description, field.m_defaultvalue, field.m_helpText, helpContinued)
         Return False
 
@@ -1072,7 +1068,7 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
     '------------------------------------------------------------------------------------------------------------------------------------
     'take a choice and convert it into a name/value/ dafaultvalue pair
     '------------------------------------------------------------------------------------------------------------------------------------
-    Private Sub GetIndividualChoice(ByRef sLine As String, ByRef description As String, ByRef value As String, Optional ByRef defaultvalue As Boolean = False)
+    Private Sub GetIndividualChoice(ByRef sLine As String, ByRef description As String, ByRef value As String, Optional ByRef isDefaultOn As Boolean = False)
         Dim pieces() As String
         pieces = sLine.Split(CChar(":"))
         For i As Integer = 0 To pieces.Length - 1
@@ -1088,7 +1084,7 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
         Dim temp As Integer
         If pieces.Length = 3 Then
             If Integer.TryParse(pieces(2), temp) AndAlso temp <> 0 Then
-                defaultvalue = True
+                isDefaultOn = True
             End If
         End If
 
@@ -1097,7 +1093,7 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
     '------------------------------------------------------------------------------------------------------------------------------------
     'Take a choice line and convert it into it's respective name/ value/ help
     '------------------------------------------------------------------------------------------------------------------------------------
-    Private Sub GetPieces(ByRef sLine As String, ByRef description As String, ByRef value As String, ByRef helpText As String, ByRef helpContinued As Boolean)
+    Private Sub GetPieces(ByRef sLine As String, ByRef description As String, ByRef defaultValue As String, ByRef helpText As String, ByRef helpContinued As Boolean)
 
         Dim pieces() As String
         pieces = sLine.Split(CChar(":"))
@@ -1116,10 +1112,10 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
             description = pieces(1)
         ElseIf pieces.Length = 3 Then
             description = pieces(1)
-            value = pieces(2)
+            defaultValue = pieces(2)
         ElseIf pieces.Length >= 4 Then
             description = pieces(1)
-            value = pieces(2)
+            defaultValue = pieces(2)
             helpText = pieces(3)
 
             If pieces.Length >= 5 Then
@@ -1139,7 +1135,7 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
     '------------------------------------------------------------------------------------------------------------------------------------
     'Take a choices line and convert it into it's respective name/ value
     '------------------------------------------------------------------------------------------------------------------------------------
-    Private Sub GetPiecesChoices(ByRef sLine As String, ByRef description As String, ByRef value As String)
+    Private Sub GetPiecesChoices(ByRef sLine As String, ByRef description As String, ByRef defaultValue As String)
 
         Dim pieces() As String
         pieces = sLine.Split(CChar(":"))
@@ -1156,10 +1152,10 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
             description = pieces(1)
         ElseIf pieces.Length = 3 Then
             description = pieces(1)
-            value = pieces(2)
+            defaultValue = pieces(2)
         ElseIf pieces.Length >= 4 Then
             description = pieces(1)
-            value = pieces(2)
+            defaultValue = pieces(2)
         End If
 
 
@@ -1371,17 +1367,17 @@ Public NotInheritable Class CFGDEntityLibrary_HalfLife
     ''' the SortedDictionary; inputs and outputs are not listed. Reads the global g_FGDLibrary, not
     ''' this instance.
     ''' </summary>
-    Public Sub Puke(ByRef rtb As System.Windows.Forms.RichTextBox)
+    Public Sub DumpEntityClasses(ByRef rtb As System.Windows.Forms.RichTextBox)
 
-        For Each FGD As CFGDEntity In g_FGDLibrary.m_EntityClasses.Values
-            If FGD.m_classType = EFGDClassType.ClassTypeBase Then
+        For Each fgdClass As CFGDEntity In g_FGDLibrary.m_EntityClasses.Values
+            If fgdClass.m_classType = EFGDClassType.ClassTypeBase Then
                 'do nothing for Base classes
             Else
 
-                rtb.AppendText(FGD.m_className & " (" & FGD.m_description & ")" & Chr(13) & Chr(10))
+                rtb.AppendText(fgdClass.m_className & " (" & fgdClass.m_description & ")" & Chr(13) & Chr(10))
 
-                For Each super As CFGDEntityField In FGD.m_fields.Values
-                    rtb.AppendText(super.m_name & Chr(13) & Chr(10))
+                For Each field As CFGDEntityField In fgdClass.m_fields.Values
+                    rtb.AppendText(field.m_name & Chr(13) & Chr(10))
                 Next
 
                 rtb.AppendText(Chr(13) & Chr(10))

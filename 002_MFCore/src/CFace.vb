@@ -125,23 +125,23 @@ Public Class CFace
   Public Sub CalculateOrigin()
     Dim NumPoints As Integer
     Dim i As Integer
-    Dim ofinal As Microsoft.DirectX.Vector3
+    Dim centre As Microsoft.DirectX.Vector3
     Dim curpos As Microsoft.DirectX.Vector3
 
     ' Origin are average of vertices
-    ofinal = New Microsoft.DirectX.Vector3(0, 0, 0)
+    centre = New Microsoft.DirectX.Vector3(0, 0, 0)
     ' With no vertices the divisions below are 0/0, giving NaN components.
     NumPoints = m_vertices.Length
     For i = 0 To NumPoints - 1
       curpos = m_vertices(i).Position
-      ofinal.X = ofinal.X + curpos.X
-      ofinal.Y = ofinal.Y + curpos.Y
-      ofinal.Z = ofinal.Z + curpos.Z
+      centre.X = centre.X + curpos.X
+      centre.Y = centre.Y + curpos.Y
+      centre.Z = centre.Z + curpos.Z
     Next
-    ofinal.X = ofinal.X / NumPoints
-    ofinal.Y = ofinal.Y / NumPoints
-    ofinal.Z = ofinal.Z / NumPoints
-    m_Origin = ofinal
+    centre.X = centre.X / NumPoints
+    centre.Y = centre.Y / NumPoints
+    centre.Z = centre.Z / NumPoints
+    m_Origin = centre
 
   End Sub
 
@@ -174,11 +174,11 @@ Public Class CFace
     Dim height As Single = 1
     TextureName = newTextureName
     facet.m_TextureName = newTextureName
-    Dim temp As CMaterialLibraryEntry = CMediaLibrary.f_GetThumbnail(facet.m_TextureName)
-    If temp IsNot Nothing Then
-      If (temp.m_width > 0 And temp.m_height > 0) Then
-        width = temp.m_width
-        height = temp.m_height
+    Dim material As CMaterialLibraryEntry = CMediaLibrary.f_GetMaterial(facet.m_TextureName)
+    If material IsNot Nothing Then
+      If (material.m_width > 0 And material.m_height > 0) Then
+        width = material.m_width
+        height = material.m_height
       End If
     Else
       width = 128
@@ -187,8 +187,8 @@ Public Class CFace
     For v = 0 To m_vertices.GetLength(0) - 1
       ' Projects the position onto the facet axis: dot 64, width 128, scale 0.5 gives 1.0, and
       ' offset 32 adds 0.25 for Tu = 1.25.
-      m_vertices(v).Tu = (Microsoft.DirectX.Vector3.Dot(m_vertices(v).Position, facet.UAxis) / (width * facet.m_UScale)) + facet.m_UAxis.m_offset / width ' 128 was TEXWIDTH/HEIGHT
-      m_vertices(v).Tv = (Microsoft.DirectX.Vector3.Dot(m_vertices(v).Position, facet.VAxis) / (height * facet.m_VScale)) + facet.m_VAxis.m_offset / height ' 128 was TEXWIDTH/HEIGHT
+      m_vertices(v).Tu = (Microsoft.DirectX.Vector3.Dot(m_vertices(v).Position, facet.UAxis) / (width * facet.m_UScale)) + facet.m_UAxis.m_offset / width
+      m_vertices(v).Tv = (Microsoft.DirectX.Vector3.Dot(m_vertices(v).Position, facet.VAxis) / (height * facet.m_VScale)) + facet.m_VAxis.m_offset / height
     Next
   End Sub
 End Class

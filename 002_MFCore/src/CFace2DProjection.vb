@@ -15,9 +15,9 @@ Public Class CFace2DProjection
     Dim pointsmatched As Integer
 
     If path.Count = m_rawpoints.Count Then
-      For nCount = 0 To m_rawpoints.Count - 1
-        For nCount2 = 0 To m_rawpoints.Count - 1
-          If (m_rawpoints(nCount).X = path(nCount2).X) AndAlso (m_rawpoints(nCount).Y = path(nCount2).Y) Then
+      For rawIndex = 0 To m_rawpoints.Count - 1
+        For pathIndex = 0 To m_rawpoints.Count - 1
+          If (m_rawpoints(rawIndex).X = path(pathIndex).X) AndAlso (m_rawpoints(rawIndex).Y = path(pathIndex).Y) Then
             pointsmatched = pointsmatched + 1
             Exit For
           End If
@@ -37,9 +37,9 @@ Public Class CFace2DProjection
     Dim path As List(Of Microsoft.DirectX.Vector2) = projection.m_rawpoints
     Dim pointsmatched As Integer
     If path.Count = m_rawpoints.Count Then
-      For nCount = 0 To m_rawpoints.Count - 1
-        For nCount2 = 0 To m_rawpoints.Count - 1
-          If (m_rawpoints(nCount).X = path(nCount2).X) AndAlso (m_rawpoints(nCount).Y = path(nCount2).Y) Then
+      For rawIndex = 0 To m_rawpoints.Count - 1
+        For pathIndex = 0 To m_rawpoints.Count - 1
+          If (m_rawpoints(rawIndex).X = path(pathIndex).X) AndAlso (m_rawpoints(rawIndex).Y = path(pathIndex).Y) Then
             pointsmatched = pointsmatched + 1
             Exit For
           End If

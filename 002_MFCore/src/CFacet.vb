@@ -68,8 +68,7 @@ Public Class CFacet
     If (index = 1 Or index = 2 Or index = 0) Then
       Return Vector.FromVector3(m_Points(index))
     Else
-      Dim temp As Vector
-      Return temp
+      Return New Vector()
     End If
   End Function
   Public ReadOnly Property UAxis() As Microsoft.DirectX.Vector3
@@ -121,17 +120,17 @@ Public Class CFacet
     ' Should move the points
     Dim texw As Integer
     Dim texh As Integer
-    Dim mediaThing As CMaterialLibraryEntry = CMediaLibrary.f_GetThumbnail(m_TextureName)
+    Dim material As CMaterialLibraryEntry = CMediaLibrary.f_GetMaterial(m_TextureName)
     texw = 128
     texh = 128
     m_Points(0) = Vector3.Add(m_Points(0), vec)
     m_Points(1) = Vector3.Add(m_Points(1), vec)
     m_Points(2) = Vector3.Add(m_Points(2), vec)
-    If mediaThing IsNot Nothing Then
+    If material IsNot Nothing Then
       If moveTexture Then
-        If (mediaThing.m_width > 0 And mediaThing.m_height > 0) Then
-          texw = mediaThing.m_width
-          texh = mediaThing.m_height
+        If (material.m_width > 0 And material.m_height > 0) Then
+          texw = material.m_width
+          texh = material.m_height
         End If
         m_UAxis.Move(vec, texw, m_UScale)
         m_VAxis.Move(vec, texh, m_VScale)
@@ -143,12 +142,12 @@ Public Class CFacet
   Public ReadOnly Property PlaneAsString() As String
     Get
       ' Return text representation of all three vectors.
-      Dim n As String
-      n = vecString(m_Points(0))
-      n = n & " " & vecString(m_Points(1))
-      n = n & " " & vecString(m_Points(2))
+      Dim text As String
+      text = vecString(m_Points(0))
+      text = text & " " & vecString(m_Points(1))
+      text = text & " " & vecString(m_Points(2))
 
-      Return n
+      Return text
     End Get
   End Property
 

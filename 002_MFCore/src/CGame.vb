@@ -42,8 +42,7 @@ Public Class CGame
 
   Public Sub New(ByVal file As String)
     m_FileName = file
-    Dim info As New IO.FileInfo(file)
-    Dim sname As String = info.Name
+    Dim sname As String = New IO.FileInfo(file).Name
     ' "config_abc.cfg" gives m_name "abc". Other file names leave m_name Nothing. Replace removes
     ' every occurrence, not just the prefix and extension.
     If sname.StartsWith("config_") Then
@@ -62,7 +61,6 @@ Public Class CGame
     sError = ""
 
     nLineNumber = 1
-    'Variables describing an entry in our file
     Try
       If Not IO.File.Exists(m_FileName) Then Throw New System.Exception("Unable to find:" & ControlChars.CrLf & m_FileName)
 

@@ -37,14 +37,14 @@ Public Class CLanguage
 		End If
 
 		Dim iPos As Integer
-		Dim sFile As StreamReader = Nothing
+		Dim reader As StreamReader = Nothing
 		Dim iCheckCount As Integer
 
 		Try
 			'Try to open the file for reading
-			sFile = New StreamReader(sFileName)
+			reader = New StreamReader(sFileName)
 
-			Dim sCurrLine As String = sFile.ReadLine
+			Dim sCurrLine As String = reader.ReadLine
 			Dim sKey As String
 			Dim sValue As String
 
@@ -87,14 +87,14 @@ Public Class CLanguage
 				End If
 
 				'Next line
-				sCurrLine = sFile.ReadLine()
+				sCurrLine = reader.ReadLine()
 			Loop
 		Catch ex As System.Exception
 			bResult = False
 			' Keeps the more specific message set before the throw.
 			If sError = "" Then sError = "File is corrupt"
 		Finally
-			If sFile IsNot Nothing Then sFile.Close()
+			If reader IsNot Nothing Then reader.Close()
 		End Try
 
 		' Example: 100 loaded phrases and 98 matched lines gives "2 phrase(s) are missing";

@@ -144,11 +144,7 @@ Public Class CMap
     Public ReadOnly Property PointEntityCount() As Integer
         Get
 
-            Dim i As Integer
-
-            i = m_PointEntities.Count
-
-            Return i
+            Return m_PointEntities.Count
 
         End Get
     End Property
@@ -161,11 +157,7 @@ Public Class CMap
     Public ReadOnly Property BrushEntityCount() As Integer
         Get
 
-            Dim i As Integer
-
-            i = m_BrushEntities.Count
-
-            Return i
+            Return m_BrushEntities.Count
 
         End Get
     End Property
@@ -173,11 +165,7 @@ Public Class CMap
     Public ReadOnly Property WorldBrushCount() As Integer
         Get
 
-            Dim i As Integer
-
-            i = m_WorldSpawn.BrushCount
-
-            Return i
+            Return m_WorldSpawn.BrushCount
 
         End Get
     End Property
@@ -267,10 +255,10 @@ Public Class CMap
 
         Dim iCount As Integer
         Dim i As Integer
-        Dim key As String
-        Dim nextkey As String
+        Dim className As String
+        Dim nextClassName As String
         Dim iTemp As Integer
-        Dim bChanged As Boolean
+        Dim bSorted As Boolean
 
         iCount = m_BrushEntities.Count
 
@@ -286,23 +274,23 @@ Public Class CMap
             Exit Sub
         End If
 
-        ' bChanged is True only when a full pass made no swap, so the loop ends after the first
+        ' bSorted is True only when a full pass made no swap, so the loop ends after the first
         ' clean pass. For example, names C,A,B take two swapping passes and one clean pass.
         Do
-            bChanged = True
+            bSorted = True
             For i = 0 To iCount - 2
 
-                key = CType(m_BrushEntities.GetByIndex(m_BrushEntitiesAlpha(i)), CMapEntity).GetClassName
-                nextkey = CType(m_BrushEntities.GetByIndex(m_BrushEntitiesAlpha(i + 1)), CMapEntity).GetClassName
+                className = CType(m_BrushEntities.GetByIndex(m_BrushEntitiesAlpha(i)), CMapEntity).GetClassName
+                nextClassName = CType(m_BrushEntities.GetByIndex(m_BrushEntitiesAlpha(i + 1)), CMapEntity).GetClassName
 
-                If key > nextkey Then
-                    bChanged = False
+                If className > nextClassName Then
+                    bSorted = False
                     iTemp = m_BrushEntitiesAlpha(i)
                     m_BrushEntitiesAlpha(i) = m_BrushEntitiesAlpha(i + 1)
                     m_BrushEntitiesAlpha(i + 1) = iTemp
                 End If
             Next
-        Loop Until bChanged = True
+        Loop Until bSorted = True
 
 
     End Sub
@@ -335,10 +323,10 @@ Public Class CMap
 
         Dim iCount As Integer
         Dim i As Integer
-        Dim key As String
-        Dim nextkey As String
+        Dim className As String
+        Dim nextClassName As String
         Dim iTemp As Integer
-        Dim bChanged As Boolean
+        Dim bSorted As Boolean
 
         iCount = m_PointEntities.Count
 
@@ -358,20 +346,20 @@ Public Class CMap
         'There's more than one item so bubble sort it
         Do
             ' True means this pass made no swap, and the loop ends on that.
-            bChanged = True
+            bSorted = True
             For i = 0 To iCount - 2
 
-                key = CType(m_PointEntities.GetByIndex(m_PointEntitiesAlpha(i)), CMapEntity).GetClassName
-                nextkey = CType(m_PointEntities.GetByIndex(m_PointEntitiesAlpha(i + 1)), CMapEntity).GetClassName
+                className = CType(m_PointEntities.GetByIndex(m_PointEntitiesAlpha(i)), CMapEntity).GetClassName
+                nextClassName = CType(m_PointEntities.GetByIndex(m_PointEntitiesAlpha(i + 1)), CMapEntity).GetClassName
 
-                If key > nextkey Then
-                    bChanged = False
+                If className > nextClassName Then
+                    bSorted = False
                     iTemp = m_PointEntitiesAlpha(i)
                     m_PointEntitiesAlpha(i) = m_PointEntitiesAlpha(i + 1)
                     m_PointEntitiesAlpha(i + 1) = iTemp
                 End If
             Next
-        Loop Until bChanged = True
+        Loop Until bSorted = True
 
     End Sub
 
@@ -411,14 +399,10 @@ Public Class CMap
     ''' </summary>
     Public Function GetPointEntityByAlpha(ByVal i As Integer) As CMapEntity
 
-        Dim iIndex As Integer
-
         'Range checking
         If i >= 0 And i < m_PointEntities.Count Then
 
-            iIndex = m_PointEntitiesAlpha(i)
-
-            Return CType(m_PointEntities.GetByIndex(iIndex), CMapEntity)
+            Return CType(m_PointEntities.GetByIndex(m_PointEntitiesAlpha(i)), CMapEntity)
         Else
             Return Nothing
         End If
@@ -427,14 +411,10 @@ Public Class CMap
 
     Public Function GetBrushEntityByAlpha(ByVal i As Integer) As CMapEntity
 
-        Dim iIndex As Integer
-
         'Range checking
         If i >= 0 And i < m_BrushEntities.Count Then
 
-            iIndex = m_BrushEntitiesAlpha(i)
-
-            Return CType(m_BrushEntities.GetByIndex(iIndex), CMapEntity)
+            Return CType(m_BrushEntities.GetByIndex(m_BrushEntitiesAlpha(i)), CMapEntity)
         Else
             Return Nothing
         End If
@@ -449,14 +429,12 @@ Public Class CMap
 
         If i >= 0 And i < m_BrushEntities.Count Then
 
-            Dim entity As CMapEntity = New CMapEntity(False)
-
             If usealpha = True Then
                 i = m_BrushEntitiesAlpha(i)
             End If
 
 
-            entity = CType(m_BrushEntities.GetByIndex(i), CMapEntity)
+            Dim entity As CMapEntity = CType(m_BrushEntities.GetByIndex(i), CMapEntity)
             ' RemoveAt shifts every later position down by one, so the alpha index must be rebuilt
             ' right away.
             m_BrushEntities.RemoveAt(i)
@@ -479,14 +457,12 @@ Public Class CMap
 
         If i >= 0 And i < m_PointEntities.Count Then
 
-            Dim entity As CMapEntity = New CMapEntity(False)
-
             If usealpha = True Then
                 i = m_PointEntitiesAlpha(i)
             End If
 
 
-            entity = CType(m_PointEntities.GetByIndex(i), CMapEntity)
+            Dim entity As CMapEntity = CType(m_PointEntities.GetByIndex(i), CMapEntity)
             ' RemoveAt shifts every later position down by one, so the alpha index must be rebuilt
             ' right away.
             m_PointEntities.RemoveAt(i)
@@ -508,10 +484,8 @@ Public Class CMap
 
         If m_PointEntities.ContainsKey(key) = True Then
 
-            Dim entity As CMapEntity = New CMapEntity(False)
-
             'Direct reference for safety
-            entity = CType(m_PointEntities.Item(key), CMapEntity)
+            Dim entity As CMapEntity = CType(m_PointEntities.Item(key), CMapEntity)
 
             m_PointEntities.Remove(key)
 
@@ -529,10 +503,8 @@ Public Class CMap
 
         If m_BrushEntities.ContainsKey(key) = True Then
 
-            Dim entity As CMapEntity = New CMapEntity(False)
-
             'Direct reference for safety
-            entity = CType(m_BrushEntities.Item(key), CMapEntity)
+            Dim entity As CMapEntity = CType(m_BrushEntities.Item(key), CMapEntity)
 
             m_BrushEntities.Remove(key)
 

@@ -230,8 +230,7 @@ Partial Public Class CMapEntity
 	Public Function RemoveBrush(ByVal key As Integer) As CBrush
 		If m_brushKeys.Contains(key) Then
 			Dim i As Integer = m_brushKeys.IndexOf(key)
-			Dim brush As New CBrush
-			brush = m_brushes(i)
+			Dim brush As CBrush = m_brushes(i)
 			' Cleared before the brush is detached, so the returned brush is never left
 			' selected.
 			brush.Selected = False
@@ -306,10 +305,10 @@ Partial Public Class CMapEntity
 
 	Public Function GetClassName() As String
 		Dim i As Integer = 0
-		Dim numProperties As Integer = m_PropertyNames.Count - 1
+		Dim lastIndex As Integer = m_PropertyNames.Count - 1
 		' The string "Nothing" marks a missing classname; FillPropertiesFromFGD tests for it.
 		Dim className As String = "Nothing"
-		For i = 0 To numProperties
+		For i = 0 To lastIndex
 			If m_PropertyNames(i) = "classname" Then
 				Return m_PropertyValues(i)
 			End If
@@ -387,14 +386,14 @@ Partial Public Class CMapEntity
 	''' </summary>
 	Public Sub SetVisible(ByVal groups As List(Of Integer), ByVal visible As Boolean)
 
-		Dim bVisible As Integer = 0
-		If visible = True Then bVisible = 1
+		Dim shownFlag As Integer = 0
+		If visible = True Then shownFlag = 1
 
 		For Each brush As CBrush In m_brushes
 
 			For Each group As Integer In brush.m_editor.m_visgroups
 				If groups.Contains(group) Then
-					brush.m_editor.m_visGroupShown = bVisible
+					brush.m_editor.m_visGroupShown = shownFlag
 				End If
 			Next
 
@@ -463,17 +462,14 @@ Partial Public Class CMapEntity
 	''' </summary>
 	Public Function f_WouldMoveExceedWorld(ByVal vector As Vector3) As Boolean
 
-		Dim max As New Vector3
-		Dim min As New Vector3
+		Dim max As Vector3 = Vector3.Add(BoundBoxMax, vector)
+		Dim min As Vector3 = Vector3.Add(BoundBoxMin, vector)
 
-		max = Vector3.Add(BoundBoxMax, vector)
-		min = Vector3.Add(BoundBoxMin, vector)
-
-		If max.X > 16384 Or max.Y > 16384 Or max.Z > 16384 Then
+		If max.X > C_WORLD Or max.Y > C_WORLD Or max.Z > C_WORLD Then
 			Return True
 		End If
 
-		If min.X < -16384 Or min.Y < -16384 Or min.Z < -16384 Then
+		If min.X < -C_WORLD Or min.Y < -C_WORLD Or min.Z < -C_WORLD Then
 			Return True
 		End If
 
@@ -506,13 +502,13 @@ Partial Public Class CMapEntity
 	''' </summary>
 	Public Sub BuildBrushBox()
 
-		Dim default_min As New Vector3(-16.0F, -16.0F, -16.0F)
-		Dim default_max As New Vector3(16.0F, 16.0F, 16.0F)
+		Dim boxMin As New Vector3(-16.0F, -16.0F, -16.0F)
+		Dim boxMax As New Vector3(16.0F, 16.0F, 16.0F)
 		If g_FGDLibrary IsNot Nothing Then
-			g_FGDLibrary.GetSizeOfEntity(GetClassName, default_min, default_max)
+			g_FGDLibrary.GetSizeOfEntity(GetClassName, boxMin, boxMax)
 		End If
 
-		Dim temporigin As New Vector3(0.0F, 0.0F, 0.0F) 'default "origin" setting
+		Dim entityOrigin As New Vector3(0.0F, 0.0F, 0.0F) 'default "origin" setting
 
 		Dim split() As String
 		Dim sOrigin As String = GetPropertyValue("origin")
@@ -521,28 +517,27 @@ Partial Public Class CMapEntity
 			If split.Length() = 3 Then
 				' CInt raises on a non-numeric component, and the exception leaves this
 				' method.
-				temporigin = New Vector3(CInt(split(0)), CInt(split(1)), CInt(split(2)))
+				entityOrigin = New Vector3(CInt(split(0)), CInt(split(1)), CInt(split(2)))
 			End If
 		End If
 
-		' Each facet is a plane given by three points. With origin 0 and default size, f1 is Y
-		' = -16, f2 is Z = 16, f3 is X = 16, f4 is Y = 16, f5 is Z = -16 and f6 is X = -16.
-		Dim f1 As New CFacet
-		Dim f2 As New CFacet
-		Dim f3 As New CFacet
-		Dim f4 As New CFacet
-		Dim f5 As New CFacet
-		Dim f6 As New CFacet
-		With f1
-			.m_Points(0).X = temporigin.X + default_max.X
-			.m_Points(0).Y = temporigin.Y + default_min.Y
-			.m_Points(0).Z = temporigin.Z + default_min.Z
-			.m_Points(1).X = temporigin.X + default_min.X
-			.m_Points(1).Y = temporigin.Y + default_min.Y
-			.m_Points(1).Z = temporigin.Z + default_min.Z
-			.m_Points(2).X = temporigin.X + default_min.X
-			.m_Points(2).Y = temporigin.Y + default_min.Y
-			.m_Points(2).Z = temporigin.Z + default_max.Z
+		' Each facet is a plane given by three points.
+		Dim facetMinY As New CFacet
+		Dim facetMaxZ As New CFacet
+		Dim facetMaxX As New CFacet
+		Dim facetMaxY As New CFacet
+		Dim facetMinZ As New CFacet
+		Dim facetMinX As New CFacet
+		With facetMinY
+			.m_Points(0).X = entityOrigin.X + boxMax.X
+			.m_Points(0).Y = entityOrigin.Y + boxMin.Y
+			.m_Points(0).Z = entityOrigin.Z + boxMin.Z
+			.m_Points(1).X = entityOrigin.X + boxMin.X
+			.m_Points(1).Y = entityOrigin.Y + boxMin.Y
+			.m_Points(1).Z = entityOrigin.Z + boxMin.Z
+			.m_Points(2).X = entityOrigin.X + boxMin.X
+			.m_Points(2).Y = entityOrigin.Y + boxMin.Y
+			.m_Points(2).Z = entityOrigin.Z + boxMax.Z
 			.m_TextureName = "POINT_ENTITY"
 			.m_Rotation = 0.0F
 			.m_UAxis = New CTextureUV(1.0F, 0.0F, 0.0F, 0.0F)
@@ -550,16 +545,16 @@ Partial Public Class CMapEntity
 			.m_VAxis = New CTextureUV(0.0F, 0.0F, -1.0F, 0.0F)
 			.m_VScale = 1.0F
 		End With
-		With f2
-			.m_Points(0).X = temporigin.X + default_min.X
-			.m_Points(0).Y = temporigin.Y + default_min.Y
-			.m_Points(0).Z = temporigin.Z + default_max.Z
-			.m_Points(1).X = temporigin.X + default_min.X
-			.m_Points(1).Y = temporigin.Y + default_max.Y
-			.m_Points(1).Z = temporigin.Z + default_max.Z
-			.m_Points(2).X = temporigin.X + default_max.X
-			.m_Points(2).Y = temporigin.Y + default_max.Y
-			.m_Points(2).Z = temporigin.Z + default_max.Z
+		With facetMaxZ
+			.m_Points(0).X = entityOrigin.X + boxMin.X
+			.m_Points(0).Y = entityOrigin.Y + boxMin.Y
+			.m_Points(0).Z = entityOrigin.Z + boxMax.Z
+			.m_Points(1).X = entityOrigin.X + boxMin.X
+			.m_Points(1).Y = entityOrigin.Y + boxMax.Y
+			.m_Points(1).Z = entityOrigin.Z + boxMax.Z
+			.m_Points(2).X = entityOrigin.X + boxMax.X
+			.m_Points(2).Y = entityOrigin.Y + boxMax.Y
+			.m_Points(2).Z = entityOrigin.Z + boxMax.Z
 			.m_TextureName = "POINT_ENTITY"
 			.m_Rotation = 0.0F
 			.m_UAxis = New CTextureUV(1.0F, 0.0F, 0.0F, 0.0F)
@@ -567,16 +562,16 @@ Partial Public Class CMapEntity
 			.m_VAxis = New CTextureUV(0.0F, -1.0F, 0.0F, 0.0F)
 			.m_VScale = 1.0F
 		End With
-		With f3
-			.m_Points(0).X = temporigin.X + default_max.X
-			.m_Points(0).Y = temporigin.Y + default_max.Y
-			.m_Points(0).Z = temporigin.Z + default_min.Z
-			.m_Points(1).X = temporigin.X + default_max.X
-			.m_Points(1).Y = temporigin.Y + default_min.Y
-			.m_Points(1).Z = temporigin.Z + default_min.Z
-			.m_Points(2).X = temporigin.X + default_max.X
-			.m_Points(2).Y = temporigin.Y + default_min.Y
-			.m_Points(2).Z = temporigin.Z + default_max.Z
+		With facetMaxX
+			.m_Points(0).X = entityOrigin.X + boxMax.X
+			.m_Points(0).Y = entityOrigin.Y + boxMax.Y
+			.m_Points(0).Z = entityOrigin.Z + boxMin.Z
+			.m_Points(1).X = entityOrigin.X + boxMax.X
+			.m_Points(1).Y = entityOrigin.Y + boxMin.Y
+			.m_Points(1).Z = entityOrigin.Z + boxMin.Z
+			.m_Points(2).X = entityOrigin.X + boxMax.X
+			.m_Points(2).Y = entityOrigin.Y + boxMin.Y
+			.m_Points(2).Z = entityOrigin.Z + boxMax.Z
 			.m_TextureName = "POINT_ENTITY"
 			.m_Rotation = 0.0F
 			.m_UAxis = New CTextureUV(0.0F, 1.0F, 0.0F, 0.0F)
@@ -584,16 +579,16 @@ Partial Public Class CMapEntity
 			.m_VAxis = New CTextureUV(0.0F, 0.0F, -1.0F, 0.0F)
 			.m_VScale = 1.0F
 		End With
-		With f4
-			.m_Points(0).X = temporigin.X + default_min.X
-			.m_Points(0).Y = temporigin.Y + default_max.Y
-			.m_Points(0).Z = temporigin.Z + default_min.Z
-			.m_Points(1).X = temporigin.X + default_max.X
-			.m_Points(1).Y = temporigin.Y + default_max.Y
-			.m_Points(1).Z = temporigin.Z + default_min.Z
-			.m_Points(2).X = temporigin.X + default_max.X
-			.m_Points(2).Y = temporigin.Y + default_max.Y
-			.m_Points(2).Z = temporigin.Z + default_max.Z
+		With facetMaxY
+			.m_Points(0).X = entityOrigin.X + boxMin.X
+			.m_Points(0).Y = entityOrigin.Y + boxMax.Y
+			.m_Points(0).Z = entityOrigin.Z + boxMin.Z
+			.m_Points(1).X = entityOrigin.X + boxMax.X
+			.m_Points(1).Y = entityOrigin.Y + boxMax.Y
+			.m_Points(1).Z = entityOrigin.Z + boxMin.Z
+			.m_Points(2).X = entityOrigin.X + boxMax.X
+			.m_Points(2).Y = entityOrigin.Y + boxMax.Y
+			.m_Points(2).Z = entityOrigin.Z + boxMax.Z
 			.m_TextureName = "POINT_ENTITY"
 			.m_Rotation = 0.0F
 			.m_UAxis = New CTextureUV(1.0F, 0.0F, 0.0F, 0.0F)
@@ -601,16 +596,16 @@ Partial Public Class CMapEntity
 			.m_VAxis = New CTextureUV(0.0F, 0.0F, -1.0F, 0.0F)
 			.m_VScale = 1.0F
 		End With
-		With f5
-			.m_Points(0).X = temporigin.X + default_min.X
-			.m_Points(0).Y = temporigin.Y + default_max.Y
-			.m_Points(0).Z = temporigin.Z + default_min.Z
-			.m_Points(1).X = temporigin.X + default_min.X
-			.m_Points(1).Y = temporigin.Y + default_min.Y
-			.m_Points(1).Z = temporigin.Z + default_min.Z
-			.m_Points(2).X = temporigin.X + default_max.X
-			.m_Points(2).Y = temporigin.Y + default_min.Y
-			.m_Points(2).Z = temporigin.Z + default_min.Z
+		With facetMinZ
+			.m_Points(0).X = entityOrigin.X + boxMin.X
+			.m_Points(0).Y = entityOrigin.Y + boxMax.Y
+			.m_Points(0).Z = entityOrigin.Z + boxMin.Z
+			.m_Points(1).X = entityOrigin.X + boxMin.X
+			.m_Points(1).Y = entityOrigin.Y + boxMin.Y
+			.m_Points(1).Z = entityOrigin.Z + boxMin.Z
+			.m_Points(2).X = entityOrigin.X + boxMax.X
+			.m_Points(2).Y = entityOrigin.Y + boxMin.Y
+			.m_Points(2).Z = entityOrigin.Z + boxMin.Z
 			.m_TextureName = "POINT_ENTITY"
 			.m_Rotation = 0.0F
 			.m_UAxis = New CTextureUV(1.0F, 0.0F, 0.0F, 0.0F)
@@ -618,16 +613,16 @@ Partial Public Class CMapEntity
 			.m_VAxis = New CTextureUV(0.0F, -1.0F, 0.0F, 0.0F)
 			.m_VScale = 1.0F
 		End With
-		With f6
-			.m_Points(0).X = temporigin.X + default_min.X
-			.m_Points(0).Y = temporigin.Y + default_min.Y
-			.m_Points(0).Z = temporigin.Z + default_min.Z
-			.m_Points(1).X = temporigin.X + default_min.X
-			.m_Points(1).Y = temporigin.Y + default_max.Y
-			.m_Points(1).Z = temporigin.Z + default_min.Z
-			.m_Points(2).X = temporigin.X + default_min.X
-			.m_Points(2).Y = temporigin.Y + default_max.Y
-			.m_Points(2).Z = temporigin.Z + default_max.Z
+		With facetMinX
+			.m_Points(0).X = entityOrigin.X + boxMin.X
+			.m_Points(0).Y = entityOrigin.Y + boxMin.Y
+			.m_Points(0).Z = entityOrigin.Z + boxMin.Z
+			.m_Points(1).X = entityOrigin.X + boxMin.X
+			.m_Points(1).Y = entityOrigin.Y + boxMax.Y
+			.m_Points(1).Z = entityOrigin.Z + boxMin.Z
+			.m_Points(2).X = entityOrigin.X + boxMin.X
+			.m_Points(2).Y = entityOrigin.Y + boxMax.Y
+			.m_Points(2).Z = entityOrigin.Z + boxMax.Z
 			.m_TextureName = "POINT_ENTITY"
 			.m_Rotation = 0.0F
 			.m_UAxis = New CTextureUV(0.0F, 1.0F, 0.0F, 0.0F)
@@ -636,20 +631,20 @@ Partial Public Class CMapEntity
 			.m_VScale = 1.0F
 		End With
 
-		Dim b As New CBrush
+		Dim boxBrush As New CBrush
 		Dim sError As String = ""
-		With b
-			.AddFacet(f1)
-			.AddFacet(f4)
-			.AddFacet(f2)
-			.AddFacet(f5)
-			.AddFacet(f6)
-			.AddFacet(f3)
+		With boxBrush
+			.AddFacet(facetMinY)
+			.AddFacet(facetMaxY)
+			.AddFacet(facetMaxZ)
+			.AddFacet(facetMinZ)
+			.AddFacet(facetMinX)
+			.AddFacet(facetMaxX)
 
 			.BuildBrushFaces(sError, True, False)
 		End With
 
-		AddBrush(b)
+		AddBrush(boxBrush)
 		' Rebuilt after the brush is added so the bounds cover the new box.
 		BuildBoundingBox()
 
@@ -676,8 +671,8 @@ Partial Public Class CMapEntity
 
 			m_iTimeStamp = 0
 			' New entities start selected.
-			m_bSelected = 1
-			m_bPreSelected = 0
+			m_bSelected = True
+			m_bPreSelected = False
 
 			BuildBrushBox()
 		End If

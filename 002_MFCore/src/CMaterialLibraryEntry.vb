@@ -1,5 +1,5 @@
 ''' <summary>
-''' Put structure into a class to avoid type initialisation errors(?)
+''' A material's record in CMediaLibrary: name, source archive index, size, pixel format.
 ''' </summary>
 ''' <remarks></remarks>
 Public Class CMaterialLibraryEntry

@@ -72,18 +72,18 @@ Public Class CMediaLibrary
                     m_sourceFiles.Add(gcf)
                     For Each fil As CUtilityGCF.CFileInGCF In gcf.m_files.Values
                         Select Case fil.m_fileType
-                            Case CUtilityGCF.EFileInGCFFExtension.MDL
+                            Case CUtilityGCF.EFileInGCFExtension.MDL
                                 If Not m_models.ContainsKey(fil.m_fullName) Then
                                     Dim model As New CModelLibraryEntry
                                     model.m_name = fil.m_fullName
                                     model.m_sourceFileIndex = index
                                     m_models.Add(fil.m_fullName, model)
                                 End If
-                            Case CUtilityGCF.EFileInGCFFExtension.VMT
+                            Case CUtilityGCF.EFileInGCFExtension.VMT
                                 If (m_materialSourceTypes And EMaterialSourceFileType.GCF) <> 0 Then
                                     AddMaterial(fil.m_fullName, index, 0, 0, 0)
                                 End If
-                            Case CUtilityGCF.EFileInGCFFExtension.WAV, CUtilityGCF.EFileInGCFFExtension.MP3
+                            Case CUtilityGCF.EFileInGCFExtension.WAV, CUtilityGCF.EFileInGCFExtension.MP3
                                 AddSound(fil.m_fullName, fil.m_fullName, index)
                         End Select
                     Next
@@ -100,7 +100,7 @@ Public Class CMediaLibrary
                     m_sourceFiles.Add(wad)
                     If (m_materialSourceTypes And EMaterialSourceFileType.WAD) <> 0 Then
                         For Each material As CWADMaterial In wad.m_materials.Values
-                            AddMaterial(material.m_name, index, material.m_width, material.m_height, material.m_firstDataBlockIndex)
+                            AddMaterial(material.m_name, index, material.m_width, material.m_height, material.m_dataOffset)
                         Next
                     End If
 
@@ -165,7 +165,7 @@ Public Class CMediaLibrary
     ''' <summary>
     ''' The library's record of a model ("models/.../x.mdl"), or Nothing.
     ''' </summary>
-    Public Shared Function GetModelLibraryEntity(ByVal name As String) As CModelLibraryEntry
+    Public Shared Function GetModelLibraryEntry(ByVal name As String) As CModelLibraryEntry
         Dim entry As CModelLibraryEntry = Nothing
         If name IsNot Nothing AndAlso m_models.TryGetValue(f_Key(name), entry) Then
             Return entry
@@ -176,7 +176,7 @@ Public Class CMediaLibrary
     ''' <summary>
     ''' A material's record with its width and height, or Nothing when the library lacks it.
     ''' </summary>
-    Public Shared Function f_GetThumbnail(ByVal name As String) As CMaterialLibraryEntry
+    Public Shared Function f_GetMaterial(ByVal name As String) As CMaterialLibraryEntry
         Dim material As CMaterialLibraryEntry = Nothing
         If name Is Nothing OrElse Not m_materials.TryGetValue(f_Key(name), material) Then
             Return Nothing
@@ -211,7 +211,7 @@ Public Class CMediaLibrary
     ''' make no difference to the mesh.
     ''' </summary>
     Public Shared Function CreateNewModelByName(ByVal name As String, ByVal flags As Integer, ByVal device As Device, ByRef sError As String) As CModel
-        Dim entry As CModelLibraryEntry = GetModelLibraryEntity(name)
+        Dim entry As CModelLibraryEntry = GetModelLibraryEntry(name)
         If entry Is Nothing Then
             sError = "Model not found: " & If(name, "(no name)")
             Return Nothing
@@ -231,9 +231,9 @@ Public Class CMediaLibrary
                 .m_bbMax = entry.m_bbMax
                 .m_rotationQuaternion = entry.m_rotationQuaternion
 
-                .m_Mesh = New Mesh(entry.m_VTXIndicies.Length \ 3, entry.m_VTXVertices.Length, MeshFlags.Managed, CustomVertex.PositionNormalTextured.Format, device)
+                .m_Mesh = New Mesh(entry.m_VTXIndices.Length \ 3, entry.m_VTXVertices.Length, MeshFlags.Managed, CustomVertex.PositionNormalTextured.Format, device)
                 .m_Mesh.SetVertexBufferData(entry.m_VTXVertices, LockFlags.None)
-                .m_Mesh.SetIndexBufferData(entry.m_VTXIndicies, LockFlags.None)
+                .m_Mesh.SetIndexBufferData(entry.m_VTXIndices, LockFlags.None)
                 .m_Mesh.SetAttributeTable(entry.m_attributeTable.ToArray)
 
                 For Each textureName As String In entry.m_textureNames
@@ -486,7 +486,7 @@ Public Class CMediaLibrary
                 Throw New InvalidDataException("The model has too many vertices for 16-bit indices.")
             End If
             entry.m_VTXVertices = vertices.ToArray
-            entry.m_VTXIndicies = indexList.ToArray
+            entry.m_VTXIndices = indexList.ToArray
 
             ' Bounds of the vertices drawn; the sphere is centred in the box.
             Dim bbMin As Vector3 = vertices(0).Position

@@ -76,20 +76,20 @@ Public Class CModel
 
             device.VertexFormat = CustomVertex.PositionNormalTextured.Format
             device.SetStreamSource(0, m_vertexBuffer, 0)
-            Dim numVertices As Integer
+            Dim numTriangles As Integer
             Dim lastGroupIdx As Integer = m_Textures.Count - 1
             For groupIdx As Integer = 0 To lastGroupIdx
                 If (groupIdx = lastGroupIdx) Then
                     ' DrawPrimitives takes a triangle count, so each vertex span is divided by 3:
                     ' offsets 0 and 6 with 15 vertices give 2 and 3 triangles.
-                    numVertices = (m_numVerts - m_offsets(groupIdx)) / 3
+                    numTriangles = (m_numVerts - m_offsets(groupIdx)) / 3
                 Else
-                    numVertices = (m_offsets(groupIdx + 1) - m_offsets(groupIdx)) / 3
+                    numTriangles = (m_offsets(groupIdx + 1) - m_offsets(groupIdx)) / 3
                 End If
                 If (textured) Then
                     device.SetTexture(0, m_Textures(groupIdx))
                 End If
-                device.DrawPrimitives(PrimitiveType.TriangleList, m_offsets(groupIdx), numVertices)
+                device.DrawPrimitives(PrimitiveType.TriangleList, m_offsets(groupIdx), numTriangles)
             Next
 
         End If
@@ -132,7 +132,7 @@ Public Class CModel
 
         ' Data comes from the library entry named m_modelName, not from the entry passed to
         ' CreateBuffer.
-        Dim mle As CModelLibraryEntry = CMediaLibrary.GetModelLibraryEntity(m_modelName)
+        Dim mle As CModelLibraryEntry = CMediaLibrary.GetModelLibraryEntry(m_modelName)
         m_offsets = New List(Of Integer)
         m_Materials = New List(Of Material)
         Dim vertices(mle.VertexCount - 1) As CustomVertex.PositionNormalTextured
@@ -144,12 +144,12 @@ Public Class CModel
             ' BaseLoader MESHX should use the same materials..
             m_Materials.Add(New Material())
             For el As Integer = 0 To rtg.m_rawTriangles.Count - 1
-                vertices(verIdx) = CType(rtg.m_rawTriangles(el).vert0, CustomVertex.PositionNormalTextured)
+                vertices(verIdx) = rtg.m_rawTriangles(el).vert0
 
                 verIdx += 1
-                vertices(verIdx) = CType(rtg.m_rawTriangles(el).vert1, CustomVertex.PositionNormalTextured)
+                vertices(verIdx) = rtg.m_rawTriangles(el).vert1
                 verIdx += 1
-                vertices(verIdx) = CType(rtg.m_rawTriangles(el).vert2, CustomVertex.PositionNormalTextured)
+                vertices(verIdx) = rtg.m_rawTriangles(el).vert2
                 verIdx += 1
             Next
         Next

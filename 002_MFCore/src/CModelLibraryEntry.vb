@@ -22,7 +22,7 @@ Public Class CModelLibraryEntry
     Friend m_rotationQuaternion As Microsoft.DirectX.Quaternion
     Friend m_rawVertices As MDLVertex_t()
     Friend m_VTXVertices As CustomVertex.PositionNormalTextured()
-    Friend m_VTXIndicies As Short()
+    Friend m_VTXIndices As Short()
     Friend m_numMeshes As Integer ' #meshes in array m_Meshes
     Friend m_attributeTable As List(Of AttributeRange)
 
@@ -114,9 +114,7 @@ Public Class CModelLibraryEntry
         ' V is flipped: 0.25 in the file becomes 0.75.
         v = 1.0F - CSng(parts(8))
 
-        Dim verte As New CustomVertex.PositionNormalTextured(pos, normal, u, v)
-
-        Return verte
+        Return New CustomVertex.PositionNormalTextured(pos, normal, u, v)
 
     End Function
 

@@ -9,8 +9,7 @@ Partial Public Class CTextureUV
     End Sub
 
     Public Function f_Clone() As CTextureUV
-        Dim obj As New CTextureUV(m_axis.X, m_axis.Y, m_axis.Z, m_offset)
-        Return obj
+        Return New CTextureUV(m_axis.X, m_axis.Y, m_axis.Z, m_offset)
     End Function
 
     Public Property Direction() As Vector3
@@ -39,9 +38,9 @@ Partial Public Class CTextureUV
     ''' </summary>
     Public Sub Move(vec As Vector3, texSize As Integer, scale As Single)
         ' Apply scaling to project the move vector onto texture direction.
-        Dim newOffset As Single
-        newOffset = vec.X * m_axis.X + vec.Y * m_axis.Y + vec.Z * m_axis.Z
-        m_offset -= newOffset / scale
+        Dim distanceAlongAxis As Single
+        distanceAlongAxis = vec.X * m_axis.X + vec.Y * m_axis.Y + vec.Z * m_axis.Z
+        m_offset -= distanceAlongAxis / scale
 
 
         ' texSize must be positive, or these loops never end.

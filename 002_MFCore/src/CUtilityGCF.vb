@@ -19,7 +19,7 @@ Public Class CUtilityGCF
       Dim fil As CFileInGCF
       Dim li As New List(Of String)
       For Each fil In m_files.Values
-        If fil.m_fileType = EFileInGCFFExtension.WAV Then
+        If fil.m_fileType = EFileInGCFExtension.WAV Then
           li.Add(fil.m_fullName)
         End If
       Next
@@ -33,7 +33,7 @@ Public Class CUtilityGCF
       Dim fil As CFileInGCF
       Dim li As New List(Of String)
       For Each fil In m_files.Values
-        If fil.m_fileType = EFileInGCFFExtension.MDL Then
+        If fil.m_fileType = EFileInGCFExtension.MDL Then
           li.Add(fil.m_fullName)
         End If
       Next
@@ -52,7 +52,7 @@ Public Class CUtilityGCF
 
   Friend Function ContainsSound(ByVal name As String) As Boolean
     If name = "" Then Return False
-    If m_files.ContainsKey(name.ToLower) AndAlso (m_files.Item(name.ToLower).m_fileType = EFileInGCFFExtension.WAV Or m_files.Item(name.ToLower).m_fileType = EFileInGCFFExtension.MP3) Then
+    If m_files.ContainsKey(name.ToLower) AndAlso (m_files.Item(name.ToLower).m_fileType = EFileInGCFExtension.WAV Or m_files.Item(name.ToLower).m_fileType = EFileInGCFExtension.MP3) Then
       Return True
     End If
     Return False
@@ -115,7 +115,7 @@ Public Class CUtilityGCF
 
     Try
       Dim id As Int32
-      Dim pos1 As Int32
+      Dim directoryOffset As Int32
       m_fragMap.Clear()
       m_files.Clear()
       m_GCFFileName = fileName
@@ -146,15 +146,15 @@ Public Class CUtilityGCF
       For blocks As Integer = 0 To noOfHeaderBlocks - 1
         m_fragMap.Add(bin.ReadInt32)
       Next
-      pos1 = 76 + 28 * noOfHeaderBlocks + 16 + noOfHeaderBlocks * 4
-      fs.Position = pos1 + 12
+      directoryOffset = 76 + 28 * noOfHeaderBlocks + 16 + noOfHeaderBlocks * 4
+      fs.Position = directoryOffset + 12
       Dim noOfDirectoryEntries As Integer = bin.ReadInt32
       id = bin.ReadInt32
       id = bin.ReadInt32
       Dim posdirectoryMap As Integer = bin.ReadInt32
 
       Dim directoryEntries As New List(Of GCFDirectoryEntry)
-      fs.Position = pos1 + 56
+      fs.Position = directoryOffset + 56
       For ids As Integer = 0 To noOfDirectoryEntries - 1
         Dim directoryEntry As New GCFDirectoryEntry
         directoryEntry.NameOffset = bin.ReadInt32
@@ -169,14 +169,14 @@ Public Class CUtilityGCF
       directoryEntries(0).name = "root"
       Dim j As Byte
       For ids As Integer = 1 To noOfDirectoryEntries - 1
-        fs.Position = pos1 + 56 + noOfDirectoryEntries * 28 + directoryEntries(ids).NameOffset
+        fs.Position = directoryOffset + 56 + noOfDirectoryEntries * 28 + directoryEntries(ids).NameOffset
         j = bin.ReadByte
         While j <> 0
           directoryEntries(ids).name &= Chr(j)
           j = bin.ReadByte
         End While
       Next
-      fs.Position = pos1 + posdirectoryMap
+      fs.Position = directoryOffset + posdirectoryMap
       id = bin.ReadInt32
       id = bin.ReadInt32
       For ids As Integer = 0 To noOfDirectoryEntries - 1
@@ -185,94 +185,89 @@ Public Class CUtilityGCF
           Dim index As Integer = id
           Dim shortFileName As String = directoryEntries(ids).name.ToLower
           If shortFileName.EndsWith(".vtf") Then
-            Dim vmtIndex As Integer = directoryEntries(ids).ParentIndex
-            Dim materialDbFileName As String = ""
-            While vmtIndex <> -1
-              Dim vmtFolderName As String = directoryEntries(vmtIndex).name.ToLower
-              If vmtFolderName.ToLower = "materials" Then Exit While
-              materialDbFileName = directoryEntries(vmtIndex).name.ToLower & "/" & materialDbFileName
-              vmtIndex = directoryEntries(vmtIndex).ParentIndex
+            Dim parentIndex As Integer = directoryEntries(ids).ParentIndex
+            Dim folderPath As String = ""
+            While parentIndex <> -1
+              If directoryEntries(parentIndex).name.ToLower = "materials" Then Exit While
+              folderPath = directoryEntries(parentIndex).name.ToLower & "/" & folderPath
+              parentIndex = directoryEntries(parentIndex).ParentIndex
             End While
             Dim vtf As New CFileInGCF
             With vtf
-              .m_fullName = materialDbFileName & shortFileName.Replace(".vtf", "")
+              .m_fullName = folderPath & shortFileName.Replace(".vtf", "")
               .m_firstDataBlockIndex = gcfBlockEntries(index).firstDataBlockIndex
               .m_fileSize = gcfBlockEntries(index).fileDataSize
-              .m_fileType = EFileInGCFFExtension.VTF
+              .m_fileType = EFileInGCFExtension.VTF
             End With
             If Not vtfs.ContainsKey(vtf.m_fullName) Then vtfs.Add(vtf.m_fullName, vtf)
           ElseIf shortFileName.EndsWith(".vmt") Then
-            Dim vmtIndex As Integer = directoryEntries(ids).ParentIndex
-            Dim materialDbFileName As String = ""
-            While vmtIndex <> -1
-              Dim vmtFolderName As String = directoryEntries(vmtIndex).name.ToLower
-              If vmtFolderName.ToLower = "materials" Then Exit While
-              materialDbFileName = directoryEntries(vmtIndex).name.ToLower & "/" & materialDbFileName
-              vmtIndex = directoryEntries(vmtIndex).ParentIndex
+            Dim parentIndex As Integer = directoryEntries(ids).ParentIndex
+            Dim folderPath As String = ""
+            While parentIndex <> -1
+              If directoryEntries(parentIndex).name.ToLower = "materials" Then Exit While
+              folderPath = directoryEntries(parentIndex).name.ToLower & "/" & folderPath
+              parentIndex = directoryEntries(parentIndex).ParentIndex
             End While
             Dim vmt As New CFileInGCF
             With vmt
-              .m_fullName = materialDbFileName & shortFileName.Replace(".vmt", "")
+              .m_fullName = folderPath & shortFileName.Replace(".vmt", "")
               .m_firstDataBlockIndex = gcfBlockEntries(index).firstDataBlockIndex
               .m_fileSize = gcfBlockEntries(index).fileDataSize
-              .m_fileType = EFileInGCFFExtension.VMT
+              .m_fileType = EFileInGCFExtension.VMT
             End With
             If Not vmts.ContainsKey(vmt.m_fullName) Then vmts.Add(vmt.m_fullName, vmt)
           ElseIf shortFileName.EndsWith(".mdl") OrElse shortFileName.EndsWith(".vvd") OrElse shortFileName.EndsWith(".dx80.vtx") Then
-            Dim linki As Integer = directoryEntries(ids).ParentIndex
-            Dim modind As String = ""
-            While linki <> -1
-              Dim ty As String = directoryEntries(linki).name.ToLower
-              If ty.ToLower = "models" Then Exit While
-              modind = directoryEntries(linki).name.ToLower & "/" & modind
-              linki = directoryEntries(linki).ParentIndex
+            Dim parentIndex As Integer = directoryEntries(ids).ParentIndex
+            Dim folderPath As String = ""
+            While parentIndex <> -1
+              If directoryEntries(parentIndex).name.ToLower = "models" Then Exit While
+              folderPath = directoryEntries(parentIndex).name.ToLower & "/" & folderPath
+              parentIndex = directoryEntries(parentIndex).ParentIndex
             End While
-            Dim vtf As New CFileInGCF
-            With vtf
-              .m_fullName = "models/" & modind & shortFileName
+            Dim modelFile As New CFileInGCF
+            With modelFile
+              .m_fullName = "models/" & folderPath & shortFileName
               .m_firstDataBlockIndex = gcfBlockEntries(index).firstDataBlockIndex
               .m_fileSize = gcfBlockEntries(index).fileDataSize
               If shortFileName.EndsWith(".mdl") Then
-                .m_fileType = EFileInGCFFExtension.MDL
+                .m_fileType = EFileInGCFExtension.MDL
               ElseIf shortFileName.EndsWith(".vvd") Then
-                .m_fileType = EFileInGCFFExtension.VVD
+                .m_fileType = EFileInGCFExtension.VVD
               Else
-                .m_fileType = EFileInGCFFExtension.DX80
+                .m_fileType = EFileInGCFExtension.DX80
               End If
             End With
-            If Not m_files.ContainsKey(vtf.m_fullName) Then m_files.Add(vtf.m_fullName, vtf)
+            If Not m_files.ContainsKey(modelFile.m_fullName) Then m_files.Add(modelFile.m_fullName, modelFile)
           ElseIf shortFileName.EndsWith(".wav") Then  'sounds
-            Dim linki As Integer = directoryEntries(ids).ParentIndex
-            Dim modind As String = ""
-            While linki <> -1
-              Dim ty As String = directoryEntries(linki).name.ToLower
-              If ty.ToLower = "sound" Then Exit While
-              modind = directoryEntries(linki).name.ToLower & "/" & modind
-              linki = directoryEntries(linki).ParentIndex
+            Dim parentIndex As Integer = directoryEntries(ids).ParentIndex
+            Dim folderPath As String = ""
+            While parentIndex <> -1
+              If directoryEntries(parentIndex).name.ToLower = "sound" Then Exit While
+              folderPath = directoryEntries(parentIndex).name.ToLower & "/" & folderPath
+              parentIndex = directoryEntries(parentIndex).ParentIndex
             End While
             Dim wav As New CFileInGCF
             With wav
-              .m_fullName = modind & shortFileName
+              .m_fullName = folderPath & shortFileName
               .m_firstDataBlockIndex = gcfBlockEntries(index).firstDataBlockIndex
               .m_fileSize = gcfBlockEntries(index).fileDataSize
-              .m_fileType = EFileInGCFFExtension.WAV
+              .m_fileType = EFileInGCFExtension.WAV
             End With
             If Not m_files.ContainsKey(wav.m_fullName) Then m_files.Add(wav.m_fullName, wav)
           ElseIf shortFileName.EndsWith(".mp3") Then  'sounds
-            Dim linki As Integer = directoryEntries(ids).ParentIndex
-            Dim modind As String = ""
-            While linki <> -1
-              Dim ty As String = directoryEntries(linki).name.ToLower
-              If ty.ToLower = "sound" Then Exit While
-              modind = directoryEntries(linki).name.ToLower & "/" & modind
-              linki = directoryEntries(linki).ParentIndex
+            Dim parentIndex As Integer = directoryEntries(ids).ParentIndex
+            Dim folderPath As String = ""
+            While parentIndex <> -1
+              If directoryEntries(parentIndex).name.ToLower = "sound" Then Exit While
+              folderPath = directoryEntries(parentIndex).name.ToLower & "/" & folderPath
+              parentIndex = directoryEntries(parentIndex).ParentIndex
             End While
             Dim mp3 As New CFileInGCF
             With mp3
-              .m_fullName = modind & shortFileName
+              .m_fullName = folderPath & shortFileName
               .m_firstDataBlockIndex = gcfBlockEntries(index).firstDataBlockIndex
               .m_fileSize = gcfBlockEntries(index).fileDataSize
-              .m_fileType = EFileInGCFFExtension.MP3
+              .m_fileType = EFileInGCFExtension.MP3
             End With
             If Not m_files.ContainsKey(mp3.m_fullName) Then m_files.Add(mp3.m_fullName, mp3)
           End If
@@ -287,26 +282,26 @@ Public Class CUtilityGCF
       m_firstBlockOffset = bin.ReadInt32
 
       Dim delimiters As String = "\/_-"
-      Dim full As String
+      Dim vmtText As String
       For Each vmt As CFileInGCF In vmts.Values
         fs.Position = m_firstBlockOffset + m_dataBlockSize * vmt.m_firstDataBlockIndex
-        full = ""
+        vmtText = ""
         For ids As Integer = 1 To vmt.m_fileSize
-          full &= bin.ReadChar
+          vmtText &= bin.ReadChar
         Next
-        full = full.ToLower
-        Dim ui As Integer = full.IndexOf("$basetexture")
+        vmtText = vmtText.ToLower
+        Dim pos As Integer = vmtText.IndexOf("$basetexture")
         Dim size As Integer = 1
-        If ui > 0 Then
-          ui += 13
-          For ui = ui To full.Length - 1
-            If Char.IsLetterOrDigit(full.Chars(ui)) Then Exit For
+        If pos > 0 Then
+          pos += 13
+          For pos = pos To vmtText.Length - 1
+            If Char.IsLetterOrDigit(vmtText.Chars(pos)) Then Exit For
           Next
-          While ui + size < full.Length AndAlso (Char.IsLetterOrDigit(full.Chars(ui + size)) Or delimiters.IndexOf(full.Chars(ui + size)) >= 0)
+          While pos + size < vmtText.Length AndAlso (Char.IsLetterOrDigit(vmtText.Chars(pos + size)) Or delimiters.IndexOf(vmtText.Chars(pos + size)) >= 0)
             size += 1
           End While
-          If ui < full.Length AndAlso ui + size <= full.Length Then
-            Dim vtfName As String = full.Substring(ui, size).ToLower
+          If pos < vmtText.Length AndAlso pos + size <= vmtText.Length Then
+            Dim vtfName As String = vmtText.Substring(pos, size).ToLower
             If vtfName <> "" Then
               vtfName = vtfName.Replace("\", "/")
               If vtfs.ContainsKey(vtfName) Then
@@ -315,7 +310,7 @@ Public Class CUtilityGCF
                 nfil.m_fullName = vmt.m_fullName
                 nfil.m_firstDataBlockIndex = file.m_firstDataBlockIndex
                 nfil.m_fileSize = file.m_fileSize
-                nfil.m_fileType = EFileInGCFFExtension.VMT
+                nfil.m_fileType = EFileInGCFExtension.VMT
                 m_files.Add(nfil.m_fullName, nfil)
               End If
             Else
@@ -374,12 +369,12 @@ Public Class CUtilityGCF
 
   Friend Class CFileInGCF
     Friend m_fullName As String   'internal name
-    Friend m_fileType As EFileInGCFFExtension
+    Friend m_fileType As EFileInGCFExtension
     Friend m_firstDataBlockIndex As Integer
     Friend m_fileSize As Integer
   End Class
 
-  Friend Function GetVTF(ByVal fullName As String) As Boolean
+  Friend Function DumpVTF(ByVal fullName As String) As Boolean
     Dim name As String = ""
     If m_files.ContainsKey(fullName) = False Then
       Return False
@@ -430,25 +425,25 @@ Public Class CUtilityGCF
   End Function
 
   'used to get a material's image
-  'the image is retrieved from  a DDS (GCF file)
+  'the image is retrieved from a VTF (GCF file)
   Friend Function GetImage(ByRef tex As CMaterialLibraryEntry, ByVal maxSize As Integer) As System.Drawing.Image
     Dim br As BinaryReader = Nothing
     Dim br2 As BinaryReader
     Dim addThumbnail As Boolean = True
-    Dim bwDDSmem As BinaryWriter = Nothing
+    Dim bwBMPmem As BinaryWriter = Nothing
     Dim outMem As BinaryWriter = Nothing
-    Dim sector, sze As Integer
+    Dim sector, fileSize As Integer
     Dim firstDataBlockIndex As Integer
     Dim id As Integer
     Dim fs As FileStream = Nothing
     Dim memImage As System.Drawing.Image = Nothing
-    Dim temp As Integer
+    Dim bytesInBlock As Integer
     Dim returnImage As System.Drawing.Image = Nothing
     Dim ms As MemoryStream = Nothing
     If Me.m_files.ContainsKey(tex.m_name) Then
       firstDataBlockIndex = m_files(tex.m_name).m_firstDataBlockIndex
       sector = m_firstBlockOffset + firstDataBlockIndex * m_dataBlockSize
-      sze = m_files(tex.m_name).m_fileSize
+      fileSize = m_files(tex.m_name).m_fileSize
     Else
       Return Nothing
     End If
@@ -459,41 +454,41 @@ Public Class CUtilityGCF
         ms = New MemoryStream
         outMem = New BinaryWriter(ms)
         br2 = New BinaryReader(ms)
-        If sze < 0 OrElse sze > fs.Length Then Return Nothing
+        If fileSize < 0 OrElse fileSize > fs.Length Then Return Nothing
         fs.Position = sector
-        If sze <= m_dataBlockSize Then
-          For id = 1 To sze
+        If fileSize <= m_dataBlockSize Then
+          For id = 1 To fileSize
             outMem.Write(br.ReadByte)
           Next
         Else
           Dim k As Integer = firstDataBlockIndex
           Do
             outMem.Write(br.ReadByte)
-            temp += 1
-            If temp = m_dataBlockSize Then
-              temp = 0
+            bytesInBlock += 1
+            If bytesInBlock = m_dataBlockSize Then
+              bytesInBlock = 0
               fs.Position = m_firstBlockOffset + m_fragMap.Item(k) * m_dataBlockSize
               k = m_fragMap.Item(k)
             End If
             id += 1
-          Loop Until id = sze
+          Loop Until id = fileSize
         End If
         ms.Position = 0
-        Dim dwMagic As Byte() = br2.ReadBytes(4)
-        Dim dwSize As Integer = br2.ReadInt32
-        Dim dwFlags As Integer = br2.ReadInt32
-        Dim dwFourCC As UInt32 = br2.ReadUInt32
+        Dim signature As Byte() = br2.ReadBytes(4)
+        Dim versionMajor As Integer = br2.ReadInt32
+        Dim versionMinor As Integer = br2.ReadInt32
+        Dim headerSize As UInt32 = br2.ReadUInt32
         Dim wWidth As Short = br2.ReadInt16
         Dim wHeight As Short = br2.ReadInt16
-        Dim lPitch As Integer = br2.ReadInt32
-        Dim wMipMapCount As UInt16 = br2.ReadUInt16
-        Dim wAlphaBitDepth As UInt16 = br2.ReadUInt16
-        Dim waste As Byte() = br2.ReadBytes(4)
-        Dim fFormatVersion As Single = br2.ReadSingle
-        Dim fMipMapSharpness As Single = br2.ReadSingle
-        Dim fBumpScale As Single = br2.ReadSingle
-        Dim charDump As Byte() = br2.ReadBytes(4)
-        Dim fReflectivityScale As Single = br2.ReadSingle
+        Dim flags As Integer = br2.ReadInt32
+        Dim frames As UInt16 = br2.ReadUInt16
+        Dim firstFrame As UInt16 = br2.ReadUInt16
+        Dim padding0 As Byte() = br2.ReadBytes(4)
+        Dim reflectivityX As Single = br2.ReadSingle
+        Dim reflectivityY As Single = br2.ReadSingle
+        Dim reflectivityZ As Single = br2.ReadSingle
+        Dim padding1 As Byte() = br2.ReadBytes(4)
+        Dim bumpmapScale As Single = br2.ReadSingle
         Dim iImageFormat As UInt32 = br2.ReadUInt32
         Dim iMipMapCount As Byte = br2.ReadByte
         Dim iLowResImageFormat As UInt32 = br2.ReadUInt32
@@ -503,44 +498,44 @@ Public Class CUtilityGCF
         tex.m_width = wWidth
 
         'DXT1 or DXT5
-        Dim multiplier As Integer
-        If iImageFormat = 13 Then
-          multiplier = 2
-        ElseIf iImageFormat = 15 Then
-          multiplier = 1
+        Dim sizeDivisor As Integer
+        If iImageFormat = EImageFormat.FORMAT_DXT1 Then
+          sizeDivisor = 2
+        ElseIf iImageFormat = EImageFormat.IMAGE_FORMAT_DXT5 Then
+          sizeDivisor = 1
         Else
           Return Nothing
         End If
         If wWidth <= 0 OrElse wHeight <= 0 Then Return Nothing
-        Dim imSize As Integer = CInt(wWidth) * wHeight / multiplier
+        Dim imSize As Integer = CInt(wWidth) * wHeight / sizeDivisor
         If imSize > ms.Length Then Return Nothing
         ms.Position = ms.Length - imSize
 
         'dest
         ms = New MemoryStream
-        bwDDSmem = New BinaryWriter(ms)
-        bwDDSmem.Write(CType(Asc("B"), Byte))
-        bwDDSmem.Write(CType(Asc("M"), Byte))
-        bwDDSmem.Write(CInt(0))
-        bwDDSmem.Write(CShort(0))
-        bwDDSmem.Write(CShort(0))
-        bwDDSmem.Write(CInt(54))
-        bwDDSmem.Write(CInt(40))
-        bwDDSmem.Write(CInt(wWidth))
-        bwDDSmem.Write(CInt(wHeight))
-        bwDDSmem.Write(CShort(1))
-        bwDDSmem.Write(CShort(32))
-        bwDDSmem.Write(CInt(0))
-        bwDDSmem.Write(CInt(0))
-        bwDDSmem.Write(CInt(0))
-        bwDDSmem.Write(CInt(0))
-        bwDDSmem.Write(CInt(0))
-        bwDDSmem.Write(CInt(0))
-        Dim colors(wHeight, wWidth) As CColor_R5G6B5
+        bwBMPmem = New BinaryWriter(ms)
+        bwBMPmem.Write(CType(Asc("B"), Byte))
+        bwBMPmem.Write(CType(Asc("M"), Byte))
+        bwBMPmem.Write(CInt(0))
+        bwBMPmem.Write(CShort(0))
+        bwBMPmem.Write(CShort(0))
+        bwBMPmem.Write(CInt(54))
+        bwBMPmem.Write(CInt(40))
+        bwBMPmem.Write(CInt(wWidth))
+        bwBMPmem.Write(CInt(wHeight))
+        bwBMPmem.Write(CShort(1))
+        bwBMPmem.Write(CShort(32))
+        bwBMPmem.Write(CInt(0))
+        bwBMPmem.Write(CInt(0))
+        bwBMPmem.Write(CInt(0))
+        bwBMPmem.Write(CInt(0))
+        bwBMPmem.Write(CInt(0))
+        bwBMPmem.Write(CInt(0))
+        Dim colors(wHeight, wWidth) As CColorRGB
         Dim row As Integer = 0
         Dim col As Integer = 0
         For k As Integer = 0 To CInt(CInt(wWidth) * wHeight / 16) - 1
-          If multiplier = 1 Then
+          If sizeDivisor = 1 Then
             br2.ReadInt32()
             br2.ReadInt32()
           End If
@@ -548,24 +543,24 @@ Public Class CUtilityGCF
           m_color1 = GetRGB(br2.ReadUInt16)
           m_color2 = 0.6666 * m_color0 + 0.3333 * m_color1
           m_color3 = 0.3333 * m_color0 + 0.6666 * m_color1
-          Dim startR As UInt16 = br2.ReadUInt16
-          Dim startC As UInt16 = br2.ReadUInt16
-          colors(row, col) = colorIndex(startR And 3)
-          colors(row, col + 1) = colorIndex(CInt((startR And 12) >> 2))
-          colors(row, col + 2) = colorIndex(CInt((startR And 48) >> 4))
-          colors(row, col + 3) = colorIndex(CInt((startR And 192) >> 6))
-          colors(row + 1, col) = colorIndex(CInt((startR And 768) >> 8))
-          colors(row + 1, col + 1) = colorIndex(CInt((startR And 3072) >> 10))
-          colors(row + 1, col + 2) = colorIndex(CInt((startR And 12288) >> 12))
-          colors(row + 1, col + 3) = colorIndex(CInt((startR And 49152) >> 14))
-          colors(row + 2, col) = colorIndex(startC And 3)
-          colors(row + 2, col + 1) = colorIndex(CInt((startC And 12) >> 2))
-          colors(row + 2, col + 2) = colorIndex(CInt((startC And 48) >> 4))
-          colors(row + 2, col + 3) = colorIndex(CInt((startC And 192) >> 6))
-          colors(row + 3, col) = colorIndex(CInt((startC And 768) >> 8))
-          colors(row + 3, col + 1) = colorIndex(CInt((startC And 3072) >> 10))
-          colors(row + 3, col + 2) = colorIndex(CInt((startC And 12288) >> 12))
-          colors(row + 3, col + 3) = colorIndex(CInt((startC And 49152) >> 14))
+          Dim indicesRows01 As UInt16 = br2.ReadUInt16
+          Dim indicesRows23 As UInt16 = br2.ReadUInt16
+          colors(row, col) = PaletteColor(indicesRows01 And 3)
+          colors(row, col + 1) = PaletteColor((indicesRows01 And 12) >> 2)
+          colors(row, col + 2) = PaletteColor((indicesRows01 And 48) >> 4)
+          colors(row, col + 3) = PaletteColor((indicesRows01 And 192) >> 6)
+          colors(row + 1, col) = PaletteColor((indicesRows01 And 768) >> 8)
+          colors(row + 1, col + 1) = PaletteColor((indicesRows01 And 3072) >> 10)
+          colors(row + 1, col + 2) = PaletteColor((indicesRows01 And 12288) >> 12)
+          colors(row + 1, col + 3) = PaletteColor((indicesRows01 And 49152) >> 14)
+          colors(row + 2, col) = PaletteColor(indicesRows23 And 3)
+          colors(row + 2, col + 1) = PaletteColor((indicesRows23 And 12) >> 2)
+          colors(row + 2, col + 2) = PaletteColor((indicesRows23 And 48) >> 4)
+          colors(row + 2, col + 3) = PaletteColor((indicesRows23 And 192) >> 6)
+          colors(row + 3, col) = PaletteColor((indicesRows23 And 768) >> 8)
+          colors(row + 3, col + 1) = PaletteColor((indicesRows23 And 3072) >> 10)
+          colors(row + 3, col + 2) = PaletteColor((indicesRows23 And 12288) >> 12)
+          colors(row + 3, col + 3) = PaletteColor((indicesRows23 And 49152) >> 14)
           col += 4
           If col = wWidth Then
             col = 0
@@ -575,30 +570,29 @@ Public Class CUtilityGCF
         row = wHeight - 1
         col = 0
         For k As Integer = 0 To CInt(wWidth) * wHeight - 1
-          bwDDSmem.Write(CByte(colors(row, col).blue))
-          bwDDSmem.Write(CByte(colors(row, col).green))
-          bwDDSmem.Write(CByte(colors(row, col).red))
-          bwDDSmem.Write(CByte(0))
+          bwBMPmem.Write(colors(row, col).blue)
+          bwBMPmem.Write(colors(row, col).green)
+          bwBMPmem.Write(colors(row, col).red)
+          bwBMPmem.Write(CByte(0))
           col += 1
           If col >= wWidth Then
             col = 0
             row -= 1
           End If
         Next
-        Dim co As Integer = wHeight
-        Dim bo As Boolean = False
+        Dim createThumbnail As Boolean = False
         Dim ratio As Single = 1
         If maxSize <= 0 Then addThumbnail = False
-        If co > maxSize Then
-          ratio = maxSize / co
-          bo = True
+        If wHeight > maxSize Then
+          ratio = maxSize / wHeight
+          createThumbnail = True
         End If
         If wWidth > maxSize And maxSize / wWidth < ratio Then
           ratio = maxSize / wWidth
-          bo = True
+          createThumbnail = True
         End If
         ms.Position = 0
-        If bo And addThumbnail Then
+        If createThumbnail And addThumbnail Then
           memImage = Drawing.Bitmap.FromStream(ms)
           returnImage = memImage.GetThumbnailImage(CInt(wWidth * ratio), CInt(wHeight * ratio), Nothing, Nothing)
           memImage.Dispose()
@@ -613,7 +607,7 @@ Public Class CUtilityGCF
       Catch e As Exception
         MsgBox(e.Message)
       Finally
-        If bwDDSmem IsNot Nothing Then bwDDSmem.Close()
+        If bwBMPmem IsNot Nothing Then bwBMPmem.Close()
         If br IsNot Nothing Then br.Close()
         If fs IsNot Nothing Then fs.Close()
         If outMem IsNot Nothing Then outMem.Close()
@@ -622,7 +616,7 @@ Public Class CUtilityGCF
     Return returnImage
   End Function
 
-  'just gets a DDS image and returns its DirectX Enumeration
+  'just gets a VTF image and returns its DirectX Enumeration
   Friend Sub FillVTFData(ByRef tex As CMaterialLibraryEntry)
     Dim br As BinaryReader = Nothing
     Dim sector As Integer
@@ -639,21 +633,21 @@ Public Class CUtilityGCF
         fs = New FileStream(m_GCFFileName, FileMode.Open, FileAccess.Read)
         br = New BinaryReader(fs)
         fs.Position = sector
-        Dim dwMagic As Byte() = br.ReadBytes(4)
-        Dim dwSize As Integer = br.ReadInt32
-        Dim dwFlags As Integer = br.ReadInt32
-        Dim dwFourCC As UInt32 = br.ReadUInt32
+        Dim signature As Byte() = br.ReadBytes(4)
+        Dim versionMajor As Integer = br.ReadInt32
+        Dim versionMinor As Integer = br.ReadInt32
+        Dim headerSize As UInt32 = br.ReadUInt32
         Dim wWidth As Short = br.ReadInt16
         Dim wHeight As Short = br.ReadInt16
-        Dim lPitch As Integer = br.ReadInt32
-        Dim wMipMapCount As UInt16 = br.ReadUInt16
-        Dim wAlphaBitDepth As UInt16 = br.ReadUInt16
-        Dim waste As Byte() = br.ReadBytes(4)
-        Dim fFormatVersion As Single = br.ReadSingle
-        Dim fMipMapSharpness As Single = br.ReadSingle
-        Dim fBumpScale As Single = br.ReadSingle
-        Dim charDump As Byte() = br.ReadBytes(4)
-        Dim fReflectivityScale As Single = br.ReadSingle
+        Dim flags As Integer = br.ReadInt32
+        Dim frames As UInt16 = br.ReadUInt16
+        Dim firstFrame As UInt16 = br.ReadUInt16
+        Dim padding0 As Byte() = br.ReadBytes(4)
+        Dim reflectivityX As Single = br.ReadSingle
+        Dim reflectivityY As Single = br.ReadSingle
+        Dim reflectivityZ As Single = br.ReadSingle
+        Dim padding1 As Byte() = br.ReadBytes(4)
+        Dim bumpmapScale As Single = br.ReadSingle
         Dim iImageFormat As UInt32 = br.ReadUInt32
 
         Select Case iImageFormat
@@ -680,23 +674,23 @@ Public Class CUtilityGCF
     IMAGE_FORMAT_DXT5 = 15
   End Enum
 
-  'used to convert a DDS to an memory stream 
+  'used to convert a VTF to a DDS memory stream 
   Friend Function GetDDSMemoryStream(ByRef tex As CMaterialLibraryEntry) As MemoryStream
     Dim br As BinaryReader = Nothing
     Dim br2 As BinaryReader
     Dim bwDDSmem As BinaryWriter = Nothing
     Dim outMem As BinaryWriter = Nothing
-    Dim sector, sze As Integer
+    Dim sector, fileSize As Integer
     Dim firstDataBlockIndex As Integer
     Dim id As Integer
     Dim fs As FileStream = Nothing
-    Dim temp As Integer
+    Dim bytesInBlock As Integer
     Dim ms As MemoryStream = Nothing
     Dim s As MemoryStream = Nothing
     If Me.m_files.ContainsKey(tex.m_name) Then
       firstDataBlockIndex = m_files(tex.m_name).m_firstDataBlockIndex
       sector = m_firstBlockOffset + firstDataBlockIndex * m_dataBlockSize
-      sze = m_files(tex.m_name).m_fileSize
+      fileSize = m_files(tex.m_name).m_fileSize
     Else
       Return Nothing
     End If
@@ -707,63 +701,63 @@ Public Class CUtilityGCF
         s = New MemoryStream
         outMem = New BinaryWriter(s)
         br2 = New BinaryReader(s)
-        If sze < 0 OrElse sze > fs.Length Then Throw New InvalidDataException("File size exceeds archive size.")
+        If fileSize < 0 OrElse fileSize > fs.Length Then Throw New InvalidDataException("File size exceeds archive size.")
         fs.Position = sector
-        If sze <= m_dataBlockSize Then
-          For id = 1 To sze
+        If fileSize <= m_dataBlockSize Then
+          For id = 1 To fileSize
             outMem.Write(br.ReadByte)
           Next
         Else
           Dim k As Integer = firstDataBlockIndex
           Do
             outMem.Write(br.ReadByte)
-            temp += 1
-            If temp = m_dataBlockSize Then
-              temp = 0
+            bytesInBlock += 1
+            If bytesInBlock = m_dataBlockSize Then
+              bytesInBlock = 0
               fs.Position = m_firstBlockOffset + m_fragMap.Item(k) * m_dataBlockSize
               k = m_fragMap.Item(k)
             End If
             id += 1
-          Loop Until id = sze
+          Loop Until id = fileSize
         End If
         s.Position = 0
-        Dim dwMagic As Byte() = br2.ReadBytes(4)
-        Dim dwSize As Integer = br2.ReadInt32
-        Dim dwFlags As Integer = br2.ReadInt32
-        Dim dwFourCC As UInt32 = br2.ReadUInt32
+        Dim signature As Byte() = br2.ReadBytes(4)
+        Dim versionMajor As Integer = br2.ReadInt32
+        Dim versionMinor As Integer = br2.ReadInt32
+        Dim headerSize As UInt32 = br2.ReadUInt32
         Dim wWidth As Short = br2.ReadInt16
         Dim wHeight As Short = br2.ReadInt16
-        Dim lPitch As Integer = br2.ReadInt32
-        Dim wMipMapCount As UInt16 = br2.ReadUInt16
-        Dim wAlphaBitDepth As UInt16 = br2.ReadUInt16
-        Dim waste As Byte() = br2.ReadBytes(4)
-        Dim fFormatVersion As Single = br2.ReadSingle
-        Dim fMipMapSharpness As Single = br2.ReadSingle
-        Dim fBumpScale As Single = br2.ReadSingle
-        Dim charDump As Byte() = br2.ReadBytes(4)
-        Dim fReflectivityScale As Single = br2.ReadSingle
+        Dim flags As Integer = br2.ReadInt32
+        Dim frames As UInt16 = br2.ReadUInt16
+        Dim firstFrame As UInt16 = br2.ReadUInt16
+        Dim padding0 As Byte() = br2.ReadBytes(4)
+        Dim reflectivityX As Single = br2.ReadSingle
+        Dim reflectivityY As Single = br2.ReadSingle
+        Dim reflectivityZ As Single = br2.ReadSingle
+        Dim padding1 As Byte() = br2.ReadBytes(4)
+        Dim bumpmapScale As Single = br2.ReadSingle
         Dim iImageFormat As UInt32 = br2.ReadUInt32
         'DXT1 or DXT5
-        Dim multiplier As Integer
+        Dim sizeDivisor As Integer
         Select Case iImageFormat
           Case EImageFormat.FORMAT_DXT1 'dxt1
-            multiplier = 2
+            sizeDivisor = 2
             tex.m_imageFormat = Microsoft.DirectX.Direct3D.Format.Dxt1
           Case EImageFormat.IMAGE_FORMAT_DXT5 'dxt5
-            multiplier = 1
+            sizeDivisor = 1
             tex.m_imageFormat = Microsoft.DirectX.Direct3D.Format.Dxt5
         End Select
 
         If wWidth <= 0 OrElse wHeight <= 0 Then Throw New InvalidDataException("Invalid image dimensions.")
-        Dim imSize As Integer = CInt(wWidth) * wHeight / multiplier
+        Dim imSize As Integer = CInt(wWidth) * wHeight / sizeDivisor
         If imSize > s.Length Then Throw New InvalidDataException("Image data exceeds file size.")
         s.Position = s.Length - imSize
         'dest
         ms = New MemoryStream
         bwDDSmem = New BinaryWriter(ms)
-        bwDDSmem.Write(ChrW(Asc("D")))
-        bwDDSmem.Write(ChrW(Asc("D")))
-        bwDDSmem.Write(ChrW(Asc("S")))
+        bwDDSmem.Write("D"c)
+        bwDDSmem.Write("D"c)
+        bwDDSmem.Write("S"c)
         bwDDSmem.Write(ChrW(32))
 
         bwDDSmem.Write(CInt(124)) 'size
@@ -773,19 +767,19 @@ Public Class CUtilityGCF
         bwDDSmem.Write(CInt(wWidth)) 'width
 
         For k As Int32 = 1 To 14
-          bwDDSmem.Write(CType(0, Int32))
+          bwDDSmem.Write(CInt(0))
         Next
 
         bwDDSmem.Write(CInt(32))
         bwDDSmem.Write(CInt(4))
-        bwDDSmem.Write(ChrW(Asc("D")))
-        bwDDSmem.Write(ChrW(Asc("X")))
-        bwDDSmem.Write(ChrW(Asc("T")))
+        bwDDSmem.Write("D"c)
+        bwDDSmem.Write("X"c)
+        bwDDSmem.Write("T"c)
 
-        If iImageFormat = 13 Then
-          bwDDSmem.Write(ChrW(Asc("1")))
-        ElseIf iImageFormat = 15 Then
-          bwDDSmem.Write(ChrW(Asc("5")))
+        If iImageFormat = EImageFormat.FORMAT_DXT1 Then
+          bwDDSmem.Write("1"c)
+        ElseIf iImageFormat = EImageFormat.IMAGE_FORMAT_DXT5 Then
+          bwDDSmem.Write("5"c)
         End If
         bwDDSmem.Write(CInt(0))
         bwDDSmem.Write(CInt(0))
@@ -799,7 +793,7 @@ Public Class CUtilityGCF
         bwDDSmem.Write(CInt(0))
 
         For k As Integer = 0 To CInt(CInt(wWidth) * wHeight / 16) - 1
-          If multiplier = 1 Then
+          If sizeDivisor = 1 Then
             bwDDSmem.Write(br2.ReadInt32)
             bwDDSmem.Write(br2.ReadInt32)
           End If
@@ -833,7 +827,7 @@ Public Class CUtilityGCF
   Friend Function GetMemoryStreamFromFileName(ByVal fileName As String) As MemoryStream
     Dim br As BinaryReader = Nothing
     Dim bw As BinaryWriter = Nothing
-    Dim sector, sze As Integer
+    Dim sector, fileSize As Integer
     Dim fil As CFileInGCF
     Dim firstDataBlockIndex As Integer
     Dim fs As FileStream = Nothing
@@ -845,7 +839,7 @@ Public Class CUtilityGCF
     If m_files.ContainsKey(fileName) Then
       fil = m_files.Item(fileName)
       firstDataBlockIndex = fil.m_firstDataBlockIndex
-      sze = fil.m_fileSize
+      fileSize = fil.m_fileSize
       sector = m_firstBlockOffset + firstDataBlockIndex * m_dataBlockSize
     End If
     If sector <> 0 Then
@@ -854,10 +848,10 @@ Public Class CUtilityGCF
         br = New BinaryReader(fs)
         ms = New MemoryStream
         bw = New BinaryWriter(ms)
-        If sze < 0 OrElse sze > fs.Length Then Throw New InvalidDataException("File size exceeds archive size.")
+        If fileSize < 0 OrElse fileSize > fs.Length Then Throw New InvalidDataException("File size exceeds archive size.")
         fs.Position = sector
-        If sze <= m_dataBlockSize Then
-          For ids As Integer = 1 To sze
+        If fileSize <= m_dataBlockSize Then
+          For ids As Integer = 1 To fileSize
             bw.Write(br.ReadByte)
           Next
         Else
@@ -871,7 +865,7 @@ Public Class CUtilityGCF
               k = m_fragMap.Item(k)
             End If
             id += 1
-          Loop Until id = sze
+          Loop Until id = fileSize
         End If
         ms.Position = 0
       Catch e As Exception
@@ -889,7 +883,7 @@ Public Class CUtilityGCF
     Return Nothing
   End Function
 
-  Private Structure CColor_R5G6B5
+  Private Structure CColorRGB
     Friend red As Byte
     Friend blue As Byte
     Friend green As Byte
@@ -898,25 +892,25 @@ Public Class CUtilityGCF
       blue = b
       green = g
     End Sub
-    Public Shared Operator *(ByVal x As Single, ByVal val2 As CColor_R5G6B5) As CColor_R5G6B5
+    Public Shared Operator *(ByVal x As Single, ByVal val2 As CColorRGB) As CColorRGB
       If x <= 1 Then
-        Return New CColor_R5G6B5(x * val2.red, x * val2.green, x * val2.blue)
+        Return New CColorRGB(x * val2.red, x * val2.green, x * val2.blue)
       Else
         Return val2
       End If
     End Operator
 
-    Public Shared Operator +(ByVal val1 As CColor_R5G6B5, ByVal val2 As CColor_R5G6B5) As CColor_R5G6B5
-      Return New CColor_R5G6B5(val1.red + val2.red, val1.green + val2.green, val1.blue + val2.blue)
+    Public Shared Operator +(ByVal val1 As CColorRGB, ByVal val2 As CColorRGB) As CColorRGB
+      Return New CColorRGB(val1.red + val2.red, val1.green + val2.green, val1.blue + val2.blue)
     End Operator
   End Structure
 
-  Private m_color0 As CColor_R5G6B5
-  Private m_color1 As CColor_R5G6B5
-  Private m_color2 As CColor_R5G6B5
-  Private m_color3 As CColor_R5G6B5
+  Private m_color0 As CColorRGB
+  Private m_color1 As CColorRGB
+  Private m_color2 As CColorRGB
+  Private m_color3 As CColorRGB
 
-  Private Function colorIndex(ByVal val As Integer) As CColor_R5G6B5
+  Private Function PaletteColor(ByVal val As Integer) As CColorRGB
     Select Case val
       Case 0
         Return m_color0
@@ -929,20 +923,19 @@ Public Class CUtilityGCF
     End Select
   End Function
 
-  Private Function GetRGB(ByVal color565 As UInt16) As CColor_R5G6B5
+  Private Function GetRGB(ByVal color565 As UInt16) As CColorRGB
     Dim mRed As UInt16 = 63488 '0b1111100000000000
     Dim mGreen As UInt16 = 2016 '0b0000011111100000
     Dim mBlue As UInt16 = 31 '0b11111
-    Dim red As Byte = CByte(CUShort(color565 And mRed) >> 11) * 255 / 31
-    Dim green As Byte = CByte(CUShort(color565 And mGreen) >> 5) * 255 / 63
+    Dim red As Byte = CByte((color565 And mRed) >> 11) * 255 / 31
+    Dim green As Byte = CByte((color565 And mGreen) >> 5) * 255 / 63
     Dim blue As Byte = CByte((color565 And mBlue) * 255 / 31)
-    Dim color As New CColor_R5G6B5(red, green, blue)
-    Return color
+    Return New CColorRGB(red, green, blue)
   End Function
 
   Private m_firstBlockOffset As Integer
   Private m_dataBlockSize As Integer
-  Friend Enum EFileInGCFFExtension As Byte
+  Friend Enum EFileInGCFExtension As Byte
     VTF = 1
     VMT = 2
     MDL = 3

@@ -38,22 +38,22 @@ Public Class CUtilityPAK
 
             'Read the header...
             Dim pakHeader As Byte()
-            Dim i As Integer, j As Integer
+            Dim directoryOffset As Integer, entryCount As Integer
             pakHeader = bFile.ReadBytes(4)
-            i = bFile.ReadInt32 'Directory offset (usually 12).
-            j = bFile.ReadInt32 \ 64 'Number of lumps.
+            directoryOffset = bFile.ReadInt32 'Directory offset (usually 12).
+            entryCount = bFile.ReadInt32 \ 64 'Number of lumps.
             If (f_BytesToString(pakHeader) <> "PACK") Then
                 Throw New Exception("Invalid format - file is not PACK in header.")
             End If
-            fStream.Position = i 'Seek location.
+            fStream.Position = directoryOffset 'Seek location.
 
             'Read the directory...
             Dim ii As Integer
             Dim sName As String
-            Dim iIndex As Integer, iSize As Integer
-            For ii = 0 To j - 1
+            Dim dataOffset As Integer, iSize As Integer
+            For ii = 0 To entryCount - 1
                 sName = f_BytesToString(bFile.ReadBytes(56)) 'Name of pack entry, usually a file name including extension in lower case.
-                iIndex = bFile.ReadInt32 'Offset to the data.
+                dataOffset = bFile.ReadInt32 'Offset to the data.
                 iSize = bFile.ReadInt32 'Size of the data in bytes.
 
                 'Accept only specific file types...
@@ -62,7 +62,7 @@ Public Class CUtilityPAK
                     If Not m_directory.ContainsKey(sName) Then
                         Dim newEntry As CPAKEntry
                         newEntry.m_name = sName
-                        newEntry.m_firstDataBlockIndex = iIndex
+                        newEntry.m_dataOffset = dataOffset
                         newEntry.m_fileSize = iSize
                         Me.m_directory.Add(sName, newEntry)
                     End If
@@ -100,7 +100,7 @@ Public Class CUtilityPAK
 
                 For Each entry As CPAKEntry In Me.m_directory.Values
                     writer.Write(entry.m_name)
-                    writer.Write(entry.m_firstDataBlockIndex)
+                    writer.Write(entry.m_dataOffset)
                     writer.Write(entry.m_fileSize)
                 Next
 
@@ -151,7 +151,7 @@ Public Class CUtilityPAK
                 myReader = New BinaryReader(myFileStream)
                 myMemoryStream = New System.IO.MemoryStream
                 myWriter = New BinaryWriter(myMemoryStream)
-                myFileStream.Position = CLng(myEntry.m_firstDataBlockIndex)
+                myFileStream.Position = myEntry.m_dataOffset
                 myWriter.Write(myReader.ReadBytes(myEntry.m_fileSize))
                 myMemoryStream.Position = 0
             Catch ex As Exception
@@ -192,7 +192,7 @@ Public Class CUtilityPAK
             For n = 0 To number - 1
                 Dim thisEntry As CPAKEntry = Nothing
                 thisEntry.m_name = myReader.ReadString
-                thisEntry.m_firstDataBlockIndex = myReader.ReadInt32
+                thisEntry.m_dataOffset = myReader.ReadInt32
                 thisEntry.m_fileSize = myReader.ReadInt32
                 If Not m_directory.ContainsKey(thisEntry.m_name) Then
                     m_directory.Add(thisEntry.m_name, thisEntry)
@@ -210,7 +210,7 @@ Public Class CUtilityPAK
         Return success
     End Function
 
-    Public Function Getfile(ByVal fullName As String) As Boolean
+    Public Function DumpFile(ByVal fullName As String) As Boolean
         If Not Me.m_directory.ContainsKey(fullName) Then
             Return False
         End If

@@ -60,32 +60,31 @@ Public Class CUtilityWAD
             For i = 0 To directoryEntries - 1
                 Dim width As Integer
                 Dim height As Integer
-                Dim direcOff As Integer
+                Dim textureOffset As Integer
 
                 'Move through each directory entry...
                 fStream.Position = directoryOffset + i * 32
 
                 'Get texture header details.
-                direcOff = bFile.ReadInt32
+                textureOffset = bFile.ReadInt32
                 fStream.Position = directoryOffset + 16 + i * 32 'Skip 4 bytes to read name properly.
-                Dim dataBuffer() As Byte = bFile.ReadBytes(16) 'Name of entry, usually the texture filename.
-                Dim sName As String = f_BytesToString(dataBuffer)
+                Dim sName As String = f_BytesToString(bFile.ReadBytes(16)) 'Name of entry, usually the texture filename.
 
                 'Does not already exist...
                 If Not m_materials.ContainsKey(sName) Then
-                    If (fStream.Length < direcOff + 40) Then
+                    If (fStream.Length < textureOffset + 40) Then
                         Throw New Exception("This is not a valid format file - one or more texture headers undersize.")
                     End If
                     'Get texture header details.
-                    fStream.Position = direcOff + 16 'Skip headers to get dimension info.
+                    fStream.Position = textureOffset + 16 'Skip headers to get dimension info.
                     width = bFile.ReadInt32
                     height = bFile.ReadInt32
-                    If width < 0 OrElse height < 0 OrElse fStream.Length < CLng(direcOff) + 40 + CLng(width) * CLng(height) Then
+                    If width < 0 OrElse height < 0 OrElse fStream.Length < CLng(textureOffset) + 40 + CLng(width) * CLng(height) Then
                         Throw New Exception("This is not a valid format file - one or more textures undersize.")
                     End If
 
                     Dim theTexture As CWADMaterial = Nothing
-                    theTexture.m_firstDataBlockIndex = direcOff
+                    theTexture.m_dataOffset = textureOffset
                     theTexture.m_name = sName
                     theTexture.m_height = height
                     theTexture.m_width = width
@@ -124,7 +123,7 @@ Public Class CUtilityWAD
                 'Write each entry...
                 For Each entry As CWADMaterial In Me.m_materials.Values
                     writer.Write(entry.m_name)
-                    writer.Write(entry.m_firstDataBlockIndex)
+                    writer.Write(entry.m_dataOffset)
                     writer.Write(CShort(entry.m_height))
                     writer.Write(CShort(entry.m_width))
                 Next
@@ -163,7 +162,7 @@ Public Class CUtilityWAD
             For n = 0 To number - 1
                 Dim thisMaterial As CWADMaterial = Nothing
                 thisMaterial.m_name = myReader.ReadString
-                thisMaterial.m_firstDataBlockIndex = myReader.ReadInt32
+                thisMaterial.m_dataOffset = myReader.ReadInt32
                 thisMaterial.m_height = myReader.ReadInt16
                 thisMaterial.m_width = myReader.ReadInt16
                 If Not m_materials.ContainsKey(thisMaterial.m_name) Then
@@ -193,69 +192,68 @@ Public Class CUtilityWAD
         End If
 
         Dim myImage As Image = Nothing
-        Dim success As Boolean = True
+        Dim allowThumbnail As Boolean = True
         Dim myFileStream As FileStream = Nothing
         Dim bFile As BinaryReader = Nothing
         Dim MemStream As MemoryStream = Nothing
-        Dim reader As BinaryWriter = Nothing
+        Dim writer As BinaryWriter = Nothing
 
         Try
             myFileStream = New FileStream(Me.FileName, FileMode.Open, FileAccess.Read)
             bFile = New BinaryReader(myFileStream)
-            Dim renderStartIndex As Integer = myMaterial.m_firstDataBlockIndex + 40 '16bytes name + 4bytes height + 4bytes width + 16bytes offset.
-            If myMaterial.m_width < 0 OrElse myMaterial.m_height < 0 OrElse myFileStream.Length < CLng(renderStartIndex) + CLng(myMaterial.m_width) * CLng(myMaterial.m_height) Then
+            Dim pixelDataOffset As Integer = myMaterial.m_dataOffset + 40 '16bytes name + 4bytes height + 4bytes width + 16bytes offset.
+            If myMaterial.m_width < 0 OrElse myMaterial.m_height < 0 OrElse myFileStream.Length < CLng(pixelDataOffset) + CLng(myMaterial.m_width) * CLng(myMaterial.m_height) Then
                 Throw New Exception("This is not a valid format file - one or more textures undersize.")
             End If
-            Dim paletteHeaderStartIndex As Integer = CInt(myMaterial.m_firstDataBlockIndex + (85 * myMaterial.m_width * myMaterial.m_height / 64) + 40) '16bytes name + 4bytes height + 4bytes width + 16bytes offset.
+            Dim paletteHeaderStartIndex As Integer = CInt(myMaterial.m_dataOffset + (85 * myMaterial.m_width * myMaterial.m_height / 64) + 40) '16bytes name + 4bytes height + 4bytes width + 16bytes offset.
             If (myFileStream.Length < paletteHeaderStartIndex + 2) Then
                 'This is not a valid format wad3 file...
                 Throw New Exception("This is not a valid format file - one or more texture MIPS undersize.")
             End If
 
-            myFileStream.Position = CLng(paletteHeaderStartIndex)
-            Dim paletteLengthInBytes As Int16 = bFile.ReadInt16()
-            If (myFileStream.Length < paletteHeaderStartIndex + paletteLengthInBytes) Then
+            myFileStream.Position = paletteHeaderStartIndex
+            Dim paletteColorCount As Int16 = bFile.ReadInt16()
+            If (myFileStream.Length < paletteHeaderStartIndex + paletteColorCount) Then
                 'This is not a valid format wad3 file...
                 Throw New Exception("This is not a valid format file - one or more texture palettes undersize.")
             End If
 
             MemStream = New MemoryStream()
-            reader = New BinaryWriter(MemStream)
-            reader.Write(CByte(66))
-            reader.Write(CByte(77))
-            reader.Write(CInt(0)) 'Total size in bytes - can leave null, no need for image correctness.
-            reader.Write(CShort(0)) 'Next four bytes supposedly have to be nought for compatibility reasons.
-            reader.Write(CShort(0))
-            reader.Write(CInt(1078)) 'Useful bit (total header size, i.e. the size of the palette offset).
+            writer = New BinaryWriter(MemStream)
+            writer.Write(CByte(66))
+            writer.Write(CByte(77))
+            writer.Write(CInt(0)) 'Total size in bytes - can leave null, no need for image correctness.
+            writer.Write(CShort(0)) 'Next four bytes supposedly have to be nought for compatibility reasons.
+            writer.Write(CShort(0))
+            writer.Write(CInt(1078)) 'Useful bit (total header size, i.e. the size of the palette offset).
             'Int32
-            reader.Write(CInt(40)) 'BITMAPINFOHEADER which is argued should always be 40 bits (bah this is a pain).
-            reader.Write(tex.m_width) 'Horizontal Resolution 32 bit Int32
-            reader.Write(tex.m_height) 'Vertical Resolution 32 bit Int32
-            reader.Write(CShort(1)) 'Colour planes 16 bit Int16 - MUST BE ONE.
-            reader.Write(CShort(8)) 'Colour depth in bits - 24 for full.
-            reader.Write(CInt(0)) 'Compression
-            reader.Write(CInt(0)) 'Image size - can be null as image is uncompressed.
-            reader.Write(CInt(0)) 'Horizontal Resolution Int32
-            reader.Write(CInt(0)) 'Vertical Resolution Int32
-            reader.Write(CInt(0)) 'Colour count - number of colours used in image.
-            reader.Write(CInt(0)) 'Important colour count.
+            writer.Write(CInt(40)) 'BITMAPINFOHEADER which is argued should always be 40 bits (bah this is a pain).
+            writer.Write(tex.m_width) 'Horizontal Resolution 32 bit Int32
+            writer.Write(tex.m_height) 'Vertical Resolution 32 bit Int32
+            writer.Write(CShort(1)) 'Colour planes 16 bit Int16 - MUST BE ONE.
+            writer.Write(CShort(8)) 'Colour depth in bits - 24 for full.
+            writer.Write(CInt(0)) 'Compression
+            writer.Write(CInt(0)) 'Image size - can be null as image is uncompressed.
+            writer.Write(CInt(0)) 'Horizontal Resolution Int32
+            writer.Write(CInt(0)) 'Vertical Resolution Int32
+            writer.Write(CInt(0)) 'Colour count - number of colours used in image.
+            writer.Write(CInt(0)) 'Important colour count.
             'Write PALETTE.
             Dim index As Integer
-            For index = 0 To paletteLengthInBytes - 1
+            For index = 0 To paletteColorCount - 1
 
                 Dim b As Byte = bFile.ReadByte()
                 Dim g As Byte = bFile.ReadByte()
                 Dim r As Byte = bFile.ReadByte()
-                reader.Write(r)
-                reader.Write(g)
-                reader.Write(b)
-                reader.Write(CByte(0))
+                writer.Write(r)
+                writer.Write(g)
+                writer.Write(b)
+                writer.Write(CByte(0))
             Next
             'Seek to data...
-            myFileStream.Position = CLng(renderStartIndex)
+            myFileStream.Position = pixelDataOffset
             For index = 0 To (myMaterial.m_width * myMaterial.m_height) - 1
-                Dim b As Byte = bFile.ReadByte()
-                reader.Write(b)
+                writer.Write(bFile.ReadByte())
             Next
 
             'SIZE THUMBNAIL.
@@ -276,7 +274,7 @@ Public Class CUtilityWAD
             If maxSize <= 0 Then
                 'DO NOT CREATE THUMBNAIL.
                 'Size image to be the original file texture size.
-                success = False
+                allowThumbnail = False
             End If
 
             If actualHeight > maxSize Then
@@ -288,7 +286,7 @@ Public Class CUtilityWAD
                 createThumbnail = True
             End If
 
-            If createThumbnail And success Then
+            If createThumbnail And allowThumbnail Then
                 Dim fullImage As Image = myImage
                 myImage = myImage.GetThumbnailImage(CInt(actualWidth * scaleFactor), CInt(actualHeight * scaleFactor), Nothing, IntPtr.Zero)
                 fullImage.Dispose()
@@ -298,8 +296,8 @@ Public Class CUtilityWAD
             'nowt.
         Finally
             'CLOSE...
-            If Not reader Is Nothing Then
-                reader.Close()
+            If Not writer Is Nothing Then
+                writer.Close()
             End If
             If Not MemStream Is Nothing Then
                 MemStream.Close()
@@ -348,83 +346,83 @@ Public Class CUtilityWAD
         Dim myFileStream As FileStream = Nothing
         Dim bFile As BinaryReader = Nothing
         Dim MemStream As MemoryStream = Nothing
-        Dim reader As BinaryWriter = Nothing
+        Dim writer As BinaryWriter = Nothing
 
         Try
             myFileStream = New FileStream(Me.FileName, FileMode.Open, FileAccess.Read)
             bFile = New BinaryReader(myFileStream)
-            Dim renderStartIndex As Integer = myMaterial.m_firstDataBlockIndex + 40 '16bytes name + 4bytes height + 4bytes width + 16bytes offset.
-            If myMaterial.m_width < 0 OrElse myMaterial.m_height < 0 OrElse myFileStream.Length < CLng(renderStartIndex) + CLng(myMaterial.m_width) * CLng(myMaterial.m_height) Then
+            Dim pixelDataOffset As Integer = myMaterial.m_dataOffset + 40 '16bytes name + 4bytes height + 4bytes width + 16bytes offset.
+            If myMaterial.m_width < 0 OrElse myMaterial.m_height < 0 OrElse myFileStream.Length < CLng(pixelDataOffset) + CLng(myMaterial.m_width) * CLng(myMaterial.m_height) Then
                 Throw New Exception("This is not a valid format file - one or more textures undersize.")
             End If
-            Dim paletteHeaderStartIndex As Integer = CInt(myMaterial.m_firstDataBlockIndex + (85 * myMaterial.m_width * myMaterial.m_height / 64) + 40) '16bytes name + 4bytes height + 4bytes width + 16bytes offset.
+            Dim paletteHeaderStartIndex As Integer = CInt(myMaterial.m_dataOffset + (85 * myMaterial.m_width * myMaterial.m_height / 64) + 40) '16bytes name + 4bytes height + 4bytes width + 16bytes offset.
             If (myFileStream.Length < paletteHeaderStartIndex + 2) Then
                 'This is not a valid format wad3 file...
                 Throw New Exception("This is not a valid format file - one or more texture MIPS undersize.")
             End If
 
-            myFileStream.Position = CLng(paletteHeaderStartIndex)
-            Dim paletteLengthInBytes As Int16 = bFile.ReadInt16()
-            If (myFileStream.Length < paletteHeaderStartIndex + paletteLengthInBytes) Then
+            myFileStream.Position = paletteHeaderStartIndex
+            Dim paletteColorCount As Int16 = bFile.ReadInt16()
+            If (myFileStream.Length < paletteHeaderStartIndex + paletteColorCount) Then
                 'This is not a valid format wad3 file...
                 Throw New Exception("This is not a valid format file - one or more texture palettes undersize.")
             End If
 
             MemStream = New MemoryStream()
-            reader = New BinaryWriter(MemStream)
-            reader.Write(CByte(66))
-            reader.Write(CByte(77))
-            reader.Write(CInt(0)) 'Total size in bytes - can leave null, no need for image correctness.
-            reader.Write(CShort(0)) 'Next four bytes supposedly have to be nought for compatibility reasons.
-            reader.Write(CShort(0))
-            reader.Write(CInt(1078)) 'Useful bit (total header size, i.e. the size of the palette offset).
+            writer = New BinaryWriter(MemStream)
+            writer.Write(CByte(66))
+            writer.Write(CByte(77))
+            writer.Write(CInt(0)) 'Total size in bytes - can leave null, no need for image correctness.
+            writer.Write(CShort(0)) 'Next four bytes supposedly have to be nought for compatibility reasons.
+            writer.Write(CShort(0))
+            writer.Write(CInt(1078)) 'Useful bit (total header size, i.e. the size of the palette offset).
             'Int32
-            reader.Write(CInt(40)) 'BITMAPINFOHEADER which is argued should always be 40 bits (bah this is a pain).
-            reader.Write(tex.m_width) 'Horizontal Resolution 32 bit Int32
-            reader.Write(tex.m_height) 'Vertical Resolution 32 bit Int32
-            reader.Write(CShort(1)) 'Colour planes 16 bit Int16 - MUST BE ONE.
-            reader.Write(CShort(8)) 'Colour depth in bits - 24 for full.
-            reader.Write(CInt(0)) 'Compression
-            reader.Write(CInt(0)) 'Image size - can be null as image is uncompressed.
-            reader.Write(CInt(0)) 'Horizontal Resolution Int32
-            reader.Write(CInt(0)) 'Vertical Resolution Int32
-            reader.Write(CInt(0)) 'Colour count - number of colours used in image.
-            reader.Write(CInt(0)) 'Important colour count.
+            writer.Write(CInt(40)) 'BITMAPINFOHEADER which is argued should always be 40 bits (bah this is a pain).
+            writer.Write(tex.m_width) 'Horizontal Resolution 32 bit Int32
+            writer.Write(tex.m_height) 'Vertical Resolution 32 bit Int32
+            writer.Write(CShort(1)) 'Colour planes 16 bit Int16 - MUST BE ONE.
+            writer.Write(CShort(8)) 'Colour depth in bits - 24 for full.
+            writer.Write(CInt(0)) 'Compression
+            writer.Write(CInt(0)) 'Image size - can be null as image is uncompressed.
+            writer.Write(CInt(0)) 'Horizontal Resolution Int32
+            writer.Write(CInt(0)) 'Vertical Resolution Int32
+            writer.Write(CInt(0)) 'Colour count - number of colours used in image.
+            writer.Write(CInt(0)) 'Important colour count.
             'Write PALETTE.
             Dim index As Integer
-            For index = 0 To paletteLengthInBytes - 1
+            For index = 0 To paletteColorCount - 1
                 Dim b As Byte = bFile.ReadByte()
                 Dim g As Byte = bFile.ReadByte()
                 Dim r As Byte = bFile.ReadByte()
-                reader.Write(r)
-                reader.Write(g)
-                reader.Write(b)
-                reader.Write(CByte(0))
+                writer.Write(r)
+                writer.Write(g)
+                writer.Write(b)
+                writer.Write(CByte(0))
             Next
 
             'WRITE IMAGE DATA.
             'Seek to data...
-            myFileStream.Position = CLng(renderStartIndex)
-            Dim j As Integer
-            Dim distance As Integer
+            myFileStream.Position = pixelDataOffset
+            Dim col As Integer
+            Dim row As Integer
             Dim imageData(myMaterial.m_height, myMaterial.m_width) As Byte
             'READ IN ALL IMAGE DATA BACKWARDS, like the bitmap format expects it.
-            For distance = 0 To myMaterial.m_height - 1 'Down
-                For j = 0 To myMaterial.m_width - 1 'Across
-                    imageData(distance, j) = bFile.ReadByte()
+            For row = 0 To myMaterial.m_height - 1 'Down
+                For col = 0 To myMaterial.m_width - 1 'Across
+                    imageData(row, col) = bFile.ReadByte()
                 Next
             Next
 
             'Write it out, reading data array backwards to make it flipped like the bitmap format expects it.
-            For distance = 0 To myMaterial.m_height - 1 'Down
-                For j = 0 To myMaterial.m_width - 1 'Across
-                    reader.Write(imageData(myMaterial.m_height - distance - 1, j))
+            For row = 0 To myMaterial.m_height - 1 'Down
+                For col = 0 To myMaterial.m_width - 1 'Across
+                    writer.Write(imageData(myMaterial.m_height - row - 1, col))
                 Next
             Next
 
         Catch ex As Exception
-            If Not reader Is Nothing Then
-                reader.Close()
+            If Not writer Is Nothing Then
+                writer.Close()
             End If
             If Not MemStream Is Nothing Then
                 MemStream.Close()

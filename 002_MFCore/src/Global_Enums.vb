@@ -124,14 +124,14 @@ Public Structure CWADMaterial
     Friend m_name As String
     Friend m_width As Integer
     Friend m_height As Integer
-    Friend m_firstDataBlockIndex As Integer
+    Friend m_dataOffset As Integer
 End Structure
 #End Region
 
 #Region "CPAK Enums"
 Public Structure CPAKEntry
     Friend m_name As String
-    Friend m_firstDataBlockIndex As Integer
+    Friend m_dataOffset As Integer
     Friend m_fileSize As Integer
 End Structure
 #End Region

@@ -57,7 +57,7 @@ Public NotInheritable Class UTILITY
     ''' </summary>
     Public Shared Function f_Scale(ByVal min As Single, ByVal max As Single, ByVal value As Single) As Single
         Dim val As Single
-        val = min + (CSng(value) * (max - min)) / 10.0!
+        val = min + (value * (max - min)) / 10.0!
         If val > max Then
             val = max
         ElseIf val < min Then
@@ -73,7 +73,7 @@ Public NotInheritable Class UTILITY
     ''' </summary>
     Public Shared Function f_UnScale(ByVal min As Single, ByVal max As Single, ByVal value As Single) As Integer
         Dim val As Integer
-        val = CInt(CSng(10.0! * (value - min) / (max - min)))
+        val = CInt(10.0! * (value - min) / (max - min))
         If val > 10 Then
             val = 10
         ElseIf val < 0 Then
@@ -97,9 +97,7 @@ Public NotInheritable Class UTILITY
     ''' make CInt throw.
     ''' </summary>
     Public Shared Function FormattedString(ByVal val As Single, ByVal decimalPlaces As Integer) As String
-        Dim val2 As Single
-        val2 = CSng(CInt((val * (10 ^ decimalPlaces))) / (10 ^ decimalPlaces))
-        Return Format(val2, "#######0.########")
+        Return Format(CSng(CInt((val * (10 ^ decimalPlaces))) / (10 ^ decimalPlaces)), "#######0.########")
     End Function
 
     ''' <summary>

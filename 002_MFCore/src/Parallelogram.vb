@@ -43,14 +43,11 @@ Public Structure Parallelogram
         Get
             'Returns the avg of al four points--kinda silly
             Dim x, y As Single
-            Dim cent As PointF
 
             x = (m_UL.X + m_UR.X + m_LL.X + m_LR.X) / 4.0!
             y = (m_UL.Y + m_UR.Y + m_LL.Y + m_LR.Y) / 4.0!
 
-            cent = New PointF(x, y)
-
-            Return cent
+            Return New PointF(x, y)
         End Get
     End Property
 
