@@ -26,23 +26,23 @@ Public Class CAcetyleneTank
     Public Shared Sub Precache()
         If m_model Is Nothing Then
             ' Load the tank model
-            Dim modelFile As String = ""
-            ' Set true before loading and cleared if any model reports an error in modelFile; a
+            Dim errorText As String = ""
+            ' Set true before loading and cleared if any model reports an error in errorText; a
             ' failed model does not stop the remaining loads.
             m_graphicsLoaded = True
-            m_model = CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_acetylene_tank"), 0, g_Device, modelFile)
-            If modelFile <> "" Then
-                g_Console.AddMessage("mdl_acetylene_tank model: " & modelFile, EConsoleMessageType.Error)
+            m_model = CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_acetylene_tank"), 0, g_Device, errorText)
+            If errorText <> "" Then
+                g_Console.AddMessage("mdl_acetylene_tank model: " & errorText, EConsoleMessageType.Error)
                 m_graphicsLoaded = False
             End If
 
             ' Slots 0 to 12 load chunk files numbered 1 to 13; this count must match
             ' m_gibModels(12) and the loop in Explode.
             For i As Integer = 0 To 12
-                modelFile = ""
-                m_gibModels(i) = CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_acetylene_tank_chunk" & (i + 1).ToString), 0, g_Device, modelFile)
-                If modelFile <> "" Then
-                    g_Console.AddMessage("mdl_acetylene_tank_chunk" & (i + 1).ToString & " model: " & modelFile, EConsoleMessageType.Error)
+                errorText = ""
+                m_gibModels(i) = CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_acetylene_tank_chunk" & (i + 1).ToString), 0, g_Device, errorText)
+                If errorText <> "" Then
+                    g_Console.AddMessage("mdl_acetylene_tank_chunk" & (i + 1).ToString & " model: " & errorText, EConsoleMessageType.Error)
                     m_graphicsLoaded = False
                 End If
             Next
@@ -96,16 +96,16 @@ Public Class CAcetyleneTank
                 ' Score goes only to the player or to a projectile the player owns.
                 If Health = 0 Then
                     ' If the player is the one destroying it, increment players score.
-                    Dim bIncrement As Boolean
+                    Dim awardScore As Boolean
                     If TypeOf attacker Is CPlayer Then
-                        bIncrement = True
+                        awardScore = True
                     ElseIf TypeOf attacker Is CProjectile Then
                         If (CType(attacker, CProjectile)).m_owner Is g_player Then
-                            bIncrement = True
+                            awardScore = True
                         End If
                     End If
 
-                    If bIncrement Then g_BaseForm.m_activeGame.IncrementScore(CInt(g_config.GetSkillSetting("sk_acetylene_tank_score")))
+                    If awardScore Then g_BaseForm.m_activeGame.IncrementScore(CInt(g_config.GetSkillSetting("sk_acetylene_tank_score")))
 
                     Destroyed(attacker, damageType)
                     Return True
@@ -151,13 +151,12 @@ Public Class CAcetyleneTank
         m_BRemoveMe = True
         g_SoundManager.StopSound(m_explodeSoundIndex)
         g_ObjectManager.SpawnExplosion(Me, m_Position, 256, 25)
-        Dim velo As Vector3, gibvelo As Vector3, gib As CGib
+        Dim gibvelo As Vector3, gib As CGib
         Dim rotationAxis As Vector3, rotationRate As Single
         For i As Integer = 0 To 12
             ' Rnd returns values in [0, 1), so every gib's rotation axis points into the positive
             ' octant.
-            velo = New Vector3(Rnd(), Rnd(), Rnd())
-            rotationAxis = Vector3.Normalize(velo)
+            rotationAxis = Vector3.Normalize(New Vector3(Rnd(), Rnd(), Rnd()))
 
             ' Gives a spin rate of about 0.75 to 2.5.
             rotationRate = (CSng(Random(75, 250)) / 100.0F)

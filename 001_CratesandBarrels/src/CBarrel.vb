@@ -91,11 +91,11 @@ Public Class CBarrel
         If errortext <> "" Then g_Console.AddMessage("mdl_barrel_blue model: " & errortext, MFCore.EConsoleMessageType.Error) : m_graphicsLoaded = False
 
         ' Suffixes a to e select the five chunk models, in the order the gibs are spawned.
-        Dim charIndex() As String = New String() {"a", "b", "c", "d", "e"}
+        Dim chunkSuffixes() As String = New String() {"a", "b", "c", "d", "e"}
         For n As Integer = 0 To 4
             errortext = ""
-            m_gibModels(n) = MFCore.CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_barrel_chunk01" & charIndex(n)), 0, g_Device, errortext)
-            If errortext <> "" Then g_Console.AddMessage("mdl_barrel_gibs01" & charIndex(n) & " model: " & errortext, MFCore.EConsoleMessageType.Error) : m_graphicsLoaded = False
+            m_gibModels(n) = MFCore.CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_barrel_chunk01" & chunkSuffixes(n)), 0, g_Device, errortext)
+            If errortext <> "" Then g_Console.AddMessage("mdl_barrel_gibs01" & chunkSuffixes(n) & " model: " & errortext, MFCore.EConsoleMessageType.Error) : m_graphicsLoaded = False
         Next
     End Sub
 
@@ -153,8 +153,8 @@ Public Class CBarrel
             Else
                 ' The scale rises linearly from 1.5 to 1.8 over the 0.25 s, e.g. 0.3 * 0.125 * 4 +
                 ' 1.5 = 1.65 halfway through.
-                Dim addSize As Single = (C_BARRELSWELLSIZE - C_BARRELSIZESCALE) * (g_elapsedTime - m_startExplodeTime) * 4 + C_BARRELSIZESCALE
-                SetScalingMatrix(addSize, addSize, addSize, m_modelExplosive)
+                Dim swellScale As Single = (C_BARRELSWELLSIZE - C_BARRELSIZESCALE) * (g_elapsedTime - m_startExplodeTime) * 4 + C_BARRELSIZESCALE
+                SetScalingMatrix(swellScale, swellScale, swellScale, m_modelExplosive)
             End If
             Exit Sub
         End If

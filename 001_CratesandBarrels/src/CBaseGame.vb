@@ -12,12 +12,12 @@ Friend Structure GameDetails
     Friend m_parTime As Integer
     Friend m_options As Integer
 
-    Friend Sub New(ByVal d As String, ByVal ln As String, ByVal at As Integer, ByVal pt As Integer, ByVal op As Integer)
-        m_desc = d
-        m_levelName = ln
-        m_allowedTime = at
-        m_parTime = pt
-        m_options = op
+    Friend Sub New(ByVal description As String, ByVal levelName As String, ByVal allowedTime As Integer, ByVal parTime As Integer, ByVal options As Integer)
+        m_desc = description
+        m_levelName = levelName
+        m_allowedTime = allowedTime
+        m_parTime = parTime
+        m_options = options
     End Sub
 End Structure
 
@@ -172,11 +172,9 @@ Friend MustInherit Class CBaseGame
 
     Friend Sub ScreenCoordinates(ByVal vecPoint As Vector3, ByRef X As Integer, ByRef Y As Integer)
         Dim vecScreen As Vector3
-        Dim screenViewport As Viewport
-        screenViewport = g_Device.Viewport
         ' The world matrix is Identity, so vecPoint must already be in world space; the result is
         ' in viewport pixels, rounded by CInt.
-        vecScreen = Vector3.Project(vecPoint, screenViewport, m_mainViewProjection, m_ViewMatrix, Matrix.Identity)
+        vecScreen = Vector3.Project(vecPoint, g_Device.Viewport, m_mainViewProjection, m_ViewMatrix, Matrix.Identity)
         X = CInt(vecScreen.X)
         Y = CInt(vecScreen.Y)
     End Sub
@@ -187,9 +185,7 @@ Friend MustInherit Class CBaseGame
     ''' pick ray.
     ''' </summary>
     Friend Sub GetWorldCoordinates(ByRef vecPoint As Vector3, ByVal X As Single, ByVal Y As Single, ByVal Z As Single)
-        Dim screenViewport As Viewport
-        screenViewport = g_Device.Viewport
-        vecPoint = Vector3.Unproject(New Vector3(X, Y, Z), screenViewport, m_mainViewProjection, m_ViewMatrix, Matrix.Identity)
+        vecPoint = Vector3.Unproject(New Vector3(X, Y, Z), g_Device.Viewport, m_mainViewProjection, m_ViewMatrix, Matrix.Identity)
     End Sub
 
     Friend Shared Sub FillGameNames()

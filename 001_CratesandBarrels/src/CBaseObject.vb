@@ -113,13 +113,13 @@ Public MustInherit Class CBaseObject
     ''' was added.
     ''' </summary>
     Friend Sub FireOutput(ByVal name As String)
-        Dim i As Integer
+        Dim taskCount As Integer
         Dim newTimer As New CConnectionTimer
         Dim connect As CConnection
         For Each connect In m_connections
             If (connect.m_triggered = False) Then
                 If (connect.m_myOutput = name) Then
-                    i += 1
+                    taskCount += 1
                     newTimer.AddTask(connect.m_targetEntity, connect.m_targetInput, connect.m_parameter, connect.m_delay)
                     ' Marking the connection stops any later FireOutput call from queueing it
                     ' again.
@@ -129,7 +129,7 @@ Public MustInherit Class CBaseObject
                 End If
             End If
         Next
-        If (i > 0) Then
+        If (taskCount > 0) Then
             g_ObjectManager.AddObject(newTimer)
         End If
     End Sub

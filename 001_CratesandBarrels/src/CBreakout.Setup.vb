@@ -131,7 +131,7 @@ Partial Class CBreakout
     ''' </summary>
     Private Sub SetupGame()
 
-        For i As Integer = 0 To C_MAXBALLS
+        For i As Integer = 0 To C_MAXBALLINDEX
             m_balls(i) = Nothing
         Next
         m_ballSpeed = C_NORMALBALLSPEED
@@ -152,8 +152,8 @@ Partial Class CBreakout
         Dim kind As Integer
         Do
             kind = Random(0, kinds.Length - 1)
-        Loop While kinds(kind) = m_lastPowerupsSpawned
-        m_lastPowerupsSpawned = kinds(kind)
+        Loop While kinds(kind) = m_lastPowerupSpawned
+        m_lastPowerupSpawned = kinds(kind)
 
         Dim pup As New CPowerUp(kinds(kind))
         pup.m_Position = New Vector3(0, pos.Y, pos.Z)

@@ -51,12 +51,11 @@ Partial Class CBreakout
     '***********************************
     'bricks and ball
     '***********************************
-    Const C_MAXBALLS As Integer = 2
+    Const C_MAXBALLINDEX As Integer = 2
     ''' <summary>
-    ''' VB array bounds are inclusive, so this holds C_MAXBALLS + 1 = 3 slots, 0 to 2. A slot of
-    ''' Nothing means no ball is there.
+    ''' One slot per ball, 0 to C_MAXBALLINDEX. A slot of Nothing means no ball is there.
     ''' </summary>
-    Private m_balls(C_MAXBALLS) As CWatermelon
+    Private m_balls(C_MAXBALLINDEX) As CWatermelon
     Private m_switchAxis As Boolean 'flag to trigger whether to randomly change ball speeds on the x axis from y to z
     Const C_NORMALBALLSPEED As Integer = 400
     Const C_MAXBALLSPEED As Integer = 600
@@ -88,8 +87,8 @@ Partial Class CBreakout
     Private m_weaponActive As Boolean
     Private m_weaponExpireTime As Single
     Private m_weaponNextFireTime As Single
-    Private m_weaponLastWasLeft As Boolean 'methodical alternation of weapon muzzle flashes on left = True and right = False
-    Private m_lastPowerupsSpawned As Integer
+    Private m_weaponNextIsLeft As Boolean 'methodical alternation of weapon muzzle flashes on left = True and right = False
+    Private m_lastPowerupSpawned As Integer
 
 
     'HAZARDS
@@ -218,7 +217,7 @@ Partial Class CBreakout
                         '''BALL COLLISIONS '''''''''''''''''''''''''''''''''''''
                         'check for collisions with side walls bouncing off of bricks
                         'check for collision between item and ball 
-                        For j As Integer = 0 To C_MAXBALLS
+                        For j As Integer = 0 To C_MAXBALLINDEX
                             If m_balls(j) IsNot Nothing AndAlso _
                                 Vector3.Length(.m_obj.m_Position - m_balls(j).m_Position) < _
                                     .m_obj.m_radius + m_balls(j).m_radius Then
@@ -262,8 +261,8 @@ Partial Class CBreakout
                         'JUST TEST FOR THE SIDE COLLISIONS.  WELL, WE HAVE THE SIDE COLLISIONS
                         'IMPLEMENTED ALREADY.
                         For j As Integer = m_matrix.Count - 1 To 0 Step -1
-                            Dim pos2 As Vector3 = m_matrix(j).m_position
-                            If SphereHitAABB(pos, .m_obj.m_radius, pos2 + m_block.m_bbMin, pos2 + m_block.m_bbMax, collisionPointOnSphere, collisionNormalOnPlane) Then
+                            Dim cellPos As Vector3 = m_matrix(j).m_position
+                            If SphereHitAABB(pos, .m_obj.m_radius, cellPos + m_block.m_bbMin, cellPos + m_block.m_bbMax, collisionPointOnSphere, collisionNormalOnPlane) Then
 
                                 'REFLECT BALL OFF THE CRATE CORNER, BASED UPON THE CONTACT POINT AND THE NORMAL
                                 'FOR NOW, I AM ONLY CHECKING 2 DIMENSIONS (y and z) BECAUSE THE GEOMETRY IS NOT
@@ -300,14 +299,14 @@ Partial Class CBreakout
             'weapon fire usage and generation of new bullets
             m_weaponNextFireTime = elapsedTime + 0.15
             Dim pos As Vector3
-            If m_weaponLastWasLeft Then
-                m_weaponLastWasLeft = False
+            If m_weaponNextIsLeft Then
+                m_weaponNextIsLeft = False
                 ' The left muzzle moves with paddle growth: -78 at scale 1.5, -150 at scale 3.0.
                 ' Bullets start 32 units above the paddle, and the offsets match the gun positions
                 ' in Render.
                 pos = m_paddle.m_Position + New Vector3(0, -78 - 72 * (m_paddleScale / C_NORMALPADDLESCALE - 1), 32)
             Else
-                m_weaponLastWasLeft = True
+                m_weaponNextIsLeft = True
                 pos = m_paddle.m_Position + New Vector3(0, 12, 32)
             End If
             m_bullets.Add(New CPlasmaBall(pos, New Vector3(0, 0, 1), 700, Nothing))
@@ -326,8 +325,8 @@ Partial Class CBreakout
                 'check for collisions with 2 silicone walls
                 Dim hit As Boolean = False
                 For j As Integer = m_matrix.Count - 1 To 0 Step -1
-                    Dim pos2 As Vector3 = m_matrix(j).m_position
-                    If SphereHitAABB(m_bullets(i).m_Position, m_bullets(i).m_radius, pos2 + m_block.m_bbMin, pos2 + m_block.m_bbMax, collisionPointOnSphere, collisionNormalOnPlane) Then
+                    Dim cellPos As Vector3 = m_matrix(j).m_position
+                    If SphereHitAABB(m_bullets(i).m_Position, m_bullets(i).m_radius, cellPos + m_block.m_bbMin, cellPos + m_block.m_bbMax, collisionPointOnSphere, collisionNormalOnPlane) Then
 
                         ' The bullet is removed at once. The hit flag then skips the hazard test,
                         ' because index i no longer refers to it.
@@ -425,7 +424,7 @@ Partial Class CBreakout
 
         'MOVE BALLS 
         Dim numBalls As Integer = 0
-        For j As Integer = 0 To C_MAXBALLS
+        For j As Integer = 0 To C_MAXBALLINDEX
             If m_balls(j) IsNot Nothing Then
                 m_balls(j).OnFrameUpdate()
                 Dim pos As Vector3 = m_balls(j).m_Position + g_deltaTime * m_balls(j).m_velocity
@@ -473,8 +472,8 @@ Partial Class CBreakout
                     'check for collisions with 2 silicone walls
                     Dim blockImpact As Boolean = False
                     For k As Integer = m_matrix.Count - 1 To 0 Step -1
-                        Dim pos2 As Vector3 = m_matrix(k).m_position
-                        If SphereHitAABB(pos, m_balls(j).m_radius, pos2 + m_block.m_bbMin, pos2 + m_block.m_bbMax, collisionPointOnSphere, collisionNormalOnPlane) Then
+                        Dim cellPos As Vector3 = m_matrix(k).m_position
+                        If SphereHitAABB(pos, m_balls(j).m_radius, cellPos + m_block.m_bbMin, cellPos + m_block.m_bbMax, collisionPointOnSphere, collisionNormalOnPlane) Then
 
                             'REFLECT BALL OFF THE CRATE CORNER, BASED UPON THE CONTACT POINT AND THE NORMAL
                             'FOR NOW, I AM ONLY CHECKING 2 DIMENSIONS (y and z) BECAUSE THE GEOMETRY IS NOT
@@ -618,7 +617,7 @@ Partial Class CBreakout
             bull.Render(dev)
         Next
 
-        For i = 0 To C_MAXBALLS
+        For i = 0 To C_MAXBALLINDEX
             If m_balls(i) IsNot Nothing Then
                 m_balls(i).SetScalingMatrix(m_ballScale, m_ballScale, m_ballScale, m_balls(i).Model)
                 m_balls(i).Render(dev)
@@ -722,7 +721,7 @@ Partial Class CBreakout
                     m_eventTime = g_elapsedTime + 11
                 Case ELevelState.PlayerSucceeded
                     g_player.m_recentAction = EPlayerRecentAction.VeryGood
-                    For i As Integer = 0 To C_MAXBALLS
+                    For i As Integer = 0 To C_MAXBALLINDEX
                         m_balls(i) = Nothing
                     Next
                     m_currentScore = m_targetScore
@@ -730,10 +729,8 @@ Partial Class CBreakout
                     g_ObjectManager.AddObject(New CGiantMessage("LEVEL COMPLETE", 1.0, 3.0))
                     m_eventTime = g_elapsedTime + 5
                 Case ELevelState.LevelDone
-                    Dim message As String = "Play again?"
                     ' The MessageBox is modal, so frame updates stop until it is answered.
-                    Dim iresult As DialogResult = MessageBox.Show(message, "Crates and Barrels", MessageBoxButtons.YesNo)
-                    If iresult = DialogResult.Yes Then
+                    If MessageBox.Show("Play again?", "Crates and Barrels", MessageBoxButtons.YesNo) = DialogResult.Yes Then
                         g_BaseForm.m_idealGameState = EGameState.InLevelLoad
                     Else
                         g_BaseForm.m_idealGameState = EGameState.InLobby
@@ -815,8 +812,7 @@ Partial Class CBreakout
         ' C_MAXBALLSPEED and spin of 0.75 to 2.5.
         Dim vel As Vector3
         For i As Integer = 0 To 7
-            Dim axis As Vector3 = New Vector3(Rnd(), Rnd(), Rnd())
-            Dim rotationAxis As Vector3 = Vector3.Normalize(axis)
+            Dim rotationAxis As Vector3 = Vector3.Normalize(New Vector3(Rnd(), Rnd(), Rnd()))
             Dim rotSpeed As Single = Random(75, 250) / 100
             vel = CBurstVector.GetNextVectorNoNegZ() * Random(300, C_MAXBALLSPEED)
             Dim obj As New CGib(CCrate.m_gibModels(i), pos, vel, rotationAxis, rotSpeed, col)
@@ -830,8 +826,7 @@ Partial Class CBreakout
         ' Five gibs are spawned, indexing CBarrel.m_gibModels 0 through 4.
         Dim vel As Vector3
         For i As Integer = 0 To 4
-            Dim axis As Vector3 = New Vector3(Rnd(), Rnd(), Rnd())
-            Dim rotationAxis As Vector3 = Vector3.Normalize(axis)
+            Dim rotationAxis As Vector3 = Vector3.Normalize(New Vector3(Rnd(), Rnd(), Rnd()))
             Dim rotSpeed As Single = Random(75, 250) / 100
             vel = CBurstVector.GetNextVector() * Random(300, C_MAXBALLSPEED)
             Dim obj As New CGib(CBarrel.m_gibModels(i), pos, vel, rotationAxis, rotSpeed)
@@ -850,15 +845,15 @@ Partial Class CBreakout
         If Not UserInputAllowed Then Exit Sub
 
         GetWorldCoordinates(m_pickRayStart, e.X, e.Y, 0)
-        Dim toppaddle As Integer = m_pickRayStart.Y
+        Dim pointerY As Integer = m_pickRayStart.Y
         ' At normal scale the limit is 440. At scale 3.0 it is 440 - 22*1.5 = 407, so the wider
         ' paddle stays inside the walls.
         Dim limit As Integer = 440 - 22 * (m_paddleScale - C_NORMALPADDLESCALE)
-        If toppaddle < -limit Then toppaddle = -limit
-        If toppaddle > limit Then toppaddle = limit
+        If pointerY < -limit Then pointerY = -limit
+        If pointerY > limit Then pointerY = limit
         ' The paddle origin sits 34 units past the pointer at normal scale and 68 at scale 3.0,
         ' since the paddle grows from one end.
-        m_paddle.m_Position.Y = toppaddle + 34 * (m_paddleScale / C_NORMALPADDLESCALE)
+        m_paddle.m_Position.Y = pointerY + 34 * (m_paddleScale / C_NORMALPADDLESCALE)
 
     End Sub
 
@@ -905,7 +900,7 @@ Partial Class CBreakout
                 Dim ii As Integer
 
                 'find currently active ball to base the new ball on
-                For ii = 0 To C_MAXBALLS
+                For ii = 0 To C_MAXBALLINDEX
                     If m_balls(ii) IsNot Nothing Then
                         pos = m_balls(ii).m_Position
                         vel = m_balls(ii).m_velocity
@@ -914,7 +909,7 @@ Partial Class CBreakout
                 Next
 
                 'create new balls for all open slots not currently active
-                For k As Integer = 0 To C_MAXBALLS
+                For k As Integer = 0 To C_MAXBALLINDEX
                     If m_balls(k) Is Nothing Then
                         m_balls(k) = New CWatermelon()
                         m_balls(k).m_Position = pos
@@ -940,8 +935,6 @@ Partial Class CBreakout
         SpawnCrateGibs(m_matrix(index).m_position, m_matrix(index).m_color)
         m_block.DeathSound()
 
-        'get position at index crate
-        Dim pos As Vector3 = m_matrix(index).m_position
         'update the destroyed instance counter
         m_blocksDestroyed += 1
         m_targetScore += 125
@@ -971,8 +964,7 @@ Partial Class CBreakout
     Private Sub DialogKilled()
 
         Dim dialog As New CScriptedDialog
-        Dim elapsedTime As Single = g_elapsedTime
-        dialog.m_scripts.Add(New CScriptedDialog.Script(elapsedTime + 1.0, "snd_breakout_killed" & Random(1, 3), 10))
+        dialog.m_scripts.Add(New CScriptedDialog.Script(g_elapsedTime + 1.0, "snd_breakout_killed" & Random(1, 3), 10))
         g_ObjectManager.AddObject(dialog)
 
     End Sub

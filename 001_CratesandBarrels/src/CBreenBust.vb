@@ -99,19 +99,18 @@ Public Class CBreenBust
         Me.Health = 0
         Me.m_BRemoveMe = True
         Me.DeathSound()
-        Dim randomFactor As Single
+        Dim spinSpeed As Single
         ' A fall throws debris upward at 300 to 600 units and ignores the bust's own velocity.
         ' Other damage bursts in any direction at 150 to 300, added to the bust's velocity.
         If (damageType = EDamageType.DAMAGE_FALL) Then
             Dim i As Integer = 0
             Do While (i <= 6)
                 ' Rnd is in [0, 1), so the spin axis never has a negative component.
-                Dim randomVector As New Microsoft.DirectX.Vector3(Rnd, Rnd, Rnd)
-                Dim spinAxis As Microsoft.DirectX.Vector3 = Microsoft.DirectX.Vector3.Normalize(randomVector)
+                Dim spinAxis As Microsoft.DirectX.Vector3 = Microsoft.DirectX.Vector3.Normalize(New Microsoft.DirectX.Vector3(Rnd, Rnd, Rnd))
                 ' 75 to 250 divided by 100 gives a spin factor of about 0.75 to 2.5.
-                randomFactor = (CType(My.Globals.Random(75, &HFA), Single) / 100)
-                Dim initialVelocity As Microsoft.DirectX.Vector3 = (CBurstVector.GetNextVectorNoNegZ * CType(My.Globals.Random(300, &H258), Single))
-                Dim fallGib As New CGib(CBreenBust.m_gibModels(i), Me.m_Position, initialVelocity, spinAxis, randomFactor)
+                spinSpeed = (CType(My.Globals.Random(75, 250), Single) / 100)
+                Dim initialVelocity As Microsoft.DirectX.Vector3 = (CBurstVector.GetNextVectorNoNegZ * CType(My.Globals.Random(300, 600), Single))
+                Dim fallGib As New CGib(CBreenBust.m_gibModels(i), Me.m_Position, initialVelocity, spinAxis, spinSpeed)
                 fallGib.SetScalingMatrix(Me.ScalingMatrix)
                 My.Globals.g_ObjectManager.AddObject(fallGib)
                 i = (i + 1)
@@ -119,11 +118,10 @@ Public Class CBreenBust
         Else
             Dim j As Integer = 0
             Do While (j <= 6)
-                Dim randomVector As New Microsoft.DirectX.Vector3(Rnd, Rnd, Rnd)
-                Dim spinAxis As Microsoft.DirectX.Vector3 = Microsoft.DirectX.Vector3.Normalize(randomVector)
-                randomFactor = (CType(My.Globals.Random(75, &HFA), Single) / 100)
-                Dim directionVector As Microsoft.DirectX.Vector3 = (CBurstVector.GetNextVector * CType(My.Globals.Random(150, &H12C), Single))
-                Dim gib As New CGib(CBreenBust.m_gibModels(j), Me.m_Position, (Me.m_velocity + directionVector), spinAxis, randomFactor)
+                Dim spinAxis As Microsoft.DirectX.Vector3 = Microsoft.DirectX.Vector3.Normalize(New Microsoft.DirectX.Vector3(Rnd, Rnd, Rnd))
+                spinSpeed = (CType(My.Globals.Random(75, 250), Single) / 100)
+                Dim directionVector As Microsoft.DirectX.Vector3 = (CBurstVector.GetNextVector * CType(My.Globals.Random(150, 300), Single))
+                Dim gib As New CGib(CBreenBust.m_gibModels(j), Me.m_Position, (Me.m_velocity + directionVector), spinAxis, spinSpeed)
                 gib.SetScalingMatrix(Me.ScalingMatrix)
                 My.Globals.g_ObjectManager.AddObject(gib)
                 j = (j + 1)
@@ -145,7 +143,7 @@ Public Class CBreenBust
 
 
     ' Fields
-    Private Shared m_gibModels(&H6) As CModel
+    Private Shared m_gibModels(6) As CModel
     Private Shared m_graphicsLoaded As Boolean = False
     Private Shared m_model As MFCore.CModel
 End Class

@@ -37,8 +37,7 @@ Public MustInherit Class CBrushObject
         Me.m_brushes = New MFCore.CBrush((mapEnt.BrushCount - 1)) {}
         Dim i As Integer = 0
         Do While (i <= (mapEnt.BrushCount - 1))
-            Dim brush As MFCore.CBrush = mapEnt.GetBrushByIndex(i)
-            Me.m_brushes(i) = brush
+            Me.m_brushes(i) = mapEnt.GetBrushByIndex(i)
             i = (i + 1)
         Loop
         Me.m_Position = mapEnt.Origin
@@ -69,10 +68,10 @@ Public MustInherit Class CBrushObject
     End Function
 
     Public Function TraceRay(ByVal rayStart As Microsoft.DirectX.Vector3, ByVal rayDirection As Microsoft.DirectX.Vector3, ByRef vecHitPoint As Microsoft.DirectX.Vector3, ByRef vecHitNormal As Microsoft.DirectX.Vector3) As Boolean
-        Dim flag As Boolean
+        Dim hit As Boolean
         Dim hitDistance As Single = Single.MaxValue
-        Dim i As Integer
-        Dim distance As Single = Single.MaxValue
+        Dim faceIndex As Integer
+        Dim nearestDistance As Single = Single.MaxValue
         ' Normalizing makes hitDistance a world distance, so the hit point below lands on the
         ' surface.
         rayDirection = Microsoft.DirectX.Vector3.Normalize(rayDirection)
@@ -80,14 +79,14 @@ Public MustInherit Class CBrushObject
         For Each brush In Me.m_brushes
             ' Non-solid brushes are skipped, and only a closer hit replaces the outputs. With
             ' no hit the result is False and the outputs stay as passed in.
-            If ((Not brush.FlagSet(MFCore.EBrushFlags.NONSOLID) AndAlso brush.f_TraceVector(rayStart, rayDirection, hitDistance, i)) AndAlso (hitDistance < distance)) Then
-                distance = hitDistance
-                vecHitNormal = -brush.m_Faces(i).m_Normal
+            If ((Not brush.FlagSet(MFCore.EBrushFlags.NONSOLID) AndAlso brush.f_TraceVector(rayStart, rayDirection, hitDistance, faceIndex)) AndAlso (hitDistance < nearestDistance)) Then
+                nearestDistance = hitDistance
+                vecHitNormal = -brush.m_Faces(faceIndex).m_Normal
                 vecHitPoint = (rayStart + (hitDistance * rayDirection))
-                flag = True
+                hit = True
             End If
         Next
-        Return flag
+        Return hit
     End Function
 
 

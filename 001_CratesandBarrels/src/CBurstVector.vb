@@ -6,7 +6,7 @@ Public Class CBurstVector
     ' Methods
     Public Shared Function GetNextVector() As Microsoft.DirectX.Vector3
         CBurstVector.m_lastVectorIndex += 1
-        If (CBurstVector.m_lastVectorIndex > (CBurstVector.m_maxIndex - 1)) Then
+        If (CBurstVector.m_lastVectorIndex > (CBurstVector.m_vectorCount - 1)) Then
             CBurstVector.m_lastVectorIndex = 0
         End If
         Return CBurstVector.burstVectors(CBurstVector.m_lastVectorIndex)
@@ -14,7 +14,7 @@ Public Class CBurstVector
 
     Public Shared Function GetNextVectorNoNegZ() As Microsoft.DirectX.Vector3
         CBurstVector.m_lastVectorIndex += 1
-        If (CBurstVector.m_lastVectorIndex > (CBurstVector.m_maxIndex - 1)) Then
+        If (CBurstVector.m_lastVectorIndex > (CBurstVector.m_vectorCount - 1)) Then
             CBurstVector.m_lastVectorIndex = 0
         End If
         Dim result As Microsoft.DirectX.Vector3 = CBurstVector.burstVectors(CBurstVector.m_lastVectorIndex)
@@ -32,11 +32,11 @@ Public Class CBurstVector
 
     ''' <summary>
     ''' Both getters share this counter, so a call to either one advances the same sequence. The
-    ''' first call returns index 1, and indices wrap from m_maxIndex - 1 to 0, so m_maxIndex
+    ''' first call returns index 1, and indices wrap from m_vectorCount - 1 to 0, so m_vectorCount
     ''' must not exceed burstVectors.Length.
     ''' </summary>
     Public Shared m_lastVectorIndex As Integer
-    Public Shared m_maxIndex As Integer = 12
+    Public Shared m_vectorCount As Integer = 12
     ''' <summary>
     ''' Every entry has length 1, since 0.8506² + 0.5257² ≈ 1.
     ''' </summary>

@@ -32,7 +32,7 @@ Public Class CCitizen
         End If
         ' Turns the model 90 degrees about Z. Rotation and scale are set against the first
         ' model for every body type.
-        Me.SetModelRotationMatrix(Matrix.RotationZ(CType(1.5707963267948966, Single)), CCitizen.m_models(0))
+        Me.SetModelRotationMatrix(Matrix.RotationZ(C_PI / 2), CCitizen.m_models(0))
         Me.SetScalingMatrix(1!, 1!, 1!, CCitizen.m_models(0))
         Me.m_removeOnRestart = True
         ' Kept so that a landing in IHitSomething puts the citizen back here.
@@ -97,7 +97,7 @@ Public Class CCitizen
         Me.m_BRemoveMe = True
         My.Globals.g_SoundManager.PlayStaticSound("snd_invaders_eatlarge", 10, False, 0)
         Dim gibIndex As Integer
-        Dim randomFactor As Single
+        Dim spinSpeed As Single
         ' Eight gibs instead of the bust's seven. A fall throws them upward at 300 to 600
         ' units, while other damage adds 150 to 300 in any direction to the citizen's
         ' velocity.
@@ -105,11 +105,10 @@ Public Class CCitizen
             Dim i As Integer = 0
             Do While (i <= 7)
                 gibIndex = My.Globals.Random(0, 3)
-                Dim randomVector As New Vector3(CType(Rnd, Single), CType(Rnd, Single), CType(Rnd, Single))
-                Dim directionVector As Vector3 = Vector3.Normalize(randomVector)
-                randomFactor = (CType(My.Globals.Random(75, &HFA), Single) / 100)
-                Dim fallVelocity As Vector3 = (CBurstVector.GetNextVectorNoNegZ * CType(My.Globals.Random(300, &H258), Single))
-                Dim fallGib As New CGib(CCitizen.m_gibs(gibIndex), Me.m_Position, fallVelocity, directionVector, randomFactor)
+                Dim spinAxis As Vector3 = Vector3.Normalize(New Vector3(Rnd, Rnd, Rnd))
+                spinSpeed = (CType(My.Globals.Random(75, 250), Single) / 100)
+                Dim fallVelocity As Vector3 = (CBurstVector.GetNextVectorNoNegZ * CType(My.Globals.Random(300, 600), Single))
+                Dim fallGib As New CGib(CCitizen.m_gibs(gibIndex), Me.m_Position, fallVelocity, spinAxis, spinSpeed)
                 fallGib.SetScalingMatrix(Me.ScalingMatrix)
                 My.Globals.g_ObjectManager.AddObject(fallGib)
                 i = (i + 1)
@@ -118,12 +117,10 @@ Public Class CCitizen
             Dim j As Integer = 0
             Do While (j <= 7)
                 gibIndex = My.Globals.Random(0, 3)
-                Dim randomVector As New Vector3(CType(Rnd, Single), CType(Rnd, Single), CType(Rnd, Single))
-                Dim spinAxis As Vector3 = Vector3.Normalize(randomVector)
-                randomFactor = (CType(My.Globals.Random(75, &HFA), Single) / 100)
-                Dim directionVector As Vector3 = (CBurstVector.GetNextVector * CType(My.Globals.Random(150, &H12C), Single))
-                Dim initialVelocity As Vector3 = (Me.m_velocity + directionVector)
-                Dim gib As New CGib(CCitizen.m_gibs(gibIndex), Me.m_Position, initialVelocity, spinAxis, randomFactor)
+                Dim spinAxis As Vector3 = Vector3.Normalize(New Vector3(Rnd, Rnd, Rnd))
+                spinSpeed = (CType(My.Globals.Random(75, 250), Single) / 100)
+                Dim directionVector As Vector3 = (CBurstVector.GetNextVector * CType(My.Globals.Random(150, 300), Single))
+                Dim gib As New CGib(CCitizen.m_gibs(gibIndex), Me.m_Position, (Me.m_velocity + directionVector), spinAxis, spinSpeed)
                 gib.SetScalingMatrix(Me.ScalingMatrix)
                 My.Globals.g_ObjectManager.AddObject(gib)
                 j = (j + 1)

@@ -39,9 +39,9 @@ Public Class CConfig
     Private m_sounds As Dictionary(Of String, SoundEntry) = New Dictionary(Of String, SoundEntry)()
     Private m_skillSettings As Dictionary(Of String, Single) = New Dictionary(Of String, Single)
     Private m_dialogues As List(Of Dialogue) = New List(Of Dialogue)
-    Private m_dialogueCount As Integer
+    Private m_blurbCount As Integer
 
-    Private m_lastRandomDialogue As Integer = -1
+    Private m_lastDialogueIndex As Integer = -1
     ''' <summary>
     ''' Returns Nothing when no dialogues are loaded. With two or more, the loop draws again until
     ''' the index differs from the previous pick, so the same dialogue never comes twice in a row.
@@ -54,13 +54,13 @@ Public Class CConfig
                 While bGoodFound = False
 
                     bGoodFound = True
-                    Dim m As Integer = Random(0, m_dialogues.Count - 1)
+                    Dim index As Integer = Random(0, m_dialogues.Count - 1)
                     If m_dialogues.Count - 1 > 0 Then
-                        If m = m_lastRandomDialogue Then bGoodFound = False
+                        If index = m_lastDialogueIndex Then bGoodFound = False
                     End If
-                    m_lastRandomDialogue = m
+                    m_lastDialogueIndex = index
                 End While
-                Return m_dialogues(m_lastRandomDialogue)
+                Return m_dialogues(m_lastDialogueIndex)
             End If
             Return Nothing
         End Get
@@ -135,23 +135,23 @@ Public Class CConfig
             End If
 
             textReader = New StreamReader(m_FileName)
-            Dim shit As String = textReader.ReadLine()
+            Dim line As String = textReader.ReadLine()
             Dim currentDialogue As Dialogue = Nothing
-            While shit IsNot Nothing
-                Select Case f_LineType(shit)
+            While line IsNot Nothing
+                Select Case f_LineType(line)
                     Case EConfigLineType.Empty
                     Case EConfigLineType.Comment
                     Case EConfigLineType.Entry
                         ' A value that itself contains "=" gives more than two parts, so the line
                         ' is rejected.
-                        Dim sMain() As String = shit.Split({"="c})
+                        Dim keyValue() As String = line.Split({"="c})
 
-                        If sMain.Length <> 2 Then
+                        If keyValue.Length <> 2 Then
                             g_Console.AddMessage("Error in configuration file at line number " & nCurrentLine, EConsoleMessageType.Warning)
                         Else
-                            Dim sProp As String = sMain(0).Trim
+                            Dim sProp As String = keyValue(0).Trim
                             ' Quotes are removed from the value, but only the name is trimmed.
-                            Dim sVal As String = sMain(1).Replace("""", "")
+                            Dim sVal As String = keyValue(1).Replace("""", "")
 
                             Select Case mode
                                 Case EMode.Model
@@ -245,8 +245,8 @@ Public Class CConfig
 
                                     If badparse = False Then
                                         'Rewrite the stored sProp.
-                                        sProp = "blurb" & m_dialogueCount.ToString
-                                        m_dialogueCount += 1
+                                        sProp = "blurb" & m_blurbCount.ToString
+                                        m_blurbCount += 1
                                         m_sounds.Add(sProp, entry)
 
                                         newUtterance = New Utterance
@@ -269,7 +269,7 @@ Public Class CConfig
                     Case EConfigLineType.Tag
                         ' The whole untrimmed line is compared. A heading with extra spaces falls
                         ' to Case Else, and values are not stored until the next known heading.
-                        Select Case shit.ToLower
+                        Select Case line.ToLower
                             Case "<models>"
                                 mode = EMode.Model
                             Case "<sounds>"
@@ -292,7 +292,7 @@ Public Class CConfig
                 End Select
 
                 nCurrentLine += 1
-                shit = textReader.ReadLine()
+                line = textReader.ReadLine()
             End While
         Catch ex As Exception
             sError = ex.Message
@@ -322,60 +322,60 @@ Public Class CConfig
     ''' before clearing and added back if the read fails.
     ''' </summary>
     Public Sub ReloadConfig()
-        Dim sBuffer As String = ""
+        Dim sError As String = ""
 
-        Dim modelScratch As Dictionary(Of String, String) = New Dictionary(Of String, String)()
+        Dim modelPathsBackup As Dictionary(Of String, String) = New Dictionary(Of String, String)()
         For Each kvp As KeyValuePair(Of String, String) In m_modelPaths
-            modelScratch.Add(kvp.Key, kvp.Value)
+            modelPathsBackup.Add(kvp.Key, kvp.Value)
         Next
 
 
-        Dim sScratch As Dictionary(Of String, SoundEntry) = New Dictionary(Of String, SoundEntry)()
+        Dim soundsBackup As Dictionary(Of String, SoundEntry) = New Dictionary(Of String, SoundEntry)()
         For Each kvp As KeyValuePair(Of String, SoundEntry) In m_sounds
-            sScratch.Add(kvp.Key, kvp.Value)
+            soundsBackup.Add(kvp.Key, kvp.Value)
         Next
 
-        Dim ssScratch As Dictionary(Of String, Single) = New Dictionary(Of String, Single)
+        Dim skillSettingsBackup As Dictionary(Of String, Single) = New Dictionary(Of String, Single)
         For Each kvp As KeyValuePair(Of String, Single) In m_skillSettings
-            ssScratch.Add(kvp.Key, kvp.Value)
+            skillSettingsBackup.Add(kvp.Key, kvp.Value)
         Next
 
-        Dim dScratch As List(Of Dialogue) = New List(Of Dialogue)(m_dialogues)
-        Dim dCountScratch As Integer = m_dialogueCount
+        Dim dialoguesBackup As List(Of Dialogue) = New List(Of Dialogue)(m_dialogues)
+        Dim blurbCountBackup As Integer = m_blurbCount
 
         m_modelPaths.Clear()
         m_skillSettings.Clear()
         m_sounds.Clear()
         m_dialogues.Clear()
-        m_dialogueCount = 0
+        m_blurbCount = 0
 
-        If ReadConfigFile(sBuffer) = False Then
-            g_Console.AddMessage(sBuffer, EConsoleMessageType.Warning)
+        If ReadConfigFile(sError) = False Then
+            g_Console.AddMessage(sError, EConsoleMessageType.Warning)
             ' A read that failed partway has already added some entries.
             m_modelPaths.Clear()
             m_sounds.Clear()
             m_skillSettings.Clear()
-            For Each kvp As KeyValuePair(Of String, String) In modelScratch
+            For Each kvp As KeyValuePair(Of String, String) In modelPathsBackup
                 m_modelPaths.Add(kvp.Key, kvp.Value)
             Next
 
-            For Each kvp As KeyValuePair(Of String, SoundEntry) In sScratch
+            For Each kvp As KeyValuePair(Of String, SoundEntry) In soundsBackup
                 m_sounds.Add(kvp.Key, kvp.Value)
             Next
 
-            For Each kvp As KeyValuePair(Of String, Single) In ssScratch
+            For Each kvp As KeyValuePair(Of String, Single) In skillSettingsBackup
                 m_skillSettings.Add(kvp.Key, kvp.Value)
             Next
 
             m_dialogues.Clear()
-            m_dialogues.AddRange(dScratch)
-            m_dialogueCount = dCountScratch
+            m_dialogues.AddRange(dialoguesBackup)
+            m_blurbCount = blurbCountBackup
         Else
             g_Console.AddMessage("Config file reloaded successfully", EConsoleMessageType.Normal)
         End If
 
-        modelScratch.Clear()
-        sScratch.Clear()
-        ssScratch.Clear()
+        modelPathsBackup.Clear()
+        soundsBackup.Clear()
+        skillSettingsBackup.Clear()
     End Sub
 End Class

@@ -1,10 +1,10 @@
 Imports MFCore
 
 Public Class CConsole
-    Friend C_NORMALTEXT As Color = Color.Black
-    Friend C_WARNINGTEXT As Color = Color.SaddleBrown
-    Friend C_ERRORTEXT As Color = Color.Red
-    Friend C_COMMANDTEXT As Color = Color.Purple
+    Friend m_normalTextColor As Color = Color.Black
+    Friend m_warningTextColor As Color = Color.SaddleBrown
+    Friend m_errorTextColor As Color = Color.Red
+    Friend m_commandTextColor As Color = Color.Purple
 
     Private m_recentCommands As New List(Of String)
     ''' <summary>
@@ -32,10 +32,10 @@ Public Class CConsole
     End Sub
 
     '=============================================================
-    ' PromptHistoryForm_Closing
+    ' CConsole_Closing
     ' Description: Hide the window instead of closing it
     '=============================================================
-    Private Sub PromptHistoryForm_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
+    Private Sub CConsole_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
         'reset the history pointer
         m_recentCommandsPointer = m_recentCommands.Count
 
@@ -47,10 +47,10 @@ Public Class CConsole
     End Sub
 
     '=============================================================
-    ' RichTextBox1_KeyDown
+    ' CConsole_KeyDown
     ' Description: Hide the console if "`" or Escape pressed
     '=============================================================
-    Private Sub RichTextBox1_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
+    Private Sub CConsole_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
         ' With KeyPreview on, this form-level handler also sees keys typed in the command box;
         ' Oemtilde is the backtick key.
         Select Case e.KeyCode
@@ -106,33 +106,33 @@ Public Class CConsole
     ''' Receives messages raised by m_messageSub. Mirrors AddMessage except that errors get an
     ''' upper-case "ERROR: " prefix; empty normal messages are dropped in both.
     ''' </summary>
-    Private Sub handler(ByVal message As String, ByVal classification As EConsoleMessageType) Handles m_messageSub.Event_ConsoleMessage
+    Private Sub OnUtilityConsoleMessage(ByVal message As String, ByVal classification As EConsoleMessageType) Handles m_messageSub.Event_ConsoleMessage
         Select Case classification
             Case EConsoleMessageType.Command
-                Add("=>" & message, C_COMMANDTEXT)
+                Add("=>" & message, m_commandTextColor)
             Case EConsoleMessageType.Error
-                Add("ERROR: " & message, C_ERRORTEXT)
+                Add("ERROR: " & message, m_errorTextColor)
             Case EConsoleMessageType.Normal
                 If message <> "" Then
-                    Add(message, C_NORMALTEXT)
+                    Add(message, m_normalTextColor)
                 End If
             Case EConsoleMessageType.Warning
-                Add("Warning: " & message, C_WARNINGTEXT)
+                Add("Warning: " & message, m_warningTextColor)
         End Select
     End Sub
 
     Friend Sub AddMessage(ByVal message As String, ByVal classification As EConsoleMessageType)
         Select Case classification
             Case EConsoleMessageType.Command
-                Add("=>" & message, C_COMMANDTEXT)
+                Add("=>" & message, m_commandTextColor)
             Case EConsoleMessageType.Error
-                Add("Error: " & message, C_ERRORTEXT)
+                Add("Error: " & message, m_errorTextColor)
             Case EConsoleMessageType.Normal
                 If message <> "" Then
-                    Add(message, C_NORMALTEXT)
+                    Add(message, m_normalTextColor)
                 End If
             Case EConsoleMessageType.Warning
-                Add("Warning: " & message, C_WARNINGTEXT)
+                Add("Warning: " & message, m_warningTextColor)
         End Select
     End Sub
 

@@ -35,10 +35,10 @@ Public Class CCrate
     Public Overrides ReadOnly Property Model() As CModel
         Get
             Select Case m_crateType
-                Case ECrateType.basic : Return m_model(0)
-                Case ECrateType.damaged : Return m_model(1)
-                Case ECrateType.damagedMax : Return m_model(2)
-                Case Else : Return m_model(3)
+                Case ECrateType.basic : Return m_model(ECrateType.basic)
+                Case ECrateType.damaged : Return m_model(ECrateType.damaged)
+                Case ECrateType.damagedMax : Return m_model(ECrateType.damagedMax)
+                Case Else : Return m_model(ECrateType.large)
             End Select
         End Get
     End Property
@@ -113,12 +113,12 @@ Public Class CCrate
             If err <> "" Then g_Console.AddMessage("mdl_crate_large model: " & err, EConsoleMessageType.Error) : m_graphicsLoaded = False
 
             'load gib models
-            For count As Integer = 0 To 7
-                ' & binds looser than +, so count + 1 is added first: count 0 gives
-                ' "mdl_crate_chunk01", count 7 gives "mdl_crate_chunk08".
+            For chunkIndex As Integer = 0 To 7
+                ' & binds looser than +, so chunkIndex + 1 is added first: chunkIndex 0 gives
+                ' "mdl_crate_chunk01", chunkIndex 7 gives "mdl_crate_chunk08".
                 err = ""
-                m_gibModels(count) = CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_crate_chunk0" & count + 1), 0, g_Device, err)
-                If err <> "" Then g_Console.AddMessage("mdl_crate_chunk0" & count + 1 & " model: " & err, EConsoleMessageType.Error) : m_graphicsLoaded = False
+                m_gibModels(chunkIndex) = CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_crate_chunk0" & chunkIndex + 1), 0, g_Device, err)
+                If err <> "" Then g_Console.AddMessage("mdl_crate_chunk0" & chunkIndex + 1 & " model: " & err, EConsoleMessageType.Error) : m_graphicsLoaded = False
 
             Next
 
@@ -137,38 +137,34 @@ Public Class CCrate
         If damageType = EDamageType.DAMAGE_FALL Then
 
             'spawn gibs in all directions (a total explosion)
-            For count As Integer = 0 To 7
+            For chunkIndex As Integer = 0 To 7
                 ' Rnd returns values in [0, 1), so the spin axis always points into the positive
                 ' octant.
-                Dim randomVector As New Microsoft.DirectX.Vector3(Rnd(), Rnd(), Rnd())
+                Dim rotationAxis As Microsoft.DirectX.Vector3
+                rotationAxis = Microsoft.DirectX.Vector3.Normalize(New Microsoft.DirectX.Vector3(Rnd(), Rnd(), Rnd()))
 
-                Dim randomVelocityVector As Microsoft.DirectX.Vector3
-                randomVelocityVector = Microsoft.DirectX.Vector3.Normalize(randomVector)
+                Dim rotationSpeed As Single = Random(75, 250) / 100
 
-                Dim randomVelocityMagnitude As Single = Random(75, 250) / 100
-
-                Dim randomBVelocity As Microsoft.DirectX.Vector3
+                Dim burstVelocity As Microsoft.DirectX.Vector3
                 ' Fall deaths ignore the crate's own velocity and burst harder, 300 to 600 against
                 ' 150 to 300.
-                randomBVelocity = CBurstVector.GetNextVectorNoNegZ * Random(300, 600)
+                burstVelocity = CBurstVector.GetNextVectorNoNegZ * Random(300, 600)
 
-                Dim newGib As CGib = New CGib(m_gibModels(count), Me.m_Position, randomBVelocity, randomVelocityVector, randomVelocityMagnitude)
+                Dim newGib As CGib = New CGib(m_gibModels(chunkIndex), Me.m_Position, burstVelocity, rotationAxis, rotationSpeed)
                 newGib.SetScalingMatrix(Me.ScalingMatrix)
                 g_ObjectManager.AddObject(newGib)
             Next
         Else 'crate was punched or hit normally, expel gibs normally
-            For count As Integer = 0 To 7
-                Dim randomVector As New Microsoft.DirectX.Vector3(Rnd(), Rnd(), Rnd())
+            For chunkIndex As Integer = 0 To 7
+                Dim rotationAxis As Microsoft.DirectX.Vector3
+                rotationAxis = Microsoft.DirectX.Vector3.Normalize(New Microsoft.DirectX.Vector3(Rnd(), Rnd(), Rnd()))
 
-                Dim randomVelocityVector As Microsoft.DirectX.Vector3
-                randomVelocityVector = Microsoft.DirectX.Vector3.Normalize(randomVector)
+                Dim rotationSpeed As Single = Random(75, 250) / 100
 
-                Dim randomVelocityMagnitude As Single = Random(75, 250) / 100
+                Dim burstVelocity As Microsoft.DirectX.Vector3
+                burstVelocity = CBurstVector.GetNextVector * Random(150, 300)
 
-                Dim randomBVelocity As Microsoft.DirectX.Vector3
-                randomBVelocity = CBurstVector.GetNextVector * Random(150, 300)
-
-                Dim newGib As CGib = New CGib(m_gibModels(count), Me.m_Position, Me.m_velocity + randomBVelocity, randomVelocityVector, randomVelocityMagnitude)
+                Dim newGib As CGib = New CGib(m_gibModels(chunkIndex), Me.m_Position, Me.m_velocity + burstVelocity, rotationAxis, rotationSpeed)
                 newGib.SetScalingMatrix(Me.ScalingMatrix)
                 g_ObjectManager.AddObject(newGib)
             Next

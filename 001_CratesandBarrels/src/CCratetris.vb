@@ -33,8 +33,8 @@ Partial Friend Class CCratetris
     Private m_tetradAction As CCratetris.ETetradAction = ETetradAction.None
 
     ''' <summary>
-    ''' Row Z values are hard-coded from -570 to 570 in steps of 60. That only lines up with the
-    ''' boundaries and the fall steps when this spacing is 60.
+    ''' The top row's Z is hard-coded as 570. That only lines up with the boundaries and the
+    ''' fall steps when this spacing is 60.
     ''' </summary>
     Private m_spacing As Integer
     Private m_sideBoundary As Integer
@@ -327,9 +327,8 @@ Partial Friend Class CCratetris
                     Me.m_eventTime = g_elapsedTime + 11
 
                 Case ELevelState.LevelDone
-                    Dim question As String = "Play again?"
                     ' The message box is modal, so the frame loop waits for the answer.
-                    If (MessageBox.Show(question, "Crates and Barrels", MessageBoxButtons.YesNo) = Windows.Forms.DialogResult.Yes) Then
+                    If (MessageBox.Show("Play again?", "Crates and Barrels", MessageBoxButtons.YesNo) = Windows.Forms.DialogResult.Yes) Then
                         g_BaseForm.m_idealGameState = EGameState.InLevelLoad
                     Else
                         g_BaseForm.m_idealGameState = EGameState.InLobby
@@ -352,19 +351,18 @@ Partial Friend Class CCratetris
     End Sub
 
     Protected Overrides Sub GetIdealState()
-        ' This value is positive while the event is still ahead. The timed transitions fire
-        ' once it reaches zero.
-        Dim timeSinceEvent As Single = Me.m_eventTime - g_elapsedTime
+        ' The timed transitions fire once timeUntilEvent reaches zero.
+        Dim timeUntilEvent As Single = Me.m_eventTime - g_elapsedTime
         Me.m_idealLevelState = m_levelState
 
         Select Case m_levelState
             Case ELevelState.GetReady
-                If (timeSinceEvent <= 0) Then
+                If (timeUntilEvent <= 0) Then
                     Me.m_idealLevelState = ELevelState.Running
                 End If
 
             Case ELevelState.PlayerFailed
-                If (timeSinceEvent <= 0) Then
+                If (timeUntilEvent <= 0) Then
                     Me.m_idealLevelState = ELevelState.LevelDone
                 End If
 
@@ -474,10 +472,10 @@ Partial Friend Class CCratetris
         Dim row As Integer
         Dim highRowZ As Single = Single.MinValue
 
-        ' The 20 row keys run from -570 to 570 in steps of 60. Every cell's Z must be one of
-        ' them, or the tally lookup below fails.
+        ' The 20 row keys run up from m_bottomBoundary in steps of m_spacing, -570 to 570. Every
+        ' cell's Z must be one of them, or the tally lookup below fails.
         For i As Integer = 0 To 19
-            row = -570 + (i * 60)
+            row = Me.m_bottomBoundary + (i * Me.m_spacing)
             Me.m_rowTally.Item(row) = 0
         Next
 
@@ -497,7 +495,7 @@ Partial Friend Class CCratetris
 
         Dim deadRows As New List(Of Integer)
         For y As Integer = 0 To 19
-            row = -570 + (y * 60)
+            row = Me.m_bottomBoundary + (y * Me.m_spacing)
             ' Ten cells fill a row. highRowZ tracks the highest uncleared row with more than
             ' one cell, and stays at MinValue if there is none.
             If (Me.m_rowTally.Item(row) = 10) Then
@@ -606,7 +604,6 @@ Partial Friend Class CCratetris
         ' The new piece takes the preview's shape and spawns centred in the top row: with
         ' spacing 60, at (0, -30, 570).
         Me.m_activeTetrad = New CTetrad(Me.m_nextTetrad.Shape, New Vector3(0, (-Me.m_spacing) / 2, 10 * Me.m_spacing - (Me.m_spacing / 2)))
-        Me.m_nextTetrad = Nothing
         Me.m_nextTetrad = New CTetrad(New Vector3(0, -620, 170))
         Me.m_nextTetrad.m_rotationSpeed = 0.5F
 
@@ -624,11 +621,11 @@ Partial Friend Class CCratetris
         For i As Integer = 0 To 7
             Dim v As Vector3
 
-            Dim gDirection As New Vector3(Rnd(), Rnd(), Rnd())
-            gDirection = Vector3.Normalize(gDirection)
-            Dim gSpeed As Single = Random(75, 250) / 100.0F
+            Dim rotAxis As New Vector3(Rnd(), Rnd(), Rnd())
+            rotAxis = Vector3.Normalize(rotAxis)
+            Dim rotSpeed As Single = Random(75, 250) / 100.0F
             v = CBurstVector.GetNextVectorNoNegZ * Random(300, 600)
-            Dim g As New CGib(CCrate.m_gibModels(i), pos, v, gDirection, gSpeed, col)
+            Dim g As New CGib(CCrate.m_gibModels(i), pos, v, rotAxis, rotSpeed, col)
             g.SetScalingMatrix(Me.m_crate.ScalingMatrix)
             g_ObjectManager.AddObject(g)
         Next

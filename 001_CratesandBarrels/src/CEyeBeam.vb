@@ -59,13 +59,13 @@ Public Class CEyeBeam
             Return
         ElseIf g_elapsedTime > m_fadeTime Then
             ' Example: fade 1 s, 0.5 s in gives alpha 127.
-            Dim lev As Integer = 255 - CInt(255.0F * (g_elapsedTime - m_fadeTime) / m_fadeDuration)
+            Dim alpha As Integer = 255 - CInt(255.0F * (g_elapsedTime - m_fadeTime) / m_fadeDuration)
             ' Clamped because FromArgb throws below 0.
-            If lev < 0 Then
-                lev = 0
+            If alpha < 0 Then
+                alpha = 0
             End If
             ' Only alpha changes. The colour stays white.
-            m_Color = Color.FromArgb(lev, m_Color.R, m_Color.G, m_Color.B)
+            m_Color = Color.FromArgb(alpha, m_Color.R, m_Color.G, m_Color.B)
             m_ray(0).Color = m_Color.ToArgb
             m_ray(1).Color = m_Color.ToArgb
         End If

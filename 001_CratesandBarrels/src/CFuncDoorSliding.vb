@@ -50,14 +50,14 @@ Partial Public Class CFuncDoorSliding
                 ' The second value is the tilt from +Z. The first value, plus 90, is the turn
                 ' within the X-Y plane. For "0 90": tilt 90 and turn 90 give (0, 1, 0). For "0
                 ' 0": tilt 0 gives (0, 0, 1).
-                Dim azimuthWorld As Single = (Math.PI * CSng(moveAngles(1)) / 180)
-                Dim azimuthLocal As Single = (Math.PI * (90 + CSng(moveAngles(0))) / 180)
+                Dim tilt As Single = (Math.PI * CSng(moveAngles(1)) / 180)
+                Dim azimuth As Single = (Math.PI * (90 + CSng(moveAngles(0))) / 180)
 
                 ' The three terms already form a unit vector. Math.Sin and Math.Cos return
                 ' Double, which is narrowed to Single here.
-                Dim x As Single = Math.Sin(azimuthWorld) * Math.Cos(azimuthLocal)
-                Dim y As Single = Math.Sin(azimuthWorld) * Math.Sin(azimuthLocal)
-                Dim z As Single = Math.Cos(azimuthWorld)
+                Dim x As Single = Math.Sin(tilt) * Math.Cos(azimuth)
+                Dim y As Single = Math.Sin(tilt) * Math.Sin(azimuth)
+                Dim z As Single = Math.Cos(tilt)
 
                 Me.m_moveDirection = Vector3.Normalize(New Vector3(x, y, z))
             Catch ex As Exception

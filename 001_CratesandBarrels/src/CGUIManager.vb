@@ -81,7 +81,7 @@ Public Class CGUIManager
         'Makes it so when a new texture is loaded does not overload device
         If Me.m_controlTextures.ContainsKey(texname) Then Return True
 
-        Dim bit As System.Drawing.Bitmap = Nothing
+        Dim bitmap As System.Drawing.Bitmap = Nothing
         Dim filename As String
 
         ' Built with Path.Combine because Bitmap does not map backslashes outside Windows.
@@ -93,7 +93,7 @@ Public Class CGUIManager
             ' Opening the file as a Bitmap first means a missing or unreadable image throws into
             ' the Catch before a texture is made. The Bitmap is disposed in Finally to release the
             ' file.
-            bit = New System.Drawing.Bitmap(filename)
+            bitmap = New System.Drawing.Bitmap(filename)
             ' A managed-pool texture survives a device reset, so OnResetDevice does not reload it.
             ' A8R8G8B8 keeps the alpha used for blending.
             Dim tex As Texture = TextureLoader.FromFile(device, filename, 0, 0, 1, 0, Format.A8R8G8B8, Pool.Managed, Filter.Box, Filter.Box, 0)
@@ -103,8 +103,8 @@ Public Class CGUIManager
             Return False
 
         Finally
-            If bit IsNot Nothing Then
-                bit.Dispose()
+            If bitmap IsNot Nothing Then
+                bitmap.Dispose()
             End If
         End Try
 
@@ -120,9 +120,7 @@ Public Class CGUIManager
     ''' </summary>
     Public Sub Initialize(ByVal fileName As String, ByVal useRadar As Boolean)
         Dim device As Device = My.Globals.g_Device
-        Dim strPath As String
-        strPath = g_InstallDirectory & "\media\gui\"
-        Me.ParseXML(strPath & fileName)
+        Me.ParseXML(g_InstallDirectory & "\media\gui\" & fileName)
 
         Dim badControls As New List(Of EControlName)
 
@@ -351,7 +349,7 @@ Public Class CGUIManager
         Dim counter As Integer
         Dim cClass, cName, texFileName, panelName As String
         Dim cHeight, cPosX, cPosY, cWidth As Integer
-        Dim cText As String
+        Dim fontImage As String
 
         'Open the XML file with reader
         'Loop through the XML file and set the values
@@ -365,7 +363,7 @@ Public Class CGUIManager
             cName = ""
             texFileName = ""
             panelName = ""
-            cText = ""
+            fontImage = ""
 
             While reader.Read()
                 If reader.NodeType = Xml.XmlNodeType.Element Then
@@ -416,7 +414,7 @@ Public Class CGUIManager
                                             Case "PanelName"
                                                 panelName = reader.Value
                                             Case "FontImage"
-                                                cText = reader.Value
+                                                fontImage = reader.Value
                                         End Select
                                         counter += 1
                                     End While

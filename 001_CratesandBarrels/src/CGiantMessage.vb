@@ -11,14 +11,14 @@ Friend Class CGiantMessage
     Private Shared m_messageTexture As Microsoft.DirectX.Direct3D.Texture
     Private m_xPos As Single = 10
     Private Shared m_graphicsLoaded As Boolean = False
-    Private m_numChars As Integer
+    Private m_glyphCount As Integer
     Private m_scaleFactor As Single = 1
     Private m_startScale As Single = 1
     Private m_endScale As Single = 1
     Private m_startScaleTime As Single
 
-    'Holds all our indexes
-    Private Shared m_indexArray As New List(Of Integer)
+    'Holds all our glyph edges
+    Private Shared m_glyphEdges As New List(Of Integer)
 
     ''' <summary>
     ''' A message at the world origin, which every game's camera looks toward.
@@ -30,18 +30,18 @@ Friend Class CGiantMessage
     Public Sub New(ByVal message As String, ByVal position As Vector3, Optional ByVal startScale As Single = 1, Optional ByVal endScale As Single = 1)
 
         Dim i As Integer
-        Dim l As Integer
+        Dim messageLength As Integer
 
-        Dim tempRect(l - 1) As System.Drawing.PointF
+        Dim glyphUs(messageLength - 1) As System.Drawing.PointF
         Dim xPos As Single
-        Dim tempExtents(l - 1) As System.Drawing.PointF
+        Dim glyphSpans(messageLength - 1) As System.Drawing.PointF
 
-        Dim s As System.Drawing.PointF
-        Dim e As System.Drawing.PointF
+        Dim glyphU As System.Drawing.PointF
+        Dim glyphSpan As System.Drawing.PointF
 
-        Dim charAsc As Integer
-        Dim a As Single
-        Dim p As Integer
+        Dim charCode As Integer
+        Dim halfHeight As Single
+        Dim glyphIndex As Integer
 
         Dim tempVerts(3) As Direct3D.CustomVertex.PositionTextured
 
@@ -64,8 +64,8 @@ Friend Class CGiantMessage
         End If
 
         ' An empty message builds no vertices and is removed.
-        l = message.Length
-        If l = 0 Then
+        messageLength = message.Length
+        If messageLength = 0 Then
             m_BRemoveMe = True
             Exit Sub
         End If
@@ -75,122 +75,122 @@ Friend Class CGiantMessage
         message = message.ToUpper
 
         'Store our extents and individual char widths
-        ReDim tempRect(l - 1)
-        ReDim tempExtents(l - 1) 'The x-positions defining the ends of each character
+        ReDim glyphUs(messageLength - 1)
+        ReDim glyphSpans(messageLength - 1) 'The x-positions defining the ends of each character
 
         'Look for each character in our bitmap
-        For i = 0 To l - 1
-            charAsc = Asc(message.Chars(i))
-            s.X = 0
-            s.Y = 0
-            e.X = 0
-            e.Y = 0
-            ' m_numChars counts drawn glyphs, with spaces taken back off, so the vertex array
+        For i = 0 To messageLength - 1
+            charCode = Asc(message.Chars(i))
+            glyphU.X = 0
+            glyphU.Y = 0
+            glyphSpan.X = 0
+            glyphSpan.Y = 0
+            ' m_glyphCount counts drawn glyphs, with spaces taken back off, so the vertex array
             ' holds exactly six vertices per visible character.
-            m_numChars += 1
-            Select Case charAsc
+            m_glyphCount += 1
+            Select Case charCode
                 'Numbers
                 Case 48 To 57
                     ' '0' (48) uses entries 0 and 1, and '9' uses 9 and 10.
-                    s.X = m_indexArray(charAsc - 48)
-                    s.Y = m_indexArray(charAsc - 48 + 1)
-                    e.X = xPos
-                    ' xPos adds up glyph widths in pixels, so e.X and e.Y are this character's
+                    glyphU.X = m_glyphEdges(charCode - 48)
+                    glyphU.Y = m_glyphEdges(charCode - 48 + 1)
+                    glyphSpan.X = xPos
+                    ' xPos adds up glyph widths in pixels, so glyphSpan.X and glyphSpan.Y are this character's
                     ' left and right edges on a single line.
-                    xPos += s.Y - s.X
-                    e.Y = xPos
+                    xPos += glyphU.Y - glyphU.X
+                    glyphSpan.Y = xPos
 
                     'CAPS
                 Case 65 To 90
                     ' 'A' (65) maps to entry 65 - 55 = 10, so 'Z' uses entries 35 and 36.
-                    s.X = m_indexArray(charAsc - 55)
-                    s.Y = m_indexArray(charAsc - 55 + 1)
-                    e.X = xPos
-                    xPos += s.Y - s.X
-                    e.Y = xPos
+                    glyphU.X = m_glyphEdges(charCode - 55)
+                    glyphU.Y = m_glyphEdges(charCode - 55 + 1)
+                    glyphSpan.X = xPos
+                    xPos += glyphU.Y - glyphU.X
+                    glyphSpan.Y = xPos
 
                     'punctions
                     'full stop .
                 Case 46
-                    s.X = m_indexArray(36)
-                    s.Y = m_indexArray(37)
-                    e.X = xPos
-                    xPos += s.Y - s.X
-                    e.Y = xPos
+                    glyphU.X = m_glyphEdges(36)
+                    glyphU.Y = m_glyphEdges(37)
+                    glyphSpan.X = xPos
+                    xPos += glyphU.Y - glyphU.X
+                    glyphSpan.Y = xPos
 
                     'Space
                 Case 32
                     ' -1 keeps the space out of the quad loop while still advancing 16 pixels.
-                    s.X = -1
-                    s.Y = -1
-                    e.X = xPos
+                    glyphU.X = -1
+                    glyphU.Y = -1
+                    glyphSpan.X = xPos
                     xPos += 16
-                    e.Y = xPos
-                    m_numChars -= 1
+                    glyphSpan.Y = xPos
+                    m_glyphCount -= 1
 
                     'Exclamation
                 Case 33
-                    s.X = m_indexArray(37)
-                    s.Y = m_indexArray(38)
-                    e.X = xPos
-                    xPos += s.Y - s.X
-                    e.Y = xPos
+                    glyphU.X = m_glyphEdges(37)
+                    glyphU.Y = m_glyphEdges(38)
+                    glyphSpan.X = xPos
+                    xPos += glyphU.Y - glyphU.X
+                    glyphSpan.Y = xPos
 
                     'Colon
                 Case 58
-                    s.X = m_indexArray(38)
+                    glyphU.X = m_glyphEdges(38)
                     ' The colon's right edge is fixed at 596 rather than read from the file.
-                    s.Y = 596
-                    e.X = xPos
-                    xPos += s.Y - s.X
-                    e.Y = xPos
+                    glyphU.Y = 596
+                    glyphSpan.X = xPos
+                    xPos += glyphU.Y - glyphU.X
+                    glyphSpan.Y = xPos
 
                     'Default to space if we don't have the char
                 Case Else
-                    s.X = m_indexArray(33)
-                    s.Y = m_indexArray(34)
-                    e.X = xPos
-                    xPos += s.Y - s.X
-                    e.Y = xPos
+                    glyphU.X = m_glyphEdges(33)
+                    glyphU.Y = m_glyphEdges(34)
+                    glyphSpan.X = xPos
+                    xPos += glyphU.Y - glyphU.X
+                    glyphSpan.Y = xPos
 
             End Select
 
             ' Dividing by 600 turns pixel columns into U coordinates between 0 and 1, which
             ' assumes the boundaries lie within 600 pixels.
-            s.X = s.X / 600
-            s.Y = s.Y / 600
-            tempRect(i) = s
-            tempExtents(i) = e
+            glyphU.X = glyphU.X / 600
+            glyphU.Y = glyphU.Y / 600
+            glyphUs(i) = glyphU
+            glyphSpans(i) = glyphSpan
 
         Next i
 
         'Finally create our vertices
-        ReDim m_vertices(6 * m_numChars - 1)
+        ReDim m_vertices(6 * m_glyphCount - 1)
 
         'Fit to the screen
-        a = 12  'get the top left corner for a width of 800 screen
-        p = 0
+        halfHeight = 12  'get the top left corner for a width of 800 screen
+        glyphIndex = 0
 
         ' Subtracting half the total width centres the line. A 200 pixel message spans -100 to
         ' 100.
         xPos = xPos / 2  'HALF THE WIDTH TO ALLOW FOR CENTER ALIGNMENT
-        For i = 0 To l - 1
-            If tempRect(i).X > 0 Then
+        For i = 0 To messageLength - 1
+            If glyphUs(i).X > 0 Then
                 'Need to add another face, vertical expansion
-                tempVerts(3) = New Direct3D.CustomVertex.PositionTextured(100, tempExtents(i).X - xPos, a, tempRect(i).X, 0)
-                tempVerts(2) = New Direct3D.CustomVertex.PositionTextured(100, tempExtents(i).Y - xPos, a, tempRect(i).Y, 0)
-                tempVerts(1) = New Direct3D.CustomVertex.PositionTextured(100, tempExtents(i).Y - xPos, -a, tempRect(i).Y, 1)
-                tempVerts(0) = New Direct3D.CustomVertex.PositionTextured(100, tempExtents(i).X - xPos, -a, tempRect(i).X, 1)
+                tempVerts(3) = New Direct3D.CustomVertex.PositionTextured(100, glyphSpans(i).X - xPos, halfHeight, glyphUs(i).X, 0)
+                tempVerts(2) = New Direct3D.CustomVertex.PositionTextured(100, glyphSpans(i).Y - xPos, halfHeight, glyphUs(i).Y, 0)
+                tempVerts(1) = New Direct3D.CustomVertex.PositionTextured(100, glyphSpans(i).Y - xPos, -halfHeight, glyphUs(i).Y, 1)
+                tempVerts(0) = New Direct3D.CustomVertex.PositionTextured(100, glyphSpans(i).X - xPos, -halfHeight, glyphUs(i).X, 1)
 
-                ' Two triangles, 3-1-0 and 3-2-1, share the 3-1 diagonal. p counts only drawn
-                ' glyphs, so it stays in step with m_numChars.
-                m_vertices(6 * p) = tempVerts(3)
-                m_vertices(6 * p + 1) = tempVerts(1)
-                m_vertices(6 * p + 2) = tempVerts(0)
-                m_vertices(6 * p + 3) = tempVerts(3)
-                m_vertices(6 * p + 4) = tempVerts(2)
-                m_vertices(6 * p + 5) = tempVerts(1)
-                p += 1
+                ' Two triangles, 3-1-0 and 3-2-1, share the 3-1 diagonal. glyphIndex counts only drawn
+                ' glyphs, so it stays in step with m_glyphCount.
+                m_vertices(6 * glyphIndex) = tempVerts(3)
+                m_vertices(6 * glyphIndex + 1) = tempVerts(1)
+                m_vertices(6 * glyphIndex + 2) = tempVerts(0)
+                m_vertices(6 * glyphIndex + 3) = tempVerts(3)
+                m_vertices(6 * glyphIndex + 4) = tempVerts(2)
+                m_vertices(6 * glyphIndex + 5) = tempVerts(1)
+                glyphIndex += 1
             End If
         Next i
 
@@ -199,12 +199,12 @@ Friend Class CGiantMessage
     End Sub
 
     ''' <summary>
-    ''' Loads the texture and the 39 index lines once. It needs g_Device to exist already. On any
+    ''' Loads the texture and the 39 glyph edges once. It needs g_Device to exist already. On any
     ''' failure, the failing path is logged and m_graphicsLoaded is set to False.
     ''' </summary>
     Friend Shared Sub Precache()
         Dim path As String = ""
-        Dim strMsg As String = ""
+        Dim failedPath As String = ""
 
 
         If m_messageTexture Is Nothing Then
@@ -223,7 +223,7 @@ Friend Class CGiantMessage
                 m_messageTexture = TextureLoader.FromFile(g_Device, path, 0, 0, 1, Direct3D.Usage.None, Direct3D.Format.A8R8G8B8, Direct3D.Pool.Managed, Direct3D.Filter.Box, Direct3D.Filter.Box, 0)
                 bmp.Dispose()
 
-                'Load the character indices
+                'Load the glyph edges
                 path = MFCore.Globals.g_InstallDirectory & "\media\gui\bitmapfont.txt"
                 reader = FileIO.FileSystem.OpenTextFileReader(path)
 
@@ -232,11 +232,11 @@ Friend Class CGiantMessage
                 For i = 0 To 38
                     ' Each line is converted to Integer; a non-numeric line throws and is reported
                     ' through the Catch.
-                    m_indexArray.Add(reader.ReadLine)
+                    m_glyphEdges.Add(reader.ReadLine)
                 Next i
 
             Catch ex As Exception
-                strMsg = path
+                failedPath = path
             Finally
                 If bmp Is Nothing = False Then
                     bmp.Dispose()
@@ -248,8 +248,8 @@ Friend Class CGiantMessage
 
             End Try
 
-            If strMsg <> "" Then
-                g_Console.AddMessage("Could not load/find: " & strMsg, MFCore.EConsoleMessageType.Error)
+            If failedPath <> "" Then
+                g_Console.AddMessage("Could not load/find: " & failedPath, MFCore.EConsoleMessageType.Error)
                 m_graphicsLoaded = False
             End If
 
@@ -285,7 +285,7 @@ Friend Class CGiantMessage
         device.VertexFormat = Direct3D.CustomVertex.PositionTextured.Format
         device.SetTexture(0, m_messageTexture)
         ' Two triangles per visible character matches the six vertices built for each one.
-        device.DrawUserPrimitives(Direct3D.PrimitiveType.TriangleList, m_numChars * 2, m_vertices)
+        device.DrawUserPrimitives(Direct3D.PrimitiveType.TriangleList, m_glyphCount * 2, m_vertices)
 
         'Restore vertex format
         device.VertexFormat = oldVertexFormat

@@ -45,9 +45,9 @@ Partial Public Class CGib
             ' Alpha falls from 255 to 0 over m_fadeDuration seconds. For example, with a duration
             ' of 2 and 1 second into the fade: 255 - Int(0.5 * 255) = 128. After the full duration
             ' it is clamped at 0.
-            Dim value As Integer = CInt(255 - Int((g_elapsedTime - m_startFadeTime) / m_fadeDuration * 255))
-            If value < 0 Then
-                value = 0
+            Dim alpha As Integer = CInt(255 - Int((g_elapsedTime - m_startFadeTime) / m_fadeDuration * 255))
+            If alpha < 0 Then
+                alpha = 0
             End If
 
             ' TEXTURE RENDER STATES - fading alpha
@@ -58,7 +58,7 @@ Partial Public Class CGib
             device.SetTextureStageState(0, Direct3D.TextureStageStates.AlphaArgument1, Direct3D.TextureArgument.TextureColor)
             ' Only the constant's alpha carries the fade; the output alpha is texture alpha times
             ' this value.
-            device.SetTextureStageState(0, Direct3D.TextureStageStates.Constant, Color.FromArgb(value, 255, 255, 255).ToArgb())
+            device.SetTextureStageState(0, Direct3D.TextureStageStates.Constant, Color.FromArgb(alpha, 255, 255, 255).ToArgb())
             device.SetTextureStageState(0, Direct3D.TextureStageStates.AlphaArgument2, Direct3D.TextureArgument.Constant)
             ' Stage 1 is disabled so no later stage replaces the faded result.
             device.SetTextureStageState(1, Direct3D.TextureStageStates.ColorOperation, Direct3D.TextureOperation.Disable)

@@ -80,7 +80,7 @@ Public Class CHL2Map
         While LineType(szLine) <> Elinetype.LineTypeCloseBrace
             Select Case LineType(szLine)
                 Case Elinetype.LineTypeProperty
-                    ParseParameters(szLine, sKeyName, sKeyValue)
+                    ParseKeyValue(szLine, sKeyName, sKeyValue)
                     If sKeyName = "id" Then
                         entity.TimeStamp = CInt(sKeyValue)
                     Else
@@ -115,7 +115,7 @@ Public Class CHL2Map
         While LineType(szLine) <> Elinetype.LineTypeCloseBrace
             Select Case LineType(szLine)
                 Case Elinetype.LineTypeProperty
-                    ParseParameters(szLine, sKeyName, sKeyValue)
+                    ParseKeyValue(szLine, sKeyName, sKeyValue)
                     If sKeyName = "id" Then brush.m_key = CInt(sKeyValue)
                 Case Elinetype.LineTypeName
                     Select Case szLine.Replace(vbTab, "").Trim
@@ -147,7 +147,7 @@ Public Class CHL2Map
         While LineType(szLine) <> Elinetype.LineTypeCloseBrace
             Select Case LineType(szLine)
                 Case Elinetype.LineTypeProperty
-                    ParseParameters(szLine, sKeyName, sKeyValue)
+                    ParseKeyValue(szLine, sKeyName, sKeyValue)
                     Select Case sKeyName
                         Case "id"
                             facet.m_id = CInt(sKeyValue)
@@ -195,7 +195,7 @@ Public Class CHL2Map
         While LineType(szLine) <> Elinetype.LineTypeCloseBrace
             Select Case LineType(szLine)
                 Case Elinetype.LineTypeProperty
-                    ParseParameters(szLine, sKeyName, sKeyValue)
+                    ParseKeyValue(szLine, sKeyName, sKeyValue)
                     Select Case sKeyName
                         Case "color"
                             Dim rgb() As Single = ParseNumbers(sKeyValue)
@@ -233,7 +233,7 @@ Public Class CHL2Map
         Dim szLine As String = ReadBlockLine(SR, iLineNumber)
         While LineType(szLine) <> Elinetype.LineTypeCloseBrace
             If LineType(szLine) = Elinetype.LineTypeProperty Then
-                ParseParameters(szLine, sKeyName, sKeyValue)
+                ParseKeyValue(szLine, sKeyName, sKeyValue)
                 Dim fields() As String = sKeyValue.Split(New Char() {","c, Chr(27)})
                 Dim connection As New CConnection
                 connection.m_myOutput = sKeyName
@@ -315,30 +315,28 @@ Public Class CHL2Map
     ''' </summary>
     Private Shared Sub ReadVisGroup(ByRef SR As System.IO.StreamReader, ByRef iLineNumber As Integer, _
                                     ByRef map As CMap, ByVal parent As Integer)
-        Dim bfound As Boolean
-        Dim v As CGroup = Nothing
+        Dim isNewGroup As Boolean
+        Dim visGroup As CGroup = Nothing
         Dim sKeyName As String = ""
         Dim sKeyValue As String = ""
         Dim szLine As String = ""
-        Dim ltLineType As Elinetype
 
         szLine = SR.ReadLine
         iLineNumber = iLineNumber + 1
         While Not szLine Is Nothing
-            ltLineType = LineType(szLine)
-            Select Case ltLineType
+            Select Case LineType(szLine)
                 Case Elinetype.LineTypeCloseBrace
                     'check to see if we've parsed a complete visible visgroup
-                    If Not v Is Nothing Then
-                        bfound = True
+                    If Not visGroup Is Nothing Then
+                        isNewGroup = True
                         ' A group whose ID is already in the list is dropped, so the first one
                         ' read wins.
                         For Each vCheck As CGroup In map.m_visGroups
-                            If v.m_ID = vCheck.m_ID Then bfound = False
+                            If visGroup.m_ID = vCheck.m_ID Then isNewGroup = False
                         Next
-                        If bfound Then
-                            v.m_visible = True
-                            map.m_visGroups.Add(v)
+                        If isNewGroup Then
+                            visGroup.m_visible = True
+                            map.m_visGroups.Add(visGroup)
                         End If
                         ' A closing brace seen before any property does not end the loop; reading
                         ' continues.
@@ -347,30 +345,30 @@ Public Class CHL2Map
                 Case Elinetype.LineTypeFacet
                     'multiple unique facets will have the same name, so parse the facet as a property
                 Case Elinetype.LineTypeProperty
-                    If v Is Nothing Then
-                        v = New CGroup
-                        v.m_parent = parent
+                    If visGroup Is Nothing Then
+                        visGroup = New CGroup
+                        visGroup.m_parent = parent
                     End If
-                    ParseParameters(szLine, sKeyName, sKeyValue)
+                    ParseKeyValue(szLine, sKeyName, sKeyValue)
                     If sKeyName = "corrupt" Then Throw New Exception
                     Select Case sKeyName
                         Case "name"
-                            v.m_name = sKeyValue
+                            visGroup.m_name = sKeyValue
                         Case "visgroupid"
-                            v.m_ID = sKeyValue
+                            visGroup.m_ID = sKeyValue
                         Case "color"
                             Dim color As String() = sKeyValue.Split
                             ' The color needs three space-separated numbers; fewer causes an index
                             ' error.
-                            v.m_color = Drawing.Color.FromArgb(255, color(0), color(1), color(2))
+                            visGroup.m_color = Drawing.Color.FromArgb(255, color(0), color(1), color(2))
                     End Select
                 Case Elinetype.LineTypeName
                     szLine = szLine.Replace(vbTab, "")
                     szLine = szLine.Trim()
                     ' A child block is read as its own group only after this group has at least
                     ' one property. Otherwise its lines are parsed as part of this group.
-                    If szLine = "visgroup" And Not v Is Nothing Then
-                        ReadVisGroup(SR, iLineNumber, map, v.m_ID)
+                    If szLine = "visgroup" And Not visGroup Is Nothing Then
+                        ReadVisGroup(SR, iLineNumber, map, visGroup.m_ID)
                     End If
             End Select
             szLine = SR.ReadLine
@@ -385,7 +383,7 @@ Public Class CHL2Map
     ''' first two quotes. The value starts four characters after the key's first character and stops
     ''' before the line's last character.
     ''' </summary>
-    Private Shared Sub ParseParameters(ByVal sRaw As String, ByRef sKeyName As String, ByRef sKeyValue As String)
+    Private Shared Sub ParseKeyValue(ByVal sRaw As String, ByRef sKeyName As String, ByRef sKeyValue As String)
         Dim i, j As Integer
         Dim index As Integer = 0
         Dim iQuotes As Integer = 0

@@ -29,7 +29,7 @@ Public Class CHealthKit
         Me.SetScalingMatrix(2, 2, 2, m_model)
         ' A quarter turn about Y. It must come after SetScalingMatrix, because the box
         ' recomputation reads the current scaling matrix.
-        Me.SetModelRotationMatrix(Matrix.RotationY(1.5707964F), m_model)
+        Me.SetModelRotationMatrix(Matrix.RotationY(C_PI / 2), m_model)
         Me.SetNextThink(1.0F)
     End Sub
 

@@ -83,9 +83,9 @@ Public Class CItemCrate
             Dim gibNumbers() As Integer = {1, 2, 5, 6, 7, 8, 9}
             ' Chunk files are named from gibNumbers, so index 2 loads "mdl_item_crate_chunk05".
             For idx As Integer = 0 To 6
-                m_gibModels(idx) = MFCore.CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_item_crate_chunk0" & CStr(gibNumbers(idx))), 0, g_Device, sError)
+                m_gibModels(idx) = MFCore.CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_item_crate_chunk0" & gibNumbers(idx)), 0, g_Device, sError)
                 If sError <> "" Then
-                    g_Console.AddMessage("mdl_item_crate_chunk0" & CStr(gibNumbers(idx)) & " model: " & sError, MFCore.EConsoleMessageType.Error)
+                    g_Console.AddMessage("mdl_item_crate_chunk0" & gibNumbers(idx) & " model: " & sError, MFCore.EConsoleMessageType.Error)
                     m_graphicsLoaded = False
                 End If
             Next
@@ -194,15 +194,15 @@ Public Class CItemCrate
         ' ***** create gibs *****
         Dim axis As Microsoft.DirectX.Vector3
         Dim spinSpeed As Single
-        Dim burstAmount As Microsoft.DirectX.Vector3
-        Dim pNewGibObject As CGib
+        Dim burstVelocity As Microsoft.DirectX.Vector3
+        Dim gib As CGib
 
         ' Marked dead and removable before the chunks spawn.
         Health = 0
         m_BRemoveMe = True
 
         ' The suffix comes from Random(1, 5), giving names like "snd_crate_break3".
-        g_SoundManager.PlayStaticSound("snd_crate_break" & CStr(Random(1, 5)), 10, False)
+        g_SoundManager.PlayStaticSound("snd_crate_break" & Random(1, 5), 10, False)
 
 
         ' One chunk per shared chunk model. Each gets a random axis, a spin of about 0.75 to 2.5,
@@ -212,18 +212,18 @@ Public Class CItemCrate
             ' set a new random gibMovement for each gib
             axis = Vector3.Normalize(New Vector3(Rnd(), Rnd(), Rnd()))
             spinSpeed = Random(75, 250) / 100.0F
-            burstAmount = CBurstVector.GetNextVector() * Random(150, 300)
-            pNewGibObject = New CGib(m_gibModels(idx), m_Position, m_velocity + burstAmount, axis, spinSpeed)
-            pNewGibObject.SetScalingMatrix(ScalingMatrix)
+            burstVelocity = CBurstVector.GetNextVector() * Random(150, 300)
+            gib = New CGib(m_gibModels(idx), m_Position, m_velocity + burstVelocity, axis, spinSpeed)
+            gib.SetScalingMatrix(ScalingMatrix)
 
             ' add rotating gib to management objects
-            g_ObjectManager.AddObject(pNewGibObject)
+            g_ObjectManager.AddObject(gib)
         Next
 
     End Sub
 
     Public Overrides Sub ImpactSound()
-        g_SoundManager.PlayStaticSound("snd_crate_impact_hard" & CStr(Random(1, 5)), 10, False)
+        g_SoundManager.PlayStaticSound("snd_crate_impact_hard" & Random(1, 5), 10, False)
     End Sub
 
 End Class

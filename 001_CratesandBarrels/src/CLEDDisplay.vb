@@ -37,18 +37,18 @@ Friend Class CLEDDisplay
 
         Dim texelFactor As Single = 1.0F / 512.0F 'one texel = 1.0/(texture dimension)
         Dim texelLocStart As Integer
-        Dim textLocRow As Integer
+        Dim texelRowStart As Integer
 
-        textLocRow = 0
+        texelRowStart = 0
         ' Digits 0 to 6 sit in the first row of 72-texel cells and 7 to 9 in a second row 96
         ' texels lower. Yellow uses rows 192 texels further down, so a yellow 8 starts at U 72/512
         ' and V 288/512.
         If digit > 6 Then
-            textLocRow = 96
+            texelRowStart = 96
             digit -= 7
         End If
 
-        If Me.m_color = ELEDColor.YELLOW Then textLocRow += 192
+        If Me.m_color = ELEDColor.YELLOW Then texelRowStart += 192
         texelLocStart = digit * 72
 
         U(0) = texelLocStart * texelFactor
@@ -56,10 +56,10 @@ Friend Class CLEDDisplay
         U(2) = (texelLocStart + 72) * texelFactor
         U(3) = texelLocStart * texelFactor
 
-        V(0) = textLocRow * texelFactor
-        V(1) = textLocRow * texelFactor
-        V(2) = (textLocRow + 96) * texelFactor
-        V(3) = (textLocRow + 96) * texelFactor
+        V(0) = texelRowStart * texelFactor
+        V(1) = texelRowStart * texelFactor
+        V(2) = (texelRowStart + 96) * texelFactor
+        V(3) = (texelRowStart + 96) * texelFactor
     End Sub
 
     Public Overrides Property value() As Integer
@@ -74,21 +74,21 @@ Friend Class CLEDDisplay
             If value <> Me.m_value Then
                 Me.m_value = value
 
-                Dim strConv, s As String
+                Dim digits, digitFormat As String
                 Dim idx As Integer
                 Dim tU(3) As Single
                 Dim tV(3) As Single
 
                 ' A format of m_numDigits zeros pads with leading zeros, so 42 in seven digits
                 ' becomes 0000042 and every quad gets a digit.
-                s = ""
+                digitFormat = ""
                 For idx = 0 To Me.m_numDigits - 1
-                    s = s & "0"
+                    digitFormat = digitFormat & "0"
                 Next
-                strConv = Me.m_value.ToString(s)
+                digits = Me.m_value.ToString(digitFormat)
 
                 For idx = 0 To Me.m_numDigits - 1
-                    Me.GetUV(CInt(strConv.Substring(idx, 1)), tU, tV)
+                    Me.GetUV(CInt(digits.Substring(idx, 1)), tU, tV)
                     Me.m_quads(idx).SetUV(tU, tV)
                 Next
                 RaiseEvent SetDirtyBuffer()

@@ -11,8 +11,8 @@ Friend Class CLobby
 
     Private m_obj1 As CInteractingObject
     Private m_obj2 As CInteractingObject
-    Private m_break1 As Single
-    Private m_break2 As Single
+    Private m_obj1BreakTime As Single
+    Private m_obj2BreakTime As Single
     Private m_themeTrack As Integer
     Private m_currentTrackIndex As Integer
 
@@ -107,8 +107,7 @@ Friend Class CLobby
         If g_saidWelcome = False Then
             g_saidWelcome = True
             Dim dialog As CScriptedDialog = New CScriptedDialog()
-            Dim t As Single = g_elapsedTime
-            dialog.m_scripts.Add(New CScriptedDialog.Script(t + 1, "snd_vox_welcome"))
+            dialog.m_scripts.Add(New CScriptedDialog.Script(g_elapsedTime + 1, "snd_vox_welcome"))
             g_ObjectManager.AddObject(dialog)
         End If
 
@@ -135,25 +134,25 @@ Friend Class CLobby
     Friend Overrides Sub OnFrameUpdate()
         If m_currentTrackIndex <> m_themeTrack Then
             m_currentTrackIndex = m_themeTrack
-            g_SoundManager.PlayMP3("snd_lobby_theme" & CStr(m_themeTrack))
+            g_SoundManager.PlayMP3("snd_lobby_theme" & m_themeTrack)
         End If
 
         If g_lobbyDestroySomething Then
             g_lobbyDestroySomething = False
             If Not m_obj1.m_BRemoveMe Then
                 m_obj1.Destroyed(Nothing, EDamageType.DAMAGE_COLLISION)
-                m_break1 = g_elapsedTime
+                m_obj1BreakTime = g_elapsedTime
             ElseIf Not m_obj2.m_BRemoveMe Then
                 m_obj2.Destroyed(Nothing, EDamageType.DAMAGE_COLLISION)
-                m_break2 = g_elapsedTime
+                m_obj2BreakTime = g_elapsedTime
             End If
         End If
 
-        If m_obj1.m_BRemoveMe AndAlso g_elapsedTime > m_break1 + C_REPLACEDELAY Then
+        If m_obj1.m_BRemoveMe AndAlso g_elapsedTime > m_obj1BreakTime + C_REPLACEDELAY Then
             m_obj1 = GetNewObjAt(m_obj1.m_Position.Y)
             g_ObjectManager.AddObject(m_obj1)
         End If
-        If m_obj2.m_BRemoveMe AndAlso g_elapsedTime > m_break2 + C_REPLACEDELAY Then
+        If m_obj2.m_BRemoveMe AndAlso g_elapsedTime > m_obj2BreakTime + C_REPLACEDELAY Then
             m_obj2 = GetNewObjAt(m_obj2.m_Position.Y)
             g_ObjectManager.AddObject(m_obj2)
         End If

@@ -11,12 +11,12 @@ Friend Class CMemory
     Inherits CBaseGame
 
     Private m_gameSize As EOrthoGameSize
-    Private m_locations(,) As Integer
+    Private m_cellTypeCodes(,) As Integer
     Private m_firstDoor As CPropDoorRotating
     Private m_secondDoor As CPropDoorRotating
     Private m_found As Integer
     Private m_numPairs As Integer
-    Private m_mouseClickScale As Single = 1.0F
+    Private m_viewScale As Single = 1.0F
     Private m_totalChoices As Integer
     Private m_wrongChoices As Integer
     Private m_wrongInARow As Integer
@@ -52,7 +52,7 @@ Friend Class CMemory
     End Sub
 
     ''' <summary>
-    ''' Deals each chosen type code to two cells at random (m_locations) and puts a closed door in
+    ''' Deals each chosen type code to two cells at random (m_cellTypeCodes) and puts a closed door in
     ''' front of the object in every cell. The board lies in the Y-Z plane, seen from +X.
     ''' </summary>
     Friend Overrides Function Startup(ByRef sError As String) As Boolean
@@ -83,11 +83,11 @@ Friend Class CMemory
             deck.Add(kinds(pick))
             kinds.RemoveAt(pick)
         Next
-        ReDim m_locations(size - 1, size - 1)
+        ReDim m_cellTypeCodes(size - 1, size - 1)
         For row As Integer = 0 To size - 1
             For col As Integer = 0 To size - 1
                 Dim pick As Integer = Random(0, deck.Count - 1)
-                m_locations(row, col) = deck(pick)
+                m_cellTypeCodes(row, col) = deck(pick)
                 deck.RemoveAt(pick)
             Next
         Next
@@ -111,8 +111,8 @@ Friend Class CMemory
                     CSng(((size - 1) / 2 - row) * (door.m_bbMax.Z - door.m_bbMin.Z + C_DOORGAP)))
                 door.m_Position = cell - New Vector3(0, (door.m_bbMin.Y + door.m_bbMax.Y) / 2, (door.m_bbMin.Z + door.m_bbMax.Z) / 2)
 
-                Dim obj As CInteractingObject = NewHiddenObject(m_locations(row, col))
-                obj.m_typeCode = m_locations(row, col)
+                Dim obj As CInteractingObject = NewHiddenObject(m_cellTypeCodes(row, col))
+                obj.m_typeCode = m_cellTypeCodes(row, col)
                 obj.m_Position = cell - New Vector3(C_OBJECTDEPTH, 0, 0)
                 door.m_hiddenObject = obj
 
@@ -217,11 +217,11 @@ Friend Class CMemory
         If Me.m_gameSize = EOrthoGameSize.Large Then
             ' The large board widens the orthographic view by 25%. An 800x600 window gives a
             ' 1000x750 view.
-            m_mouseClickScale = 1.25F
+            m_viewScale = 1.25F
         End If
 
 
-        m_mainViewProjection = Matrix.OrthoRH(g_BaseForm.ClientRectangle.Width * m_mouseClickScale, g_BaseForm.ClientRectangle.Height * m_mouseClickScale, 1.0F, 10000.0F) 'Switch to an orthographic transform
+        m_mainViewProjection = Matrix.OrthoRH(g_BaseForm.ClientRectangle.Width * m_viewScale, g_BaseForm.ClientRectangle.Height * m_viewScale, 1.0F, 10000.0F) 'Switch to an orthographic transform
         device.Transform.Projection = m_mainViewProjection
 
         g_GUIManager.OnResetDevice(device)
@@ -396,7 +396,7 @@ Friend Class CMemory
 
     ''' <summary>
     ''' A left click on a closed door opens it as the first or second door of a pair. The pick ray
-    ''' comes from the orthographic view, whose size m_mouseClickScale sets. Clicks are ignored
+    ''' comes from the orthographic view, whose size m_viewScale sets. Clicks are ignored
     ''' while a pair waits to be judged.
     ''' </summary>
     Friend Overrides Sub MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)

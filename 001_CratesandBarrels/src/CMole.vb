@@ -123,7 +123,7 @@ Public Class CMole
         ' Starts True and any load that reports a message clears it, so one failed model marks
         ' the whole set as not loaded. The remaining models still load.
         m_graphicsLoaded = True
-        m_models(EMoleBody.Female) = CMediaLibrary.CreateNewModelByName("models/humans/group01/female_01.mdl", 2, g_Device, msg)
+        m_models(EMoleBody.Female) = CMediaLibrary.CreateNewModelByName("models/humans/group01/female_01.mdl", ECullBackFaces.CANCOLLIDE, g_Device, msg)
         If msg <> "" Then
             g_Console.AddMessage("Female model: " & msg, EConsoleMessageType.Error)
             m_graphicsLoaded = False
@@ -131,73 +131,73 @@ Public Class CMole
         ' Repaints the loading progress bar between loads so the loading screen updates while
         ' models load.
         g_BaseForm.ProgressBar_Loading.Refresh()
-        m_models(EMoleBody.Male) = CMediaLibrary.CreateNewModelByName("models/humans/group01/male_01.mdl", 2, g_Device, msg)
+        m_models(EMoleBody.Male) = CMediaLibrary.CreateNewModelByName("models/humans/group01/male_01.mdl", ECullBackFaces.CANCOLLIDE, g_Device, msg)
         If msg <> "" Then
             g_Console.AddMessage("Male model: " & msg, EConsoleMessageType.Error)
             m_graphicsLoaded = False
         End If
         g_BaseForm.ProgressBar_Loading.Refresh()
-        m_models(EMoleBody.CombinePolice) = CMediaLibrary.CreateNewModelByName("models/police.mdl", 2, g_Device, msg)
+        m_models(EMoleBody.CombinePolice) = CMediaLibrary.CreateNewModelByName("models/police.mdl", ECullBackFaces.CANCOLLIDE, g_Device, msg)
         If msg <> "" Then
             g_Console.AddMessage("Combine Police model: " & msg, EConsoleMessageType.Error)
             m_graphicsLoaded = False
         End If
         g_BaseForm.ProgressBar_Loading.Refresh()
-        m_models(EMoleBody.Alyx) = CMediaLibrary.CreateNewModelByName("models/alyx.mdl", 2, g_Device, msg)
+        m_models(EMoleBody.Alyx) = CMediaLibrary.CreateNewModelByName("models/alyx.mdl", ECullBackFaces.CANCOLLIDE, g_Device, msg)
         If msg <> "" Then
             g_Console.AddMessage("Alyx model: " & msg, EConsoleMessageType.Error)
             m_graphicsLoaded = False
         End If
         g_BaseForm.ProgressBar_Loading.Refresh()
-        m_models(EMoleBody.Breen) = CMediaLibrary.CreateNewModelByName("models/breen.mdl", 2, g_Device, msg)
+        m_models(EMoleBody.Breen) = CMediaLibrary.CreateNewModelByName("models/breen.mdl", ECullBackFaces.CANCOLLIDE, g_Device, msg)
         If msg <> "" Then
             g_Console.AddMessage("Breen model: " & msg, EConsoleMessageType.Error)
             m_graphicsLoaded = False
         End If
         g_BaseForm.ProgressBar_Loading.Refresh()
-        m_models(EMoleBody.Eli) = CMediaLibrary.CreateNewModelByName("models/eli.mdl", 2, g_Device, msg)
+        m_models(EMoleBody.Eli) = CMediaLibrary.CreateNewModelByName("models/eli.mdl", ECullBackFaces.CANCOLLIDE, g_Device, msg)
         If msg <> "" Then
             g_Console.AddMessage("Eli model: " & msg, EConsoleMessageType.Error)
             m_graphicsLoaded = False
         End If
         g_BaseForm.ProgressBar_Loading.Refresh()
-        m_models(EMoleBody.Gman) = CMediaLibrary.CreateNewModelByName("models/gman.mdl", 2, g_Device, msg)
+        m_models(EMoleBody.Gman) = CMediaLibrary.CreateNewModelByName("models/gman.mdl", ECullBackFaces.CANCOLLIDE, g_Device, msg)
         If msg <> "" Then
             g_Console.AddMessage("Gman model: " & msg, EConsoleMessageType.Error)
             m_graphicsLoaded = False
         End If
         g_BaseForm.ProgressBar_Loading.Refresh()
-        m_models(EMoleBody.Kleiner) = CMediaLibrary.CreateNewModelByName("models/kleiner.mdl", 2, g_Device, msg)
+        m_models(EMoleBody.Kleiner) = CMediaLibrary.CreateNewModelByName("models/kleiner.mdl", ECullBackFaces.CANCOLLIDE, g_Device, msg)
         If msg <> "" Then
             g_Console.AddMessage("Kleiner model: " & msg, EConsoleMessageType.Error)
             m_graphicsLoaded = False
         End If
         g_BaseForm.ProgressBar_Loading.Refresh()
-        m_models(EMoleBody.Monk) = CMediaLibrary.CreateNewModelByName("models/monk.mdl", 2, g_Device, msg)
+        m_models(EMoleBody.Monk) = CMediaLibrary.CreateNewModelByName("models/monk.mdl", ECullBackFaces.CANCOLLIDE, g_Device, msg)
         If msg <> "" Then
             g_Console.AddMessage("Monk model: " & msg, EConsoleMessageType.Error)
             m_graphicsLoaded = False
         End If
         g_BaseForm.ProgressBar_Loading.Refresh()
-        m_models(EMoleBody.Zombie) = CMediaLibrary.CreateNewModelByName("models/zombie/classic.mdl", 2, g_Device, msg)
+        m_models(EMoleBody.Zombie) = CMediaLibrary.CreateNewModelByName("models/zombie/classic.mdl", ECullBackFaces.CANCOLLIDE, g_Device, msg)
         If msg <> "" Then
             g_Console.AddMessage("Zombie model: " & msg, EConsoleMessageType.Error)
             m_graphicsLoaded = False
         End If
         g_BaseForm.ProgressBar_Loading.Refresh()
-        m_models(EMoleBody.Stalker) = CMediaLibrary.CreateNewModelByName("models/stalker.mdl", 2, g_Device, msg)
+        m_models(EMoleBody.Stalker) = CMediaLibrary.CreateNewModelByName("models/stalker.mdl", ECullBackFaces.CANCOLLIDE, g_Device, msg)
         If msg <> "" Then
             g_Console.AddMessage("Stalker model: " & msg, EConsoleMessageType.Error)
             m_graphicsLoaded = False
         End If
         g_BaseForm.ProgressBar_Loading.Refresh()
-        m_models(EMoleBody.CombineSoldier) = CMediaLibrary.CreateNewModelByName("models/combine_soldier.mdl", 2, g_Device, msg)
+        m_models(EMoleBody.CombineSoldier) = CMediaLibrary.CreateNewModelByName("models/combine_soldier.mdl", ECullBackFaces.CANCOLLIDE, g_Device, msg)
         If msg <> "" Then
             g_Console.AddMessage("Combine Soldier model: " & msg, EConsoleMessageType.Error)
             m_graphicsLoaded = False
         End If
         g_BaseForm.ProgressBar_Loading.Refresh()
-        m_models(EMoleBody.CombineSuperSoldier) = CMediaLibrary.CreateNewModelByName("models/combine_super_soldier.mdl", 2, g_Device, msg)
+        m_models(EMoleBody.CombineSuperSoldier) = CMediaLibrary.CreateNewModelByName("models/combine_super_soldier.mdl", ECullBackFaces.CANCOLLIDE, g_Device, msg)
         If msg <> "" Then
             g_Console.AddMessage("Combine Super Soldier model: " & msg, EConsoleMessageType.Error)
             m_graphicsLoaded = False

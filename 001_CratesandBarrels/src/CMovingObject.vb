@@ -49,18 +49,18 @@ Public MustInherit Class CMovingObject
         If m_Position.Z < -16384 Then m_BRemoveMe = True
     End Sub
     Protected Sub BounceOffWorld(ByVal vecHitNormal As Vector3)
-        Dim surfaceSpeed As Single = Speed
+        Dim bounceSpeed As Single = Speed
         ' Bounces leave at no less than 50 and no more than 1000.
-        If surfaceSpeed < 50 Then surfaceSpeed = 50
+        If bounceSpeed < 50 Then bounceSpeed = 50
 
         If vecHitNormal = Vector3.Empty Then
             'Just bounce directly back
-            m_velocity = -surfaceSpeed * Vector3.Normalize(m_velocity)
+            m_velocity = -bounceSpeed * Vector3.Normalize(m_velocity)
         Else
             Dim unitVel As Vector3 = Vector3.Normalize(m_velocity)
             ' Reflects about the normal, which must be unit length. For example, unitVel
             ' (0,0,-1) and normal (0,0,1) at speed 50 give (0,0,50).
-            m_velocity = surfaceSpeed * (unitVel - (2 * vecHitNormal * Vector3.Dot(unitVel, vecHitNormal)))
+            m_velocity = bounceSpeed * (unitVel - (2 * vecHitNormal * Vector3.Dot(unitVel, vecHitNormal)))
         End If
         If Speed > 1000 Then m_velocity = 1000 * Vector3.Normalize(m_velocity)
     End Sub

@@ -15,7 +15,7 @@ Public Class CObjectManager
 	''' <summary>
 	''' Last handle issued. The first object gets 1, so 0 and -1 never name a live object.
 	''' </summary>
-	Private m_dummyKeyIndex As Integer
+	Private m_lastHandle As Integer
     Friend m_detectCollisions As Boolean = True
 
 	''' <summary>
@@ -24,9 +24,9 @@ Public Class CObjectManager
 	''' </summary>
 	Friend Function AddObject(ByVal obj As CBaseObject) As Integer
 		If Not (obj Is Nothing) Then
-			m_dummyKeyIndex += 1
-			m_ActiveObjects.Add(m_dummyKeyIndex, obj)
-			Return m_dummyKeyIndex
+			m_lastHandle += 1
+			m_ActiveObjects.Add(m_lastHandle, obj)
+			Return m_lastHandle
 		End If
 		Return -1
 	End Function
@@ -34,7 +34,7 @@ Public Class CObjectManager
 	Friend Function GetObject(ByVal index As Integer) As CBaseObject
 		' The range check rejects negative and never-issued handles before the dictionary lookup.
 		' Handles of removed objects also yield Nothing.
-		If index >= 0 AndAlso index <= m_dummyKeyIndex AndAlso m_ActiveObjects.Keys.Contains(index) Then
+		If index >= 0 AndAlso index <= m_lastHandle AndAlso m_ActiveObjects.Keys.Contains(index) Then
 			Return m_ActiveObjects(index)
 		End If
 		Return Nothing
@@ -66,42 +66,42 @@ Public Class CObjectManager
 	End Function
 
 	Friend Sub RenderObjects(ByVal device As Microsoft.DirectX.Direct3D.Device)
-		Dim objHandle As CRenderObject, obj As CBaseObject
+		Dim renderObj As CRenderObject, obj As CBaseObject
 		For Each obj In m_ActiveObjects.Values
 			If TypeOf obj Is CRenderObject Then
-				objHandle = CType(obj, CRenderObject)
+				renderObj = CType(obj, CRenderObject)
                 ' m_culled is set here and read by TraceRay, so ray hits depend on the frustum of
                 ' the last render. Objects flagged for removal count as culled.
-                If IsInFrustum(objHandle.m_Position, objHandle.m_radius) AndAlso Not objHandle.m_BRemoveMe Then
-					objHandle.m_culled = False
-					objHandle.Render(device)
+                If IsInFrustum(renderObj.m_Position, renderObj.m_radius) AndAlso Not renderObj.m_BRemoveMe Then
+					renderObj.m_culled = False
+					renderObj.Render(device)
 				Else
-					objHandle.m_culled = True
+					renderObj.m_culled = True
 				End If
 			End If
 		Next
 	End Sub
 
-	Friend Sub DrawRadar(ByVal device As Microsoft.DirectX.Direct3D.Device, ByVal m As Mesh, ByVal matrixScale As Matrix)
-		Dim createMaterial As Material, objHandle As CInteractingObject, obj As CBaseObject
+	Friend Sub DrawRadar(ByVal device As Microsoft.DirectX.Direct3D.Device, ByVal blipMesh As Mesh, ByVal matrixScale As Matrix)
+		Dim blipMaterial As Material, interactingObj As CInteractingObject, obj As CBaseObject
 		For Each obj In m_ActiveObjects.Values
 			If TypeOf obj Is CInteractingObject Then
-				objHandle = CType(obj, CInteractingObject)
+				interactingObj = CType(obj, CInteractingObject)
 				' Translating before scaling maps world positions into radar space; a position of
 				' (100,0,0) with a 0.01 scale lands at (1,0,0).
-				device.Transform.World = Matrix.Translation(objHandle.m_Position) * matrixScale
+				device.Transform.World = Matrix.Translation(interactingObj.m_Position) * matrixScale
 				' Only Enemy and Reward draw a blip. Any other radar appearance draws nothing.
-				Select Case objHandle.m_appearanceOnRadar
+				Select Case interactingObj.m_appearanceOnRadar
 					Case EAppearanceOnRadar.Enemy
-						createMaterial.Ambient = Color.Red
-						createMaterial.Diffuse = Color.Red
-						device.Material = createMaterial
-						m.DrawSubset(0)
+						blipMaterial.Ambient = Color.Red
+						blipMaterial.Diffuse = Color.Red
+						device.Material = blipMaterial
+						blipMesh.DrawSubset(0)
 					Case EAppearanceOnRadar.Reward
-						createMaterial.Ambient = Color.Green
-						createMaterial.Diffuse = Color.Green
-						device.Material = createMaterial
-						m.DrawSubset(0)
+						blipMaterial.Ambient = Color.Green
+						blipMaterial.Diffuse = Color.Green
+						device.Material = blipMaterial
+						blipMesh.DrawSubset(0)
 				End Select
 			End If
 		Next
@@ -155,7 +155,7 @@ Public Class CObjectManager
 		' Stale keys must go, because removing a key twice makes the dictionary indexer in
 		' RemoveDeadObjects throw KeyNotFoundException.
 		m_deadKeys.Clear()
-		Dim objHandle As CInteractingObject, index As Integer
+		Dim interactingObj As CInteractingObject, index As Integer
 		' A key snapshot lets Think and OnFrameUpdate add objects without breaking the
 		' enumeration. Objects added now are first updated next frame.
 		Dim allKeys() As Integer = m_ActiveObjects.Keys.ToArray
@@ -175,16 +175,16 @@ Public Class CObjectManager
 		If g_BaseForm.GameState <> EGameState.InPlay Then Return
 		If m_detectCollisions = False Then Return
 
-		Dim vecHitPoint As Vector3, vecHitNormal As Vector3
-		If g_world.CheckCollisions(g_player, vecHitPoint, vecHitNormal) = True Then
-			g_BaseForm.m_activeGame.PlayerHitWorld(vecHitPoint, vecHitNormal)
+		Dim vecHitNormal As Vector3, vecHitPoint As Vector3
+		If g_world.CheckCollisions(g_player, vecHitNormal, vecHitPoint) = True Then
+			g_BaseForm.m_activeGame.PlayerHitWorld(vecHitNormal, vecHitPoint)
 		End If
-		objHandle = Nothing
+		interactingObj = Nothing
 		' The player's partner is marked tested so the object loop below skips it and does not
 		' report the same contact again.
-		If CheckCollisions(g_player, objHandle, vecHitPoint, vecHitNormal) = True Then
-			objHandle.m_collisionTested = True
-			g_BaseForm.m_activeGame.PlayerHitObject(objHandle, vecHitPoint, vecHitNormal)
+		If CheckCollisions(g_player, interactingObj, vecHitNormal, vecHitPoint) = True Then
+			interactingObj.m_collisionTested = True
+			g_BaseForm.m_activeGame.PlayerHitObject(interactingObj, vecHitNormal, vecHitPoint)
 		End If
         ' Fresh snapshot, because the hit handlers above may have added objects.
         Dim allObjectKeys() As Integer = m_ActiveObjects.Keys.ToArray
@@ -193,23 +193,23 @@ Public Class CObjectManager
 			' Brush objects never act as the moving side here. They can only be the object that
 			' gets hit.
 			If TypeOf obj Is CInteractingObject AndAlso Not (TypeOf obj Is CBrushObject) Then
-				objHandle = CType(obj, CInteractingObject)
-				If Not objHandle.m_BRemoveMe AndAlso _
-						Not objHandle.m_collisionTested AndAlso _
-						objHandle.Speed > 0 Then
-					objHandle.m_collisionTested = True
+				interactingObj = CType(obj, CInteractingObject)
+				If Not interactingObj.m_BRemoveMe AndAlso _
+						Not interactingObj.m_collisionTested AndAlso _
+						interactingObj.Speed > 0 Then
+					interactingObj.m_collisionTested = True
 
 					Dim hitObject As CInteractingObject = Nothing
 					' A world hit takes precedence. Object-to-object checks run only without one,
 					' or when the object rests on the world.
-					If Not objHandle.m_atRestOnWorld AndAlso g_world.CheckCollisions(objHandle, vecHitPoint, vecHitNormal) = True Then
-						g_BaseForm.m_activeGame.ObjectHitWorld(objHandle, vecHitPoint, vecHitNormal)
+					If Not interactingObj.m_atRestOnWorld AndAlso g_world.CheckCollisions(interactingObj, vecHitNormal, vecHitPoint) = True Then
+						g_BaseForm.m_activeGame.ObjectHitWorld(interactingObj, vecHitNormal, vecHitPoint)
 					Else
-						If CheckCollisions(objHandle, hitObject, vecHitPoint, vecHitNormal) = True Then
+						If CheckCollisions(interactingObj, hitObject, vecHitNormal, vecHitPoint) = True Then
 							' The partner is marked too, so the pair is reported once rather than
 							' again from its own turn.
 							hitObject.m_collisionTested = True
-							g_BaseForm.m_activeGame.ObjectHitObject(objHandle, hitObject, vecHitPoint, vecHitNormal)
+							g_BaseForm.m_activeGame.ObjectHitObject(interactingObj, hitObject, vecHitNormal, vecHitPoint)
 						End If
 					End If
 				End If
@@ -218,58 +218,58 @@ Public Class CObjectManager
 	End Sub
 
 	''' <summary>
-	''' iObj is only assigned on a hit, and the result tests iObj for Nothing, so callers must pass
+	''' hitObj is only assigned on a hit, and the result tests hitObj for Nothing, so callers must pass
 	''' Nothing in. Culled, non-colliding and ethereal objects are ignored.
 	''' </summary>
-	Friend Function TraceRay(ByVal vecStart As Vector3, ByVal vecDirection As Vector3, ByRef iObj As CInteractingObject, ByRef vecHitPoint As Vector3, ByRef vecHitNormal As Vector3) As Boolean
+	Friend Function TraceRay(ByVal vecStart As Vector3, ByVal vecDirection As Vector3, ByRef hitObj As CInteractingObject, ByRef vecHitPoint As Vector3, ByRef vecHitNormal As Vector3) As Boolean
 		' Starting at MaxValue makes the first hit always the nearest so far.
-		Dim objHandle As CInteractingObject = Nothing, minDist As Single = Single.MaxValue
+		Dim interactingObj As CInteractingObject = Nothing, minDist As Single = Single.MaxValue
 		For Each obj As CBaseObject In m_ActiveObjects.Values
 			If TypeOf obj Is CInteractingObject Then
-				objHandle = CType(obj, CInteractingObject)
-				If objHandle.m_culled = False AndAlso _
-						objHandle.m_collisionCheckType <> ECollisionCheck.NONE AndAlso _
-						objHandle.m_bodyType <> EBodyType.ETHEREAL Then	 'Ignore, if object culled, or collisions disallowed
-					Select Case objHandle.m_collisionCheckType
+				interactingObj = CType(obj, CInteractingObject)
+				If interactingObj.m_culled = False AndAlso _
+						interactingObj.m_collisionCheckType <> ECollisionCheck.NONE AndAlso _
+						interactingObj.m_bodyType <> EBodyType.ETHEREAL Then	 'Ignore, if object culled, or collisions disallowed
+					Select Case interactingObj.m_collisionCheckType
 						Case ECollisionCheck.SPHERE	'Base collision check on bounding sphere
-							If Geometry.SphereBoundProbe(objHandle.BoundingSphereCenter, objHandle.m_radius, vecStart, vecDirection) Then
+							If Geometry.SphereBoundProbe(interactingObj.BoundingSphereCenter, interactingObj.m_radius, vecStart, vecDirection) Then
 								Dim t_hc, t_offset As Single, vecHitCenter, vecHyp, vecHit As Vector3
-								t_hc = VecPointMinDist(vecStart, vecDirection, objHandle.BoundingSphereCenter)
+								t_hc = VecPointMinDist(vecStart, vecDirection, interactingObj.BoundingSphereCenter)
 								' Half-chord length by Pythagoras. With a radius of 5 and a
 								' closest-approach distance of 3 it gives 4.
-								t_offset = Math.Sqrt(objHandle.m_radius * objHandle.m_radius - t_hc * t_hc)
+								t_offset = Math.Sqrt(interactingObj.m_radius * interactingObj.m_radius - t_hc * t_hc)
 								vecHitCenter = t_hc * New Vector3(0, -vecDirection.Z, vecDirection.Y)
 								vecHyp = -t_offset * vecDirection
-								vecHit = objHandle.BoundingSphereCenter + vecHitCenter + vecHyp
+								vecHit = interactingObj.BoundingSphereCenter + vecHitCenter + vecHyp
 								If Vector3.Length(vecHit - vecStart) < minDist Then	'New point is closer than old point
 									minDist = Vector3.Length(vecHit - vecStart)
-									iObj = objHandle
+									hitObj = interactingObj
 									vecHitPoint = vecHit
-									vecHitNormal = Vector3.Normalize(vecHit - iObj.BoundingSphereCenter)
+									vecHitNormal = Vector3.Normalize(vecHit - hitObj.BoundingSphereCenter)
 								End If
 							End If
 						Case ECollisionCheck.AABB
-							If Geometry.BoxBoundProbe(objHandle.m_bbMin + objHandle.m_Position, objHandle.m_bbMax + objHandle.m_Position, vecStart, vecDirection) Then
+							If Geometry.BoxBoundProbe(interactingObj.m_bbMin + interactingObj.m_Position, interactingObj.m_bbMax + interactingObj.m_Position, vecStart, vecDirection) Then
 								' Box hits use the object's position as both distance and hit
 								' point, not the box surface. The normal points back along the
 								' ray.
-								If Vector3.Length(objHandle.m_Position - vecStart) < minDist Then	'New point is closer than old point
-									minDist = Vector3.Length(objHandle.m_Position - vecStart)
-									iObj = objHandle
-									vecHitPoint = objHandle.m_Position
+								If Vector3.Length(interactingObj.m_Position - vecStart) < minDist Then	'New point is closer than old point
+									minDist = Vector3.Length(interactingObj.m_Position - vecStart)
+									hitObj = interactingObj
+									vecHitPoint = interactingObj.m_Position
 									vecHitNormal = -vecDirection
 								End If
 							End If
 						Case ECollisionCheck.BRUSH
-							If TypeOf objHandle Is CBrushObject Then
+							If TypeOf interactingObj Is CBrushObject Then
 								' The cheap sphere probe rejects most misses before the brush's
 								' own trace.
-								If Geometry.SphereBoundProbe(objHandle.BoundingSphereCenter, objHandle.m_radius, vecStart, vecDirection) Then
+								If Geometry.SphereBoundProbe(interactingObj.BoundingSphereCenter, interactingObj.m_radius, vecStart, vecDirection) Then
 									Dim vecHit As Vector3, vecNormal As Vector3
-									If CType(objHandle, CBrushObject).TraceRay(vecStart, vecDirection, vecHit, vecNormal) Then
+									If CType(interactingObj, CBrushObject).TraceRay(vecStart, vecDirection, vecHit, vecNormal) Then
 										If Vector3.Length(vecHit - vecStart) < minDist Then	'New point is closer than old point
 											minDist = Vector3.Length(vecHit - vecStart)
-											iObj = objHandle
+											hitObj = interactingObj
 											vecHitPoint = vecHit
 											vecHitNormal = vecNormal
 										End If
@@ -280,7 +280,7 @@ Public Class CObjectManager
 				End If
 			End If
 		Next
-		If Not iObj Is Nothing Then
+		If Not hitObj Is Nothing Then
 			Return True
 		Else
 			Return False
@@ -298,37 +298,37 @@ Public Class CObjectManager
 		End If
         Dim distToObj As Single, t_dist As Single
         ' With a velocity of (0,0,10) and g_deltaTime 0.1, the test point moves 1 unit along Z.
-        Dim currentPos As Vector3 = selectedObject.BoundingSphereCenter + selectedObject.m_velocity * g_deltaTime
+        Dim selectedNextPos As Vector3 = selectedObject.BoundingSphereCenter + selectedObject.m_velocity * g_deltaTime
 
 		For Each p As CBaseObject In m_ActiveObjects.Values
 			If TypeOf p Is CInteractingObject Then
-				Dim objHandle As CInteractingObject = CType(p, CInteractingObject)
-				If objHandle.m_collisionTested = False Then
-					If objHandle Is selectedObject Then Continue For
-					If objHandle.m_collisionCheckType <> ECollisionCheck.NONE Then
-						If TypeOf selectedObject Is CProjectile AndAlso TypeOf objHandle Is CProjectile Then Continue For	'Projectiles can't hit other projectiles
-						Dim nextPos As Vector3 = objHandle.BoundingSphereCenter + objHandle.m_velocity * g_deltaTime	'Account for movement of colliding objects
+				Dim otherObj As CInteractingObject = CType(p, CInteractingObject)
+				If otherObj.m_collisionTested = False Then
+					If otherObj Is selectedObject Then Continue For
+					If otherObj.m_collisionCheckType <> ECollisionCheck.NONE Then
+						If TypeOf selectedObject Is CProjectile AndAlso TypeOf otherObj Is CProjectile Then Continue For	'Projectiles can't hit other projectiles
+						Dim otherNextPos As Vector3 = otherObj.BoundingSphereCenter + otherObj.m_velocity * g_deltaTime	'Account for movement of colliding objects
                         ' Negative when the bounding spheres overlap. Centers 8 apart with radii 3
                         ' and 4 give 1, so no contact.
-                        distToObj = (nextPos - currentPos).Length() - (objHandle.m_radius + selectedObject.m_radius)
+                        distToObj = (otherNextPos - selectedNextPos).Length() - (otherObj.m_radius + selectedObject.m_radius)
 						If distToObj < 0 Then
-							vecHitPoint = currentPos + 0.5F * (nextPos - currentPos)
-							Select Case objHandle.m_collisionCheckType
+							vecHitPoint = selectedNextPos + 0.5F * (otherNextPos - selectedNextPos)
+							Select Case otherObj.m_collisionCheckType
 								Case ECollisionCheck.SPHERE
 									Select Case selectedObject.m_collisionCheckType
 										Case ECollisionCheck.SPHERE
-											hitObj = objHandle
+											hitObj = otherObj
 											vecHitNormal = Vector3.Normalize(selectedObject.BoundingSphereCenter - hitObj.BoundingSphereCenter)
 											Return True
 										Case ECollisionCheck.ELLIPSE
-											Dim vecNormal As Vector3 = Vector3.Normalize(currentPos - nextPos)
-											Dim vecExtreme As Vector3 = (objHandle.m_radius * vecNormal) + nextPos
+											Dim vecNormal As Vector3 = Vector3.Normalize(selectedNextPos - otherNextPos)
+											Dim vecExtreme As Vector3 = (otherObj.m_radius * vecNormal) + otherNextPos
 											' Only Y and Z enter the ellipse test. With A=2, B=1
 											' and offsets Y=1, Z=0.5 the sum is 0.25+0.25=0.5,
 											' which counts as a hit.
-											If ((vecExtreme.Y - currentPos.Y) ^ 2 / (selectedObject.m_semimajorA * selectedObject.m_semimajorA)) + _
-													((vecExtreme.Z - currentPos.Z) ^ 2 / (selectedObject.m_semiminorB * selectedObject.m_semiminorB)) < 1 Then
-												hitObj = objHandle
+											If ((vecExtreme.Y - selectedNextPos.Y) ^ 2 / (selectedObject.m_semimajorA * selectedObject.m_semimajorA)) + _
+													((vecExtreme.Z - selectedNextPos.Z) ^ 2 / (selectedObject.m_semiminorB * selectedObject.m_semiminorB)) < 1 Then
+												hitObj = otherObj
 												vecHitNormal = -vecNormal
 												Return True
 											End If
@@ -336,19 +336,19 @@ Public Class CObjectManager
 											' The ray runs from the other object's predicted
 											' center toward this one. A hit counts only if it lies
 											' within the other object's radius.
-											If TraceRayFine(selectedObject, nextPos, currentPos - nextPos, t_dist) = True Then
-												If t_dist < objHandle.m_radius Then	'Within radius of entity
-													distToObj = t_dist - objHandle.m_radius
-													hitObj = objHandle
+											If TraceRayFine(selectedObject, otherNextPos, selectedNextPos - otherNextPos, t_dist) = True Then
+												If t_dist < otherObj.m_radius Then	'Within radius of entity
+													distToObj = t_dist - otherObj.m_radius
+													hitObj = otherObj
 													vecHitNormal = Vector3.Normalize(selectedObject.BoundingSphereCenter - hitObj.BoundingSphereCenter)
 													Return True
 												End If
 											End If
 										Case ECollisionCheck.AABB
-											Dim bbmin As Vector3 = selectedObject.m_bbMin + currentPos
-											Dim bbmax As Vector3 = selectedObject.m_bbMax + currentPos
+											Dim bbmin As Vector3 = selectedObject.m_bbMin + selectedNextPos
+											Dim bbmax As Vector3 = selectedObject.m_bbMax + selectedNextPos
 											Dim closestP As New Vector3(0, 0, 0)
-											Dim spherePos As Vector3 = objHandle.m_Position
+											Dim spherePos As Vector3 = otherObj.m_Position
 											' Clamping the sphere center onto the box gives its
 											' closest point. A center inside the box gives a
 											' distance of 0.
@@ -373,9 +373,9 @@ Public Class CObjectManager
 											Else
 												closestP.Z = spherePos.Z
 											End If
-											If Math.Abs(Vector3.Length(closestP - spherePos)) < objHandle.m_radius Then
+											If Math.Abs(Vector3.Length(closestP - spherePos)) < otherObj.m_radius Then
 												vecHitPoint = closestP
-												hitObj = objHandle
+												hitObj = otherObj
 												vecHitNormal = Vector3.Normalize(selectedObject.m_Position - hitObj.m_Position)
 												Return True
 											End If
@@ -383,25 +383,25 @@ Public Class CObjectManager
 								Case ECollisionCheck.MESH
 									Select Case selectedObject.m_collisionCheckType
 										Case ECollisionCheck.SPHERE, ECollisionCheck.ELLIPSE, ECollisionCheck.MESH
-											If TraceRayFine(objHandle, currentPos, nextPos - currentPos, t_dist) = True Then
+											If TraceRayFine(otherObj, selectedNextPos, otherNextPos - selectedNextPos, t_dist) = True Then
 												If t_dist < selectedObject.m_radius Then	'Within radius of entity
 													distToObj = t_dist - selectedObject.m_radius
-													hitObj = objHandle
+													hitObj = otherObj
 													vecHitNormal = Vector3.Normalize(selectedObject.BoundingSphereCenter - hitObj.BoundingSphereCenter)
 													Return True
 												End If
 											End If
 										Case ECollisionCheck.AABB
-											Dim bbmin As Vector3 = currentPos + selectedObject.m_bbMin
-											Dim bbmax As Vector3 = currentPos + selectedObject.m_bbMax
-											Dim bbmin2 As Vector3 = nextPos + objHandle.m_bbMin
-											Dim bbmax2 As Vector3 = nextPos + objHandle.m_bbMax
+											Dim bbmin As Vector3 = selectedNextPos + selectedObject.m_bbMin
+											Dim bbmax As Vector3 = selectedNextPos + selectedObject.m_bbMax
+											Dim bbmin2 As Vector3 = otherNextPos + otherObj.m_bbMin
+											Dim bbmax2 As Vector3 = otherNextPos + otherObj.m_bbMax
 											' Strict comparisons mean boxes that merely share a
 											' face do not collide.
 											If bbmin.X < bbmax2.X AndAlso bbmax.X > bbmin2.X AndAlso _
 													bbmin.Y < bbmax2.Y AndAlso bbmax.Y > bbmin2.Y AndAlso _
 													bbmin.Z < bbmax2.Z AndAlso bbmax.Z > bbmin2.Z Then
-												hitObj = objHandle
+												hitObj = otherObj
 												vecHitNormal = Vector3.Normalize(selectedObject.m_Position - hitObj.m_Position)
 												Return True
 											End If
@@ -409,10 +409,10 @@ Public Class CObjectManager
 								Case ECollisionCheck.AABB
 									Select Case selectedObject.m_collisionCheckType
 										Case ECollisionCheck.SPHERE, ECollisionCheck.ELLIPSE
-											Dim bbmin2 As Vector3 = objHandle.m_bbMin + nextPos
-											Dim bbmax2 As Vector3 = objHandle.m_bbMax + nextPos
+											Dim bbmin2 As Vector3 = otherObj.m_bbMin + otherNextPos
+											Dim bbmax2 As Vector3 = otherObj.m_bbMax + otherNextPos
 											Dim closestP As New Vector3(0, 0, 0)
-											Dim spherePos As Vector3 = currentPos
+											Dim spherePos As Vector3 = selectedNextPos
 											If spherePos.Y < bbmin2.Y Then
 												closestP.Y = bbmin2.Y
 											ElseIf spherePos.Y > bbmax2.Y Then
@@ -430,7 +430,7 @@ Public Class CObjectManager
 											If selectedObject.m_collisionCheckType = ECollisionCheck.SPHERE Then	'Sphere to AABB
 												If Math.Abs(Vector3.Length(closestP - spherePos)) < selectedObject.m_radius Then
 													vecHitPoint = closestP
-													hitObj = objHandle
+													hitObj = otherObj
 													vecHitNormal = Vector3.Normalize(selectedObject.m_Position - hitObj.m_Position)
 													Return True
 												End If
@@ -438,30 +438,30 @@ Public Class CObjectManager
 												If ((closestP.Y - spherePos.Y) ^ 2 / (selectedObject.m_semimajorA * selectedObject.m_semimajorA)) + _
 														((closestP.Z - spherePos.Z) ^ 2 / (selectedObject.m_semiminorB * selectedObject.m_semiminorB)) < 1 Then
 													vecHitPoint = closestP
-													hitObj = objHandle
+													hitObj = otherObj
 													vecHitNormal = Vector3.Normalize(selectedObject.m_Position - hitObj.m_Position)
 													Return True
 												End If
 											End If
 										Case ECollisionCheck.AABB, ECollisionCheck.MESH
-											Dim bbmin As Vector3 = currentPos + selectedObject.m_bbMin
-											Dim bbmax As Vector3 = currentPos + selectedObject.m_bbMax
-											Dim bbmin2 As Vector3 = nextPos + objHandle.m_bbMin
-											Dim bbmax2 As Vector3 = nextPos + objHandle.m_bbMax
+											Dim bbmin As Vector3 = selectedNextPos + selectedObject.m_bbMin
+											Dim bbmax As Vector3 = selectedNextPos + selectedObject.m_bbMax
+											Dim bbmin2 As Vector3 = otherNextPos + otherObj.m_bbMin
+											Dim bbmax2 As Vector3 = otherNextPos + otherObj.m_bbMax
 											' Only Y and Z are compared, so boxes separated only
 											' along X still collide.
 											If bbmin.Y < bbmax2.Y AndAlso bbmax.Y > bbmin2.Y AndAlso _
 												bbmin.Z < bbmax2.Z AndAlso bbmax.Z > bbmin2.Z Then
-												hitObj = objHandle
+												hitObj = otherObj
 												vecHitNormal = Vector3.Normalize(selectedObject.m_Position - hitObj.m_Position)
 												Return True
 											End If
 									End Select
 								Case ECollisionCheck.BRUSH	'BSP (NOT AABB) collision detection between objects
-									If TypeOf objHandle Is CBrushObject Then
+									If TypeOf otherObj Is CBrushObject Then
 										' Check for collision and return normal of the hit plane, and the hit location (on the plane)
-										If CType(objHandle, CBrushObject).CheckCollision(selectedObject, vecHitPoint, vecHitNormal) Then
-											hitObj = objHandle
+										If CType(otherObj, CBrushObject).CheckCollision(selectedObject, vecHitPoint, vecHitNormal) Then
+											hitObj = otherObj
 											Return True
 										End If
 									End If
@@ -489,15 +489,15 @@ Public Class CObjectManager
 			' (as if the entity was at location 0,0,0 and hadn't been rotated or scaled), which makes
 			' the calculation easy.
 			' Note also we need to take into account the heading's rotation, so it is included here too.
-			Dim worldSpaceMatrix As Matrix, intersectInfo As IntersectInformation
+			Dim worldToMeshMatrix As Matrix, intersectInfo As IntersectInformation
 			' Inverting rotation followed by translation maps the world ray into mesh space. Scale
 			' is not included in the matrix.
-			worldSpaceMatrix = Matrix.Invert(Matrix.RotationQuaternion(entity.HeadingQuaternion) * Matrix.Translation(entity.m_Position))
+			worldToMeshMatrix = Matrix.Invert(Matrix.RotationQuaternion(entity.HeadingQuaternion) * Matrix.Translation(entity.m_Position))
 			Dim vecNewRayStart As Vector3, vecNewRayDir As Vector3
-			vecNewRayStart = Vector3.TransformCoordinate(rayStart, worldSpaceMatrix)
+			vecNewRayStart = Vector3.TransformCoordinate(rayStart, worldToMeshMatrix)
 			' Normalizing again after the transform keeps the ray unit length, so
 			' intersectInfo.Dist is a distance along the ray.
-			vecNewRayDir = Vector3.TransformNormal(Vector3.Normalize(rayDirection), worldSpaceMatrix)
+			vecNewRayDir = Vector3.TransformNormal(Vector3.Normalize(rayDirection), worldToMeshMatrix)
 			vecNewRayDir = Vector3.Normalize(vecNewRayDir)
 			If entity.Mesh.Intersect( _
 				vecNewRayStart, _
@@ -517,19 +517,18 @@ Public Class CObjectManager
         ' The sound plays even when explosions are disabled.
         g_SoundManager.PlayStaticSound("snd_explode" & My.Globals.Random(1, 3), 10, False, 0)
         If CBaseGame.m_allowExplosions = False Then Return
-        Dim objHandle As CInteractingObject
+        Dim interactingObj As CInteractingObject
         ' Snapshot, because TakeDamage may add objects.
         For Each index As Integer In m_ActiveObjects.Keys.ToArray
             Dim obj As CBaseObject = m_ActiveObjects(index)
             ' The attacker is never hurt or pushed by its own blast.
             If TypeOf obj Is CInteractingObject AndAlso Not obj Is attacker Then
-                objHandle = CType(obj, CInteractingObject)
-                If Vector3.Length(objHandle.m_Position - location) < radius Then	'Within concussive blast
+                interactingObj = CType(obj, CInteractingObject)
+                If Vector3.Length(interactingObj.m_Position - location) < radius Then	'Within concussive blast
                     ' The push is a fixed 150 units regardless of distance. Objects 1 and 99 units
                     ' away from the blast get the same kick.
-                    Dim forceVolume As Vector3 = 150 * Vector3.Normalize(objHandle.m_Position - location)
-                    objHandle.m_velocity += forceVolume
-                    objHandle.TakeDamage(attacker, EDamageType.DAMAGE_CONCUSSION, damageAmount)
+                    interactingObj.m_velocity += 150 * Vector3.Normalize(interactingObj.m_Position - location)
+                    interactingObj.TakeDamage(attacker, EDamageType.DAMAGE_CONCUSSION, damageAmount)
                 End If
             End If
         Next
@@ -538,8 +537,7 @@ Public Class CObjectManager
             ' The player gets a larger push of 250, and is skipped when the player is the
             ' attacker.
             If Vector3.Length(g_player.m_Position - location) < radius Then	'Within concussive blast
-                Dim forceVolume As Vector3 = 250 * Vector3.Normalize(g_player.m_Position - location)
-                g_player.m_velocity += forceVolume
+                g_player.m_velocity += 250 * Vector3.Normalize(g_player.m_Position - location)
                 g_player.TakeDamage(attacker, EDamageType.DAMAGE_CONCUSSION, damageAmount)
             End If
         End If
@@ -547,7 +545,7 @@ Public Class CObjectManager
 
     Public Sub SpawnObject(ByVal objectClass As String, ByVal location As Vector3)
         Dim selectedObject As CInteractingObject = Nothing
-        Dim vecHitPoint As Vector3, vecHitNormal As Vector3
+        Dim vecHitNormal As Vector3, vecHitPoint As Vector3
         ' Each name is its class name without the leading C; classes with kinds get their first.
         Select Case objectClass.ToLower
             Case "acetylenetank"
@@ -586,12 +584,12 @@ Public Class CObjectManager
             selectedObject.m_Position = location
 
             'Check entity intersection
-            Dim objHandle As CInteractingObject = Nothing
+            Dim blockingObj As CInteractingObject = Nothing
             ' The object check comes first, then the spawn point in a brush, then the world. The
             ' object is added and spawned only if all three pass.
-            If CheckCollisions(selectedObject, objHandle, vecHitPoint, vecHitNormal) Then
+            If CheckCollisions(selectedObject, blockingObj, vecHitNormal, vecHitPoint) Then
                 g_Console.AddMessage(objectClass & " would intersect another object", EConsoleMessageType.Warning)
-            ElseIf g_world.IsSpawnPointInBrush(location) OrElse g_world.CheckCollisions(selectedObject, vecHitPoint, vecHitNormal) Then
+            ElseIf g_world.IsSpawnPointInBrush(location) OrElse g_world.CheckCollisions(selectedObject, vecHitNormal, vecHitPoint) Then
                 g_Console.AddMessage(objectClass & " would intersect world", EConsoleMessageType.Warning)
             Else                    'AOK! Add object to manager. And spawn
                 g_ObjectManager.AddObject(selectedObject)
@@ -607,17 +605,17 @@ Public Class CObjectManager
 	''' handles can name new objects afterwards.
 	''' </summary>
 	Friend Sub PurgeAllObjects()
-		Dim objHandle As CRenderObject
+		Dim renderObj As CRenderObject
 		For Each obj As CBaseObject In m_ActiveObjects.Values
 			If TypeOf obj Is CRenderObject Then
-				objHandle = CType(obj, CRenderObject)
-				objHandle.OnLostDevice()
-				objHandle.OnDestroyDevice()
+				renderObj = CType(obj, CRenderObject)
+				renderObj.OnLostDevice()
+				renderObj.OnDestroyDevice()
 			End If
 		Next
 		m_ActiveObjects.Clear()
 		m_deadKeys.Clear()
-		m_dummyKeyIndex = 0
+		m_lastHandle = 0
 	End Sub
 
 	''' <summary>

@@ -50,10 +50,10 @@ Public Class CParticleCloud
 
             ' Example: 2 s life, 0.5 s in gives 1.5 / 2 * 255, about 191. RGB equals alpha, so
             ' points darken as they fade.
-            Dim lev As Integer = CInt((m_EndTime - g_elapsedTime) / (m_EndTime - m_startTime) * 255)
-            Dim c As Integer = Color.FromArgb(lev, lev, lev, lev).ToArgb()
+            Dim alpha As Integer = CInt((m_EndTime - g_elapsedTime) / (m_EndTime - m_startTime) * 255)
+            Dim c As Integer = Color.FromArgb(alpha, alpha, alpha, alpha).ToArgb()
             Dim i As Integer
-            For i = 0 To 24
+            For i = 0 To MAX_PARTICLES - 1
                 ' update position
                 ' for this, we simply need to add on the
                 ' offset of each vertex by the velocity

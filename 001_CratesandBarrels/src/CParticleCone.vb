@@ -12,18 +12,18 @@ Public Class CParticleCone
     Private m_velocities() As Microsoft.DirectX.Vector3
     Private m_vb As VertexBuffer
 
-    Public Sub New(ByVal origin As Microsoft.DirectX.Vector3, ByVal vecNormal As Microsoft.DirectX.Vector3, ByVal speed As Single, ByVal endtime As Single)
+    Public Sub New(ByVal origin As Microsoft.DirectX.Vector3, ByVal vecNormal As Microsoft.DirectX.Vector3, ByVal speed As Single, ByVal lifetime As Single)
         Dim i As Integer
         ReDim m_vertices(25)
         ReDim m_velocities(25)
 
-        For i = 0 To 24
+        For i = 0 To MAX_PARTICLES - 1
             ' Tilts the normal by -45 to 45 degrees about X. Degrees become radians, so 45 is
             ' about 0.785.
-            Dim vec As Vector3 = Vector3.TransformCoordinate(vecNormal, Matrix.RotationX(3.1415927F * Random(-45, 45) / 180))
+            Dim vec As Vector3 = Vector3.TransformCoordinate(vecNormal, Matrix.RotationX(C_PI * Random(-45, 45) / 180))
             ' Spins the tilted vector 0 to 359 degrees around the normal to spread particles
             ' around the cone.
-            vec = Vector3.TransformCoordinate(vec, Matrix.RotationAxis(vecNormal, 3.1415927F * Random(0, 359) / 180))
+            vec = Vector3.TransformCoordinate(vec, Matrix.RotationAxis(vecNormal, C_PI * Random(0, 359) / 180))
 
             m_vertices(i) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionColored
             m_vertices(i).Position = origin
@@ -32,8 +32,7 @@ Public Class CParticleCone
         Next i
 
         m_startTime = g_elapsedTime
-        ' endtime is a lifetime in seconds, not an absolute time.
-        m_EndTime = m_startTime + endtime
+        m_EndTime = m_startTime + lifetime
         m_lastUpdateTime = m_startTime
         m_Position = origin
         ' Buffer sized for exactly MAX_PARTICLES vertices.
@@ -79,14 +78,14 @@ Public Class CParticleCone
         ' Steps with the global frame delta, unlike CParticleCloud.
         Dim dt As Single = g_deltaTime
 
-        Dim lev As Integer = CInt((m_EndTime - g_elapsedTime) / (m_EndTime - m_startTime) * 255)
+        Dim alpha As Integer = CInt((m_EndTime - g_elapsedTime) / (m_EndTime - m_startTime) * 255)
         ' Alpha falls from 255 to 0 over the lifetime. Colour stays grey at 64.
-        Dim c As Integer = Color.FromArgb(lev, 64, 64, 64).ToArgb()
+        Dim c As Integer = Color.FromArgb(alpha, 64, 64, 64).ToArgb()
         ' Half the configured gravity, applied along Z. Example: sk_gravity 800 at 0.02 s removes
         ' 8 from Z velocity per frame.
         Dim gravStrength As Single = 0.5F * g_config.GetSkillSetting("sk_gravity")
         Dim i As Integer
-        For i = 0 To 24
+        For i = 0 To MAX_PARTICLES - 1
 
             ' Velocity changes before position, so this frame's gravity already moves the
             ' particle.

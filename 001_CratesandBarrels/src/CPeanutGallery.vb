@@ -86,14 +86,14 @@ Public Class CPeanutGallery
         End Select
 
         'check the action and react
-        Dim eventString As String
+        Dim reactionSound As String
         Dim nextLineForAction As Integer
-        eventString = ""
+        reactionSound = ""
         ' Each reaction resets m_recentAction to Neutral, so an action is voiced once and only the
         ' latest action since the last think is heard.
         Select Case g_player.m_recentAction
             Case EPlayerRecentAction.Neutral
-                eventString = ""
+                reactionSound = ""
             Case EPlayerRecentAction.Bad
                 g_player.m_recentAction = EPlayerRecentAction.Neutral
                 Do
@@ -101,7 +101,7 @@ Public Class CPeanutGallery
                 Loop Until nextLineForAction <> m_lastBadSentence1 And nextLineForAction <> m_lastBadSentence2
                 m_lastBadSentence2 = m_lastBadSentence1
                 m_lastBadSentence1 = nextLineForAction
-                eventString = "snd_action_bad" & nextLineForAction
+                reactionSound = "snd_action_bad" & nextLineForAction
             Case EPlayerRecentAction.VeryBad
                 g_player.m_recentAction = EPlayerRecentAction.Neutral
                 Do
@@ -109,7 +109,7 @@ Public Class CPeanutGallery
                 Loop Until nextLineForAction <> m_lastVeryBadSentence1 And nextLineForAction <> m_lastVeryBadSentence2
                 m_lastVeryBadSentence2 = m_lastVeryBadSentence1
                 m_lastVeryBadSentence1 = nextLineForAction
-                eventString = "snd_action_verybad" & nextLineForAction
+                reactionSound = "snd_action_verybad" & nextLineForAction
             Case EPlayerRecentAction.Good
                 g_player.m_recentAction = EPlayerRecentAction.Neutral
                 Do
@@ -117,7 +117,7 @@ Public Class CPeanutGallery
                 Loop Until nextLineForAction <> m_lastGoodSentence1 And nextLineForAction <> m_lastGoodSentence2
                 m_lastGoodSentence2 = m_lastGoodSentence1
                 m_lastGoodSentence1 = nextLineForAction
-                eventString = "snd_action_good" & nextLineForAction
+                reactionSound = "snd_action_good" & nextLineForAction
             Case EPlayerRecentAction.VeryGood
                 g_player.m_recentAction = EPlayerRecentAction.Neutral
                 Do
@@ -125,21 +125,21 @@ Public Class CPeanutGallery
                 Loop Until nextLineForAction <> m_lastVeryGoodSentence1 And nextLineForAction <> m_lastVeryGoodSentence2
                 m_lastVeryGoodSentence2 = m_lastVeryGoodSentence1
                 m_lastVeryGoodSentence1 = nextLineForAction
-                eventString = "snd_action_verygood" & nextLineForAction
+                reactionSound = "snd_action_verygood" & nextLineForAction
         End Select
 
         ' The reaction line is queued to start 0.75 s from now.
-        If eventString <> "" Then
+        If reactionSound <> "" Then
             'they just did something!
             'say a line based on their last event
-            g_ObjectManager.AddObject(New CScriptedDialog(eventString, g_elapsedTime + 0.75F))
+            g_ObjectManager.AddObject(New CScriptedDialog(reactionSound, g_elapsedTime + 0.75F))
         End If
     End Sub
     Friend Sub TryRandomDialogue()
-        If g_elapsedTime > g_lastRandomDialogue Then
+        If g_elapsedTime > g_nextRandomDialogueTime Then
             ' enough time has passed:
             ' start a random dialogue
-            g_lastRandomDialogue = g_elapsedTime + 12.0F + Random(0, 5)
+            g_nextRandomDialogueTime = g_elapsedTime + 12.0F + Random(0, 5)
             g_ObjectManager.AddObject(New CScriptedDialog(EScriptedDialogType.RandomDialogue))
         End If
     End Sub

@@ -23,9 +23,9 @@ Friend Class CPictureBox
 
         Dim texelFactor As Single = 1.0F / 640.0F 'one texel = 1.0/(texture dimension)
         Dim texelLocStart As Integer
-        Dim textLocRow As Integer
+        Dim texelRowStart As Integer
 
-        textLocRow = 0
+        texelRowStart = 0
         texelLocStart = value * 64
 
         U(0) = texelLocStart * texelFactor

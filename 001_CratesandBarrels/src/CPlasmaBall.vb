@@ -39,11 +39,11 @@ Public Class CPlasmaBall
         SetNextThink(0.1F)
     End Sub
 
-    Private Shared m_model As Mesh
+    Private Shared m_sphereMesh As Mesh
     Private Shared m_graphicsLoaded As Boolean = False
     Public Shared Sub Precache()
-        If m_model Is Nothing Then
-            m_model = Mesh.Sphere(g_Device, 2.0F, 4, 4)
+        If m_sphereMesh Is Nothing Then
+            m_sphereMesh = Mesh.Sphere(g_Device, 2.0F, 4, 4)
             m_graphicsLoaded = True
         End If
     End Sub
@@ -64,7 +64,7 @@ Public Class CPlasmaBall
     Public Overrides Sub Render(ByRef device As Device)
         If IsInFrustum(m_Position, m_radius) = False Then Exit Sub
         device.Transform.World = Matrix.Translation(m_Position)
-        m_model.DrawSubset(0)
+        m_sphereMesh.DrawSubset(0)
         device.Transform.World = Matrix.Identity
     End Sub
 
@@ -95,8 +95,7 @@ Public Class CPlasmaBall
                     ' The bounce is applied before the damage, and the damage amount is read from
                     ' the skill settings on every hit.
                     ElasticCollide(Me, victim, vecHitNormal)
-                    Dim damage As Integer = CInt(g_config.GetSkillSetting("sk_pellet_damage"))
-                    victim.TakeDamage(Me, EDamageType.DAMAGE_ENERGY, damage)
+                    victim.TakeDamage(Me, EDamageType.DAMAGE_ENERGY, CInt(g_config.GetSkillSetting("sk_pellet_damage")))
                 End If
             End If
         End If

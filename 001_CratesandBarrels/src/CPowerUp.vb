@@ -159,23 +159,23 @@ Public Class CPowerUp
 
             m_graphicsLoaded = True
 
-            Dim quadSize As Single = POWERUP_SIZE / 2
+            Dim halfSize As Single = POWERUP_SIZE / 2
 
-            Dim vBottomLeft As CustomVertex.PositionTextured = New CustomVertex.PositionTextured( _
-                0.0F, -quadSize, quadSize, 0.0F, 0.0F)
-            Dim vBottomRight As CustomVertex.PositionTextured = New CustomVertex.PositionTextured( _
-                0.0F, quadSize, quadSize, 1.0F, 0.0F)
-            Dim vTopRight As CustomVertex.PositionTextured = New CustomVertex.PositionTextured( _
-                0.0F, quadSize, -quadSize, 1.0F, 1.0F)
             Dim vTopLeft As CustomVertex.PositionTextured = New CustomVertex.PositionTextured( _
-                0.0F, -quadSize, -quadSize, 0.0F, 1.0F)
+                0.0F, -halfSize, halfSize, 0.0F, 0.0F)
+            Dim vTopRight As CustomVertex.PositionTextured = New CustomVertex.PositionTextured( _
+                0.0F, halfSize, halfSize, 1.0F, 0.0F)
+            Dim vBottomRight As CustomVertex.PositionTextured = New CustomVertex.PositionTextured( _
+                0.0F, halfSize, -halfSize, 1.0F, 1.0F)
+            Dim vBottomLeft As CustomVertex.PositionTextured = New CustomVertex.PositionTextured( _
+                0.0F, -halfSize, -halfSize, 0.0F, 1.0F)
 
-            m_vertices(0) = vBottomLeft
-            m_vertices(1) = vTopRight
-            m_vertices(2) = vTopLeft
-            m_vertices(3) = vBottomLeft
-            m_vertices(4) = vBottomRight
-            m_vertices(5) = vTopRight
+            m_vertices(0) = vTopLeft
+            m_vertices(1) = vBottomRight
+            m_vertices(2) = vBottomLeft
+            m_vertices(3) = vTopLeft
+            m_vertices(4) = vTopRight
+            m_vertices(5) = vBottomRight
 
             Dim texture_path As String = ""
             Dim bmp As Bitmap = Nothing

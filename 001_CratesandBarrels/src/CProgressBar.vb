@@ -31,9 +31,9 @@ Friend Class CProgressBar
                 If value <> 0 Then
                     ' A 200-pixel bar at 50 gives a 100-pixel fill. Any nonzero value keeps at
                     ' least one pixel.
-                    Dim l As Integer = CInt(Me.m_barRect.Width * Me.m_value * 0.01F)
-                    If l <= 0 Then l = 1
-                    Me.m_quads(1).Width = l
+                    Dim fillWidth As Integer = CInt(Me.m_barRect.Width * Me.m_value * 0.01F)
+                    If fillWidth <= 0 Then fillWidth = 1
+                    Me.m_quads(1).Width = fillWidth
                 End If
 
                 Me.m_quads(1).Color = Me.f_GradientColor(value).ToArgb()

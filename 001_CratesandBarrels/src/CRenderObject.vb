@@ -66,9 +66,9 @@ Public MustInherit Class CRenderObject
     ''' Returns Nothing instead of throwing when the file cannot be loaded, so callers must check
     ''' the result.
     ''' </summary>
-    Protected Function LoadSpriteTexture(ByRef device As Microsoft.DirectX.Direct3D.Device, ByVal name As String) As Texture
+    Protected Function LoadSpriteTexture(ByRef device As Microsoft.DirectX.Direct3D.Device, ByVal fileName As String) As Texture
         Try
-            LoadSpriteTexture = TextureLoader.FromFile(device, name)
+            LoadSpriteTexture = TextureLoader.FromFile(device, fileName)
         Catch ex As Exception
             LoadSpriteTexture = Nothing
         End Try

@@ -173,8 +173,8 @@ Public Class CRollerMine
             If g_elapsedTime > Me.m_startExplodeTime + 0.25F Then
                 Me.Explode()
             Else
-                Dim scaleTmp As Single = 0.5F * (g_elapsedTime - Me.m_startExplodeTime) * 4 + C_ROLLERMINESCALE
-                Me.SetScalingMatrix(scaleTmp, scaleTmp, scaleTmp, m_modelDeployed)
+                Dim swellScale As Single = (C_ROLLERMINEEXPLODESCALE - C_ROLLERMINESCALE) * (g_elapsedTime - Me.m_startExplodeTime) * 4 + C_ROLLERMINESCALE
+                Me.SetScalingMatrix(swellScale, swellScale, swellScale, m_modelDeployed)
             End If
         End If
 
@@ -190,9 +190,9 @@ Public Class CRollerMine
         Dim i As Integer
         For i = 0 To 4
 
-            Dim randVel As Vector3 = Vector3.Normalize(New Vector3(Rnd(), Rnd(), Rnd()))
+            Dim rotationAxis As Vector3 = Vector3.Normalize(New Vector3(Rnd(), Rnd(), Rnd()))
             Dim rotSpeed As Single = Random(75, 250) / 100
-            Dim randAss As Vector3 = CBurstVector.GetNextVector() * Random(300, 600)
+            Dim burstVelocity As Vector3 = CBurstVector.GetNextVector() * Random(300, 600)
 
         Next
     End Sub

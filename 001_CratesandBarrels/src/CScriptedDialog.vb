@@ -25,13 +25,13 @@ Friend Class CScriptedDialog
             Case EScriptedDialogType.PlayerKilled
                     ' A time of 0 is already past, so this line plays on the first think.
                     m_scripts.Add(New Script(0, "snd_game_over", 5))
-                    Dim nutterances As Integer = Random(3, 6)
+                    Dim utteranceCount As Integer = Random(3, 6)
                     Dim utterTime As Single = startTime
                     Dim usedUtterances As New List(Of Integer)
                     Dim uRoll As Integer
                     ' A roll that was already used is drawn again, so no line repeats. This
-                    ' requires nutterances to stay at or below the pool size.
-                    For i = 1 To nutterances
+                    ' requires utteranceCount to stay at or below the pool size.
+                    For i = 1 To utteranceCount
 nRollKilledUtterance:
                         uRoll = Random(1, 18)
                         If usedUtterances.Contains(uRoll) Then GoTo nRollKilledUtterance
@@ -46,14 +46,14 @@ nRollKilledUtterance:
                 Case EScriptedDialogType.PlayerFailed
                     m_scripts.Add(New Script(0, "snd_game_over", 5))
                     m_scripts.Add(New Script(0, "snd_vox_fail"))
-                    Dim nutterances As Integer = Random(2, 4)
+                    Dim utteranceCount As Integer = Random(2, 4)
                     ' The G-Man line comes at +1.5 s and the reaction lines start at +3.0 s.
                     Dim utterTime As Single = startTime + 1.5
                     Dim usedUtterances As New List(Of Integer)
                     m_scripts.Add(New Script(utterTime, "snd_react_player_fail_gman1"))
                     utterTime += 1.5
                     Dim uRoll As Integer
-                    For i = 1 To nutterances
+                    For i = 1 To utteranceCount
 nRollFailedUtterance:
                         uRoll = Random(1, 7)
                         If usedUtterances.Contains(uRoll) Then GoTo nRollFailedUtterance
@@ -65,10 +65,10 @@ nRollFailedUtterance:
                     m_scripts.Add(New Script(utterTime, "snd_react_player_fail_gman" & uRoll))
             Case EScriptedDialogType.MissionComplete
                     m_scripts.Add(New Script(0, "snd_vox_success"))
-                    Dim nutterances As Integer = Random(4, 7)
+                    Dim utteranceCount As Integer = Random(4, 7)
                     Dim utterTime As Single = startTime + 1.5
                     Dim usedUtterances As New List(Of Integer)
-                    For i = 1 To nutterances
+                    For i = 1 To utteranceCount
 nRollWinUtterance:
                         Dim uRoll As Integer = Random(1, 17)
                         If usedUtterances.Contains(uRoll) Then GoTo nRollWinUtterance
@@ -86,11 +86,11 @@ nRollWinUtterance:
                     End If
                     m_scripts.Add(New Script(startTime + 3, "snd_start_barney2"))
 
-                    Dim nutterances As Integer = Random(2, 4)
+                    Dim utteranceCount As Integer = Random(2, 4)
                     Dim utterTime As Single = startTime + 3.5
                     Dim usedUtterances As New List(Of Integer)
 
-                    For i = 1 To nutterances
+                    For i = 1 To utteranceCount
 nRollStartUtterance:
                         Dim uRoll As Integer = Random(1, 7)
                         If usedUtterances.Contains(uRoll) Then GoTo nRollStartUtterance
@@ -99,11 +99,11 @@ nRollStartUtterance:
                         utterTime += (Random(8, 15) * 0.1F)
                     Next
             Case EScriptedDialogType.RandomDialogue
-                Dim dial As CConfig.Dialogue = g_config.RandomDialogue
-                If dial IsNot Nothing Then
+                Dim dialogue As CConfig.Dialogue = g_config.RandomDialogue
+                If dialogue IsNot Nothing Then
                     ' Dialogue utterance times are offsets from now.
-                    For Each utterancee In dial.utterances
-                        m_scripts.Add(New Script(startTime + utterancee.time, utterancee.name))
+                    For Each utterance In dialogue.utterances
+                        m_scripts.Add(New Script(startTime + utterance.time, utterance.name))
                     Next
                 End If
         End Select

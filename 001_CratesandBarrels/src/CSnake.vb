@@ -19,26 +19,26 @@ Friend Class CSnake
        Private m_snake As List(Of CInteractingObject)
        Private m_snakeDirection As ESnakeDirection
        Private m_gameSize As EOrthoGameSize
-       Private m_mouseClickScale As Single
+       Private m_viewScale As Single
        Private m_startTime As Single
        Private m_endTime As Single
        Private m_healthKit As CHealthKit
        Private m_width As Integer
        Private m_height As Integer
-       Private m_snakeSpeed As Single
+       Private m_stepInterval As Single
        Private m_mines As List(Of CInteractingObject)
        Private m_directionChangePending As Boolean
        Private m_themeMusicTrack As Integer
-       Private m_lengthMultiplier As Integer
-       Private m_powerupTime As CPowerUp
-       Private m_relocateTimeBonus As Single
-       Private m_hideTimeBonusTime As Single
+       Private m_growthAmount As Integer
+       Private m_timeBonus As CPowerUp
+       Private m_relocateTimeBonusTime As Single
+       Private m_showTimeBonusTime As Single
        Private m_timeBonusHidden As Boolean
        Private m_spawnMineTime As Single
        Private m_nextScoreTime As Single
 
        Private Const C_STEP As Integer = (25)
-       Private Const C_SNAKESTARTSPEED As Single = (0.27F)
+       Private Const C_STARTSTEPINTERVAL As Single = (0.27F)
 
        Friend Sub New(ByVal details As GameDetails)
            m_fullLevelPath = g_InstallDirectory + "\levels\" + details.m_levelName
@@ -58,9 +58,9 @@ Friend Class CSnake
            End If
 
            m_allowExplosions = False
-           m_mouseClickScale = 1.0F
+           m_viewScale = 1.0F
            m_duration = details.m_allowedTime
-           m_snakeSpeed = C_SNAKESTARTSPEED
+           m_stepInterval = C_STARTSTEPINTERVAL
            m_mines = New List(Of CInteractingObject)()
        End Sub
 
@@ -68,10 +68,10 @@ Friend Class CSnake
            If (m_gameSize = EOrthoGameSize.Large) Then
                ' This widens the projection in large mode so the bigger board fits. For example,
                ' an 800-pixel-wide client gives 1120 units.
-               m_mouseClickScale = 1.4F
+               m_viewScale = 1.4F
            End If
 
-           m_mainViewProjection = Microsoft.DirectX.Matrix.OrthoRH((My.Globals.g_BaseForm.ClientRectangle.Width * m_mouseClickScale), (My.Globals.g_BaseForm.ClientRectangle.Height * m_mouseClickScale), 1.0F, 10000.0F)
+           m_mainViewProjection = Microsoft.DirectX.Matrix.OrthoRH((My.Globals.g_BaseForm.ClientRectangle.Width * m_viewScale), (My.Globals.g_BaseForm.ClientRectangle.Height * m_viewScale), 1.0F, 10000.0F)
            device.Transform.Projection = m_mainViewProjection
            My.Globals.g_GUIManager.OnResetDevice(device)
        End Sub
@@ -94,12 +94,12 @@ Friend Class CSnake
            head.m_Position = New Vector3(0.0F, 0.0F, 0.0F)
            m_snake.Add(head)
            AddSegments(2)
-           m_lengthMultiplier = 1
+           m_growthAmount = 1
 
            m_healthKit = New CHealthKit()
            m_healthKit.m_Position = GetOpenSquare(False)
 
-           m_powerupTime = New CPowerUp(EPowerUpType.TimeBonus, 0.75F)
+           m_timeBonus = New CPowerUp(EPowerUpType.TimeBonus, 0.75F)
            m_timeBonusHidden = True
 
            Return True
@@ -113,13 +113,13 @@ Friend Class CSnake
 
            ' The round's timers start with the round, after Get Ready.
            If previousState = ELevelState.GetReady AndAlso m_levelState = ELevelState.Running Then
-               m_nextUpdate = My.Globals.g_elapsedTime + m_snakeSpeed
+               m_nextUpdate = My.Globals.g_elapsedTime + m_stepInterval
                m_nextScoreTime = My.Globals.g_elapsedTime + 1.0F
                m_spawnMineTime = My.Globals.g_elapsedTime + My.Globals.Random(4, 8)
-               m_hideTimeBonusTime = My.Globals.g_elapsedTime + My.Globals.Random(3, 6)
+               m_showTimeBonusTime = My.Globals.g_elapsedTime + My.Globals.Random(3, 6)
            End If
 
-           m_powerupTime.OnFrameUpdate()
+           m_timeBonus.OnFrameUpdate()
            ' A mine that was hit explodes in its own update and is then dropped.
            For i = m_mines.Count - 1 To 0 Step -1
                m_mines(i).OnFrameUpdate()
@@ -143,21 +143,21 @@ Friend Class CSnake
                m_mines.Add(mine)
            End If
 
-           ' The time bonus stays hidden until m_hideTimeBonusTime and, once shown, moves to
-           ' another square at each m_relocateTimeBonus.
+           ' The time bonus stays hidden until m_showTimeBonusTime and, once shown, moves to
+           ' another square at each m_relocateTimeBonusTime.
            If m_timeBonusHidden Then
-               If My.Globals.g_elapsedTime > m_hideTimeBonusTime Then
-                   m_powerupTime.m_Position = GetOpenSquare(True)
+               If My.Globals.g_elapsedTime > m_showTimeBonusTime Then
+                   m_timeBonus.m_Position = GetOpenSquare(True)
                    m_timeBonusHidden = False
-                   m_relocateTimeBonus = My.Globals.g_elapsedTime + 6.0F
+                   m_relocateTimeBonusTime = My.Globals.g_elapsedTime + 6.0F
                End If
-           ElseIf My.Globals.g_elapsedTime > m_relocateTimeBonus Then
-               m_powerupTime.m_Position = GetOpenSquare(True)
-               m_relocateTimeBonus = My.Globals.g_elapsedTime + 6.0F
+           ElseIf My.Globals.g_elapsedTime > m_relocateTimeBonusTime Then
+               m_timeBonus.m_Position = GetOpenSquare(True)
+               m_relocateTimeBonusTime = My.Globals.g_elapsedTime + 6.0F
            End If
 
            If My.Globals.g_elapsedTime >= m_nextUpdate Then
-               m_nextUpdate = My.Globals.g_elapsedTime + m_snakeSpeed
+               m_nextUpdate = My.Globals.g_elapsedTime + m_stepInterval
                StepSnake()
            End If
        End Sub
@@ -208,11 +208,11 @@ Friend Class CSnake
                gameObject.Render(dev)
            Next
 
-           ' m_snake, m_healthKit and m_powerupTime must all be set before Render is called.
+           ' m_snake, m_healthKit and m_timeBonus must all be set before Render is called.
            m_healthKit.Render(dev)
 
            If m_timeBonusHidden = False Then
-               m_powerupTime.Render(dev)
+               m_timeBonus.Render(dev)
            End If
 
            My.Globals.g_ObjectManager.RenderObjects(dev)
@@ -222,8 +222,6 @@ Friend Class CSnake
        End Sub
 
        Friend Overrides Sub OnKeyDown(ByVal e As System.Windows.Forms.KeyEventArgs)
-           Dim newDirection As ESnakeDirection
-
            ' Only one turn is taken until m_directionChangePending is cleared. Without this, two
            ' quick keys could reverse the snake: moving Right, Up then Left would both pass the
            ' reversal checks below.
@@ -233,29 +231,25 @@ Friend Class CSnake
 
            Select Case (e.KeyCode)
                Case Keys.Left, Keys.A
-                   newDirection = ESnakeDirection.Left
                    ' A turn straight back onto the body is ignored, and so is any turn while
                    ' UserInputAllowed is false.
                    If UserInputAllowed AndAlso m_snakeDirection <> ESnakeDirection.Right Then
-                       m_snakeDirection = newDirection
+                       m_snakeDirection = ESnakeDirection.Left
                        m_directionChangePending = True
                    End If
                Case Keys.Right, Keys.D
-                   newDirection = ESnakeDirection.Right
                    If UserInputAllowed AndAlso m_snakeDirection <> ESnakeDirection.Left Then
-                       m_snakeDirection = newDirection
+                       m_snakeDirection = ESnakeDirection.Right
                        m_directionChangePending = True
                    End If
                Case Keys.Up, Keys.W
-                   newDirection = ESnakeDirection.Up
                    If UserInputAllowed AndAlso m_snakeDirection <> ESnakeDirection.Down Then
-                       m_snakeDirection = newDirection
+                       m_snakeDirection = ESnakeDirection.Up
                        m_directionChangePending = True
                    End If
                Case Keys.Down, Keys.S
-                   newDirection = ESnakeDirection.Down
                    If UserInputAllowed AndAlso m_snakeDirection <> ESnakeDirection.Up Then
-                       m_snakeDirection = newDirection
+                       m_snakeDirection = ESnakeDirection.Down
                        m_directionChangePending = True
                    End If
            End Select
@@ -316,7 +310,7 @@ Friend Class CSnake
        End Sub
 
        Protected Overrides Sub GetIdealState()
-           Dim TimeLeft As Single = CSng(m_eventTime - My.Globals.g_elapsedTime)
+           Dim TimeLeft As Single = m_eventTime - My.Globals.g_elapsedTime
            m_idealLevelState = m_levelState
 
            Select Case m_levelState
@@ -414,45 +408,45 @@ Friend Class CSnake
            ' Each health kit adds one segment more than the last and speeds the snake up.
            If newHead = m_healthKit.m_Position Then
                m_healthKit.DeathSound()
-               AddSegments(m_lengthMultiplier)
-               m_lengthMultiplier += 1
-               m_snakeSpeed *= 0.95F
+               AddSegments(m_growthAmount)
+               m_growthAmount += 1
+               m_stepInterval *= 0.95F
                IncrementScore(100)
                m_healthKit.m_Position = GetOpenSquare(True)
            End If
 
-           If m_timeBonusHidden = False AndAlso newHead = m_powerupTime.m_Position Then
+           If m_timeBonusHidden = False AndAlso newHead = m_timeBonus.m_Position Then
                My.Globals.g_SoundManager.PlayStaticSound("snd_stretch_pickup", 10, False, 0)
                IncrementTime(5)
                m_timeBonusHidden = True
-               m_hideTimeBonusTime = My.Globals.g_elapsedTime + My.Globals.Random(4, 8)
+               m_showTimeBonusTime = My.Globals.g_elapsedTime + My.Globals.Random(4, 8)
            End If
        End Sub
 
        Private Function GetOpenSquare(ByVal allowNearCenter As Boolean) As Vector3
            Dim location As Vector3
            Dim allowed As Boolean
-           Dim xLoc As Integer
            Dim yLoc As Integer
+           Dim zLoc As Integer
 
            Do
                allowed = True
 
                ' Draws from -m_width to m_width, then snaps to the 25-unit grid. For example, 137
                ' / 25 = 5.48 rounds to 5, giving 125.
-               xLoc = CInt(C_STEP * Math.Round(My.Globals.Random((0 - m_width), m_width) / C_STEP))
-               yLoc = CInt(C_STEP * Math.Round(My.Globals.Random((0 - m_height), m_height) / C_STEP))
+               yLoc = CInt(C_STEP * Math.Round(My.Globals.Random((0 - m_width), m_width) / C_STEP))
+               zLoc = CInt(C_STEP * Math.Round(My.Globals.Random((0 - m_height), m_height) / C_STEP))
                If allowNearCenter = False Then
                    ' This rejects a square if either axis is within 150 of the centre, so both
-                   ' |x| and |y| must be at least 150.
-                   If (Math.Abs(xLoc) < 150) OrElse (Math.Abs(yLoc) < 150) Then
+                   ' |y| and |z| must be at least 150.
+                   If (Math.Abs(yLoc) < 150) OrElse (Math.Abs(zLoc) < 150) Then
                        allowed = False
                    End If
                End If
 
                ' X is always 0, so every object on the board shares X and differs only in Y and
                ' Z.
-               location = New Vector3(0.0F, xLoc, yLoc)
+               location = New Vector3(0.0F, yLoc, zLoc)
 
                ' Test against the snake.
                For Each square In m_snake
@@ -493,12 +487,9 @@ Friend Class CSnake
        End Function
 
        Private Sub DialogGetReady()
-           Dim time As Single
            Dim dialog As New CScriptedDialog()
 
-           time = My.Globals.g_elapsedTime
-
-           dialog.m_scripts.Add(New CScriptedDialog.Script((time + 2.0F), "snd_snake_start1", 10))
+           dialog.m_scripts.Add(New CScriptedDialog.Script((My.Globals.g_elapsedTime + 2.0F), "snd_snake_start1", 10))
            My.Globals.g_ObjectManager.AddObject(dialog)
        End Sub
 

@@ -31,7 +31,7 @@ Public Class CSoundManager
     'Static sound system variables
     Private m_Device As Device
     Private Const MAX_SOUNDS As Integer = 32
-    Private m_soundIndex As Integer
+    Private m_nextSoundId As Integer
     Private WithEvents m_worker As BackgroundWorker
     Private m_soundStack As New Stack(Of CSoundStackEntry)
     Private m_stackLock As New Object
@@ -207,7 +207,7 @@ Public Class CSoundManager
                                 'get the stream to the sound
                                 Dim strm As MemoryStream = GetSoundStream(entry.m_soundEntry.path)
                                 If Not (strm Is Nothing) Then
-                                    'step two: create the buffer
+                                    'create the buffer
                                     Dim endByte As Integer = 0
                                     If entry.m_soundEntry.endPosition < 100 AndAlso entry.m_soundEntry.endPosition > 0 Then
                                         ' endPosition is a percent of the stream length, and 0 or
@@ -256,12 +256,12 @@ Public Class CSoundManager
                             worker.ReportProgress(50, "Unable to play sound: " & entry.m_soundEntry.name & ": " & ex.Message)
                         End Try
                     Case ESoundAction.Stop
-                        Dim loopAll = False
+                        Dim stopAll = False
                         ' An index of -1 stops every sound. Stopped sounds are freed without
                         ' raising SoundFinished.
-                        If (entry.m_index = -1) Then loopAll = True
+                        If (entry.m_index = -1) Then stopAll = True
                         For index = 0 To MAX_SOUNDS - 1
-                            If (Not (m_staticSounds(index) Is Nothing)) AndAlso (m_staticSounds(index).m_index = entry.m_index Or loopAll) Then
+                            If (Not (m_staticSounds(index) Is Nothing)) AndAlso (m_staticSounds(index).m_index = entry.m_index Or stopAll) Then
                                 m_staticSounds(index).m_buffer.Stop()
                                 m_staticSounds(index).m_buffer.Dispose()
                                 m_staticSounds(index) = Nothing
@@ -381,7 +381,7 @@ Public Class CSoundManager
         Dim sse As CSoundStackEntry = New CSoundStackEntry
         sse.m_soundEntry = se
         sse.m_owner = Nothing
-        sse.m_index = m_soundIndex
+        sse.m_index = m_nextSoundId
         sse.m_action = ESoundAction.Play
         sse.m_volume = volume
         sse.m_looping = looped
@@ -390,8 +390,8 @@ Public Class CSoundManager
             m_soundStack.Push(sse)
         End SyncLock
 
-        m_soundIndex += 1
-        Return (m_soundIndex - 1)
+        m_nextSoundId += 1
+        Return (m_nextSoundId - 1)
     End Function
 
     Public Function PlayStaticSound(ByVal configName As String, Optional ByVal volume As Integer = 10, Optional ByVal looped As Boolean = False, Optional ByVal frequency As Integer = 0) As Integer
@@ -404,7 +404,7 @@ Public Class CSoundManager
             Dim sse As CSoundStackEntry = New CSoundStackEntry
             sse.m_soundEntry = se
             sse.m_owner = Nothing
-            sse.m_index = m_soundIndex
+            sse.m_index = m_nextSoundId
             sse.m_action = ESoundAction.Play
             sse.m_volume = volume
             sse.m_looping = looped
@@ -414,8 +414,8 @@ Public Class CSoundManager
                 m_soundStack.Push(sse)
             End SyncLock
 
-            m_soundIndex += 1
-            Return (m_soundIndex - 1)
+            m_nextSoundId += 1
+            Return (m_nextSoundId - 1)
         Else
             g_Console.AddMessage("Unknown sound: " & configName, EConsoleMessageType.Error)
 
@@ -438,7 +438,7 @@ Public Class CSoundManager
             Dim sse As CSoundStackEntry = New CSoundStackEntry
             sse.m_soundEntry = se
             sse.m_owner = Nothing
-            sse.m_index = m_soundIndex
+            sse.m_index = m_nextSoundId
             sse.m_action = ESoundAction.PlayMenu
             sse.m_volume = volume
 
@@ -446,8 +446,8 @@ Public Class CSoundManager
                 m_soundStack.Push(sse)
             End SyncLock
 
-            m_soundIndex += 1
-            Return (m_soundIndex - 1)
+            m_nextSoundId += 1
+            Return (m_nextSoundId - 1)
         Else
             g_Console.AddMessage("Unknown sound: " & configName, EConsoleMessageType.Error)
 
@@ -489,7 +489,7 @@ Public Class CSoundManager
         'gets the audio file from the media library/disk and turns it into a memorystream
         Dim MPstream As MemoryStream = GetSoundStream(se.path)
         Dim fstream As FileStream = Nothing
-        Dim sIndex As Integer
+        Dim nameCodeSum As Integer
 
         'does it exist and play if so
         If MPstream IsNot Nothing Then
@@ -505,15 +505,15 @@ Public Class CSoundManager
                     ' Sums the character codes of the config name. For example, "ab" gives 97 + 98
                     ' = 195 and the file TEMPCANDB195.mp3. Names with the same letters in any
                     ' order share one file.
-                    sIndex += Asc(c)
+                    nameCodeSum += Asc(c)
                 Next
 
                 'gets the exact spot to write the audio file we use to play
-                Dim tempfolder As String = g_InstallDirectory & "\cache\TEMPCANDB" & sIndex & ".mp3"
+                Dim tempFilePath As String = g_InstallDirectory & "\cache\TEMPCANDB" & nameCodeSum & ".mp3"
                 ' The file being overwritten may be the one the current music stream has open,
                 ' which is why StopMP3 runs first. The cache folder must already exist, or this
                 ' throws and the warning below is logged.
-                fstream = New FileStream(tempfolder, FileMode.Create, FileAccess.Write)
+                fstream = New FileStream(tempFilePath, FileMode.Create, FileAccess.Write)
 
                 'pulls the memory stream into the file
                 MPstream.WriteTo(fstream)
@@ -523,7 +523,7 @@ Public Class CSoundManager
                 If (m_channel > 0) AndAlso (m_stream > 0) Then StopMP3()
                 ' FMOD returns 0 when the file cannot be opened. PlayStream then fails, and the
                 ' warning below is logged.
-                m_stream = FSOUND_Stream_Open(tempfolder, FSOUND_MODES.FSOUND_NORMAL, 0, 0)
+                m_stream = FSOUND_Stream_Open(tempFilePath, FSOUND_MODES.FSOUND_NORMAL, 0, 0)
                 If Not PlayStream() Then Throw New Exception
             Catch ex As Exception
                 g_Console.AddMessage("Unable to play MP3: " & se.name, EConsoleMessageType.Warning)
@@ -591,7 +591,7 @@ Public Class CSoundManager
         End Try
 
     End Sub
-    Public Sub PauseMP3(ByVal bstop As Boolean)
+    Public Sub PauseMP3(ByVal pause As Boolean)
         'WARNING, the way the pause function "MESSES" with FMOD, will cause an "AccessVoilation" if the pause function is randomly called repeatedly again and again. So handle it with care.
 
 
@@ -599,7 +599,7 @@ Public Class CSoundManager
             ' -1 means no music is loaded, which is the initial value and the one StopMP3 sets.
             If m_channel <> -1 Then
 
-                If bstop Then
+                If pause Then
                     FSOUND_SetPaused(m_channel, 1)
                 Else
                     FSOUND_SetPaused(m_channel, 0)

@@ -47,8 +47,8 @@ Partial Friend Class CSpaceInvaders
         If g_world.LoadMap(m_fullLevelPath, sError) = False Then Return False
 
         ' Subset 0 of the barnacle is its tongue and subset 2 its body.
-        m_gunModel = CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_barnacle"), ECullBackFaces.CULLBACKFACES, g_Device, sError)
-        If m_gunModel Is Nothing Then Return False
+        m_barnacleModel = CMediaLibrary.CreateNewModelByName(g_config.GetModelPath("mdl_barnacle"), ECullBackFaces.CULLBACKFACES, g_Device, sError)
+        If m_barnacleModel Is Nothing Then Return False
 
         m_playerPosition = New Vector3(0, 0, C_BARNACLEZ)
         m_playerNumGibs = 20
@@ -74,7 +74,7 @@ Partial Friend Class CSpaceInvaders
 
         ' Each wave starts half a row higher, up to four waves, and steps faster.
         Dim topZ As Single = -40 + Math.Min(m_waveNumber - 1, 4) * C_UPSTEP
-        m_minUpdateTime = Math.Max(1 - 0.1F * (m_waveNumber - 1), 0.4F)
+        m_waveStepInterval = Math.Max(1 - 0.1F * (m_waveNumber - 1), 0.4F)
 
         Dim i, j As Integer
         For i = 0 To C_NUMROWS - 1
@@ -97,8 +97,8 @@ Partial Friend Class CSpaceInvaders
         m_steppingUp = False
         m_invaderShuffle = False
         m_invaderSoundPitch = 3
-        m_invaderUpdateTime = m_minUpdateTime
-        m_invadersUpdateTime = g_elapsedTime + 1
+        m_invaderStepInterval = m_waveStepInterval
+        m_invadersNextStepTime = g_elapsedTime + 1
         m_invaderNextCleaverTime = g_elapsedTime + 2
         m_invaderNextStepSoundTime = g_elapsedTime
 
@@ -140,13 +140,13 @@ Partial Friend Class CSpaceInvaders
         UpdateTongue()
 
         If UserInputAllowed Then
-            If g_elapsedTime >= m_invadersUpdateTime Then
+            If g_elapsedTime >= m_invadersNextStepTime Then
                 StepInvaders()
-                ' From m_minUpdateTime + 0.05 s with the full grid down to 0.05 s for the last
+                ' From m_waveStepInterval + 0.05 s with the full grid down to 0.05 s for the last
                 ' headcrab.
                 Dim total As Integer = C_NUMROWS * C_NUMCOLS
-                m_invaderUpdateTime = 0.05F + m_minUpdateTime * (total - m_invadersDestroyed - 1) / (total - 1)
-                m_invadersUpdateTime = g_elapsedTime + m_invaderUpdateTime
+                m_invaderStepInterval = 0.05F + m_waveStepInterval * (total - m_invadersDestroyed - 1) / (total - 1)
+                m_invadersNextStepTime = g_elapsedTime + m_invaderStepInterval
             End If
             If g_elapsedTime >= m_invaderNextCleaverTime Then
                 InvaderThrowsCleaver()
@@ -394,7 +394,7 @@ Partial Friend Class CSpaceInvaders
     ''' </summary>
     Private Sub InvaderThrowsCleaver()
 
-        Dim columns As New List(Of CHeadCrab)
+        Dim frontCrabs As New List(Of CHeadCrab)
         Dim i, j As Integer
         For j = 0 To C_NUMCOLS - 1
             Dim front As CHeadCrab = Nothing
@@ -404,11 +404,11 @@ Partial Friend Class CSpaceInvaders
                     front = m_invaders(i, j)
                 End If
             Next
-            If Not front Is Nothing Then columns.Add(front)
+            If Not front Is Nothing Then frontCrabs.Add(front)
         Next
-        If columns.Count = 0 Then Exit Sub
+        If frontCrabs.Count = 0 Then Exit Sub
 
-        Dim thrower As CHeadCrab = columns(Random(0, columns.Count - 1))
+        Dim thrower As CHeadCrab = frontCrabs(Random(0, frontCrabs.Count - 1))
         ThrowCleaver(thrower.m_Position + New Vector3(0, 0, thrower.m_bbMax.Z), thrower)
         thrower.AlertSound()
 
@@ -429,14 +429,14 @@ Partial Friend Class CSpaceInvaders
 
         If m_citizenSequence = ECitizenSequence.None AndAlso m_citizen Is Nothing AndAlso UserInputAllowed _
                 AndAlso g_elapsedTime > m_citizenNextTime Then
-            m_citizenFleesLeftDoor = (Random(1, 2) = 1)
+            m_citizenStartsAtLeftDoor = (Random(1, 2) = 1)
             m_citizenSequence = ECitizenSequence.OpenFirstDoor
             m_citizenNextSequenceTime = g_elapsedTime
         End If
 
         Dim firstDoor As String = "door_right"
         Dim secondDoor As String = "door_left"
-        If m_citizenFleesLeftDoor Then
+        If m_citizenStartsAtLeftDoor Then
             firstDoor = "door_left"
             secondDoor = "door_right"
         End If

@@ -6,9 +6,7 @@ Partial Friend Class CSpaceInvaders
     Inherits CBaseGame
 
     ''' <summary>
-    ''' Invader grid of 5 rows by 11 columns. VB array bounds are inclusive, so this matches
-    ''' m_invaders(4, 10) and the hard-coded loops 0 To 4 and 0 To 10 in Render; change all of them
-    ''' together.
+    ''' Invader grid of 5 rows by 11 columns.
     ''' </summary>
     Private Const C_NUMROWS As Integer = 5
     Private Const C_NUMCOLS As Integer = 11
@@ -29,14 +27,14 @@ Partial Friend Class CSpaceInvaders
     Private m_bonusLifeScore As Integer
     Private m_waveNumber As Integer
 
-    Private m_minUpdateTime As Single = 1
+    Private m_waveStepInterval As Single = 1
 
     Private m_sizeMatrix As Matrix = Matrix.Scaling(2, 2, 1)
 
     '-------------------------------------------------------------------------
     ' PLAYER data
     '-------------------------------------------------------------------------
-    Private m_gunModel As CModel
+    Private m_barnacleModel As CModel
 
     Private m_playerPosition As Vector3
 
@@ -93,14 +91,14 @@ Partial Friend Class CSpaceInvaders
     '-------------------------------------------------------------------------
     ' Headcrabs
     '-------------------------------------------------------------------------
-    Private m_invaders(4, 10) As CHeadCrab
-    Private m_invadersUpdateTime As Single
+    Private m_invaders(C_NUMROWS - 1, C_NUMCOLS - 1) As CHeadCrab
+    Private m_invadersNextStepTime As Single
 
     Private m_invaderShuffle As Boolean
 
     Private m_invaderDirection As Integer = 1
     Private m_steppingUp As Boolean
-    Private m_invaderUpdateTime As Single
+    Private m_invaderStepInterval As Single
 
     Private m_invadersDestroyed As Integer
 
@@ -132,7 +130,7 @@ Partial Friend Class CSpaceInvaders
 
     Private m_citizenSequence As ECitizenSequence = ECitizenSequence.None
 
-    Private m_citizenFleesLeftDoor As Boolean
+    Private m_citizenStartsAtLeftDoor As Boolean
 
 
     '-------------------------------------------------------------------------
@@ -210,15 +208,15 @@ Partial Friend Class CSpaceInvaders
             ' Icons stack upward 25 units apart from y = -450; with 3 lives they sit at -450, -425
             ' and -400.
             dev.Transform.World = Matrix.Scaling(1, 1, 0.5) * m_playerModelRotation * rot * Matrix.Translation(New Vector3(0, -450 + i * 25, 370))
-            dev.SetTexture(0, m_gunModel.m_Textures(2))
-            m_gunModel.m_Mesh.DrawSubset(2)
+            dev.SetTexture(0, m_barnacleModel.m_Textures(2))
+            m_barnacleModel.m_Mesh.DrawSubset(2)
         Next
 
         '----- draw the headcrabs
         Dim material As New Direct3D.Material
         ' Rows 0-1 are blue, 2-3 crimson and 4 yellow-green. The material is set once per row
         ' because every crab in a row shares it.
-        For i = 0 To 4
+        For i = 0 To C_NUMROWS - 1
             If i = 0 Or i = 1 Then
                 material.Ambient = Color.MediumBlue
                 material.Diffuse = Color.MediumBlue
@@ -232,7 +230,7 @@ Partial Friend Class CSpaceInvaders
 
             dev.Material = material
 
-            For j = 0 To 10
+            For j = 0 To C_NUMCOLS - 1
                 ' Slots for destroyed invaders hold Nothing and are skipped.
                 If Not m_invaders(i, j) Is Nothing Then
                     m_invaders(i, j).Render(dev)
@@ -254,14 +252,14 @@ Partial Friend Class CSpaceInvaders
 
         '----- draw the HUMAN GUN!!!
         dev.Transform.World = m_sizeMatrix * Matrix.RotationZ(m_playerRotationAngle) * Matrix.Translation(m_playerPosition)
-        dev.SetTexture(0, m_gunModel.m_Textures(2))
-        m_gunModel.m_Mesh.DrawSubset(2)
+        dev.SetTexture(0, m_barnacleModel.m_Textures(2))
+        m_barnacleModel.m_Mesh.DrawSubset(2)
 
         '----- draw the HUMAN TONGUE!
         If Not m_tongueStatus = ETongueStatus.Retracted Then
             dev.Transform.World = m_tongueScale * Matrix.Translation(m_playerPosition)
-            dev.SetTexture(0, m_gunModel.m_Textures(0))
-            m_gunModel.m_Mesh.DrawSubset(0)
+            dev.SetTexture(0, m_barnacleModel.m_Textures(0))
+            m_barnacleModel.m_Mesh.DrawSubset(0)
         End If
 
         '----- draw all the projectiles
@@ -323,7 +321,7 @@ Partial Friend Class CSpaceInvaders
                     m_tongueTipPos = m_playerPosition
                     m_tongueTipPos.Z = 280
                     ' With the tip at Z = 280, the scale is (320 - 280) / 167, about 0.24.
-                    m_tongueScaleZ = (320 - m_tongueTipPos.Z) / 167
+                    m_tongueScaleZ = (C_BARNACLEZ - m_tongueTipPos.Z) / C_TONGUELENGTH
                     m_tongueScale = Matrix.Scaling(2, 2, m_tongueScaleZ)
 
                     ' the tongue whips out quickly and will also whip back quickly
@@ -378,8 +376,7 @@ Partial Friend Class CSpaceInvaders
                 ' The message box is modal and blocks this frame until answered. Exit Sub then
                 ' skips the input reset and the interrupt clear below.
                 Case ELevelState.LevelDone
-                    Dim message As String = "Play again?"
-                    If MessageBox.Show(message, "Crates and Barrels", MessageBoxButtons.YesNo) = Windows.Forms.DialogResult.Yes Then
+                    If MessageBox.Show("Play again?", "Crates and Barrels", MessageBoxButtons.YesNo) = Windows.Forms.DialogResult.Yes Then
                         g_BaseForm.m_idealGameState = EGameState.InLevelLoad
                     Else
                         g_BaseForm.m_idealGameState = EGameState.InLobby
@@ -422,9 +419,7 @@ Partial Friend Class CSpaceInvaders
 
         Dim dialog As New CScriptedDialog
 
-        Dim t = g_elapsedTime
-        
-        dialog.m_scripts.Add(New CScriptedDialog.Script(t + 0.2, "snd_whack_intro1", 10))
+        dialog.m_scripts.Add(New CScriptedDialog.Script(g_elapsedTime + 0.2, "snd_whack_intro1", 10))
 
         g_ObjectManager.AddObject(dialog)
 
@@ -438,9 +433,7 @@ Partial Friend Class CSpaceInvaders
     Private Sub DialogFailed()
         Dim dialog As New CScriptedDialog
 
-        Dim t = g_elapsedTime
-
-        dialog.m_scripts.Add(New CScriptedDialog.Script(t + 0.1, "snd_game_over", 10))
+        dialog.m_scripts.Add(New CScriptedDialog.Script(g_elapsedTime + 0.1, "snd_game_over", 10))
 
         g_ObjectManager.AddObject(dialog)
 

@@ -1,7 +1,7 @@
 Public Class CSplashScreen
 
     Delegate Sub SetTextCallback(ByVal [text] As String)
-    Delegate Sub ProgressbarCallback(ByVal [val] As Boolean)
+    Delegate Sub PauseProgressBarCallback(ByVal pause As Boolean)
 
     Private Sub CSplashScreen_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' Shows only the major and minor parts of the application's assembly version.
@@ -19,12 +19,12 @@ Public Class CSplashScreen
         End If
     End Sub
 
-    Friend Sub PauseProgressBar(ByVal [val] As Boolean)
+    Friend Sub PauseProgressBar(ByVal pause As Boolean)
         If ProgressBar1.InvokeRequired Then
-            Dim p As New ProgressbarCallback(AddressOf PauseProgressBar)
-            Me.Invoke(p, New Object() {[val]})
+            Dim p As New PauseProgressBarCallback(AddressOf PauseProgressBar)
+            Me.Invoke(p, New Object() {pause})
         Else
-            If [val] Then
+            If pause Then
                 ' The marquee speed is a delay between updates, so the largest value effectively
                 ' freezes the bar.
                 ProgressBar1.MarqueeAnimationSpeed = Integer.MaxValue

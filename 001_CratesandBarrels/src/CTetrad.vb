@@ -8,10 +8,6 @@ Imports MFCore
 ''' </summary>
 Public Class CTetrad
     Inherits CInteractingObject
-    ''' <summary>
-    ''' The constructor's layouts use literal multiples of 60 rather than this constant, so changing
-    ''' it only affects moves and rotations, not the starting shapes.
-    ''' </summary>
     Private Const C_SPACING As Integer = 60
     Private m_crates(3) As CCrate
     Private m_shape As ETetradShape
@@ -131,41 +127,41 @@ Public Class CTetrad
         m_facing = EFacingDirection.Down
         Select Case shape
             Case ETetradShape.I
-                m_crates(0).m_Position = position + New Vector3(0, 0, 180)
-                m_crates(1).m_Position = position + New Vector3(0, 0, 120)
-                m_crates(2).m_Position = position + New Vector3(0, 0, 60)
+                m_crates(0).m_Position = position + New Vector3(0, 0, 3 * C_SPACING)
+                m_crates(1).m_Position = position + New Vector3(0, 0, 2 * C_SPACING)
+                m_crates(2).m_Position = position + New Vector3(0, 0, C_SPACING)
                 m_crates(3).m_Position = position + New Vector3(0, 0, 0)
             Case ETetradShape.J
-                m_crates(0).m_Position = position + New Vector3(0, 60, 120)
+                m_crates(0).m_Position = position + New Vector3(0, C_SPACING, 2 * C_SPACING)
                 m_crates(1).m_Position = position + New Vector3(0, 0, 0)
-                m_crates(2).m_Position = position + New Vector3(0, 0, 60)
-                m_crates(3).m_Position = position + New Vector3(0, 0, 120)
+                m_crates(2).m_Position = position + New Vector3(0, 0, C_SPACING)
+                m_crates(3).m_Position = position + New Vector3(0, 0, 2 * C_SPACING)
             Case ETetradShape.L
                 ' The L piece is a column at Y 0 with Z at 0, 60 and 120, plus a foot at (Y 60, Z
                 ' 0).
-                m_crates(0).m_Position = position + New Vector3(0, 60, 0)
+                m_crates(0).m_Position = position + New Vector3(0, C_SPACING, 0)
                 m_crates(1).m_Position = position + New Vector3(0, 0, 0)
-                m_crates(2).m_Position = position + New Vector3(0, 0, 60)
-                m_crates(3).m_Position = position + New Vector3(0, 0, 120)
+                m_crates(2).m_Position = position + New Vector3(0, 0, C_SPACING)
+                m_crates(3).m_Position = position + New Vector3(0, 0, 2 * C_SPACING)
             Case ETetradShape.O
-                m_crates(0).m_Position = position + New Vector3(0, 60, 60)
-                m_crates(1).m_Position = position + New Vector3(0, 60, 0)
+                m_crates(0).m_Position = position + New Vector3(0, C_SPACING, C_SPACING)
+                m_crates(1).m_Position = position + New Vector3(0, C_SPACING, 0)
                 m_crates(2).m_Position = position + New Vector3(0, 0, 0)
-                m_crates(3).m_Position = position + New Vector3(0, 0, 60)
+                m_crates(3).m_Position = position + New Vector3(0, 0, C_SPACING)
             Case ETetradShape.S
-                m_crates(0).m_Position = position + New Vector3(0, 60, 60)
-                m_crates(1).m_Position = position + New Vector3(0, 0, 60)
-                m_crates(2).m_Position = position + New Vector3(0, 0, 120)
-                m_crates(3).m_Position = position + New Vector3(0, 60, 0)
+                m_crates(0).m_Position = position + New Vector3(0, C_SPACING, C_SPACING)
+                m_crates(1).m_Position = position + New Vector3(0, 0, C_SPACING)
+                m_crates(2).m_Position = position + New Vector3(0, 0, 2 * C_SPACING)
+                m_crates(3).m_Position = position + New Vector3(0, C_SPACING, 0)
             Case ETetradShape.T
-                m_crates(0).m_Position = position + New Vector3(0, 0, 60)
-                m_crates(1).m_Position = position + New Vector3(0, -60, 60)
-                m_crates(2).m_Position = position + New Vector3(0, 60, 60)
+                m_crates(0).m_Position = position + New Vector3(0, 0, C_SPACING)
+                m_crates(1).m_Position = position + New Vector3(0, -C_SPACING, C_SPACING)
+                m_crates(2).m_Position = position + New Vector3(0, C_SPACING, C_SPACING)
                 m_crates(3).m_Position = position + New Vector3(0, 0, 0)
             Case ETetradShape.Z
-                m_crates(0).m_Position = position + New Vector3(0, 60, 60)
-                m_crates(1).m_Position = position + New Vector3(0, 0, 60)
-                m_crates(2).m_Position = position + New Vector3(0, 60, 120)
+                m_crates(0).m_Position = position + New Vector3(0, C_SPACING, C_SPACING)
+                m_crates(1).m_Position = position + New Vector3(0, 0, C_SPACING)
+                m_crates(2).m_Position = position + New Vector3(0, C_SPACING, 2 * C_SPACING)
                 m_crates(3).m_Position = position + New Vector3(0, 0, 0)
         End Select
         SetNextThink(1F)
@@ -424,7 +420,6 @@ Public Class CTetrad
                Matrix.RotationQuaternion(Me.HeadingQuaternion) * _
                Matrix.Translation(Me.Center)
             crate.Model.Render(device, True)
-            crate = Nothing
         Next
         ' The material is reset to white so that objects drawn after this piece are not tinted
         ' with its colour.

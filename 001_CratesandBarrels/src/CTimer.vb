@@ -59,27 +59,27 @@ Friend Class CTimer
                 Me.m_value = value
 
                 Dim t As TimeSpan
-                Dim strConv, s As String
+                Dim digits, digitFormat As String
                 Dim idx As Integer
                 Dim tU(3) As Single
                 Dim tV(3) As Single
 
-                s = "00"
+                digitFormat = "00"
                 t = TimeSpan.FromSeconds(value)
-                strConv = t.Minutes.ToString(s)
+                digits = t.Minutes.ToString(digitFormat)
 
                 For idx = 0 To 1
-                    Me.GetUV(CInt(strConv.Substring(idx, 1)), tU, tV)
+                    Me.GetUV(CInt(digits.Substring(idx, 1)), tU, tV)
                     Me.m_quads(idx).SetUV(tU, tV)
                 Next
 
                 Me.GetUV(10, tU, tV)
                 Me.m_quads(2).SetUV(tU, tV)
 
-                strConv = t.Seconds.ToString(s)
+                digits = t.Seconds.ToString(digitFormat)
 
                 For idx = 3 To 4
-                    Me.GetUV(CInt(strConv.Substring(idx - 3, 1)), tU, tV)
+                    Me.GetUV(CInt(digits.Substring(idx - 3, 1)), tU, tV)
                     Me.m_quads(idx).SetUV(tU, tV)
                 Next
                 RaiseEvent SetDirtyBuffer()

@@ -170,13 +170,12 @@ Public Class CToilet
         If damageType = EDamageType.DAMAGE_FALL Then
             Dim gib As CGib
             For i As Integer = 0 To 6
-                Dim vec As Microsoft.DirectX.Vector3 = New Vector3(Rnd(), Rnd(), Rnd())
-                Dim vecAngle As Vector3 = Vector3.Normalize(vec)
+                Dim spinAxis As Vector3 = Vector3.Normalize(New Vector3(Rnd(), Rnd(), Rnd()))
 
-                ' Example: Random gives 75 to 250, so chunks last about 0.75 to 2.5 s.
-                Dim gibDuration As Single = Random(75, 250) / 100.0F
+                ' Example: Random gives 75 to 250, so chunks spin at 0.75 to 2.5 radians a second.
+                Dim spinSpeed As Single = Random(75, 250) / 100.0F
                 Dim vecVelocity As Vector3 = CBurstVector.GetNextVectorNoNegZ * Random(300, 600)
-                gib = New CGib(m_gibModels(i), m_Position, vecVelocity, vecAngle, gibDuration)
+                gib = New CGib(m_gibModels(i), m_Position, vecVelocity, spinAxis, spinSpeed)
                 ' Chunks take the toilet's scale so they match its size.
                 gib.SetScalingMatrix(ScalingMatrix)
                 g_ObjectManager.AddObject(gib)
@@ -185,13 +184,12 @@ Public Class CToilet
         Else
             Dim gib As CGib
             For i As Integer = 0 To 6
-                Dim vec As Microsoft.DirectX.Vector3 = New Vector3(Rnd(), Rnd(), Rnd())
-                Dim vecAngle As Vector3 = Vector3.Normalize(vec)
+                Dim spinAxis As Vector3 = Vector3.Normalize(New Vector3(Rnd(), Rnd(), Rnd()))
 
-                Dim gibDuration As Single = Random(75, 250) / 100.0F
+                Dim spinSpeed As Single = Random(75, 250) / 100.0F
 
-                Dim vecVelovicy As Vector3 = CBurstVector.GetNextVector * Random(150, 300)
-                gib = New CGib(m_gibModels(i), m_Position, m_velocity + vecVelovicy, vecAngle, gibDuration)
+                Dim burstVelocity As Vector3 = CBurstVector.GetNextVector * Random(150, 300)
+                gib = New CGib(m_gibModels(i), m_Position, m_velocity + burstVelocity, spinAxis, spinSpeed)
                 gib.SetScalingMatrix(ScalingMatrix)
                 g_ObjectManager.AddObject(gib)
             Next

@@ -72,12 +72,12 @@ Public Class CTrackingBeam
         ElseIf g_elapsedTime > m_fadeTime Then
             ' Example: fade 0.5 s, 0.25 s in gives alpha 127. The clamp keeps FromArgb within 0 to
             ' 255.
-            Dim lev As Integer = 255 - CInt(255.0F * (g_elapsedTime - m_fadeTime) / m_fadeDuration)
-            If lev < 0 Then
-                lev = 0
+            Dim alpha As Integer = 255 - CInt(255.0F * (g_elapsedTime - m_fadeTime) / m_fadeDuration)
+            If alpha < 0 Then
+                alpha = 0
             End If
             ' Only alpha changes. RGB stays white.
-            m_Color = Color.FromArgb(lev, m_Color.R, m_Color.G, m_Color.B)
+            m_Color = Color.FromArgb(alpha, m_Color.R, m_Color.G, m_Color.B)
             m_ray(0).Color = m_Color.ToArgb
             m_ray(1).Color = m_Color.ToArgb
         End If

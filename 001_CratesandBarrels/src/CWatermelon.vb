@@ -107,7 +107,7 @@ Public Class CWatermelon
     End Sub
 
     Public Overrides Function TakeDamage(ByVal attacker As CInteractingObject, ByVal damageType As EDamageType, ByVal damageAmount As Integer) As Boolean
-        Dim playerScored As Boolean
+        Dim killedByPlayer As Boolean
         Select Case damageType
             ' Insults have no effect and fall through to Return False.
             Case EDamageType.DAMAGE_INSULT
@@ -123,14 +123,14 @@ Public Class CWatermelon
                 ' The melon is destroyed only when health reaches exactly 0.
                 If Health = 0 Then
                     If TypeOf attacker Is CPlayer Then
-                        playerScored = True
+                        killedByPlayer = True
                     ElseIf TypeOf attacker Is CProjectile Then
                         If CType(attacker, CProjectile).m_owner Is g_player Then
-                            playerScored = True
+                            killedByPlayer = True
                         End If
                     End If
 
-                    If playerScored Then
+                    If killedByPlayer Then
                         ' Destroying several melons in a row escalates the player's recent action
                         ' from Bad to VeryBad.
                         If g_player.m_recentAction = EPlayerRecentAction.Bad Then
@@ -183,34 +183,29 @@ Public Class CWatermelon
             Dim vec3BurstVector As Vector3
             Dim fallVector As Vector3
             Dim gib As CGib
-            Dim randVec3 As Vector3
-            Dim vec3GibVelocity As Vector3
-            Dim gibSpeed As Single
+            Dim spinAxis As Vector3
+            Dim spinSpeed As Single
 
             ' Gibs from a fall ignore m_velocity and burst harder (300 to 600). Other deaths add
             ' the melon's velocity to a burst of 150 to 300.
             If damageType = EDamageType.DAMAGE_FALL Then
                 For i = 0 To 5
-                    randVec3 = New Vector3(Rnd(), Rnd(), Rnd())
-
-                    vec3GibVelocity = Vector3.Normalize(randVec3)
-                    gibSpeed = My.Globals.Random(75, 250) / 100.0F
+                    spinAxis = Vector3.Normalize(New Vector3(Rnd(), Rnd(), Rnd()))
+                    spinSpeed = My.Globals.Random(75, 250) / 100.0F
 
                     fallVector = CBurstVector.GetNextVectorNoNegZ() * My.Globals.Random(300, 600)
-                    gib = New CGib(m_gibModels(i), m_Position, fallVector, vec3GibVelocity, gibSpeed)
+                    gib = New CGib(m_gibModels(i), m_Position, fallVector, spinAxis, spinSpeed)
                     ' Gibs copy the melon's 2x scale so the pieces match the whole melon.
                     gib.SetScalingMatrix(ScalingMatrix)
                     g_ObjectManager.AddObject(gib)
                 Next
             Else
                 For i = 0 To 5
-                    randVec3 = New Vector3(Rnd(), Rnd(), Rnd())
-
-                    vec3GibVelocity = Vector3.Normalize(randVec3)
-                    gibSpeed = My.Globals.Random(75, 250) / 100.0F
+                    spinAxis = Vector3.Normalize(New Vector3(Rnd(), Rnd(), Rnd()))
+                    spinSpeed = My.Globals.Random(75, 250) / 100.0F
 
                     vec3BurstVector = CBurstVector.GetNextVector() * My.Globals.Random(150, 300)
-                    gib = New CGib(m_gibModels(i), m_Position, m_velocity + vec3BurstVector, vec3GibVelocity, gibSpeed)
+                    gib = New CGib(m_gibModels(i), m_Position, m_velocity + vec3BurstVector, spinAxis, spinSpeed)
                     gib.SetScalingMatrix(ScalingMatrix)
                     g_ObjectManager.AddObject(gib)
                 Next

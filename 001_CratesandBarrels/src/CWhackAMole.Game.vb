@@ -49,7 +49,7 @@ Partial Friend Class CWhackAMole
         Dim i As Integer = 0
         For row As Integer = -1 To 1
             For col As Integer = -1 To 1
-                m_moleHoles(i) = New Vector3(row * C_SPACING, col * 128, 0)
+                m_moleHoles(i) = New Vector3(row * C_SPACING, col * C_SPACING, 0)
                 i += 1
             Next
         Next

@@ -4,10 +4,6 @@ Imports Microsoft.DirectX.Direct3D
 Partial Friend Class CWhackAMole
     Inherits CBaseGame
 #Region "Data"
-    ''' <summary>
-    ''' Keypad drops use C_SPACING only for the X offset of each row. The Y offsets are a literal
-    ''' 128, so changing this constant moves rows but not columns.
-    ''' </summary>
     Private Const C_SPACING As Integer = 128
     Private m_moles As System.Collections.Generic.List(Of CMole)
 
@@ -69,14 +65,14 @@ Partial Friend Class CWhackAMole
         'Render the arena.
         g_world.Render(dev)
 
-        Dim idealMole As CMole
-        For Each idealMole In m_moles
-            idealMole.Render(dev)
-        Next idealMole
+        Dim mole As CMole
+        For Each mole In m_moles
+            mole.Render(dev)
+        Next mole
 
-        Dim idealHammer As CInteractingObject
-        For Each idealHammer In m_hammers
-            idealHammer.Render(dev)
+        Dim hammer As CInteractingObject
+        For Each hammer In m_hammers
+            hammer.Render(dev)
         Next
 
         m_sampleHammer.Render(dev)
@@ -125,9 +121,8 @@ Partial Friend Class CWhackAMole
                     ' prompt appears.
                     m_eventTime = g_elapsedTime + 11.0F
                 Case ELevelState.LevelDone
-                    Dim message As String = "Play again?"
                     ' MessageBox.Show blocks the game loop until the player answers.
-                    If (MessageBox.Show(message, "Crates and Barrels", MessageBoxButtons.YesNo) = Windows.Forms.DialogResult.Yes) Then
+                    If (MessageBox.Show("Play again?", "Crates and Barrels", MessageBoxButtons.YesNo) = Windows.Forms.DialogResult.Yes) Then
                         g_BaseForm.m_idealGameState = EGameState.InLevelLoad
                     Else
                         g_BaseForm.m_idealGameState = EGameState.InLobby
@@ -152,9 +147,8 @@ Partial Friend Class CWhackAMole
 
     Private Sub DialogGetReady()
         Dim script As New CScriptedDialog
-        Dim currentTime As Single = g_elapsedTime
 
-        script.m_scripts.Add(New CScriptedDialog.Script(currentTime + 0.2F, "snd_whack_intro1", 10))
+        script.m_scripts.Add(New CScriptedDialog.Script(g_elapsedTime + 0.2F, "snd_whack_intro1", 10))
 
         g_ObjectManager.AddObject(script)
 
@@ -231,23 +225,23 @@ Partial Friend Class CWhackAMole
         ' The left column is -Y and the right column +Y.
         Select Case e.KeyCode
             Case Keys.NumPad1
-                DropHammer(New Vector3(C_SPACING, -128, height))
+                DropHammer(New Vector3(C_SPACING, -C_SPACING, height))
             Case Keys.NumPad2
                 DropHammer(New Vector3(C_SPACING, 0, height))
             Case Keys.NumPad3
-                DropHammer(New Vector3(C_SPACING, 128, height))
+                DropHammer(New Vector3(C_SPACING, C_SPACING, height))
             Case Keys.NumPad4
-                DropHammer(New Vector3(0, -128, height))
+                DropHammer(New Vector3(0, -C_SPACING, height))
             Case Keys.NumPad5
                 DropHammer(New Vector3(0, 0, height))
             Case Keys.NumPad6
-                DropHammer(New Vector3(0, 128, height))
+                DropHammer(New Vector3(0, C_SPACING, height))
             Case Keys.NumPad7
-                DropHammer(New Vector3(-C_SPACING, -128, height))
+                DropHammer(New Vector3(-C_SPACING, -C_SPACING, height))
             Case Keys.NumPad8
                 DropHammer(New Vector3(-C_SPACING, 0, height))
             Case Keys.NumPad9
-                DropHammer(New Vector3(-C_SPACING, 128, height))
+                DropHammer(New Vector3(-C_SPACING, C_SPACING, height))
                 'Change weapon.
             Case Keys.D1
                 hammer = 1
@@ -280,13 +274,13 @@ Partial Friend Class CWhackAMole
             GetWorldCoordinates(m_pickRayStart, e.X, e.Y, 0.0F)
             GetWorldCoordinates(m_pickRayEnd, e.X, e.Y, 1.0F)
 
-            Dim idealMole As CMole
-            For Each idealMole In m_moles
+            Dim mole As CMole
+            For Each mole In m_moles
                 ' Bounding boxes are relative to the mole, so its position is added. The first hit
                 ' wins, and each click drops at most one hammer.
-                If (Geometry.BoxBoundProbe(idealMole.m_bbMin + idealMole.m_Position, idealMole.m_bbMax + idealMole.m_Position, m_pickRayStart, m_pickRayEnd - m_pickRayStart)) Then
+                If (Geometry.BoxBoundProbe(mole.m_bbMin + mole.m_Position, mole.m_bbMax + mole.m_Position, m_pickRayStart, m_pickRayEnd - m_pickRayStart)) Then
                     'Use default hammer height.
-                    DropHammer(New Vector3(idealMole.m_Position.X, idealMole.m_Position.Y, 180))
+                    DropHammer(New Vector3(mole.m_Position.X, mole.m_Position.Y, 180))
                     Exit Sub
                 End If
             Next

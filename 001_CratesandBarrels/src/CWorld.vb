@@ -66,8 +66,7 @@ Public Class CWorld
     ''' </summary>
     Private Sub CreateObject(ByVal mapEnt As CMapEntity)
         Dim obj As CRenderObject
-        Dim className As String = mapEnt.GetClassName
-        Select Case className
+        Select Case mapEnt.GetClassName
             Case "func_door"
                 obj = New CFuncDoorSliding(mapEnt)
             Case "prop_door_rotating"
@@ -174,8 +173,7 @@ Public Class CWorld
     ''' <summary>
     ''' True when obj, at its position one g_deltaTime ahead, touches a solid world brush. The hit
     ''' face's outward unit normal goes into the second argument and the contact point on it into
-    ''' the third. (CObjectManager passes its locals named the other way round and hands them on in
-    ''' that order to PlayerHitWorld and ObjectHitWorld, whose parameters are normal, point.)
+    ''' the third.
     ''' Objects that don't collide never hit.
     ''' </summary>
     Public Function CheckCollisions(ByVal obj As CInteractingObject, ByRef hitNormal As Vector3, ByRef hitPoint As Vector3) As Boolean

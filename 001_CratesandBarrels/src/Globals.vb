@@ -27,7 +27,7 @@ Namespace My
         ''' <summary>
         ''' The g_elapsedTime after which the peanut gallery may say its next random line.
         ''' </summary>
-        Public g_lastRandomDialogue As Single
+        Public g_nextRandomDialogueTime As Single
         Public g_saidWelcome As Boolean
         ''' <summary>
         ''' Set by every menu click; the lobby breaks one of its props and clears it.

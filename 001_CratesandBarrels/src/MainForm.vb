@@ -13,7 +13,7 @@ Public Class MainForm
     Private m_ViewDirection As EViewDirection = EViewDirection.RIGHT
 
     ' GAME TIMER DECLARATIONS
-    Private StopWatch As StopWatch
+    Private m_stopWatch As StopWatch
     ''' <summary>
     ''' Both are in clock units (Peek times 0.0001). m_offsetTime only ever grows and holds the
     ''' total time spent paused.
@@ -29,20 +29,20 @@ Public Class MainForm
     Private m_inRenderLoop As Boolean
 
     ' FPS variables
-    Private m_FrameTime As Single
+    Private m_frameRateWindowStart As Single
     ''' <summary>
-    ''' m_LastFrameRate holds the finished window's count and m_FrameRate the running one.
+    ''' m_LastFrameRate holds the finished window's count and m_framesInWindow the running one.
     ''' m_maxFrameTime is the longest delta in the current window.
     ''' </summary>
     Private m_LastFrameRate As Integer
     Private m_maxFrameTime As Single
-    Private m_FrameRate As Integer
+    Private m_framesInWindow As Integer
 
     ' DEVICE MANAGEMENT MEMBERS
     Private m_bDeviceLost As Boolean = False
 
     ' DEFAULT FONT OBJECTS USED FOR SCREEN TEXT AND FONT CONVERSIONS
-    Private g_mainViewEngine As CGraphicsEngine
+    Private m_graphicsEngine As CGraphicsEngine
     Private m_ScreenFont As Microsoft.DirectX.Direct3D.Font
     Private m_AlertFont As New System.Drawing.Font(Drawing.FontFamily.GenericSansSerif, 9, Drawing.FontStyle.Regular)
     Private m_BigFont As New System.Drawing.Font(Drawing.FontFamily.GenericSerif, 32, Drawing.FontStyle.Italic)
@@ -114,11 +114,11 @@ Public Class MainForm
         g_Console = New CConsole
         g_BaseForm = Me
         g_SoundManager = New CSoundManager
-        g_mainViewEngine = New CGraphicsEngine
+        m_graphicsEngine = New CGraphicsEngine
 
         ' Time object (and other useful classes) initialized
-        StopWatch = New StopWatch
-        StopWatch.Reset()
+        m_stopWatch = New StopWatch
+        m_stopWatch.Reset()
         g_elapsedTime = 0
 
         ' ENGINE & GAME INITIALISATION
@@ -132,17 +132,17 @@ Public Class MainForm
         Directory.SetCurrentDirectory("..\..\")
         g_InstallDirectory = Directory.GetCurrentDirectory()
 
-        ' hr starts as a real exception so that hr.Message can be read after
-        ' g_SoundManager.Initialize fails.
-        Dim hr As Exception = New Exception
-        Dim str As String = ""
-        ' Local despite its prefix. Any argument containing "filesinroot", in any case, turns
+        ' soundInitError starts as a real exception so that soundInitError.Message can be read
+        ' after g_SoundManager.Initialize fails.
+        Dim soundInitError As Exception = New Exception
+        Dim sError As String = ""
+        ' Any argument containing "filesinroot", in any case, turns
         ' it on. A missing registry value is then not fatal, and the archives are looked for
         ' in c:\ instead.
-        Dim g_filesInRoot As Boolean = False
+        Dim filesInRoot As Boolean = False
         For Each arg As String In My.Application.CommandLineArgs
             If arg.ToLower.Contains("filesinroot") Then
-                g_filesInRoot = True
+                filesInRoot = True
                 g_Console.AddMessage("filesinroot mode enabled", EConsoleMessageType.Normal)
             End If
         Next
@@ -153,8 +153,8 @@ Public Class MainForm
         CSplashScreen.SetStatusText("Launching...")
 
         ' DETERMINE SETTINGS
-        If CGraphicsEngine.DetermineDefaultSettings(str) = False Then
-            FatalError("Unable to run Crates and Barrels" & vbCrLf & "Reason: " & str)
+        If CGraphicsEngine.DetermineDefaultSettings(sError) = False Then
+            FatalError("Unable to run Crates and Barrels" & vbCrLf & "Reason: " & sError)
         End If
 
         DeleteTempFiles()
@@ -175,11 +175,11 @@ Public Class MainForm
             FatalError("Exception thrown while trying to find Half-Life 2 files:" & vbCrLf & ex.Message)
         End Try
 
-        If (installDirectory Is Nothing) AndAlso (g_filesInRoot = False) Then
+        If (installDirectory Is Nothing) AndAlso (filesInRoot = False) Then
             FatalError("You do not have Half-Life 2.")
         End If
 
-        If g_filesInRoot = True Then
+        If filesInRoot = True Then
             installDirectory = "c:\"
         Else
             ' Archive names are appended directly to this folder, so it must end with a
@@ -207,12 +207,12 @@ Public Class MainForm
                 ' keeping it open. A missing file never reaches this line, because the Exists
                 ' check throws a plain Exception that goes to the generic handler. The
                 ' IOException catch must stay ahead of it.
-                Dim GCF As New FileStream(installDirectory & gcfFilename, FileMode.Open, FileAccess.Read)
+                Dim gcfStream As New FileStream(installDirectory & gcfFilename, FileMode.Open, FileAccess.Read)
 
                 ' Now that we've checked that the file exists, free the lock (if GCF Scape pre - loaded it, it will still have the lock and we can bypass it)
-                If GCF IsNot Nothing Then
-                    GCF.Close()
-                    GCF.Dispose()
+                If gcfStream IsNot Nothing Then
+                    gcfStream.Close()
+                    gcfStream.Dispose()
                 End If
             Next
 
@@ -228,23 +228,23 @@ Public Class MainForm
 
         ' INITIALIZE SOUND MANAGER
         CSplashScreen.SetStatusText("Initializing sound manager...")
-        If g_SoundManager.Initialize(hr) = False Then FatalError(hr.Message)
+        If g_SoundManager.Initialize(soundInitError) = False Then FatalError(soundInitError.Message)
 
         ' INITIALIZE RENDER ENGINE
         CSplashScreen.SetStatusText("Initializing FaRCE...")
-        If Not g_mainViewEngine.Initialize(Me, str) Then
+        If Not m_graphicsEngine.Initialize(Me, sError) Then
             ' Error message will vary based on DirectX error, so call the message internal to the GraphicsEngine object
-            FatalError(str)
+            FatalError(sError)
         End If
         ' Handlers are attached only once the device exists. OnDeviceReset reads m_lobby when
         ' no game is in play, so no reset may happen before m_lobby is created further down.
-        g_Device = g_mainViewEngine.Device
-        AddHandler g_mainViewEngine.Device.DeviceLost, AddressOf OnDeviceLost
-        AddHandler g_mainViewEngine.Device.DeviceReset, AddressOf OnDeviceReset
-        AddHandler g_mainViewEngine.Device.Disposing, AddressOf OnDeviceDestroy
+        g_Device = m_graphicsEngine.Device
+        AddHandler m_graphicsEngine.Device.DeviceLost, AddressOf OnDeviceLost
+        AddHandler m_graphicsEngine.Device.DeviceReset, AddressOf OnDeviceReset
+        AddHandler m_graphicsEngine.Device.Disposing, AddressOf OnDeviceDestroy
 
         ' SETUP DEFAULT FONT
-        m_ScreenFont = New Microsoft.DirectX.Direct3D.Font(g_mainViewEngine.Device, m_AlertFont)
+        m_ScreenFont = New Microsoft.DirectX.Direct3D.Font(m_graphicsEngine.Device, m_AlertFont)
 
         ' MEMORY OBJECTS
         m_windowLocation = Me.Location
@@ -256,8 +256,8 @@ Public Class MainForm
         g_config = New CConfig(g_InstallDirectory & "\config\config.cfg")
 
         CSplashScreen.SetStatusText("Reading config file...")
-        If Not g_config.ReadConfigFile(str) Then
-            FatalError(str)
+        If Not g_config.ReadConfigFile(sError) Then
+            FatalError(sError)
         End If
 
         CSplashScreen.SetStatusText("Parsing GCF Files...")
@@ -267,7 +267,7 @@ Public Class MainForm
         Next
         ' Parses the same three archives checked above into the media library. A failure is
         ' fatal.
-        If CMediaLibrary.FillLibrary(game, Nothing, True, str) = False Then FatalError(str)
+        If CMediaLibrary.FillLibrary(game, Nothing, True, sError) = False Then FatalError(sError)
 
         ' INITIALIZE GUI
         g_GUIManager = New CGUIManager
@@ -326,7 +326,7 @@ Public Class MainForm
         Console.WriteLine("Device CREATED")
 
         ' CREATE VIEW-DEPENDENT OBJECTS (FONTS, SURFACES, METRICS)
-        g_ObjectManager.OnCreateDevice(g_mainViewEngine.Device)
+        g_ObjectManager.OnCreateDevice(m_graphicsEngine.Device)
     End Sub
 
     ' ON DEVICE LOST
@@ -354,7 +354,7 @@ Public Class MainForm
         Console.WriteLine("Device RESET")
 
         ' SET DEFAULT LIGHT SETTINGS
-        With g_mainViewEngine.Device
+        With m_graphicsEngine.Device
             ' SETUP LIGHT DEFAULTS
             .Lights(0).Type = LightType.Directional
             .Lights(0).Direction = New Vector3(-1, 0, 0)
@@ -383,7 +383,7 @@ Public Class MainForm
             m_lobby.OnResetDevice(g_Device)
         End If
 
-        g_mainViewEngine.Reset()
+        m_graphicsEngine.Reset()
 
         ' CREATE VIEW-DEPENDENT OBJECTS AFTER RESIZE (DEFAULT POOL TEXTURES, ETC)
         g_ObjectManager.OnResetDevice(g_Device)
@@ -432,10 +432,10 @@ Public Class MainForm
     ' ON CLOSING
     Private Sub MainForm_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Disposed
         ' CLEANUP GRAPHICS ENGINE
-        If Not g_mainViewEngine.Device Is Nothing Then
+        If Not m_graphicsEngine.Device Is Nothing Then
             ' Disposing the device raises its Disposing event, so OnDeviceDestroy runs here,
             ' before the font and the sound manager are disposed.
-            g_mainViewEngine.Device.Dispose()
+            m_graphicsEngine.Device.Dispose()
         End If
 
         If Not m_ScreenFont Is Nothing Then
@@ -450,17 +450,16 @@ Public Class MainForm
     ' ATTEMPT TO RESTORE DEVICE IF LOST
     Private Sub RegainLostDevice()
         Dim cooperativeLevel As Integer
-        Dim errCode As Integer
-        g_mainViewEngine.Device.CheckCooperativeLevel(cooperativeLevel)
-        errCode = -2005530520
-        ' The cooperative level is compared with a fixed code. On a match no reset is tried:
-        ' the thread sleeps 50 ms and the next Paint tries again.
-        If cooperativeLevel = errCode Then
+        Const D3DERR_DEVICELOST As Integer = -2005530520
+        m_graphicsEngine.Device.CheckCooperativeLevel(cooperativeLevel)
+        ' D3DERR_DEVICELOST means lost and not yet resettable, so no reset is tried: the
+        ' thread sleeps 50 ms and the next Paint tries again.
+        If cooperativeLevel = D3DERR_DEVICELOST Then
             Thread.Sleep(50)
         Else
             Try
                 ' ATTEMPT DEVICE RESET
-                g_mainViewEngine.Reset()
+                m_graphicsEngine.Reset()
 
                 ' Cleared only when Reset did not throw. A DeviceLostException keeps the flag
                 ' set, so the next Paint retries.
@@ -480,7 +479,7 @@ Public Class MainForm
         ' While minimized nothing is updated or drawn and no further Invalidate is queued. The
         ' loop stops until Windows sends a new Paint.
         If Not Me.WindowState = FormWindowState.Minimized Then
-            If g_mainViewEngine.Device Is Nothing Then Return
+            If m_graphicsEngine.Device Is Nothing Then Return
 
             ' NOTIFY IF WE'VE LOST THE DEVICE LAST FRAME... IF WE HAVE TRY RESETTING DEVICE
             If m_bDeviceLost = True Then
@@ -547,15 +546,15 @@ Public Class MainForm
     ' CBC FEH FRAME UPDATE
     Private Sub OnFrameUpdate()
         ' VERIFY THAT DEVICE IS VALID AND ENGINE JUST INITIALIZED FIRST TIME
-        If Not g_mainViewEngine.Device Is Nothing Then
-            If g_mainViewEngine.Device.Disposed = True Then Return
+        If Not m_graphicsEngine.Device Is Nothing Then
+            If m_graphicsEngine.Device.Disposed = True Then Return
 
             ' HOOK INTO GAME TIMER
-            Dim tempTime As Single = CSng(StopWatch.Peek * 0.0001) - m_offsetTime  ' Total elapsed running time
+            Dim runningTime As Single = CSng(m_stopWatch.Peek * 0.0001) - m_offsetTime  ' Total elapsed running time
             ' Any code that zeroes g_elapsedTime, as PurgeAndRestart does, makes the next
             ' delta equal the whole clock reading.
-            g_deltaTime = tempTime - g_elapsedTime                                    ' Difference between frames for dynamic action
-            g_elapsedTime = tempTime                                                  ' Update the current game time
+            g_deltaTime = runningTime - g_elapsedTime                                    ' Difference between frames for dynamic action
+            g_elapsedTime = runningTime                                                  ' Update the current game time
 
             ' UPDATE OBJECTS
             g_ObjectManager.OnFrameUpdate()
@@ -597,10 +596,10 @@ Public Class MainForm
         End
     End Sub
 
-    Private Sub PauseGame(ByVal val As Boolean, ByVal showMenu As Boolean)
+    Private Sub PauseGame(ByVal pause As Boolean, ByVal showMenu As Boolean)
         ' The m_pauseGame guards make repeated calls with the same value do nothing. A second
         ' pause cannot overwrite m_pauseTime, and a second resume cannot add the gap twice.
-        If val = True And m_pauseGame = False Then
+        If pause = True And m_pauseGame = False Then
             m_pauseGame = True
 
             ' Avoid double-clicking on pause
@@ -618,19 +617,19 @@ Public Class MainForm
 
             ' Records the clock at the start of the pause. The resume branch adds the gap
             ' since then to m_offsetTime.
-            m_pauseTime = CSng(StopWatch.Peek * 0.0001)
+            m_pauseTime = CSng(m_stopWatch.Peek * 0.0001)
 
             ' Pause all playback
             g_SoundManager.PausePlayback = True
 
-        ElseIf val = False And m_pauseGame = True Then
+        ElseIf pause = False And m_pauseGame = True Then
             m_pauseGame = False
             If m_gameState = EGameState.InLobby Then
                 SetControlGroupVisibility(EActiveControlGroup.NewGame)
             Else
                 SetControlGroupVisibility(EActiveControlGroup.None)
             End If
-            m_offsetTime += CSng(StopWatch.Peek * 0.0001) - m_pauseTime
+            m_offsetTime += CSng(m_stopWatch.Peek * 0.0001) - m_pauseTime
 
             ' Resume playback
             g_SoundManager.PausePlayback = False
@@ -654,7 +653,7 @@ Public Class MainForm
         Dim backBuf As Surface = Nothing
         Try
             ' Store the backbuffer
-            backBuf = g_mainViewEngine.Device.GetBackBuffer(0, 0, BackBufferType.Mono)
+            backBuf = m_graphicsEngine.Device.GetBackBuffer(0, 0, BackBufferType.Mono)
 
             ' Save the file
             SurfaceLoader.Save(fileName & ".png", ImageFileFormat.Png, backBuf)
@@ -676,18 +675,18 @@ Public Class MainForm
     ''' window.
     ''' </summary>
     Private Function f_FrameRate() As Integer
-        If g_elapsedTime - m_FrameTime >= 1 Then
+        If g_elapsedTime - m_frameRateWindowStart >= 1 Then
             ' If we are over a second from the last frame, reset
-            m_LastFrameRate = m_FrameRate
-            m_FrameRate = 0
-            m_FrameTime = g_elapsedTime
+            m_LastFrameRate = m_framesInWindow
+            m_framesInWindow = 0
+            m_frameRateWindowStart = g_elapsedTime
             m_maxFrameTime = 0
         ElseIf g_deltaTime > m_maxFrameTime Then
             m_maxFrameTime = g_deltaTime
         End If
 
         ' Increment the # frames processed
-        m_FrameRate += 1
+        m_framesInWindow += 1
 
         Return m_LastFrameRate
     End Function
@@ -714,7 +713,7 @@ Public Class MainForm
         ' CACHE WINDOWSIZE
         If Not Me.ClientSize = m_windowSize Then
             m_windowSize = Me.ClientSize
-            g_mainViewEngine.Reset()
+            m_graphicsEngine.Reset()
         End If
     End Sub
 
@@ -791,7 +790,7 @@ Public Class MainForm
         e.Handled = True
     End Sub
 
-    Private Sub Form1_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseMove
+    Private Sub MainForm_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseMove
         If m_pauseGame = True Then Return
 
         If Not m_activeGame Is Nothing Then
@@ -801,7 +800,7 @@ Public Class MainForm
         End If
     End Sub
 
-    Private Sub Form1_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
+    Private Sub MainForm_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
         If Not m_gameState = EGameState.InPlay Then Return
         If m_pauseGame = True Then Return
 
@@ -810,7 +809,7 @@ Public Class MainForm
         End If
     End Sub
 
-    Private Sub Form1_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseUp
+    Private Sub MainForm_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseUp
         If Not m_gameState = EGameState.InPlay Then Return
         If m_pauseGame = True Then Return
 
@@ -864,7 +863,7 @@ Public Class MainForm
 
             Case "reset"
                 ' force the reset and do not wait for the device to go into reset state
-                g_mainViewEngine.ForceReset()
+                m_graphicsEngine.ForceReset()
 
             Case "restart"
                 ' Force the level to reinitialize, but not scan the factory and create all new objects
@@ -938,8 +937,7 @@ Public Class MainForm
 
     Private Sub PurgeAndRestart()
         ' STOP EVERYTHING
-        Dim str As String = ""
-        g_lastRandomDialogue = 4.0
+        g_nextRandomDialogueTime = 4.0
         g_SoundManager.StopAllSounds()
         g_elapsedTime = 0.0
 
@@ -1188,7 +1186,6 @@ Public Class MainForm
 
         g_SoundManager.PlayMenuSound("snd_hud_mouseclick", 10)
 
-        Dim levelName As String = ListView_Levels.SelectedItems(0).Text
         LaunchLevel(Me.ListView_Levels.SelectedIndices(0))
     End Sub
 
@@ -1235,11 +1232,11 @@ Public Class MainForm
 #End Region
 
     Private Sub SetControlGroupVisibility(ByVal group As EActiveControlGroup)
-        Dim devEnabled As Boolean = True
-        ' devEnabled is true outside play. Example for NewGame: in the lobby the title, game
+        Dim notInPlay As Boolean = True
+        ' Example for NewGame: in the lobby the title, game
         ' picker, About, Audio and Exit buttons show. During play only Return to Lobby, Audio,
         ' Instructions and Exit show.
-        If m_gameState = EGameState.InPlay Then devEnabled = False
+        If m_gameState = EGameState.InPlay Then notInPlay = False
 
         ' About and Instructions have no case here, so passing them changes nothing.
         Select Case group
@@ -1280,19 +1277,19 @@ Public Class MainForm
 
             Case EActiveControlGroup.NewGame
                 ' Loading Screen components
-                Label_Title.Visible = devEnabled
+                Label_Title.Visible = notInPlay
 
                 ' Game Selection components
-                Button_Lobby.Visible = Not devEnabled
-                Label_GameOptions.Visible = devEnabled
-                ListView_Levels.Visible = devEnabled
-                Button_Play.Visible = devEnabled
-                Button_NewGame.Visible = devEnabled
-                Button_Previous.Visible = devEnabled
-                Button_Next.Visible = devEnabled
-                PictureBox_screenshot.Visible = devEnabled
-                Label_GameName.Visible = devEnabled
-                Label_GameDescription.Visible = devEnabled
+                Button_Lobby.Visible = Not notInPlay
+                Label_GameOptions.Visible = notInPlay
+                ListView_Levels.Visible = notInPlay
+                Button_Play.Visible = notInPlay
+                Button_NewGame.Visible = notInPlay
+                Button_Previous.Visible = notInPlay
+                Button_Next.Visible = notInPlay
+                PictureBox_screenshot.Visible = notInPlay
+                Label_GameName.Visible = notInPlay
+                Label_GameDescription.Visible = notInPlay
 
                 ' Sound Options components are all disabled
                 Button_Audio.Visible = True
@@ -1303,8 +1300,8 @@ Public Class MainForm
                 CheckBox_PeanutGallery.Visible = False
 
                 ' About Options components
-                Button_Instructions.Visible = Not devEnabled
-                Button_About.Visible = devEnabled
+                Button_Instructions.Visible = Not notInPlay
+                Button_About.Visible = notInPlay
 
                 ' Exit Confirmation components are all disabled
                 Panel_ConfirmationControls.Visible = False
@@ -1315,14 +1312,14 @@ Public Class MainForm
 
             Case EActiveControlGroup.AudioOptions
                 ' Loading Screen components
-                Label_Title.Visible = devEnabled
+                Label_Title.Visible = notInPlay
 
                 ' Game Selection components are all disabled
-                Button_Lobby.Visible = Not devEnabled
+                Button_Lobby.Visible = Not notInPlay
                 Label_GameOptions.Visible = False
                 ListView_Levels.Visible = False
                 Button_Play.Visible = False
-                Button_NewGame.Visible = devEnabled
+                Button_NewGame.Visible = notInPlay
                 Button_Previous.Visible = False
                 Button_Next.Visible = False
                 PictureBox_screenshot.Visible = False
@@ -1338,8 +1335,8 @@ Public Class MainForm
                 CheckBox_PeanutGallery.Visible = True
 
                 ' About Options components
-                Button_Instructions.Visible = Not devEnabled
-                Button_About.Visible = devEnabled
+                Button_Instructions.Visible = Not notInPlay
+                Button_About.Visible = notInPlay
 
                 ' Exit Confirmation components are all disabled
                 Panel_ConfirmationControls.Visible = False
@@ -1355,7 +1352,7 @@ Public Class MainForm
                     ' Button_ExitYes reads this Tag to choose between exiting and returning to
                     ' the lobby.
                     Label_Exit.Tag = "yes"
-                    Label_Title.Visible = devEnabled
+                    Label_Title.Visible = notInPlay
 
                 Else
                     Label_Exit.Text = "Are you sure you want to return to the lobby?"
@@ -1364,11 +1361,11 @@ Public Class MainForm
                 End If
 
                 ' Game Selection components are all disabled
-                Button_Lobby.Visible = Not devEnabled
+                Button_Lobby.Visible = Not notInPlay
                 Label_GameOptions.Visible = False
                 ListView_Levels.Visible = False
                 Button_Play.Visible = False
-                Button_NewGame.Visible = devEnabled
+                Button_NewGame.Visible = notInPlay
                 Button_Previous.Visible = False
                 Button_Next.Visible = False
                 PictureBox_screenshot.Visible = False
@@ -1384,8 +1381,8 @@ Public Class MainForm
                 CheckBox_PeanutGallery.Visible = False
 
                 ' About Options components
-                Button_Instructions.Visible = Not devEnabled
-                Button_About.Visible = devEnabled
+                Button_Instructions.Visible = Not notInPlay
+                Button_About.Visible = notInPlay
 
                 ' Exit Confirmation components are all enabled
                 Panel_ConfirmationControls.Visible = True
