@@ -128,6 +128,9 @@ Public Class BreakoutTests
         StartLevel()
         m_game.GivePlayerPowerup(EPowerUpType.BigPaddle)
         m_game.GivePlayerPowerup(EPowerUpType.GunsAkimbo)
+        ' No hazard falls meanwhile, so the guns shoot no power-up out of one.
+        GetField(Of IList)("m_hazards").Clear()
+        SetField("m_nextHazardTime", Single.MaxValue)
 
         ' The ball is kept circling in open space so that no life is lost meanwhile.
         Dim endTime As Single = G.g_elapsedTime + 9.9F
